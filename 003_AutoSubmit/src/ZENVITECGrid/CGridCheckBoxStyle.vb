@@ -1,0 +1,48 @@
+Imports System
+Imports System.ComponentModel
+Imports System.Windows.Forms
+
+Namespace ZENVITECGrid
+
+''' <summary>
+''' A DataGrid check box column. TrueValue and FalseValue are the data values shown as checked and
+''' unchecked.
+''' </summary>
+Public Class CGridCheckBoxStyle
+    Inherits DataGridBoolColumn
+
+    ' Constructors
+    Sub New(ByVal MappingName As String)
+        MyBase.New()
+        Me.MappingName = MappingName
+    End Sub
+
+    ''' <summary>
+    ''' NullValue is the data value for the null state. When AllowNull is False, the box toggles
+    ''' only between true and false.
+    ''' </summary>
+    Sub New(ByVal MappingName As String, _
+            ByVal Width As Integer, _
+            ByVal Alignment As HorizontalAlignment, _
+            ByVal [ReadOnly] As Boolean, _
+            ByVal HeaderText As String, _
+            ByVal NullText As String, _
+            ByVal FalseValue As Object, _
+            ByVal TrueValue As Object, _
+            ByVal AllowNull As Boolean, _
+            ByVal NullValue As Object)
+
+        Me.New(MappingName)
+        MyBase.Alignment = Alignment
+        MyBase.Width = Width
+        MyBase.ReadOnly = [ReadOnly]
+        MyBase.HeaderText = HeaderText
+        MyBase.FalseValue = FalseValue
+        MyBase.TrueValue = TrueValue
+        MyBase.NullText = NullText
+        MyBase.NullValue = NullValue
+        MyBase.AllowNull = AllowNull
+    End Sub
+
+End Class
+End Namespace

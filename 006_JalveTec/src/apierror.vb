@@ -1,0 +1,4 @@
+<Serializable()> _
+Public Class APIError
+    Public message As String = ""
+End Class

@@ -1,0 +1,5 @@
+<Serializable()> _
+Public Class APIResponse
+    Public status As String = ""
+    Public results As List(Of APIResult)
+End Class
