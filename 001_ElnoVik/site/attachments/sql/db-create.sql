@@ -437,7 +437,7 @@ CREATE TABLE [ELearnExamGrades] (
 [[GO]]
 CREATE TABLE [ELearnExamQuestions] (
 	[QuestionID] [bigint] NULL DEFAULT 0,
-	[QuestionNo] [varchar] (255) NULL DEFAULT '',
+	[QuestionNo] [int] NULL DEFAULT 0,
 	[QuestionType] [varchar] (255) NULL DEFAULT '',
 	[QuestionHeader] [text] NULL DEFAULT '',
 	[Answer1] [varchar] (255) NULL DEFAULT '',
@@ -466,7 +466,7 @@ CREATE TABLE [ELearnExamUsers] (
 	[Answer] [text] NULL DEFAULT '',
 	[EUserID] [bigint] NULL DEFAULT 0,
 	[QuestionID] [bigint] NULL DEFAULT 0,
-	[QuestionNo] [varchar] (255) NULL DEFAULT ''
+	[QuestionNo] [bigint] NULL DEFAULT 0
 )
 [[GO]]
 CREATE TABLE [ELearnHomeUsers] (
@@ -1407,7 +1407,7 @@ CREATE TABLE [UserReviewQuestions] (
 	[PortalID] [bigint] NULL DEFAULT 0,
 	[Required] [bit] NULL DEFAULT 0,
 	[Custom] [bit] NULL DEFAULT 0,
-	[QuestionNumber] [varchar] (255) NULL DEFAULT '',
+	[QuestionNumber] [int] NULL DEFAULT 0,
 	[TextareaBox] [bit] NULL DEFAULT 0
 )
 [[GO]]
