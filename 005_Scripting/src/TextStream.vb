@@ -18,6 +18,7 @@ Public Class TextStream
     Friend Function Open(ByVal filename As String, Optional ByVal IOMode As IOMode = IOMode.ForReading, Optional ByVal Format As TriState = TriState.False, Optional ByVal Create As Boolean = True) As Boolean
         Select Case IOMode
             Case IOMode.ForReading
+                If Create AndAlso Not System.IO.File.Exists(filename) Then System.IO.File.Create(filename).Close()
                 If Format = TriState.False Then
                     m_streamreader = New StreamReader(filename, Encoding.Default)
                 Else
