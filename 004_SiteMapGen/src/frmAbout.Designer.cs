@@ -2,7 +2,6 @@ namespace SiteMapGen {
     [global::Microsoft.VisualBasic.CompilerServices.DesignerGenerated()]
     public partial class frmAbout : System.Windows.Forms.Form {
         public frmAbout() {
-            Load += new System.EventHandler(frmAbout_Load);
             InitializeComponent();
         }
 
@@ -23,7 +22,6 @@ namespace SiteMapGen {
         [System.Diagnostics.DebuggerStepThrough()]
         private void InitializeComponent() {
             lblTitle = new System.Windows.Forms.Label();
-            lblVersion = new System.Windows.Forms.Label();
             lblDescription = new System.Windows.Forms.Label();
             btOK = new System.Windows.Forms.Button();
             this.SuspendLayout();
@@ -37,17 +35,9 @@ namespace SiteMapGen {
             this.lblTitle.TabIndex = 0;
             this.lblTitle.Text = "EvbeZo Google Sitemap Generator";
             // 
-            // lblVersion
-            // 
-            this.lblVersion.AutoSize = true;
-            this.lblVersion.Location = new System.Drawing.Point(12, 36);
-            this.lblVersion.Name = "lblVersion";
-            this.lblVersion.TabIndex = 1;
-            this.lblVersion.Text = "Version";
-            // 
             // lblDescription
             // 
-            this.lblDescription.Location = new System.Drawing.Point(12, 58);
+            this.lblDescription.Location = new System.Drawing.Point(12, 36);
             this.lblDescription.Name = "lblDescription";
             this.lblDescription.Size = new System.Drawing.Size(300, 30);
             this.lblDescription.TabIndex = 2;
@@ -55,7 +45,7 @@ namespace SiteMapGen {
             // 
             // btOK
             // 
-            this.btOK.Location = new System.Drawing.Point(237, 95);
+            this.btOK.Location = new System.Drawing.Point(237, 73);
             this.btOK.Name = "btOK";
             this.btOK.Size = new System.Drawing.Size(75, 23);
             this.btOK.TabIndex = 3;
@@ -67,10 +57,9 @@ namespace SiteMapGen {
             this.AcceptButton = this.btOK;
             this.AutoScaleDimensions = new System.Drawing.SizeF(6F, 13F);
             this.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font;
-            this.ClientSize = new System.Drawing.Size(324, 130);
+            this.ClientSize = new System.Drawing.Size(324, 108);
             this.Controls.Add(this.btOK);
             this.Controls.Add(this.lblDescription);
-            this.Controls.Add(this.lblVersion);
             this.Controls.Add(this.lblTitle);
             this.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog;
             this.MaximizeBox = false;
@@ -89,14 +78,6 @@ namespace SiteMapGen {
             get { return _lblTitle; }
             [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
             set { _lblTitle = value; }
-        }
-
-        private System.Windows.Forms.Label _lblVersion;
-
-        internal virtual System.Windows.Forms.Label lblVersion {
-            get { return _lblVersion; }
-            [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
-            set { _lblVersion = value; }
         }
 
         private System.Windows.Forms.Label _lblDescription;
