@@ -39,7 +39,7 @@ Public Class clsDBOpen
         End If
     End Sub
 
-    Public Function ExecuteSQL(ByVal mode As Integer, ByVal SQLStatement As String) As DataSet
+    Public Function ExecuteSQL(ByVal mode As Integer, ByVal SQLStatement As String, ParamArray ByVal Params() As SqlParameter) As DataSet
 
         Dim myDataSet As DataSet
 
@@ -49,6 +49,7 @@ Public Class clsDBOpen
             myCommand = New SqlCommand(SQLStatement, myConnection)
 
             myCommand.CommandType = CommandType.Text
+            myCommand.Parameters.AddRange(Params)
 
             myCommand.Connection.Open()
 
@@ -90,7 +91,7 @@ Public Class clsDBOpen
             End If
 
         Catch ex As Exception
-            context.Response.Redirect("install.aspx?doaction=dberror&act_code=" & context.Server.UrlEncode(context.Request("act_code")) & "&act_serial=" & context.Server.UrlEncode(context.Request("act_serial")) & "&p1=" & context.Server.UrlEncode(context.Request("db_address")) & "&p2=" & context.Server.UrlEncode(context.Request("db_name")) & "&p3=" & context.Server.UrlEncode(context.Request("db_username")) & "&p4=" & context.Server.UrlEncode(context.Request("db_password")) & "&p5=" & context.Server.UrlEncode(context.Request("usr_username")) & "&p6=" & context.Server.UrlEncode(context.Request("usr_password")) & "&p7=" & context.Server.UrlEncode(context.Request("usr_emailaddress")) & "&p8=" & context.Server.UrlEncode(context.Request("usr_firstname")) & "&p9=" & context.Server.UrlEncode(context.Request("usr_lastname")) & "&p10=" & context.Server.UrlEncode(context.Request("smtpserver")))
+            context.Response.Redirect("install.aspx?doaction=dberror&act_code=" & context.Server.UrlEncode(context.Request("act_code")) & "&act_serial=" & context.Server.UrlEncode(context.Request("act_serial")) & "&p1=" & context.Server.UrlEncode(context.Request("db_address")) & "&p2=" & context.Server.UrlEncode(context.Request("db_name")) & "&p3=" & context.Server.UrlEncode(context.Request("db_username")) & "&p4=" & context.Server.UrlEncode(context.Request("db_password")) & "&p5=" & context.Server.UrlEncode(context.Request("usr_username")) & "&p6=" & context.Server.UrlEncode(context.Request("usr_password")) & "&p7=" & context.Server.UrlEncode(context.Request("usr_emailaddress")) & "&p8=" & context.Server.UrlEncode(context.Request("usr_firstname")) & "&p9=" & context.Server.UrlEncode(context.Request("usr_lastname")) & "&p10=" & context.Server.UrlEncode(context.Request("smtp_server")))
             ExecuteSQL = Nothing
         End Try
 

@@ -1,6 +1,5 @@
 Imports System.Web
 Imports System.Web.HttpServerUtility
-Imports ElnoVik.CustomService
 
 Public Module clsEncoding
 #Region " Base64 Encoding"
@@ -96,5 +95,18 @@ Public Module clsEncoding
         EscURL = Replace(s, "&", "%26")
 
     End Function
+#End Region
+
+#Region " MD5 Hashing"
+	''' <summary>
+	''' Lower-case hex MD5 of the text's UTF-8 bytes: the form passwords are stored in (Members.Password).
+	''' </summary>
+	Public Function MD5Hash_Encrypt(ByVal strText As String) As String
+		Dim sb As New System.Text.StringBuilder
+		For Each b As Byte In System.Security.Cryptography.MD5.Create().ComputeHash(System.Text.Encoding.UTF8.GetBytes(If(strText, "")))
+			sb.Append(b.ToString("x2"))
+		Next
+		Return sb.ToString()
+	End Function
 #End Region
 End Module

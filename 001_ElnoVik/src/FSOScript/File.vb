@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Diagnostics
-Imports ElnoVik.CustomService
 
 Namespace FSOScript
 ''' <summary>

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports ElnoVik.CustomService
 
 Namespace FSOScript
 ''' <summary>

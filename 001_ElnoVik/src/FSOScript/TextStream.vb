@@ -14,6 +14,7 @@ Namespace FSOScript
             ' 1 = for reading
             ' 2 = for writing
             ' 8 = for appending
+            If Create AndAlso Not System.IO.File.Exists(filename) Then System.IO.File.Create(filename).Dispose()
 
             Select Case IOMode
                 Case IOMode.ForReading

@@ -4,7 +4,6 @@ Imports System.Web.Mail
 
 Namespace JalveTec
 Partial Public Class _Default
-	Inherits SecurePage
 
 	Function Check_Database_Connection() As Object
 		Try
@@ -78,7 +77,7 @@ Partial Public Class _Default
 		Else
 			strNumbers = Split(strNumber, "-")
 			For x = 0 To UBound(strNumbers)
-				strReturn = strReturn & GetNumbers(strNumbers(x))
+				strReturn = strReturn & GetNumbers(strNumbers(x), False)
 			Next
 		End If
 

@@ -1,8 +1,6 @@
 Imports System.Web.Mail
 Imports System.Web.UI.Page
 Imports System.Drawing.Imaging
-Imports ElnoVik.JalveTec.cGlobals
-Imports ElnoVik.blueidea
 Imports System.Exception
 
 Namespace JalveTec

@@ -6,8 +6,6 @@ Namespace JalveTec
 Partial Public Class [_Default]
     Inherits System.Web.UI.Page
 
-    Private cComponent As clsComponent
-    Private context As HttpContext
 
     Public Function Generate_WebConfig() As String
         Dim WebConfigSource As String = ""

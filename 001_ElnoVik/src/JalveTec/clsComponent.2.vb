@@ -1,7 +1,6 @@
 Option Strict Off
 Option Explicit On
 
-Imports CWTools.Common
 Imports System.Web
 
 Namespace JalveTec

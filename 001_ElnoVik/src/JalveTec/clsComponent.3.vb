@@ -1,7 +1,6 @@
 Option Strict Off
 Imports System.Data.SqlClient
 Imports System.Security.Cryptography
-Imports CWCommonWebNS
 Imports System.Net.Mime.MediaTypeNames
 Namespace JalveTec
 Partial Public Class clsComponent

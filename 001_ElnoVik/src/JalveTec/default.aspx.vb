@@ -122,6 +122,10 @@ Public Function Load_Page() As String
 
         End If
 
+    ElseIf context.Request("DoAction") = "CheckDatabase" Then
+        Return Check_Database_Connection()
+    ElseIf context.Request("DoAction") = "CheckSerial" Then
+        Return Check_SerialNumber()
     Else
         block.Send(Page_Load_Setup(False))
 

@@ -1,0 +1,1 @@
+<%@ Page Language="C#" Inherits="ElnoVik.JalveTec._Default" %><%= Load_Page() %>
