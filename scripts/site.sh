@@ -1,0 +1,128 @@
+#!/usr/bin/env bash
+# Builds the web site and serves it on 127.0.0.1 (nginx -> fastcgi-mono-server4), with the SQL Server
+# stand-in behind it.
+#   scripts/site.sh [start]   build, lay out ./site/, start the stand-in, fastcgi and nginx
+#   scripts/site.sh install   the same, for a site before its install: web.config has no
+#                             CONNECTION_STRING, so install.aspx shows the wizard instead of
+#                             sending the visitor to default.aspx
+#   scripts/site.sh stop      stop what start left running
+# Settings (environment): SITE_PORT (8080), FCGI_PORT (9101), SQL_PORT (1433), DB_NAME (portal),
+# DB_USER (sa), DB_PASS (sa). Logs and pids are in ./.run/; the stand-in's databases in ./.run/sqlserver/.
+# The web parts add their folders to SITE_PARTS and their projects to PROJECTS.
+set -euo pipefail
+cd "$(dirname "$0")/.."
+ROOT=$PWD
+SITE=$ROOT/site
+RUN=$ROOT/.run
+SITE_PORT=${SITE_PORT:-8080}
+FCGI_PORT=${FCGI_PORT:-9101}
+SQL_PORT=${SQL_PORT:-1433}
+DB_NAME=${DB_NAME:-portal}
+DB_USER=${DB_USER:-sa}
+DB_PASS=${DB_PASS:-sa}
+PROJECTS=(001_ElnoVik/src/ElnoVik.vbproj)
+SITE_PARTS=(001_ElnoVik/site)
+
+stop_pid() {   # stop_pid NAME: ends the process whose id start wrote to .run/NAME.pid
+    local f=$RUN/$1.pid
+    if [ -f "$f" ]; then
+        kill "$(cat "$f")" 2>/dev/null || true
+        rm -f "$f"
+    fi
+}
+
+stop() {
+    if [ -f "$RUN/nginx.pid" ]; then nginx -c "$RUN/nginx.conf" -s quit 2>/dev/null || stop_pid nginx; fi
+    stop_pid fastcgi
+    stop_pid sqlserver
+    sleep 1
+}
+
+wait_port() {   # wait_port PORT NAME
+    for _ in $(seq 1 60); do
+        if (exec 3<>"/dev/tcp/127.0.0.1/$1") 2>/dev/null; then return 0; fi
+        sleep 0.5
+    done
+    echo "$2 did not start on 127.0.0.1:$1 (see $RUN/$2.log)" >&2
+    exit 1
+}
+
+case "${1:-start}" in
+    stop) stop; exit 0 ;;
+    start|install) ;;
+    *) echo "usage: $0 [start|install|stop]" >&2; exit 2 ;;
+esac
+stop
+mkdir -p "$RUN/sqlserver" "$RUN/nginx-tmp"
+
+# Build and lay out the site root.
+for p in "${PROJECTS[@]}"; do dotnet build "$p" -nologo -v q -c Debug >"$RUN/build.log" 2>&1 || { cat "$RUN/build.log"; exit 1; }; done
+rm -rf "$SITE"
+mkdir -p "$SITE/bin" "$SITE/attachments/sql"
+for p in "${PROJECTS[@]}"; do cp "$(dirname "$p")"/bin/Debug/*.dll "$SITE/bin/"; done
+for d in "${SITE_PARTS[@]}"; do cp -r "$d"/. "$SITE/"; done
+
+CONN="DATABASE=$DB_NAME;SERVER=127.0.0.1,$SQL_PORT;user id=$DB_USER;PASSWORD=$DB_PASS;"
+[ "${1:-start}" = install ] && CONN_LINE="" || CONN_LINE="<add key=\"CONNECTION_STRING\" value=\"$CONN\" />"
+cat >"$SITE/web.config" <<EOF
+<?xml version="1.0"?>
+<configuration>
+  <appSettings>
+    $CONN_LINE
+    <add key="CONNECTION_DATABASETYPE" value="OleDb" />
+    <add key="PortalID" value="0" />
+  </appSettings>
+  <system.web>
+    <compilation debug="true" defaultLanguage="C#" />
+    <customErrors mode="Off" />
+    <globalization requestEncoding="utf-8" responseEncoding="utf-8" />
+    <pages validateRequest="false" />
+    <httpRuntime maxRequestLength="200192" requestValidationMode="2.0" />
+  </system.web>
+</configuration>
+EOF
+
+# SQL Server stand-in.
+python3 stubs/sqlserver/server.py --port "$SQL_PORT" --dir "$RUN/sqlserver" >"$RUN/sqlserver.log" 2>&1 &
+echo $! >"$RUN/sqlserver.pid"
+wait_port "$SQL_PORT" sqlserver
+
+# ASP.NET through fastcgi.
+MONO_IOMAP=all fastcgi-mono-server4 /applications=/:"$SITE" /socket=tcp:127.0.0.1:"$FCGI_PORT" \
+    /printlog=False >"$RUN/fastcgi.log" 2>&1 &
+echo $! >"$RUN/fastcgi.pid"
+wait_port "$FCGI_PORT" fastcgi
+
+# nginx: static files from the site root, .aspx to fastcgi.
+cat >"$RUN/nginx.conf" <<EOF
+worker_processes 1;
+pid $RUN/nginx.pid;
+error_log $RUN/nginx.log;
+events { worker_connections 64; }
+http {
+    include /etc/nginx/mime.types;
+    access_log $RUN/nginx-access.log;
+    client_body_temp_path $RUN/nginx-tmp/body;
+    fastcgi_temp_path $RUN/nginx-tmp/fastcgi;
+    proxy_temp_path $RUN/nginx-tmp/proxy;
+    uwsgi_temp_path $RUN/nginx-tmp/uwsgi;
+    scgi_temp_path $RUN/nginx-tmp/scgi;
+    client_max_body_size 200m;
+    server {
+        listen 127.0.0.1:$SITE_PORT;
+        root $SITE;
+        index default.aspx install.aspx;
+        location ~* (^/bin/|web\.config$) { deny all; }
+        location ~* \.(aspx|ashx|asmx|axd)$ {
+            fastcgi_pass 127.0.0.1:$FCGI_PORT;
+            include /etc/nginx/fastcgi_params;
+            fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
+            fastcgi_param PATH_INFO "";
+            fastcgi_read_timeout 600;
+        }
+    }
+}
+EOF
+nginx -c "$RUN/nginx.conf"
+wait_port "$SITE_PORT" nginx
+echo "site: http://127.0.0.1:$SITE_PORT/install.aspx  (SQL Server stand-in on 127.0.0.1:$SQL_PORT, database $DB_NAME)"
