@@ -115,7 +115,7 @@ Public Class clsAdvertising
                     'check for zone based ads
                     If dbZone <> "" Then
                         '// Display target zones
-                        If InStr(dbZone, "|-1|", 1) = 0 Then
+                        If InStr(dbZone, "|-1|", CompareMethod.Text) = 0 Then
                             ' Reached only when the zone list does not contain |-1|.
                             BodyBlock.Send("<table border=""0"" cellpadding=""0"" cellspacing=""0"">")
                             BodyBlock.Send("<tr>")
@@ -143,7 +143,7 @@ Public Class clsAdvertising
                     'check for page based ads
                     If dbPage <> "" Then
                         '// Display target pages
-                        If InStr(dbPage, "|-1|", 1) = 0 And InStr(dbPage, "|-2|", 1) = 0 Then
+                        If InStr(dbPage, "|-1|", CompareMethod.Text) = 0 And InStr(dbPage, "|-2|", CompareMethod.Text) = 0 Then
                             ' Reached only when the list holds neither |-1| nor |-2|. |-2| means
                             ' the user picks a page at order time.
                             BodyBlock.Send("<table border=""0"" cellpadding=""0"" cellspacing=""0"">")
@@ -191,7 +191,7 @@ Public Class clsAdvertising
                     'check for category based ads
                     If dbCat <> "" Then
                         ' Same rule as for pages: |-1| or |-2| hides the category list.
-                        If InStr(dbCat, "|-1|", 1) = 0 And InStr(dbCat, "|-2|", 1) = 0 Then
+                        If InStr(dbCat, "|-1|", CompareMethod.Text) = 0 And InStr(dbCat, "|-2|", CompareMethod.Text) = 0 Then
                             BodyBlock.Send("<table border=""0"" cellpadding=""0"" cellspacing=""0"">")
                             BodyBlock.Send("<tr>")
                             BodyBlock.Send("<td align=""right"" valign=""top"">")
@@ -216,7 +216,7 @@ Public Class clsAdvertising
                     If dbPortal <> "" And component.Setup(60, "PortalsEnable") = "Enable" Then
                         ' Portal targets are listed only while portals are enabled in setup. Like
                         ' zones, they are hidden only by |-1|.
-                        If InStr(dbPortal, "|-1|", 1) = 0 Then
+                        If InStr(dbPortal, "|-1|", CompareMethod.Text) = 0 Then
                             BodyBlock.Send("<table border=""0"" cellpadding=""0"" cellspacing=""0"">")
                             BodyBlock.Send("<tr>")
                             BodyBlock.Send("<td align=""right"" valign=""top"">")
@@ -319,7 +319,7 @@ Public Class clsAdvertising
             End If
 
             '//user target page
-            If InStr(component.ParseXML("TARGETPAGE", dbConf), "|-2|", 1) > 0 Then
+            If InStr(component.ParseXML("TARGETPAGE", dbConf), "|-2|", CompareMethod.Text) > 0 Then
                 ' Reached only when the plan's TARGETPAGE holds |-2|, meaning the user picks the
                 ' page.
                 BodyBlock.Send(component.makeLabel("Target Page", False, True, False, False, "", "", ""))
@@ -347,7 +347,7 @@ Public Class clsAdvertising
             End If
 
             '//user target category
-            If InStr(component.ParseXML("TARGETCAT", dbConf), "|-2|", 1) > 0 Then
+            If InStr(component.ParseXML("TARGETCAT", dbConf), "|-2|", CompareMethod.Text) > 0 Then
                 ' Reached only when the plan's TARGETCAT holds |-2|, meaning the user picks the
                 ' category.
                 BodyBlock.Send(component.makeLabel("Target Categories", False, True, False, False, "", "", ""))
@@ -411,14 +411,14 @@ Public Class clsAdvertising
                 ' The user's PageID is taken only when the plan's TARGETPAGE holds |-2|; otherwise
                 ' the plan's own page list is copied. The single id is wrapped in pipes to match
                 ' the stored list format.
-                If component.Request("PageID", True) <> "" And InStr(component.ParseXML("TARGETPAGE", sDetails), "|-2|", 1) > 0 Then
+                If component.Request("PageID", True) <> "" And InStr(component.ParseXML("TARGETPAGE", sDetails), "|-2|", CompareMethod.Text) > 0 Then
                     sTargetPage = "|" & component.Request("PageID", True) & "|"
                 Else : sTargetPage = component.ParseXML("TARGETPAGE", sDetails)
                 End If
 
                 ' Same rule for categories: CatID is used only when the plan's TARGETCAT holds
                 ' |-2|.
-                If component.Request("CatID", True) <> "" And InStr(component.ParseXML("TARGETCAT", sDetails), "|-2|", 1) > 0 Then
+                If component.Request("CatID", True) <> "" And InStr(component.ParseXML("TARGETCAT", sDetails), "|-2|", CompareMethod.Text) > 0 Then
                     sTargetCat = "|" & component.Request("CatID", True) & "|"
                 Else : sTargetCat = component.ParseXML("TARGETCAT", sDetails)
                 End If
@@ -656,11 +656,11 @@ Public Class clsAdvertising
             dbTargetPage = component.ParseXML("TARGETPAGE", dbConf)
             ' A stored |-2| ticks the matching "Have users select" checkbox, so saving again keeps
             ' it.
-            If InStr(dbTargetPage, "|-2|", 1) > 0 Then
+            If InStr(dbTargetPage, "|-2|", CompareMethod.Text) > 0 Then
                 dbTogglePage = " checked=""checked"""
             End If
             dbTargetCat = component.ParseXML("TARGETCAT", dbConf)
-            If InStr(dbTargetCat, "|-2|", 1) > 0 Then
+            If InStr(dbTargetCat, "|-2|", CompareMethod.Text) > 0 Then
                 dbToggleCat = " checked=""checked"""
             End If
             dbMaxClicks = component.ParseXML("MAXCLICKS", dbConf)

@@ -82,4 +82,9 @@ Public Class clsDBOpen
 
     End Function
 
+    Public Enum expSqlCommand
+        Non = 0
+        Text = 1
+    End Enum
+
 End Class

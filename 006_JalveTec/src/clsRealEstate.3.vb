@@ -40,7 +40,7 @@ Partial Public Class clsRealEstate
         'End: Can you view this page
 
         If component.Request("DoAction", True) = "SavePicture" Then
-            component.Upload_Save_Record(Me.GetModuleID(), component.Request("PropertyID", True), "ImageDir", "", "", "", "")
+            component.Upload_Save_Record(Me.GetModuleID, component.Request("PropertyID", True), "ImageDir", "", "", "", "")
             If fromAdmin Then
                 component.Redirect("/cwadmin/admrealestate.aspx?DoAction=Modify&PropertyID=" & clsEncoding.UrlEncode(component.Request("PropertyID", True)) & "&AddImage=" & clsEncoding.UrlEncode(component.Request("AddImage", True)))
             Else
@@ -49,7 +49,7 @@ Partial Public Class clsRealEstate
         End If
 
         If component.Request("DoAction", True) = "DeletePicture" Then
-            component.Upload_Delete_File("UniqueID", component.Request("PictureID", True), Me.GetModuleID())
+            component.Upload_Delete_File("UniqueID", component.Request("PictureID", True), Me.GetModuleID)
         End If
 
         If component.Request("DoAction", True) = "DefaultPicture" Then
@@ -67,13 +67,13 @@ Partial Public Class clsRealEstate
         'End: If adding property the user must_have_a associated agent profile To add it
 
         'Get Property information
-        DSRowsEditFields = control.ExecuteSQL(1, "SELECT RP.*," & component.Upload_SQL_Select_Count("RP.PropertyID", Me.GetModuleID(), "") & " FROM RStateProperty AS RP WHERE RP.PropertyID='" & component.FixWord(component.Request("PropertyID", True)) & "'" & IIf(fromAdmin = False, " AND RP.UserID='" & component.FixWord(MemberID) & "'", ""))
+        DSRowsEditFields = control.ExecuteSQL(1, "SELECT RP.*," & component.Upload_SQL_Select_Count("RP.PropertyID", Me.GetModuleID, "") & " FROM RStateProperty AS RP WHERE RP.PropertyID='" & component.FixWord(component.Request("PropertyID", True)) & "'" & IIf(fromAdmin = False, " AND RP.UserID='" & component.FixWord(MemberID) & "'", ""))
         If DSRowsEditFields.Tables(0).Rows.Count = 0 Then
             'This record does NOT exist add it
             If fromAdmin Then
                 strActionTitle = "Add Property"
             Else
-                component.Points_Check_Redirect(Me.GetModuleID(), "PostPostProperty")
+                component.Points_Check_Redirect(Me.GetModuleID, "PostPostProperty")
                 strActionTitle = "Post Property"
             End If
             strID = GetIdentity()
@@ -162,7 +162,7 @@ Partial Public Class clsRealEstate
         SB.Send(component.insTextbox("MLSNumber", "250", "50", MLSNumber, "Textbox", "", "", "", "", "") & "<br/>")
 
         'Images
-        SB.Send(component.Upload_Select_Files(FilesUploadedCount, Me.GetModuleID(), strID, ""))
+        SB.Send(component.Upload_Select_Files(FilesUploadedCount, Me.GetModuleID, strID, ""))
 
         '---------------------------------------------------------------- Long Desc
         SB.Send(component.makeLabel("Description", False, True, False, False, "", "", "") & "<br/>")
@@ -229,7 +229,7 @@ Partial Public Class clsRealEstate
         End Select
 
         'State Drop Down List
-        If component.Setup(GetModuleID(), "RStateStateDrop") <> "No" Then
+        If component.Setup(GetModuleID, "RStateStateDrop") <> "No" Then
             SB.Send(component.makeLabel("State/Province", False, True, False, False, "", "", ""))
             SB.Send(component.insStateList(strState, strCountry, "200") & "<br/>")
         Else
@@ -241,7 +241,7 @@ Partial Public Class clsRealEstate
         SB.Send(component.insTextbox("PostalCode", "50", "20", strPostalCode, "Textbox", "", "", "", "", "") & "<br/>")
 
         'Country Drop Down List
-        If component.Setup(GetModuleID(), "RStateCountryDrop") <> "No" Then
+        If component.Setup(GetModuleID, "RStateCountryDrop") <> "No" Then
             SB.Send(component.makeLabel("Country", False, True, False, False, "", "", ""))
             SB.Send(component.insCountryList(strCountry, "frmProperty", "", "Country") & "<br/>")
         Else
@@ -318,7 +318,7 @@ Partial Public Class clsRealEstate
         SB.Send(component.insWYSIWYG("FeatureExterior", "540", "300", "Property", strFeaturesExterior, False, "", "3", False, False, False) & "<br/>")
 
         'Custom Fields
-        SB.Send(component.Custom_Fields_User_List("frmProperty", Me.GetModuleID(), component.Request("PropertyID", True), MemberID, "", "1m"))
+        SB.Send(component.Custom_Fields_User_List("frmProperty", Me.GetModuleID, component.Request("PropertyID", True), MemberID, "", "1m"))
 
         '-------------------------------------------------------------- buttons
         SB.Send(component.FieldsetButtons("javascript:Verify()", True, "Save"))

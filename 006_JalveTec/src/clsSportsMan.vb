@@ -3,7 +3,6 @@ Imports System.Web.HttpContext
 Imports System.Security.Cryptography
 Imports System.Data
 Imports System.Web.Mail
-Imports System.Text.StringBuilder
 
 Public Class clsSportsMan
     Dim control As New clsDBOpen

@@ -4,7 +4,6 @@ Imports System.Drawing
 Imports System.Drawing.Imaging
 Imports System.Drawing.Drawing2D
 Imports System.Collections
-Imports System.String
 Imports System.Math
 Imports System.Security.Cryptography
 
