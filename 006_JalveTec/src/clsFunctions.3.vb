@@ -47,7 +47,7 @@ Partial Public Class clsFunctions
     Public Function FixWord(ByVal strText As Object) As String
         ' Doubles each single quote for use inside a SQL string literal, so O'Brien becomes
         ' O''Brien.
-        Return Replace(openNull(strText, False), "'", "''")
+        Return openNull(strText, False).Replace("'", "''")
     End Function
 
     Public Function ParseXML(ByVal fieldname As String, ByVal apstring As Object) As String
@@ -139,16 +139,17 @@ Partial Public Class clsFunctions
     ''' <summary>
     ''' A module setting from the SETUP script (table Scripts, one &lt;MODULEnnn&gt; element per
     ''' module). A key the module element lacks is looked up in the whole script, then in
-    ''' Settings_Default_XML. Values are stored HTML-encoded and come back decoded.
+    ''' Settings_Default_XML. Values come back as stored, HTML-encoded (callers that need plain
+    ''' text decode them).
     ''' </summary>
     Public Function Setup(ByVal lngModuleID As Object, ByVal strKey As String) As String
         Dim strXML As String = Setup_XML()
         Dim strModule As String = ParseXML("MODULE" & Val(lngModuleID), strXML)
 
         If InStr(1, strModule, "<" & strKey & ">", CompareMethod.Text) > 0 Then
-            Return clsEncoding.HTMLDecode(ParseXML(strKey, strModule))
+            Return ParseXML(strKey, strModule)
         ElseIf InStr(1, strXML, "<" & strKey & ">", CompareMethod.Text) > 0 Then
-            Return clsEncoding.HTMLDecode(ParseXML(strKey, strXML))
+            Return ParseXML(strKey, strXML)
         End If
         Return ParseXML(strKey, Settings_Default_XML)
     End Function
@@ -169,7 +170,7 @@ Partial Public Class clsFunctions
         Return strXML
     End Function
 
-    ''' <summary>A setting of the current portal from its SETTINGS script (table PortalScripts), decoded.</summary>
+    ''' <summary>A setting of the current portal from its SETTINGS script (table PortalScripts), as stored.</summary>
     Public Function PortalSetup(ByVal strKey As String) As String
         Dim objItems As IDictionary = Request_Items()
         Dim strItem As String = PortalSetupItemKey & intPortalID
@@ -187,7 +188,7 @@ Partial Public Class clsFunctions
             If objItems IsNot Nothing Then objItems(strItem) = strXML
         End If
 
-        Return clsEncoding.HTMLDecode(ParseXML(strKey, strXML))
+        Return ParseXML(strKey, strXML)
     End Function
 
     ''' <summary>Default values of the site-wide settings, as the installer writes them.</summary>
@@ -713,7 +714,7 @@ Partial Public Class clsFunctions
             Dim intEnd As Integer = InStr(intStart, strText, "[/RSS]", CompareMethod.Text)
             If intEnd = 0 Then Exit Do
             Dim strURL As String = Trim(Mid(strText, intStart + 5, intEnd - intStart - 5))
-            Dim strFeed As String = RSS_Feed_Read(clsEncoding.HTMLDecode(RemoveHTML(strURL)))
+            Dim strFeed As String = RSS_Feed_Read(RemoveHTML(strURL))
             strText = Left(strText, intStart - 1) & strFeed & Mid(strText, intEnd + 6)
             intStart = InStr(intStart + Len(strFeed), strText, "[RSS]", CompareMethod.Text)
         Loop
