@@ -9,6 +9,7 @@ Partial Public Class clsFunctions
     Private cDBO As New clsDBOpen
     Private Const SetupItemKey As String = "clsFunctions.SetupXML"
     Private Const PortalSetupItemKey As String = "clsFunctions.PortalSetupXML"
+    Private Const LanguageItemKey As String = "clsFunctions.Language."
     Private Shared LanguageCache As New Dictionary(Of String, KeyValuePair(Of Date, Dictionary(Of String, String)))(StringComparer.OrdinalIgnoreCase)
 
     Public Enum enumFormat_Date
@@ -91,7 +92,14 @@ Partial Public Class clsFunctions
         End If
         If strLang = "" Then strLang = GetSiteLanguage()
 
-        Dim objPhrases As Dictionary(Of String, String) = Language_Phrases(strLang)
+        Dim objItems As IDictionary = Request_Items()
+        Dim objPhrases As Dictionary(Of String, String)
+        If objItems IsNot Nothing AndAlso objItems.Contains(LanguageItemKey & strLang) Then
+            objPhrases = CType(objItems(LanguageItemKey & strLang), Dictionary(Of String, String))
+        Else
+            objPhrases = Language_Phrases(strLang)
+            If objItems IsNot Nothing Then objItems(LanguageItemKey & strLang) = objPhrases
+        End If
         If objPhrases.TryGetValue(strSource, strResult) OrElse objPhrases.TryGetValue(strKey, strResult) Then
             strResult = clsEncoding.HTMLDecode(strResult)
             For i = UBound(strParts) - 1 + (UBound(strParts) Mod 2) To 1 Step -2
@@ -237,7 +245,7 @@ Partial Public Class clsFunctions
         If objItems IsNot Nothing Then
             Dim objKeys As New List(Of Object)
             For Each objKey As Object In objItems.Keys
-                If TypeOf objKey Is String AndAlso (CStr(objKey).StartsWith(SetupItemKey) OrElse CStr(objKey).StartsWith(PortalSetupItemKey)) Then objKeys.Add(objKey)
+                If TypeOf objKey Is String AndAlso (CStr(objKey).StartsWith(SetupItemKey) OrElse CStr(objKey).StartsWith(PortalSetupItemKey) OrElse CStr(objKey).StartsWith(LanguageItemKey)) Then objKeys.Add(objKey)
             Next
             For Each objKey As Object In objKeys
                 objItems.Remove(objKey)
@@ -270,7 +278,10 @@ Partial Public Class clsFunctions
             Case "portalsdir" : strFolder = "portals"
             Case "librarydir" : strFolder = "library"
             Case "attachmentdir" : strFolder = "attachments"
-            Case Else : strFolder = LCase(Replace(strDir, "Dir", "", 1, -1, CompareMethod.Text))
+            Case Else
+                ' Other keys (the upload form posts its folder's key) are web.config's own, or the images folder.
+                strFolder = "images"
+                If bURL OrElse System.Configuration.ConfigurationManager.AppSettings(strDir) = "" Then strDir = "ImageDir"
         End Select
 
         If bURL Then Return "/" & strFolder & "/"
@@ -686,7 +697,7 @@ Partial Public Class clsFunctions
                 objClient.Encoding = System.Text.Encoding.UTF8
                 objXML.LoadXml(objClient.DownloadString(strURL))
             End Using
-        Catch ex As Exception When TypeOf ex Is System.Net.WebException OrElse TypeOf ex Is XmlException
+        Catch ex As Exception When TypeOf ex Is System.Net.WebException OrElse TypeOf ex Is XmlException OrElse TypeOf ex Is UriFormatException OrElse TypeOf ex Is NotSupportedException
             Return "<p class=""errorMsg"">" & LangText("The news feed could not be read.", True) & "</p>"
         End Try
 
