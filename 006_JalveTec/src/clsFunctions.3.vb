@@ -10,6 +10,7 @@ Partial Public Class clsFunctions
     Private Const SetupItemKey As String = "clsFunctions.SetupXML"
     Private Const PortalSetupItemKey As String = "clsFunctions.PortalSetupXML"
     Private Const LanguageItemKey As String = "clsFunctions.Language."
+    Private Shared CurrencySymbols As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
     Private Shared LanguageCache As New Dictionary(Of String, KeyValuePair(Of Date, Dictionary(Of String, String)))(StringComparer.OrdinalIgnoreCase)
 
     Public Enum enumFormat_Date
@@ -340,7 +341,7 @@ Partial Public Class clsFunctions
 
     Private Function Site_Culture() As CultureInfo
         Try
-            Return CultureInfo.GetCultureInfo(GetSiteLanguage())
+            Return CultureInfo.CreateSpecificCulture(GetSiteLanguage())
         Catch ex As ArgumentException
             Return CultureInfo.GetCultureInfo("en-US")
         End Try
@@ -424,15 +425,18 @@ Partial Public Class clsFunctions
         Dim objCulture As CultureInfo = Site_Culture()
         Dim strSymbol As String = strCode
 
-        If strCode = "" OrElse New RegionInfo(objCulture.Name).ISOCurrencySymbol = strCode Then
+        If strCode = "" OrElse (objCulture.Name <> "" AndAlso New RegionInfo(objCulture.Name).ISOCurrencySymbol = strCode) Then
             strSymbol = objCulture.NumberFormat.CurrencySymbol
         Else
-            For Each objOther As CultureInfo In CultureInfo.GetCultures(CultureTypes.SpecificCultures)
-                If New RegionInfo(objOther.Name).ISOCurrencySymbol = strCode Then
-                    strSymbol = objOther.NumberFormat.CurrencySymbol
-                    Exit For
+            SyncLock CurrencySymbols
+                If CurrencySymbols.Count = 0 Then
+                    For Each objOther As CultureInfo In CultureInfo.GetCultures(CultureTypes.SpecificCultures)
+                        Dim strISO As String = New RegionInfo(objOther.Name).ISOCurrencySymbol
+                        If Not CurrencySymbols.ContainsKey(strISO) Then CurrencySymbols(strISO) = objOther.NumberFormat.CurrencySymbol
+                    Next
                 End If
-            Next
+                If CurrencySymbols.ContainsKey(strCode) Then strSymbol = CurrencySymbols(strCode)
+            End SyncLock
         End If
 
         Return IIf(dblValue < 0, "-", "") & strSymbol & Math.Abs(dblValue).ToString(IIf(Setup(992, "FCURDEC") = "No", "#,##0.##", "#,##0.00"), objCulture)
