@@ -651,13 +651,13 @@ class Translator:
         if fn == 'dateadd' and len(args) == 3:
             return 'tsql_dateadd(%s, %s, %s)' % (sq(name_of(args[0][0])), self.expr(args[1]), self.expr(args[2]))
         if fn in ('left', 'right') and len(args) == 2:
-            return 'tsql_%s(%s, %s)' % (fn, self.expr(args[0]), self.expr(args[1]))
+            return '(tsql_%s(%s, %s) COLLATE NOCASE)' % (fn, self.expr(args[0]), self.expr(args[1]))
         if fn == 'len' and len(args) == 1:
             return 'tsql_len(%s)' % self.expr(args[0])
         if fn == 'isnull' and len(args) == 2:
-            return 'IFNULL(%s, %s)' % (self.expr(args[0]), self.expr(args[1]))
+            return '(IFNULL(%s, %s) COLLATE NOCASE)' % (self.expr(args[0]), self.expr(args[1]))
         if fn == 'substring' and len(args) == 3:
-            return 'substr(%s, %s, %s)' % tuple(self.expr(a) for a in args)
+            return '(substr(%s, %s, %s) COLLATE NOCASE)' % tuple(self.expr(a) for a in args)
         if fn == 'charindex' and len(args) in (2, 3):
             return 'tsql_charindex(%s)' % ', '.join(self.expr(a) for a in args)
         return None
@@ -665,7 +665,7 @@ class Translator:
     def cast(self, inner, tname):
         target = CAST_TYPES.get(tname)
         if target == 'TEXT':
-            return 'tsql_str(%s)' % inner
+            return '(tsql_str(%s) COLLATE NOCASE)' % inner
         if target is not None:
             return 'CAST(%s AS %s)' % (inner, target)
         return inner
