@@ -272,6 +272,8 @@ class Money(float):
 
 
 def conv_int(b):
+    if not b.strip():
+        return 0
     try:
         return int(b)
     except ValueError:
@@ -287,6 +289,8 @@ def conv_bigint(b):
 
 
 def conv_float(b):
+    if not b.strip():
+        return 0.0
     try:
         return float(b)
     except ValueError:
@@ -300,7 +304,7 @@ def conv_money(b):
 
 def conv_bit(b):
     s = b.decode('utf-8', 'replace').strip().lower()
-    if s in ('true', 'false'):
+    if s in ('true', 'false', ''):
         return s == 'true'
     try:
         return float(s) != 0
@@ -333,7 +337,7 @@ for _n in ('DATETIME', 'SMALLDATETIME', 'DATE', 'DATETIME2'):
 
 def open_db(name):
     safe = re.sub(r'[^\w.-]', '_', name or 'master').lower() or 'master'
-    conn = sqlite3.connect(os.path.join(DATA_DIR, safe + '.db'), timeout=30, isolation_level=None,
+    conn = sqlite3.connect(os.path.join(DATA_DIR, safe + '.db'), timeout=20, isolation_level=None,
                            detect_types=sqlite3.PARSE_DECLTYPES, check_same_thread=False)
     conn.execute('PRAGMA journal_mode=WAL')
     conn.create_collation('NOCASE', ci_compare)
@@ -351,6 +355,13 @@ def open_db(name):
     conn.create_function('tsql_charindex', 3, f_charindex)
     conn.create_function('tsql_str', 1, f_str)
     conn.create_function('tsql_newid', 0, lambda: str(uuid.uuid4()).upper())
+    last = [None]
+
+    def note_identity(v):
+        last[0] = v
+        return v
+    conn.create_function('tsql_note_identity', 1, note_identity)
+    conn.create_function('tsql_identity', 0, lambda: last[0])
     return conn
 
 # ---------------------------------------------------------------------------------------------
@@ -538,8 +549,8 @@ class Translator:
                 if i < n and toks[i].is_('percent'):
                     raise SqlError(102, "Incorrect syntax near 'PERCENT'.", 15)
                 continue
-            if low == 'insert' and nxt is not None and not nxt.is_('into'):
-                out.append('INSERT INTO')
+            if low in ('insert', 'delete') and nxt is not None and not nxt.is_('into', 'from') and not (prev is not None and prev.is_('on')):
+                out.append('INSERT INTO' if low == 'insert' else 'DELETE FROM')
                 i += 1
                 continue
             if low in ('dbo', 'sys') and nxt is not None and nxt.text == '.' and not (prev is not None and prev.text == '.'):
@@ -565,7 +576,7 @@ class Translator:
                 i += 1
                 continue
             if low in ('@@identity', 'scope_identity'):
-                out.append('last_insert_rowid()')
+                out.append('tsql_identity()')
                 if nxt is not None and nxt.text == '(':
                     i += 2
                 i += 1
@@ -621,7 +632,7 @@ class Translator:
         if fn in ('newid',) and not args_toks:
             return 'tsql_newid()'
         if fn == 'scope_identity':
-            return 'last_insert_rowid()'
+            return 'tsql_identity()'
         if fn in ('cast',):
             k = max(idx for idx, t in enumerate(args_toks) if t.is_('as'))
             inner = self.expr(args_toks[:k])
@@ -748,7 +759,7 @@ class Translator:
             if identity is not None:
                 seed, inc = identity
                 extra.append('CREATE TRIGGER %s AFTER INSERT ON %s FOR EACH ROW WHEN NEW.%s IS NULL BEGIN '
-                             'UPDATE %s SET %s = (SELECT IFNULL(MAX(%s), %d) + %d FROM %s) WHERE rowid = NEW.rowid; END'
+                             'UPDATE %s SET %s = tsql_note_identity((SELECT IFNULL(MAX(%s), %d) + %d FROM %s)) WHERE rowid = NEW.rowid; END'
                              % (qi('identity_%s_%s' % (table, col)), qi(table), qi(col), qi(table), qi(col), qi(col),
                                 seed - inc, inc, qi(table)))
         return ['CREATE TABLE %s (%s)' % (qi(table), ', '.join(cols))] + extra
@@ -800,17 +811,21 @@ class Translator:
         if first == 'create' and any(t.is_('index') for t in toks[1:4]):
             return self.create_index(toks)
         if first == 'alter' and second == 'table':
-            rest = toks[3:]
-            while rest and (rest[0].text == '.' or name_of(rest[0]).lower() == 'dbo' or rest[0].is_('with', 'check', 'nocheck')):
+            k = next((idx for idx, t in enumerate(toks) if idx > 2 and t.is_('add', 'with', 'alter', 'drop', 'check', 'nocheck')), len(toks))
+            table = name_of(toks[k - 1])
+            rest = toks[k:]
+            while rest and rest[0].is_('with', 'check', 'nocheck'):
                 rest = rest[1:]
-            name_toks = [t for t in toks[2:5] if not (t.text == '.' or name_of(t).lower() == 'dbo')]
-            table = name_of(name_toks[0])
             if rest and rest[0].is_('add') and len(rest) > 2 and not rest[1].is_('constraint', 'primary', 'foreign', 'unique', 'check', 'default'):
                 out = []
                 for coldef in split_commas(rest[1:]):
                     out.append('ALTER TABLE %s ADD COLUMN %s' % (qi(table), self.create_table(
                         [Tok('word', 'CREATE'), Tok('word', 'TABLE'), Tok('word', 'x'), Tok('op', '(')] + coldef + [Tok('op', ')')])[0][len('CREATE TABLE "x" ('):-1]))
                 return out
+            if len(rest) > 4 and rest[0].is_('add') and rest[1].is_('constraint') and rest[3].is_('default'):
+                f = next((idx for idx, t in enumerate(rest) if t.is_('for')), None)
+                if f is not None:
+                    return [('default', table, name_of(rest[f + 1]), self.expr(rest[4:f]))]
             return []
         if first == 'drop' and second in ('constraint', 'statistics'):
             return []
@@ -933,7 +948,7 @@ def result_set(names, rows):
             meta += b'\x6f\x08'
         else:
             meta += b'\xe7' + (b'\xff\xff' if plp[c] else struct.pack('<H', 8000)) + COLLATION
-        meta += b_varchar(name if re.match(r'^[\w@#$]+$', name or '') else '')
+        meta += b_varchar('' if re.search(r'[()\'"*+/|=<>,]', name or '') else name)
     out = bytearray(meta)
     for r in rows:
         out += b'\xd1'
@@ -1112,6 +1127,25 @@ def parse_rpc(data):
 # ---------------------------------------------------------------------------------------------
 # Connection handling
 # ---------------------------------------------------------------------------------------------
+
+
+def set_default(conn, table, col, expr):
+    """ALTER TABLE t ADD CONSTRAINT c DEFAULT (x) FOR col: SQLite cannot alter a column, but a DEFAULT
+    does not change the file format, so the stored CREATE TABLE text is edited (SQLite's documented way)."""
+    row = conn.execute("SELECT name, sql FROM sqlite_master WHERE type = 'table' AND name = ? COLLATE NOCASE",
+                       (table,)).fetchone()
+    if row is None:
+        raise SqlError(4902, 'Cannot find the object "%s" because it does not exist or you do not have '
+                       'permissions.' % table)
+    m = re.search(r'(?:\(|, )"%s" \w+' % re.escape(col), row[1], re.I)
+    if m is None:
+        raise SqlError(1752, "Column '%s' in table '%s' is invalid for creating a default constraint." % (col, table))
+    sql = row[1][:m.end()] + ' DEFAULT (%s)' % expr + row[1][m.end():]
+    version = conn.execute('PRAGMA schema_version').fetchone()[0]
+    conn.execute('PRAGMA writable_schema = ON')
+    conn.execute("UPDATE sqlite_master SET sql = ? WHERE type = 'table' AND name = ?", (sql, row[0]))
+    conn.execute('PRAGMA schema_version = %d' % (version + 1))
+    conn.execute('PRAGMA writable_schema = OFF')
 
 
 class Session(socketserver.BaseRequestHandler):
@@ -1300,6 +1334,10 @@ class Session(socketserver.BaseRequestHandler):
         results = []
         for st in statements:
             try:
+                if isinstance(st, tuple):
+                    set_default(self.conn, *st[1:])
+                    results.append(('none',))
+                    continue
                 if st in ('BEGIN', 'COMMIT', 'ROLLBACK'):
                     self.conn.execute(st)
                     self.in_tran = st == 'BEGIN'
