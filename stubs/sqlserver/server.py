@@ -829,6 +829,12 @@ class Translator:
             return []
         if first == 'drop' and second in ('constraint', 'statistics'):
             return []
+        if first == 'update':  # SET T.col = ...: SQLite takes no qualifier there
+            k = next((idx for idx, t in enumerate(toks) if t.is_('set')), len(toks))
+            toks = toks[:k + 1] + [t for idx, t in enumerate(toks[k + 1:], k + 1)
+                                   if not (idx + 3 < len(toks) and toks[idx + 1].text == '.' and toks[idx + 3].text == '='
+                                           and toks[idx - 1].text in (',', 'SET', 'set', 'Set'))
+                                   and not (toks[idx].text == '.' and toks[idx + 2].text == '=' and toks[idx - 2].text in (',', 'SET', 'set', 'Set'))]
         return [self.expr(toks)]
 
 
@@ -898,7 +904,7 @@ def column_kind(values):
             kinds.add('float')
         elif isinstance(v, datetime.datetime):
             kinds.add('datetime')
-        elif isinstance(v, str) and CANON.match(v):
+        elif isinstance(v, str) and CANON.match(v) and parse_date(v):
             kinds.add('datestr')
         else:
             kinds.add('str')
@@ -1193,29 +1199,37 @@ class Session(socketserver.BaseRequestHandler):
         try:
             while True:
                 mtype, status, data = self.read_message()
-                if status & 0x18:  # RESETCONNECTION / RESETCONNECTIONSKIPTRAN
-                    self.reset()
-                if mtype == 0x12:
-                    self.prelogin(data)
-                elif mtype == 0x10:
-                    self.login(data)
-                elif mtype == 0x01:
-                    self.batch(data)
-                elif mtype == 0x0E:
-                    self.tran_request(data)
-                elif mtype == 0x03:
-                    self.rpc(data)
-                elif mtype == 0x06:
-                    self.send_message(done(0x0020))
-                else:
-                    self.send_message(error_token(4002, 'The incoming tabular data stream (TDS) protocol stream is '
-                                                  'incorrect.', 16) + done(0x0002))
+                try:
+                    self.dispatch(mtype, status, data)
+                except (ConnectionError, OSError):
+                    raise
+                except Exception as e:  # keep the connection: report the fault as a server error
+                    self.send_message(error_token(50000, 'Stand-in fault: %r' % e) + done(0x0002))
         except (ConnectionError, OSError):
             pass
         finally:
             self.rollback()
             if self.conn is not None:
                 self.conn.close()
+
+    def dispatch(self, mtype, status, data):
+        if status & 0x18:  # RESETCONNECTION / RESETCONNECTIONSKIPTRAN
+            self.reset()
+        if mtype == 0x12:
+            self.prelogin(data)
+        elif mtype == 0x10:
+            self.login(data)
+        elif mtype == 0x01:
+            self.batch(data)
+        elif mtype == 0x0E:
+            self.tran_request(data)
+        elif mtype == 0x03:
+            self.rpc(data)
+        elif mtype == 0x06:
+            self.send_message(done(0x0020))
+        else:
+            self.send_message(error_token(4002, 'The incoming tabular data stream (TDS) protocol stream is '
+                                          'incorrect.', 16) + done(0x0002))
 
     def reset(self):
         self.rollback()
@@ -1329,7 +1343,7 @@ class Session(socketserver.BaseRequestHandler):
             statements = translate(sql)
         except SqlError as e:
             statements, failed = [], e
-        except (ValueError, IndexError, StopIteration):
+        except Exception:
             statements, failed = [], SqlError(102, "Incorrect syntax near '%s'." % sql.strip()[:30], 15)
         results = []
         for st in statements:
@@ -1358,6 +1372,9 @@ class Session(socketserver.BaseRequestHandler):
                 break
             except SqlError as e:
                 failed = e
+                break
+            except Exception as e:
+                failed = SqlError(50000, str(e))
                 break
         if failed is not None and self.in_tran:
             # A failed statement rolls its transaction back, so that the next writer is not blocked.
