@@ -20,7 +20,7 @@ CREATE TABLE [AccessKeys] (
 )
 [[GO]]
 CREATE TABLE [Activities] (
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[ActivityID] [bigint] NULL DEFAULT 0,
 	[ActType] [varchar] (255) NULL DEFAULT '',
 	[DatePosted] [datetime] NULL,
@@ -35,7 +35,7 @@ CREATE TABLE [Advertisements] (
 	[SiteURL] [varchar] (255) NULL DEFAULT '',
 	[TotalClicks] [int] NULL DEFAULT 0,
 	[TotalExposures] [int] NULL DEFAULT 0,
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[MaxClicks] [int] NULL DEFAULT 0,
 	[MaxExposures] [int] NULL DEFAULT 0,
 	[Status] [bit] NULL DEFAULT 0,
@@ -123,7 +123,7 @@ CREATE TABLE [Articles] (
 	[PortalID] [bigint] NULL DEFAULT 0,
 	[Article_URL] [varchar] (255) NULL DEFAULT '',
 	[Source] [varchar] (255) NULL DEFAULT '',
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[Full_Article] [text] NULL DEFAULT '',
 	[Related_Articles] [text] NULL DEFAULT '',
 	[Visits] [int] NULL DEFAULT 0,
@@ -147,7 +147,7 @@ CREATE TABLE [AuctionAds] (
 	[OldAd] [bit] NULL DEFAULT 0,
 	[CatID] [bigint] NULL DEFAULT 0,
 	[Description] [text] NULL DEFAULT '',
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[AuctionID] [bigint] NULL DEFAULT 0,
 	[BidUsername] [varchar] (255) NULL DEFAULT '',
 	[Approved] [bit] NULL DEFAULT 0,
@@ -159,14 +159,14 @@ CREATE TABLE [AuctionAds] (
 	[MaxBid] [money] NULL DEFAULT 0,
 	[TotalBids] [int] NULL DEFAULT 0,
 	[Username] [varchar] (255) NULL DEFAULT '',
-	[BidUserID] [bigint] NULL DEFAULT 0,
+	[BidUserID] [varchar] (50) NULL DEFAULT '',
 	[FileCount] [int] NULL DEFAULT 0,
 	[Quantity] [int] NULL DEFAULT 0,
 	[StartBid] [money] NULL DEFAULT 0
 )
 [[GO]]
 CREATE TABLE [AuctionFeedback] (
-	[ToUserID] [bigint] NULL DEFAULT 0,
+	[ToUserID] [varchar] (50) NULL DEFAULT '',
 	[Rating] [int] NULL DEFAULT 0
 )
 [[GO]]
@@ -179,7 +179,7 @@ CREATE TABLE [AuctionsAds] (
 CREATE TABLE [Blog] (
 	[BlogID] [bigint] NULL DEFAULT 0,
 	[PortalID] [bigint] NULL DEFAULT 0,
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[BlogName] [varchar] (255) NULL DEFAULT '',
 	[DatePosted] [datetime] NULL,
 	[EmailReply] [bit] NULL DEFAULT 0,
@@ -189,7 +189,7 @@ CREATE TABLE [Blog] (
 [[GO]]
 CREATE TABLE [BusinessListings] (
 	[BusinessID] [bigint] NULL DEFAULT 0,
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[BusinessName] [varchar] (255) NULL DEFAULT '',
 	[LinkID] [bigint] NULL DEFAULT 0,
 	[SiteURL] [varchar] (255) NULL DEFAULT '',
@@ -270,7 +270,7 @@ CREATE TABLE [CAuction] (
 	[BidIncrease] [money] NULL DEFAULT 0,
 	[PortalID] [bigint] NULL DEFAULT 0,
 	[TotalBids] [int] NULL DEFAULT 0,
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[EndDate] [datetime] NULL,
 	[FileCount] [int] NULL DEFAULT 0,
 	[MaxBid] [money] NULL DEFAULT 0,
@@ -281,7 +281,7 @@ CREATE TABLE [CAuction] (
 [[GO]]
 CREATE TABLE [ChatMessages] (
 	[Message] [text] NULL DEFAULT '',
-	[FromUserID] [bigint] NULL DEFAULT 0,
+	[FromUserID] [varchar] (50) NULL DEFAULT '',
 	[ToUserID] [varchar] (100) NULL DEFAULT '',
 	[DatePosted] [datetime] NULL,
 	[MessageID] [bigint] NULL DEFAULT 0,
@@ -303,13 +303,13 @@ CREATE TABLE [ClassifiedsAds] (
 	[LinkID] [bigint] NULL DEFAULT 0,
 	[Price] [money] NULL DEFAULT 0,
 	[SoldOut] [bit] NULL DEFAULT 0,
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[DatePosted] [datetime] NULL,
 	[Approved] [bit] NULL DEFAULT 0,
 	[CatID] [bigint] NULL DEFAULT 0,
 	[Description] [text] NULL DEFAULT '',
 	[EndDate] [datetime] NULL,
-	[SoldUserID] [bigint] NULL DEFAULT 0,
+	[SoldUserID] [varchar] (50) NULL DEFAULT '',
 	[Visits] [int] NULL DEFAULT 0,
 	[PortalID] [bigint] NULL DEFAULT 0,
 	[SoldDate] [datetime] NULL,
@@ -322,11 +322,11 @@ CREATE TABLE [ClassifiedsAds] (
 [[GO]]
 CREATE TABLE [ClassifiedsFeedback] (
 	[Rating] [int] NULL DEFAULT 0,
-	[ToUserID] [bigint] NULL DEFAULT 0,
+	[ToUserID] [varchar] (50) NULL DEFAULT '',
 	[AdID] [bigint] NULL DEFAULT 0,
 	[BORS] [varchar] (255) NULL DEFAULT '',
 	[Message] [text] NULL DEFAULT '',
-	[FromUserID] [bigint] NULL DEFAULT 0,
+	[FromUserID] [varchar] (50) NULL DEFAULT '',
 	[DatePosted] [datetime] NULL,
 	[FeedbackID] [bigint] NULL DEFAULT 0
 )
@@ -334,7 +334,7 @@ CREATE TABLE [ClassifiedsFeedback] (
 CREATE TABLE [Comments] (
 	[UniqueID] [bigint] NULL DEFAULT 0,
 	[ModuleID] [bigint] NULL DEFAULT 0,
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[DatePosted] [datetime] NULL,
 	[Message] [text] NULL DEFAULT '',
 	[ID] [int] IDENTITY (1, 1) NOT NULL PRIMARY KEY,
@@ -380,7 +380,7 @@ CREATE TABLE [CustomFields] (
 )
 [[GO]]
 CREATE TABLE [CustomFieldUsers] (
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[ModuleID] [bigint] NULL DEFAULT 0,
 	[FieldValue] [text] NULL DEFAULT '',
 	[UniqueID] [bigint] NULL DEFAULT 0,
@@ -409,7 +409,7 @@ CREATE TABLE [DiscountSystem] (
 	[ShowWeb] [bit] NULL DEFAULT 0,
 	[PortalID] [bigint] NULL DEFAULT 0,
 	[CatID] [bigint] NULL DEFAULT 0,
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[DatePosted] [datetime] NULL,
 	[Visits] [int] NULL DEFAULT 0
 )
@@ -427,7 +427,7 @@ CREATE TABLE [ELearnCourses] (
 )
 [[GO]]
 CREATE TABLE [ELearnExamGrades] (
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[ExamID] [bigint] NULL DEFAULT 0,
 	[Approved] [bit] NULL DEFAULT 0,
 	[Grade] [varchar] (255) NULL DEFAULT '',
@@ -460,7 +460,7 @@ CREATE TABLE [ELearnExams] (
 )
 [[GO]]
 CREATE TABLE [ELearnExamUsers] (
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[CorrectAnswer] [int] NULL DEFAULT 0,
 	[ExamID] [bigint] NULL DEFAULT 0,
 	[Answer] [text] NULL DEFAULT '',
@@ -470,7 +470,7 @@ CREATE TABLE [ELearnExamUsers] (
 )
 [[GO]]
 CREATE TABLE [ELearnHomeUsers] (
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[HomeID] [bigint] NULL DEFAULT 0,
 	[HUserID] [bigint] NULL DEFAULT 0,
 	[HomeNotes] [text] NULL DEFAULT '',
@@ -490,7 +490,7 @@ CREATE TABLE [ELearnHomework] (
 [[GO]]
 CREATE TABLE [ELearnStudents] (
 	[Active] [bit] NULL DEFAULT 0,
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[StudentID] [bigint] NULL DEFAULT 0,
 	[CourseID] [bigint] NULL DEFAULT 0,
 	[DateEnrolled] [datetime] NULL,
@@ -515,7 +515,7 @@ CREATE TABLE [EventCalendar] (
 	[Notes] [text] NULL DEFAULT '',
 	[PortalID] [bigint] NULL DEFAULT 0,
 	[Shared] [bit] NULL DEFAULT 0,
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[Approved] [bit] NULL DEFAULT 0,
 	[Subject] [varchar] (255) NULL DEFAULT '',
 	[Hits] [int] NULL DEFAULT 0,
@@ -548,14 +548,14 @@ CREATE TABLE [FAQ] (
 CREATE TABLE [Favorites] (
 	[ID] [int] IDENTITY (1, 1) NOT NULL PRIMARY KEY,
 	[PageTitle] [varchar] (255) NULL DEFAULT '',
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[PageURL] [varchar] (255) NULL DEFAULT '',
 	[DatePosted] [datetime] NULL,
 	[LastAccessed] [datetime] NULL
 )
 [[GO]]
 CREATE TABLE [FormAnswers] (
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[Answer] [text] NULL DEFAULT '',
 	[FormID] [bigint] NULL DEFAULT 0,
 	[QuestionID] [bigint] NULL DEFAULT 0,
@@ -601,7 +601,7 @@ CREATE TABLE [FormSections] (
 CREATE TABLE [ForumsMessages] (
 	[TopicID] [bigint] NULL DEFAULT 0,
 	[Subject] [varchar] (255) NULL DEFAULT '',
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[Message] [text] NULL DEFAULT '',
 	[ReplyID] [bigint] NULL DEFAULT 0,
 	[DatePosted] [datetime] NULL,
@@ -615,7 +615,7 @@ CREATE TABLE [ForumsMessages] (
 [[GO]]
 CREATE TABLE [FriendsList] (
 	[AddedUserID] [bigint] NULL DEFAULT 0,
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[Approved] [bit] NULL DEFAULT 0,
 	[ID] [int] IDENTITY (1, 1) NOT NULL PRIMARY KEY
 )
@@ -630,7 +630,7 @@ CREATE TABLE [GalleryPhotos] (
 	[FileName] [varchar] (255) NULL DEFAULT '',
 	[CatID] [bigint] NULL DEFAULT 0,
 	[PortalID] [bigint] NULL DEFAULT 0,
-	[UserID] [bigint] NULL DEFAULT 0
+	[UserID] [varchar] (50) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [Games] (
@@ -647,7 +647,7 @@ CREATE TABLE [GroupLists] (
 [[GO]]
 CREATE TABLE [GroupListsUsers] (
 	[ListID] [bigint] NULL DEFAULT 0,
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[ListUserID] [bigint] NULL DEFAULT 0,
 	[DatePosted] [datetime] NULL,
 	[Status] [bit] NULL DEFAULT 0
@@ -656,7 +656,7 @@ CREATE TABLE [GroupListsUsers] (
 CREATE TABLE [Guestbook] (
 	[DatePosted] [datetime] NULL,
 	[EntryID] [bigint] NULL DEFAULT 0,
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[PortalID] [bigint] NULL DEFAULT 0,
 	[EmailAddress] [varchar] (255) NULL DEFAULT '',
 	[Message] [text] NULL DEFAULT '',
@@ -666,7 +666,7 @@ CREATE TABLE [Guestbook] (
 CREATE TABLE [Invoices] (
 	[InvoiceID] [bigint] NULL DEFAULT 0,
 	[OrderStatus] [int] NULL DEFAULT 0,
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[inCart] [bit] NULL DEFAULT 0,
 	[OrderDate] [datetime] NULL,
 	[PortalID] [bigint] NULL DEFAULT 0,
@@ -711,7 +711,7 @@ CREATE TABLE [JobListCompanies] (
 	[CompanyID] [bigint] NULL DEFAULT 0,
 	[PortalID] [bigint] NULL DEFAULT 0,
 	[CompanyName] [varchar] (255) NULL DEFAULT '',
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[DatePosted] [datetime] NULL
 )
 [[GO]]
@@ -719,7 +719,7 @@ CREATE TABLE [JobListings] (
 	[JobID] [bigint] NULL DEFAULT 0,
 	[JobTitle] [varchar] (255) NULL DEFAULT '',
 	[PortalID] [bigint] NULL DEFAULT 0,
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[Description] [text] NULL DEFAULT '',
 	[Visits] [int] NULL DEFAULT 0,
 	[CompanyID] [bigint] NULL DEFAULT 0,
@@ -731,7 +731,7 @@ CREATE TABLE [JobListings] (
 CREATE TABLE [JobListResumes] (
 	[PortalID] [bigint] NULL DEFAULT 0,
 	[ResumeID] [bigint] NULL DEFAULT 0,
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[ViewAble] [bit] NULL DEFAULT 0
 )
 [[GO]]
@@ -752,12 +752,12 @@ CREATE TABLE [LibrariesFiles] (
 	[DatePosted] [datetime] NULL,
 	[CatID] [bigint] NULL DEFAULT 0,
 	[PortalID] [bigint] NULL DEFAULT 0,
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[eDownload] [bit] NULL DEFAULT 0
 )
 [[GO]]
 CREATE TABLE [LibraryRatings] (
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[FileID] [bigint] NULL DEFAULT 0,
 	[RateID] [bigint] NULL DEFAULT 0,
 	[UserRating] [int] NULL DEFAULT 0
@@ -773,7 +773,7 @@ CREATE TABLE [LinksWebsites] (
 	[DatePosted] [datetime] NULL,
 	[Description] [text] NULL DEFAULT '',
 	[Visits] [int] NULL DEFAULT 0,
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[UniqueID] [bigint] NULL DEFAULT 0
 )
 [[GO]]
@@ -784,7 +784,7 @@ CREATE TABLE [LiveChat] (
 	[Requesting] [bit] NULL DEFAULT 0,
 	[EmailAddress] [varchar] (255) NULL DEFAULT '',
 	[Question] [text] NULL DEFAULT '',
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[OperatorID] [bigint] NULL DEFAULT 0,
 	[DateTime] [datetime] NULL
 )
@@ -792,14 +792,14 @@ CREATE TABLE [LiveChat] (
 CREATE TABLE [LiveChatLogs] (
 	[ChatID] [bigint] NULL DEFAULT 0,
 	[Message] [text] NULL DEFAULT '',
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[LogID] [bigint] NULL DEFAULT 0,
 	[Username] [varchar] (255) NULL DEFAULT '',
 	[DateTime] [datetime] NULL
 )
 [[GO]]
 CREATE TABLE [LiveChatUsers] (
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[DisplayName] [varchar] (255) NULL DEFAULT '',
 	[isOnline] [bit] NULL DEFAULT 0,
 	[PortalIDs] [varchar] (2000) NULL DEFAULT '',
@@ -808,7 +808,7 @@ CREATE TABLE [LiveChatUsers] (
 [[GO]]
 CREATE TABLE [MatchMaker] (
 	[PortalID] [bigint] NULL DEFAULT 0,
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[Approved] [bit] NULL DEFAULT 0,
 	[Views] [int] NULL DEFAULT 0,
 	[AboutMe] [text] NULL DEFAULT '',
@@ -823,7 +823,7 @@ CREATE TABLE [MatchMaker] (
 [[GO]]
 CREATE TABLE [Members] (
 	[Username] [varchar] (255) NULL DEFAULT '',
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[EmailAddress] [varchar] (255) NULL DEFAULT '',
 	[Deleted] [bit] NULL DEFAULT 0,
 	[Active] [bit] NULL DEFAULT 0,
@@ -873,11 +873,11 @@ CREATE TABLE [Members] (
 )
 [[GO]]
 CREATE TABLE [Messenger] (
-	[ToUserID] [bigint] NULL DEFAULT 0,
+	[ToUserID] [varchar] (50) NULL DEFAULT '',
 	[ID] [int] IDENTITY (1, 1) NOT NULL PRIMARY KEY,
 	[ReadNew] [int] NULL DEFAULT 0,
 	[DateSent] [datetime] NULL,
-	[FromUserID] [bigint] NULL DEFAULT 0,
+	[FromUserID] [varchar] (50) NULL DEFAULT '',
 	[Counter] [int] NULL DEFAULT 0,
 	[ExpireDate] [datetime] NULL,
 	[Message] [text] NULL DEFAULT '',
@@ -885,15 +885,15 @@ CREATE TABLE [Messenger] (
 )
 [[GO]]
 CREATE TABLE [MessengerBlocked] (
-	[UserID] [bigint] NULL DEFAULT 0,
-	[FromUserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
+	[FromUserID] [varchar] (50) NULL DEFAULT '',
 	[ID] [int] IDENTITY (1, 1) NOT NULL PRIMARY KEY
 )
 [[GO]]
 CREATE TABLE [MessengerSent] (
-	[FromUserID] [bigint] NULL DEFAULT 0,
+	[FromUserID] [varchar] (50) NULL DEFAULT '',
 	[DateSent] [datetime] NULL,
-	[ToUserID] [bigint] NULL DEFAULT 0,
+	[ToUserID] [varchar] (50) NULL DEFAULT '',
 	[ExpireDate] [datetime] NULL,
 	[ID] [int] IDENTITY (1, 1) NOT NULL PRIMARY KEY,
 	[Message] [text] NULL DEFAULT '',
@@ -954,14 +954,14 @@ CREATE TABLE [NewslettersSent] (
 CREATE TABLE [NewslettersUsers] (
 	[EmailAddress] [varchar] (255) NULL DEFAULT '',
 	[LetterID] [bigint] NULL DEFAULT 0,
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[NUserID] [bigint] NULL DEFAULT 0,
 	[NewsLetID] [bigint] NULL DEFAULT 0,
 	[Username] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [OnlineUsers] (
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[isChatting] [bit] NULL DEFAULT 0,
 	[Location] [varchar] (255) NULL DEFAULT '',
 	[LastActive] [datetime] NULL,
@@ -981,7 +981,7 @@ CREATE TABLE [PageStats] (
 CREATE TABLE [PhotoAlbums] (
 	[AlbumName] [varchar] (255) NULL DEFAULT '',
 	[AlbumID] [bigint] NULL DEFAULT 0,
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[PortalID] [bigint] NULL DEFAULT 0,
 	[SharedAlbum] [int] NULL DEFAULT 0,
 	[Description] [text] NULL DEFAULT '',
@@ -1036,7 +1036,7 @@ CREATE TABLE [Portals] (
 	[ManageKeys] [varchar] (2000) NULL DEFAULT '',
 	[ISAPIURL] [varchar] (255) NULL DEFAULT '',
 	[SiteLogo] [varchar] (255) NULL DEFAULT '',
-	[UserID] [bigint] NULL DEFAULT 0
+	[UserID] [varchar] (50) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [PortalScripts] (
@@ -1069,7 +1069,7 @@ CREATE TABLE [PricingOptions] (
 )
 [[GO]]
 CREATE TABLE [Profiles] (
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[PortalID] [bigint] NULL DEFAULT 0,
 	[Views] [int] NULL DEFAULT 0,
 	[Approved] [bit] NULL DEFAULT 0,
@@ -1087,7 +1087,7 @@ CREATE TABLE [Profiles] (
 )
 [[GO]]
 CREATE TABLE [Ratings] (
-	[UserID] [bigint] NULL DEFAULT 0
+	[UserID] [varchar] (50) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [ReferralAddresses] (
@@ -1110,7 +1110,7 @@ CREATE TABLE [Reviews] (
 )
 [[GO]]
 CREATE TABLE [ReviewsUsers] (
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[ReviewID] [bigint] NULL DEFAULT 0,
 	[TotalStars] [int] NULL DEFAULT 0,
 	[TotalUsers] [int] NULL DEFAULT 0
@@ -1119,7 +1119,7 @@ CREATE TABLE [ReviewsUsers] (
 CREATE TABLE [RStateAgents] (
 	[AgentID] [bigint] NULL DEFAULT 0,
 	[PortalID] [bigint] NULL DEFAULT 0,
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[BrokerID] [bigint] NULL DEFAULT 0,
 	[DatePosted] [datetime] NULL,
 	[Username] [varchar] (255) NULL DEFAULT ''
@@ -1132,7 +1132,7 @@ CREATE TABLE [RStateBrokers] (
 	[Approval] [varchar] (255) NULL DEFAULT '',
 	[DatePosted] [datetime] NULL,
 	[ShowCommission] [bit] NULL DEFAULT 0,
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[Username] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
@@ -1147,7 +1147,7 @@ CREATE TABLE [RStateProperty] (
 	[County] [varchar] (255) NULL DEFAULT '',
 	[PropertyType] [varchar] (255) NULL DEFAULT '',
 	[Title] [varchar] (255) NULL DEFAULT '',
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[Visits] [int] NULL DEFAULT 0,
 	[Description] [text] NULL DEFAULT '',
 	[Price] [money] NULL DEFAULT 0,
@@ -1165,7 +1165,7 @@ CREATE TABLE [RStatePropertyPics] (
 CREATE TABLE [Scripts] (
 	[ScriptText] [text] NULL DEFAULT '',
 	[ScriptType] [varchar] (100) NULL DEFAULT '',
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[ModuleIDs] [varchar] (2000) NULL DEFAULT '',
 	[PortalIDs] [varchar] (2000) NULL DEFAULT '',
 	[CatIDs] [varchar] (2000) NULL DEFAULT '',
@@ -1302,7 +1302,7 @@ CREATE TABLE [SportsPlayers] (
 )
 [[GO]]
 CREATE TABLE [Stocks] (
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[Symbols] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
@@ -1320,7 +1320,7 @@ CREATE TABLE [TaxCalculator] (
 )
 [[GO]]
 CREATE TABLE [UPagesGuestbook] (
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[DatePosted] [datetime] NULL,
 	[EntryID] [bigint] NULL DEFAULT 0,
 	[Message] [text] NULL DEFAULT '',
@@ -1330,7 +1330,7 @@ CREATE TABLE [UPagesGuestbook] (
 )
 [[GO]]
 CREATE TABLE [UPagesPages] (
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[PageID] [bigint] NULL DEFAULT 0,
 	[PageName] [varchar] (255) NULL DEFAULT '',
 	[PageTitle] [varchar] (255) NULL DEFAULT '',
@@ -1340,7 +1340,7 @@ CREATE TABLE [UPagesPages] (
 )
 [[GO]]
 CREATE TABLE [UPagesSites] (
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[SiteID] [bigint] NULL DEFAULT 0,
 	[SiteName] [varchar] (255) NULL DEFAULT '',
 	[Description] [text] NULL DEFAULT '',
@@ -1366,7 +1366,7 @@ CREATE TABLE [Uploads] (
 	[ModuleID] [bigint] NULL DEFAULT 0,
 	[UniqueID] [bigint] NULL DEFAULT 0,
 	[TotalRates] [int] NULL DEFAULT 0,
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[UserRates] [int] NULL DEFAULT 0,
 	[Approved] [bit] NULL DEFAULT 0,
 	[pType] [int] NULL DEFAULT 0,
@@ -1386,7 +1386,7 @@ CREATE TABLE [UserReviewAnswers] (
 	[AnswerID] [bigint] NULL DEFAULT 0,
 	[Answer] [text] NULL DEFAULT '',
 	[CatID] [bigint] NULL DEFAULT 0,
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[Username] [varchar] (255) NULL DEFAULT '',
 	[PortalID] [bigint] NULL DEFAULT 0
 )
@@ -1419,7 +1419,7 @@ CREATE TABLE [Vouchers] (
 	[VoucherID] [bigint] NULL DEFAULT 0,
 	[BuyTitle] [varchar] (255) NULL DEFAULT '',
 	[BuyEndDate] [datetime] NULL,
-	[UserID] [bigint] NULL DEFAULT 0,
+	[UserID] [varchar] (50) NULL DEFAULT '',
 	[SalePrice] [money] NULL DEFAULT 0,
 	[RegularPrice] [money] NULL DEFAULT 0,
 	[PurchaseCode] [varchar] (255) NULL DEFAULT '',
@@ -1463,5 +1463,11 @@ CREATE TABLE [VouchersPurchased] (
 	[Counter] [int] NULL DEFAULT 0,
 	[PurchaseCode] [varchar] (255) NULL DEFAULT '',
 	[PortalID] [bigint] NULL DEFAULT 0,
-	[UserID] [bigint] NULL DEFAULT 0
+	[UserID] [varchar] (50) NULL DEFAULT ''
+)
+[[GO]]
+CREATE TABLE [ZipCodes] (
+	[ZipCode] [varchar] (20) NULL DEFAULT '',
+	[Latitude] [float] NULL DEFAULT 0,
+	[Longitude] [float] NULL DEFAULT 0
 )
