@@ -26,17 +26,7 @@ Public Class clsSiteLooks
             ShowImageForType = ""
             Exit Function
         End If
-        strImgTmp = strName
-        If strImgTmp <> "dir" Then strImgTmp = LCase(Right(strImgTmp, Len(strImgTmp) - InStrRev(strImgTmp, ".", -1, CompareMethod.Text)))
-        Select Case strImgTmp
-            Case "asp" : strImgTmp = "asp"
-            Case "dir" : strImgTmp = "dir"
-            Case "htm", "html" : strImgTmp = "htm"
-            Case "gif", "jpg", "png", "bmp" : strImgTmp = "img"
-            Case "txt", "doc", "pdf", "rtf" : strImgTmp = "txt"
-            Case Else : strImgTmp = "misc"
-        End Select
-        ShowImageForType = "<img src=""" & component.GetDirValue("ImageDir", True) & "admin/tree/dir_" & strImgTmp & ".gif"" border=""0""/>"
+        ShowImageForType = component.ShowImageForType(strName)
     End Function
 
     Public Function Directory_Create() As String
