@@ -143,7 +143,7 @@ Partial Public Class clsFunctions
     ''' The bar above an admin list: a drop-down of actions (texts and values) under the name
     ''' strField and a Go button that submits form strForm; bFilter adds the Filter button.
     ''' </summary>
-    Public Function drawFilterTable(ByVal arrTexts As Object, ByVal arrValues As Object, ByVal strForm As String, Optional ByVal bFilter As Boolean = False, Optional ByVal strField As String = "DoAction") As String
+    Public Function drawFilterTable(ByVal arrTexts As ArrayList, ByVal arrValues As ArrayList, ByVal strForm As String, Optional ByVal bFilter As Boolean = False, Optional ByVal strField As String = "DoAction") As String
         Dim sb As New StringBlock
         Dim i As Integer
 
