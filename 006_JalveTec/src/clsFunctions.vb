@@ -247,7 +247,7 @@ Partial Public Class clsFunctions
         End If
 
         If InStr(strXML, "<" & strKey & ">", CompareMethod.Text) = 0 Then strXML = Security_Default_XML()
-        Return clsEncoding.HTMLDecode(ParseXML(strKey, strXML))
+        Return ParseXML(strKey, strXML)
     End Function
 
     ''' <summary>
@@ -520,9 +520,8 @@ Partial Public Class clsFunctions
         Else
             strContent = "unescape('" & clsEncoding.EscQuotes(strMessage) & "')"
         End If
-        strContent = "'<div class=""MB_alert"">' + " & strContent
-        If bOKButton Then strContent = strContent & " + '<p align=""center""><input type=""button"" class=""Button"" value=""' + unescape('" & clsEncoding.EscQuotes(LangText("OK", True)) & "') + '"" onclick=""Modalbox.hide()""/></p>'"
-        strContent = strContent & " + '</div>'"
+        ' The markup goes through unescape too: the script may stand in an onclick or href attribute.
+        strContent = "unescape('" & clsEncoding.EscQuotes("<div class=""MB_alert"">") & "') + " & strContent & " + unescape('" & clsEncoding.EscQuotes(IIf(bOKButton, "<p align=""center""><input type=""button"" class=""Button"" value=""" & clsEncoding.HTMLEncode(LangText("OK", True)) & """ onclick=""Modalbox.hide()""/></p>", "") & "</div>") & "')"
 
         strOptions = "title: unescape('" & clsEncoding.EscQuotes(strTitle) & "')"
         If Val(strWidth) > 0 Then strOptions = strOptions & ", width: " & CInt(Val(strWidth))
