@@ -200,14 +200,20 @@ Partial Public Class clsFunctions
     ''' </summary>
     Private Function User_Keys(ByVal strUserID As String) As ArrayList
         Dim arrKeys As ArrayList
-        Dim drMember As DataRow = Member_Row(strUserID)
+        Dim drMember As DataRow
+        Dim ctx As HttpContext = HttpContext.Current
 
+        If strUserID = "" Then strUserID = Session_User_ID()
+        If Not ctx Is Nothing AndAlso Not ctx.Items("clsFunctions.Keys." & strUserID) Is Nothing Then Return CType(ctx.Items("clsFunctions.Keys." & strUserID), ArrayList)
+
+        drMember = Member_Row(strUserID)
         If drMember Is Nothing Then
             arrKeys = New ArrayList
         Else
             arrKeys = Keys_Split(openNull(drMember.Item("AccessKeys"), False))
         End If
         If Not arrKeys.Contains("1") Then arrKeys.Add("1")
+        If Not ctx Is Nothing Then ctx.Items("clsFunctions.Keys." & strUserID) = arrKeys
         Return arrKeys
     End Function
 
@@ -256,6 +262,7 @@ Partial Public Class clsFunctions
     ''' Administrator key.
     ''' </summary>
     Public Function Security_Default_XML() As String
+        If Not HttpContext.Current Is Nothing AndAlso Not HttpContext.Current.Items("clsFunctions.SecurityDefault") Is Nothing Then Return CStr(HttpContext.Current.Items("clsFunctions.SecurityDefault"))
         Dim objSecurity As New clsSecurity
         Dim arrVariables() As String, arrEveryone() As String
         Dim sb As New System.Text.StringBuilder
@@ -270,6 +277,7 @@ Partial Public Class clsFunctions
             Next
             sb.Append("</MODULE" & lngModuleID & ">")
         Next
+        If Not HttpContext.Current Is Nothing Then HttpContext.Current.Items("clsFunctions.SecurityDefault") = sb.ToString()
         Return sb.ToString()
     End Function
 

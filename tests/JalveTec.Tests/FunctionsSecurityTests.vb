@@ -5,7 +5,7 @@ Imports System.IO
 ''' A portal database on the SQL Server stand-in, made by the installer's db-create.sql, shared by
 ''' the tests of clsFunctions part 1 (login, keys, licence, points).
 ''' </summary>
-Public Class PortalDatabase
+Public Class SecurityTestsDatabase
     Implements IDisposable
 
     Public ReadOnly Server As New SqlServerStub()
@@ -48,12 +48,12 @@ Public Class PortalDatabase
 End Class
 
 Public Class FunctionsSecurityTests
-    Implements IClassFixture(Of PortalDatabase)
+    Implements IClassFixture(Of SecurityTestsDatabase)
 
-    Private ReadOnly db As PortalDatabase
+    Private ReadOnly db As SecurityTestsDatabase
     Private Const SetupXML As String = "<ROOTLEVEL><MODULE992><WebSiteName>Lakeside Portal</WebSiteName><SiteLang>EN-US</SiteLang></MODULE992><MODULE33><LoginURL></LoginURL><PersonalLogin>No</PersonalLogin></MODULE33></ROOTLEVEL>"
 
-    Public Sub New(ByVal database As PortalDatabase)
+    Public Sub New(ByVal database As SecurityTestsDatabase)
         db = database
         For Each table In {"Members", "Scripts", "ModulesNPages", "AccessKeys"}
             db.Execute("DELETE FROM " & table)
