@@ -586,12 +586,15 @@ Partial Public Class clsFunctions
         End Select
     End Function
 
-    ''' <summary>"True" when the module (1 to 99) is one of the site's modules, whose activation the licence decides.</summary>
+    ''' <summary>
+    ''' "True" when the module (1 to 99) is one of the site's modules and a serial has been entered (posted or stored), so the
+    ''' licence decides its activation; a demo install (no serial) keeps the modules it installed.
+    ''' </summary>
     Public Function Serial_Check_Module(ByVal lngModuleID As Long) As String
         Dim control As New clsDBOpen
         Dim ds As DataSet
 
-        If lngModuleID < 1 Or lngModuleID > 99 Then Return "False"
+        If lngModuleID < 1 Or lngModuleID > 99 Or Trim(Request("SerialNum", True) & Setup(992, "SerialNum")) = "" Then Return "False"
         ds = control.ExecuteSQL(1, "SELECT ModuleID FROM ModulesNPages WHERE ModuleID='" & lngModuleID & "'")
         Serial_Check_Module = IIf(ds.Tables(0).Rows.Count > 0, "True", "False")
         ds.Dispose()
