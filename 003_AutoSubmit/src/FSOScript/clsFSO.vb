@@ -188,6 +188,7 @@ Namespace FSOScript
 
 
         Friend Function Open(ByVal filename As String, Optional ByVal IOMode As FSOScript.IOMode = FSOScript.IOMode.ForReading, Optional ByVal Format As TriState = TriState.False, Optional ByVal Create As Boolean = True) As Boolean
+            If Create AndAlso Not System.IO.File.Exists(filename) Then System.IO.File.Create(filename).Close()
             Select Case IOMode
                 Case AutoSubmit.FSOScript.IOMode.ForReading
                     If Format = TriState.False Then
