@@ -102,7 +102,7 @@ Public Class frmMain
             If strReply = MsgBoxResult.Cancel Then
                 e.Cancel = True
             End If
-        Else
+        ElseIf e.CloseReason <> CloseReason.ApplicationExitCall Then
             Application.Exit()
         End If
 
@@ -271,17 +271,17 @@ Public Class frmMain
             Application.DoEvents()
 
             Try
-                fso.CreateTextFile(Application.StartupPath & "\profiles\" & lblProfileName.Text & ".failed", True, False)
+                fso.CreateTextFile(Application.StartupPath & "\profiles\" & lblProfileName.Text & ".failed", True, False).Close()
             Catch ex As Exception
             End Try
 
             Try
-                fso.CreateTextFile(Application.StartupPath & "\profiles\" & lblProfileName.Text & ".deleted", True, False)
+                fso.CreateTextFile(Application.StartupPath & "\profiles\" & lblProfileName.Text & ".deleted", True, False).Close()
             Catch ex As Exception
             End Try
 
             Try
-                fso.CreateTextFile(Application.StartupPath & "\profiles\" & lblProfileName.Text & ".submitted", True, False)
+                fso.CreateTextFile(Application.StartupPath & "\profiles\" & lblProfileName.Text & ".submitted", True, False).Close()
             Catch ex As Exception
             End Try
 

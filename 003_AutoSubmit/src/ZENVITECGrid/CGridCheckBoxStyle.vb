@@ -44,5 +44,13 @@ Public Class CGridCheckBoxStyle
         MyBase.AllowNull = AllowNull
     End Sub
 
+    ''' <summary>
+    ''' Mono's DataGridBoolColumn takes the stored cell for a Boolean and shows any other value as
+    ''' FalseValue. The stored value is handed back as it is, so "Y" shows checked.
+    ''' </summary>
+    Protected Overrides Function GetColumnValueAtRow(ByVal source As CurrencyManager, ByVal rowNum As Integer) As Object
+        Return Me.PropertyDescriptor.GetValue(source.List(rowNum))
+    End Function
+
 End Class
 End Namespace
