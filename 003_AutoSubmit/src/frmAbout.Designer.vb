@@ -65,7 +65,7 @@ Partial Class frmAbout
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
-        Me.ClientSize = New System.Drawing.Size(320, 146)
+        Me.ClientSize = New System.Drawing.Size(320, 160)
         Me.ControlBox = False
         Me.Controls.Add(Me.btOK)
         Me.Controls.Add(Me.lblDescription)

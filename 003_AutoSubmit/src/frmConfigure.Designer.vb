@@ -191,7 +191,7 @@ Partial Class frmConfigure
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
-        Me.ClientSize = New System.Drawing.Size(392, 361)
+        Me.ClientSize = New System.Drawing.Size(392, 376)
         Me.ControlBox = False
         Me.Controls.Add(Me.btCancel)
         Me.Controls.Add(Me.btSave)
