@@ -50,7 +50,7 @@ Public Class clsTemplate
         Dim sTitle As String = ""
         Dim sDescription As String = ""
         Dim sKeywords As String = ""
-        Dim sURL As String = HttpContext.Current.Request.Url.PathAndQuery
+        Dim sURL As String = Page_URL()
         Dim ds As DataSet
         Dim dr As DataRow
 
@@ -100,6 +100,12 @@ Public Class clsTemplate
         Page_Row = Nothing
         If ds.Tables(0).Rows.Count > 0 Then Page_Row = ds.Tables(0).Rows(0)
         ds.Dispose()
+    End Function
+
+    ''' <summary>The requested address: its path and query.</summary>
+    Private Function Page_URL() As String
+        Dim objRequest As HttpRequest = HttpContext.Current.Request
+        Return objRequest.Path & IIf(objRequest.QueryString.Count > 0, "?" & objRequest.QueryString.ToString(), "")
     End Function
 
     Private Function Page_Title(ByVal lModuleID As Long, ByVal sOverwriteTitle As String) As String
@@ -205,7 +211,7 @@ Public Class clsTemplate
 
         S.Send("<div class=""AccountMenu"">")
         If component.Session_User_ID() = "" Then
-            S.Send(component.insHref("login.aspx?ComeBackTo=" & clsEncoding.UrlEncode(HttpContext.Current.Request.Url.PathAndQuery), "Login", "", True) & " | " & component.insHref("signup.aspx", "Register Now", "", True))
+            S.Send(component.insHref("login.aspx?ComeBackTo=" & clsEncoding.UrlEncode(Page_URL()), "Login", "", True) & " | " & component.insHref("signup.aspx", "Register Now", "", True))
         Else
             S.Send(component.LangText("Welcome ~~" & HttpUtility.HtmlEncode(component.Session_User_Name()) & "~~", True) & "<br/>")
             ds = control.ExecuteSQL(1, "SELECT MP.ID,MP.PageID,MP.LinkText,MP.UserPageName,MP.TargetWindow,MP.AccessKeys,MP.ModuleID," & component.ISAPI_SQL_Select("MP.ID", 0) & " FROM ModulesNPages AS MP WHERE MP.MenuID='8' AND MP.Enable=1 AND MP.Activated=1 AND MP.UserPageName <> '' ORDER BY MP.Weight, MP.LinkText")
@@ -286,7 +292,7 @@ Public Class clsTemplate
         Dim S As New StringBlock
         Dim ds As DataSet
         Dim sUserPage As String = ""
-        Dim sURL As String = HttpContext.Current.Request.Url.PathAndQuery
+        Dim sURL As String = Page_URL()
         Dim sFeed As String = ""
 
         If lModuleID <= 0 Then Return ""
