@@ -351,7 +351,7 @@ Public Class clsTemplate
         ' The admin form stores the zone's name in AdType, the order form its id.
         ds = control.ExecuteSQL(1, "SELECT A.*,(SELECT TOP 1 UploadID FROM Uploads WHERE UniqueID=A.AdID AND ModuleID='2') AS UploadID FROM Advertisements AS A WHERE A.Status='1' AND (A.AdType='" & component.FixWord(sZoneName) & "'" & IIf(sZoneID <> "", " OR A.AdType='" & component.FixWord(sZoneID) & "'", "") & ")")
         For Each dr In ds.Tables(0).Rows
-            If Targeted(dr, lModuleID) Then
+            If Targeted(dr, lModuleID) And IsDate(component.openNull(dr("StartDate"), False)) And IsDate(component.openNull(dr("EndDate"), False)) Then
                 If objAds.PUB_Advertising_Status(Val(component.openNull(dr("TotalExposures"), False)), Val(component.openNull(dr("MaxExposures"), False)), Val(component.openNull(dr("TotalClicks"), False)), Val(component.openNull(dr("MaxClicks"), False)), CDate(component.openNull(dr("StartDate"), False)), CDate(component.openNull(dr("EndDate"), False))) = "AA" Then arrAds.Add(dr)
             End If
         Next
@@ -380,7 +380,7 @@ Public Class clsTemplate
         Dim arrContent As New ArrayList
         Dim objReplace As clsReplace
 
-        If component.Setup(1, "CREnable") = "No" Then Return ""
+        If component.Setup(1, "CREnable") <> "Enable" And component.Setup(1, "CREnable") <> "Yes" Then Return ""
 
         ds = control.ExecuteSQL(1, "SELECT CR.ContentID,CR.HTMLContent,CR.CatIDs,CR.PageIDs,CR.PortalIDs FROM ContentRotator AS CR,TargetZones AS TZ WHERE CR.ZoneID=TZ.ZoneID AND TZ.ModuleID='1' AND TZ.ZoneName='" & component.FixWord(sZoneName) & "'")
         For Each dr In ds.Tables(0).Rows
@@ -421,6 +421,7 @@ Public Class clsTemplate
         Dim dVotes As Double = 0
         Dim iPercent As Integer
 
+        If component.Setup(25, "PollsEnable") <> "Enable" Then Return ""
         ds = control.ExecuteSQL(1, "SELECT * FROM PNQQuestions WHERE StartDate <= '" & component.Format_Date(Now, 6) & "' AND EndDate >= '" & component.Format_Date(Now, 6) & "' AND PollID IN (SELECT UniqueID FROM Associations WHERE ModuleID='25' AND (PortalID='" & component.intPortalID & "' OR PortalID='-1') AND UniqueID=PollID) ORDER BY StartDate DESC")
         If ds.Tables(0).Rows.Count = 0 Then
             ds.Dispose()
@@ -464,7 +465,7 @@ Public Class clsTemplate
         Dim ds As DataSet
         Dim bOnline As Boolean
 
-        If component.Setup(27, "LSupportEnable") <> "Enable" And component.Setup(27, "LSupportEnable") <> "Yes" Then Return ""
+        If component.Setup(27, "LSupportEnable") <> "Enable" Then Return ""
         ds = control.ExecuteSQL(1, "SELECT UserID FROM LiveChatUsers WHERE isOnline='1' AND (PortalIDs='' OR PortalIDs LIKE '%|" & component.intPortalID & "|%' OR PortalIDs LIKE '%|-1|%')")
         bOnline = ds.Tables(0).Rows.Count > 0
         ds.Dispose()
@@ -522,7 +523,7 @@ Public Class clsTemplate
         Dim ds As DataSet
         Dim dr As DataRow
 
-        If component.Session_User_ID() = "" Then Return ""
+        If component.Session_User_ID() = "" Or component.Setup(33, "FriendsEnable") <> "Yes" Then Return ""
         ds = control.ExecuteSQL(1, "SELECT M.UserID,M.Username,(SELECT Count(UserID) FROM OnlineUsers WHERE UserID=M.UserID AND Location <> 'Logout') AS Online FROM FriendsList AS F,Members AS M WHERE M.UserID=F.AddedUserID AND F.UserID='" & component.FixWord(component.Session_User_ID()) & "' AND F.Approved='1' AND M.Deleted='0' ORDER BY M.Username")
         S.Send("<div class=""Friends"">")
         If ds.Tables(0).Rows.Count = 0 Then
@@ -706,7 +707,7 @@ Public Class clsTemplate
         Dim ds As DataSet
         Dim dr As DataRow
 
-        If component.Setup(24, "NewsLetEnable") = "Disable" Or component.Setup(24, "NewsLetEnable") = "Disabled" Then Return ""
+        If component.Setup(24, "NewsLetEnable") <> "Enable" Then Return ""
         ds = control.ExecuteSQL(1, "SELECT LetterID,NewsletName,JoinKeys FROM Newsletters WHERE PortalIDs='' OR PortalIDs LIKE '%|" & component.intPortalID & "|%' OR PortalIDs LIKE '%|-1|%' ORDER BY NewsletName")
         S.Send("<div id=""idNewsLetBox"" class=""Newsletters"">")
         S.Send(component.startForm("default.aspx?DoAction=JoinNewsletter", "frmNewsletters", "post", False, "ajaxpublicframe", ""))
