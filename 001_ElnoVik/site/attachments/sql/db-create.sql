@@ -1065,7 +1065,8 @@ CREATE TABLE [PostcardsCat] (
 CREATE TABLE [PricingOptions] (
 	[Featured] [bit] NULL DEFAULT 0,
 	[ModuleID] [bigint] NULL DEFAULT 0,
-	[UniqueID] [bigint] NULL DEFAULT 0
+	[UniqueID] [bigint] NULL DEFAULT 0,
+	[BoldTitle] [bit] NULL DEFAULT 0
 )
 [[GO]]
 CREATE TABLE [Profiles] (
@@ -1087,7 +1088,13 @@ CREATE TABLE [Profiles] (
 )
 [[GO]]
 CREATE TABLE [Ratings] (
-	[UserID] [varchar] (50) NULL DEFAULT ''
+	[UserID] [varchar] (50) NULL DEFAULT '',
+	[ModuleID] [bigint] NULL DEFAULT 0,
+	[UniqueID] [varchar] (50) NULL DEFAULT '',
+	[RateUserID] [varchar] (50) NULL DEFAULT '',
+	[Rating] [int] NULL DEFAULT 0,
+	[IPAddress] [varchar] (255) NULL DEFAULT '',
+	[DatePosted] [datetime] NULL
 )
 [[GO]]
 CREATE TABLE [ReferralAddresses] (
