@@ -67,6 +67,11 @@ Public Class SqlServerStub
     ''' <summary>Makes ConfigurationManager.AppSettings(key) give this server's connection string,
     ''' as web.config does for the portal's clsDBOpen.</summary>
     Public Sub UseAsAppSetting(Optional ByVal key As String = "CONNECTION_STRING", Optional ByVal database As String = "portal")
+        SetAppSetting(key, ConnectionString(database))
+    End Sub
+
+    ''' <summary>Makes ConfigurationManager.AppSettings(key) give value, as a web.config line would.</summary>
+    Public Shared Sub SetAppSetting(ByVal key As String, ByVal value As String)
         Const Hidden = Reflection.BindingFlags.Static Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
         Dim manager = Type.GetType("System.Configuration.ConfigurationManager, System.Configuration, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b03f5f7f11d50a3a")
         Dim system = manager.GetProperty("ConfigurationSystem", Hidden)?.GetValue(Nothing)
@@ -76,12 +81,12 @@ Public Class SqlServerStub
             Dim section = configuration.GetType().GetProperty("AppSettings").GetValue(configuration)
             Dim settings = section.GetType().GetProperty("Settings").GetValue(section)
             settings.GetType().GetMethod("Remove", {GetType(String)}).Invoke(settings, {key})
-            settings.GetType().GetMethod("Add", {GetType(String), GetType(String)}).Invoke(settings, {key, ConnectionString(database)})
+            settings.GetType().GetMethod("Add", {GetType(String), GetType(String)}).Invoke(settings, {key, value})
         Else
             ' .NET Framework caches one read-only collection: unlock it.
             Dim appSettings = CType(manager.GetProperty("AppSettings").GetValue(Nothing), System.Collections.Specialized.NameValueCollection)
             GetType(System.Collections.Specialized.NameObjectCollectionBase).GetProperty("IsReadOnly", Hidden).SetValue(appSettings, False)
-            appSettings(key) = ConnectionString(database)
+            appSettings(key) = value
         End If
     End Sub
 
