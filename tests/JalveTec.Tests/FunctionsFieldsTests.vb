@@ -104,6 +104,25 @@ Public Class FunctionsFieldsTests
     End Sub
 
     <Fact>
+    Public Sub LinkSearchKeepsToTheSearchedCustomFieldAnswer()
+        db.ExecuteSQL(0, "INSERT INTO Categories (CatID,Sharing) VALUES('710','0')")
+        db.ExecuteSQL(0, "INSERT INTO CustomFields (FieldID,FieldName,ModuleIDs,AnswerType,PortalIDs,FieldType,Searchable,Weight) VALUES('700','Language','|19|','ShortAnswer','|0|','WE','1','1')")
+        For Each link In {"711|Alpha site|Dutch", "712|Beta site|English"}
+            Dim parts = link.Split("|"c)
+            db.ExecuteSQL(0, "INSERT INTO LinksWebsites (LinkID,LinkName,Description,CatID,Approved,PortalID,UserID) VALUES('" & parts(0) & "','L" & parts(0) & "','" & parts(1) & "','710','1','0','u-link')")
+            Visit("links.aspx", "Custom700=" & parts(2), "u-link")
+            Call New clsFunctions().Custom_Fields_Answers_Save(19, parts(0), "u-link")
+        Next
+
+        Visit("links.aspx", "DoAction=Search&Keywords=site&Custom700=dutch")
+        Dim html = New clsLinks().PUB_Links_Search("links.aspx")
+        Assert.Contains("Alpha site", html)
+        Assert.DoesNotContain("Beta site", html)
+        Visit("links.aspx", "DoAction=Search&Keywords=site")
+        Assert.Contains("Beta site", New clsLinks().PUB_Links_Search("links.aspx"))
+    End Sub
+
+    <Fact>
     Public Sub ActivityIsWrittenAndTheListKeepsToTheFilteredType()
         db.ExecuteSQL(0, "INSERT INTO Members (UserID,Username) VALUES('u-act','alice')")
         For Each act In {"LOGIN|[[Username]] logged in", "SIGNUP|[[Username]] signed up"}
