@@ -608,6 +608,8 @@ Partial Public Class clsFunctions
             intPort = CInt(Val(Mid(strServer, InStr(strServer, ":") + 1)))
             strServer = Left(strServer, InStr(strServer, ":") - 1)
         End If
+        ' A message without a recipient (a member or setting without an address) is not sent.
+        If Trim(openNull(objTo, False)) = "" Then Exit Sub
         If strFrom = "" Then strFrom = Setup(991, "AdminEmailAddress")
         Using objMessage As New MailMessage(strFrom, Replace(openNull(objTo, False), ";", ","), strSubject, strBody)
             objMessage.IsBodyHtml = True
