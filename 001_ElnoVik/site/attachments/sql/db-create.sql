@@ -376,7 +376,8 @@ CREATE TABLE [CustomFields] (
 	[UniqueIDs] [varchar] (2000) NULL DEFAULT '',
 	[SectionID] [bigint] NULL DEFAULT 0,
 	[FieldType] [varchar] (255) NULL DEFAULT '',
-	[Searchable] [bit] NULL DEFAULT 0
+	[Searchable] [bit] NULL DEFAULT 0,
+	[ListUnder] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [CustomFieldUsers] (
