@@ -2,7 +2,6 @@ Option Strict Off
 Option Explicit On
 
 Imports System.Web
-Imports eSELECTplus_dotNet_API
 
 Partial Public Class clsOodleClassifieds
 

@@ -1,6 +1,5 @@
 Imports System.Web
 Imports System.Configuration.ConfigurationManager
-Imports eSELECTplus_dotNET_API
 
 Public Class clsAccount
 

@@ -1,7 +1,6 @@
 Imports System.Data
 Imports System.Data.SqlClient
 Imports System.Data.Common
-Imports eSelectPlus
 
 Public Class clsAlumni
 

@@ -1,4 +1,3 @@
-Imports eSelectPlus
 Imports System.IO
 Public Class clsArticles
 Private control As New clsDBOpen

@@ -1,4 +1,3 @@
-Imports eSELECTplus_dotNet_API
 
 Public Class clsBlogs
 

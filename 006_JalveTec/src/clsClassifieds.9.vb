@@ -5,12 +5,7 @@ Imports System.Web
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
 Imports System.Xml.XPath
-Imports eSelectPlus
-Imports ICSharpCode.SharpZipLib
-Imports ICSharpCode.SharpZipLib.Zip
-Imports ICSharpCode.SharpZipLib.Core
 Imports Facebook.Web
-Imports Facebook.Web.Utility
 
 Partial Public Class clsClassifieds
 

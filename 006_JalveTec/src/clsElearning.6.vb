@@ -1,5 +1,4 @@
 Imports System.Data.SqlClient
-Imports eSELECTplus_dotNet_API
 Imports System.Web
 Imports System.Web.UI
 Imports System.Web.UI.WebControls

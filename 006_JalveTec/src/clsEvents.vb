@@ -1,4 +1,3 @@
-Imports eSELECTplus_dotNET_API
 
 Public Class clsEvents
 

@@ -1,5 +1,3 @@
-Imports eSELECTplus_dotNet_API
-Imports MediaHandlerPro
 Imports System.IO
 Imports System.Web
 Imports JalveTec.FSOScript

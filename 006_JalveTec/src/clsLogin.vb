@@ -1,5 +1,4 @@
 Imports System.Web
-Imports JalveTec.modIdentity
 
 
 Public Class clsLogin

@@ -1,7 +1,6 @@
 Imports System.Security.Cryptography
 Imports System.Web.HttpContext
 Imports System.Web.UI.Page
-Imports eSELECTplus_dotNet_API
 
 Partial Public Class clsMembers
 

@@ -7,9 +7,6 @@ Imports System.Net.Mail
 Imports System.Math
 Imports System.Web.UI
 Imports System.Web.UI.Page
-Imports eSELECTplus_DotNet_API.clsTrace
-Imports eSELECTplus_DotNet_API.eWAREsub
-Imports MediaHandlerPro
 Imports System.Data.SqlClient
 Imports System.Web.Script.Serialization
 Imports Facebook

@@ -3,7 +3,6 @@ Imports System.Data
 Imports System.Net.Mail
 Imports System.Collections.Generic
 Imports System.Drawing.Imaging
-Imports MediaHandlerPro
 Imports System.Data.SqlClient
 Imports System.Text.RegularExpressions
 Imports Facebook

@@ -1,8 +1,6 @@
 Imports Microsoft.VisualBasic
 Imports System.Data
 Imports System.Web
-Imports eSELECTplus
-Imports MediaHandlerPro
 Imports System.io
 Public Class clsMessenger
   Dim control as New clsDBOpen

@@ -1,5 +1,3 @@
-Imports eSELECTplus_dotNet_API
-Imports MediaHandlerPro
 Imports System
 Imports System.Collections
 Imports System.Data

@@ -1,7 +1,6 @@
 Option Strict Off
 
 Imports Microsoft.VisualBasic
-Imports eSELECTplus_dotNET_API
 Imports System.Data.SqlClient
 Imports System.Web
 Imports System.Web.UI

@@ -3,7 +3,6 @@ Imports System.Web
 Imports System.Drawing.Color
 Imports System.Web.HttpContext
 Imports System.Web.UI.Page
-Imports eSELECTplus_dotNet_API.eSELECTplus
 Imports MediaHandler
 Imports Facebook
 

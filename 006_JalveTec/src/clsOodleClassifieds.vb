@@ -1,5 +1,4 @@
 Imports System.Math
-Imports Components.cmnFunctions
 Imports System.Xml
 
 Partial Public Class clsOodleClassifieds

@@ -6,7 +6,6 @@ Imports System.Web
 Imports System.Web.HttpContext
 Imports System.Web.HttpServerUtility
 Imports System.Random
-Imports eSELECTplus_dotNet_API
 Imports System.Runtime.Serialization.Formatters.Binary
 Imports System.Web.HttpApplication
 Imports System.XML

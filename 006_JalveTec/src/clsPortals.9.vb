@@ -1,7 +1,6 @@
 Imports System.Data
 Imports System.Data.SqlClient
 Imports System.Web
-Imports MediaHandlerPro
 Partial Public Class clsPortals
 
 #Region "Portal Setup"

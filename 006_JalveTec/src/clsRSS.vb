@@ -4,7 +4,6 @@ Imports System.Data
 Imports System.Web.HttpContext
 Imports System.Xml
 Imports System.Web.SessionState
-Imports eSELECTplus_dotNet_API
 Imports System.Configuration.ConfigurationManager
 
 ''' <summary>

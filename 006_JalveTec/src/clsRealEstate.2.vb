@@ -1,9 +1,6 @@
 Imports Microsoft.VisualBasic
 Imports System
 Imports System.Data.SqlClient
-Imports eSELECTplus_dotNet_API.eSELECTplus
-Imports JalveTec.clsFunctions.SMTPconfig
-Imports JalveTec.clsBooking
 Imports System.Web
 Imports System.Web.UI
 

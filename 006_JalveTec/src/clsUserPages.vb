@@ -1,7 +1,6 @@
 Imports System.Web
 Imports System.Data
 Imports System.Data.OleDb
-Imports eSELECTplus_dotNet_API
 Imports JalveTec.FSOScript
 
 Public class clsUserPages

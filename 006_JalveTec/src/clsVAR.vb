@@ -3,7 +3,6 @@ Imports System.Web
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
 Imports System.Web.UI.HtmlControls
-Imports eSELECTplus_dotNet_API
 
 Public Class clsVAR
 #Region "Modules"

@@ -1,9 +1,7 @@
 Option Strict Off
 Option Explicit On
 
-Imports eSELECTplus_dotNet_API
 Imports System.Web
-Imports MediaHandlerPro
 
 Public Class clsViewPage
     Dim control As New clsDBOpen

@@ -1,7 +1,6 @@
 Imports System.Web
 Imports System.Web.HttpContext
 Imports System.Text
-Imports TelbebexCommon.TelbebexCommon.DB
 
 ''' <summary>
 ''' Sends members to the CRM as contacts and sends administrators on to it, reading the server
