@@ -12,14 +12,12 @@ Public Class clsPayments
         Dim DsSQL As DataSet
         Dim sBilling As String = ""
 
-        DsSQL = control.ExecuteSQL(1, "SELECT INV.InvoiceID,INV.OrderStatus,M.EmailAddress FROM Invoices AS INV,Members AS M WHERE INV.UserID=M.UserID AND INV.InvoiceID='" & component.FixWord(sInvoiceID) & "' AND M.CustomerID='" & component.FixWord(sCustomerID) & "'")
+        DsSQL = control.ExecuteSQL(1, "SELECT INV.InvoiceID,M.EmailAddress FROM Invoices AS INV,Members AS M WHERE INV.UserID=M.UserID AND INV.InvoiceID='" & component.FixWord(sInvoiceID) & "' AND M.CustomerID='" & component.FixWord(sCustomerID) & "'")
         If DsSQL.Tables(0).Rows.Count = 0 Then
             DsSQL.Dispose()
             Return "<p class=""errorMsg"">" & component.LangText("Sorry, your invoice could not be found. Please contact us with your transaction number ~~" & sTransactionID & "~~.", True) & "</p>"
         End If
-        If Val(component.openNull(DsSQL.Tables(0).Rows(0).Item("OrderStatus"))) = 0 Then
-            Call PUB_Mark_Order_Paid(sInvoiceID, sTransactionID, "Credit Card", component.openNull(DsSQL.Tables(0).Rows(0).Item("EmailAddress")))
-        End If
+        Call PUB_Mark_Order_Paid(sInvoiceID, sTransactionID, "Credit Card", component.openNull(DsSQL.Tables(0).Rows(0).Item("EmailAddress")))
         DsSQL.Dispose()
 
         ' The paid invoice is no longer the cart: the next item starts a new one.
@@ -59,7 +57,8 @@ Public Class clsPayments
         Dim q As Integer
         Dim Message As String
 
-        DsSQL = control.ExecuteSQL(1, "SELECT UserID FROM Invoices WHERE InvoiceID='" & component.FixWord(sInvoiceID) & "'")
+        ' An invoice already paid (or shipped, ...) keeps what it gave: nothing is given or mailed twice.
+        DsSQL = control.ExecuteSQL(1, "SELECT UserID FROM Invoices WHERE InvoiceID='" & component.FixWord(sInvoiceID) & "' AND OrderStatus='0'")
         If DsSQL.Tables(0).Rows.Count = 0 Then
             DsSQL.Dispose()
             Exit Sub
