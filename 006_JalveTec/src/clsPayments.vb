@@ -35,7 +35,7 @@ Public Class clsPayments
             Next
             If sBilling <> "" Then sbPageSource.Send("<tr><td><b>" & component.LangText("Billed To", True) & "</b></td><td>" & Trim(sBilling) & "</td></tr>")
             sbPageSource.Send("</table><br/>")
-            sbPageSource.Send(PUB_Invoice_Table(sInvoiceID))
+            sbPageSource.Send(Invoice_Table(sInvoiceID))
         End If
 
         USR_Payments_Main = sbPageSource.HTMLsource
@@ -125,7 +125,7 @@ Public Class clsPayments
         If sEmailAddress <> "" Then
             Message = "<link rel=""stylesheet"" type=""text/css"" href=""" & component.GetMasterDomain(False) & "/skins/public/styles/admin.css""/>"
             Message = Message & component.LangText("Greetings ~~" & component.GetUserInformation("Username", sUserID) & "~~,", True) & "<br/><br/>" & component.LangText("Thank you for your payment at ~~" & component.Setup(992, "WebSiteName") & "~~. Below is a copy of your invoice.", True) & "<br/><br/>"
-            Message = Message & PUB_Invoice_Table(sInvoiceID)
+            Message = Message & Invoice_Table(sInvoiceID)
             Message = Message & component.LangText("Payment Method", True) & ": " & clsEncoding.HTMLEncode(sPaymentMethod) & "<br/>"
             Message = Message & component.LangText("Transaction Number", True) & ": " & clsEncoding.HTMLEncode(sTransactionID) & "<br/><br/>"
             Message = Message & component.LangText("Thank you,", True) & "<br/>"
@@ -149,10 +149,10 @@ Public Class clsPayments
     End Sub
 
     '****************************************************************
-    '* Name: PUB_Invoice_Table
+    '* Name: Invoice_Table
     '* Purpose: The invoice's items and grand total, as the invoice mail shows them
     '****************************************************************
-    Private Function PUB_Invoice_Table(ByVal sInvoiceID As String) As String
+    Private Function Invoice_Table(ByVal sInvoiceID As String) As String
         Dim sContent As New StringBlock
         Dim DsSQL As DataSet
         Dim SQLRow As DataRow
@@ -173,7 +173,7 @@ Public Class clsPayments
         sContent.Send("<tr class=""FieldsetBoxTitle""><td colspan=""3"" align=""right"">" & component.LangText("Grand Total:", True) & "</td><td align=""center"">" & component.Format_Currency(dTotal) & "</td></tr>")
         sContent.Send("</table><br/>")
 
-        PUB_Invoice_Table = sContent.HTMLsource
+        Invoice_Table = sContent.HTMLsource
     End Function
 
 End Class
