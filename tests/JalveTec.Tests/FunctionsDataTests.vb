@@ -1,0 +1,159 @@
+Imports System.Data.SqlClient
+Imports System.IO
+
+' Every database fixture of this project points the one web configuration at its own server: run the classes one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>A portal database on the SQL Server stand-in, made by the installer's db-create.sql, for clsFunctions part 4.</summary>
+Public Class DataTestsDatabase
+    Implements IDisposable
+
+    Public ReadOnly Server As New SqlServerStub()
+    Public ReadOnly ImageDir As String = Path.Combine(Path.GetTempPath(), "f13images-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+
+    Public Sub New()
+        Server.UseAsAppSetting()
+        Dim dir = AppDomain.CurrentDomain.BaseDirectory
+        AppDomain.CurrentDomain.SetData(".appPath", dir)
+        AppDomain.CurrentDomain.SetData(".appVPath", "/")
+        WebContext.Open("default.aspx")
+        Dim settings = System.Web.Configuration.WebConfigurationManager.OpenWebConfiguration("/").AppSettings.Settings
+        settings.Remove("CONNECTION_STRING")
+        settings.Add("CONNECTION_STRING", Server.ConnectionString())
+        ' The images folder the upload page saves into.
+        Directory.CreateDirectory(ImageDir)
+        settings.Remove("ImageDir")
+        settings.Add("ImageDir", ImageDir)
+        Do Until Directory.Exists(Path.Combine(dir, "001_ElnoVik"))
+            dir = Path.GetDirectoryName(dir.TrimEnd(Path.DirectorySeparatorChar))
+        Loop
+        For Each statement In Split(File.ReadAllText(Path.Combine(dir, "001_ElnoVik", "site", "attachments", "sql", "db-create.sql")), "[[GO]]")
+            If Trim(statement) <> "" Then Execute(statement)
+        Next
+    End Sub
+
+    Public Sub Execute(ByVal sql As String)
+        Using connection As New SqlConnection(Server.ConnectionString())
+            connection.Open()
+            Call New SqlCommand(sql, connection).ExecuteNonQuery()
+        End Using
+    End Sub
+
+    Public Function Value(ByVal sql As String) As String
+        Using connection As New SqlConnection(Server.ConnectionString())
+            connection.Open()
+            Return Convert.ToString(New SqlCommand(sql, connection).ExecuteScalar())
+        End Using
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Server.Dispose()
+        Directory.Delete(ImageDir, True)
+    End Sub
+End Class
+
+Public Class FunctionsDataTests
+    Implements IClassFixture(Of DataTestsDatabase)
+
+    Private ReadOnly db As DataTestsDatabase
+    Private Const SetupXML As String = "<ROOTLEVEL><MODULE992><WebSiteName>Lakeside Portal</WebSiteName><SiteLang>EN-US</SiteLang></MODULE992><MODULE19><LinksEnable>Enable</LinksEnable></MODULE19><MODULE44><RStateEnable>Enable</RStateEnable></MODULE44></ROOTLEVEL>"
+
+    Public Sub New(ByVal database As DataTestsDatabase)
+        db = database
+        For Each table In {"Members", "Scripts", "LinksWebsites", "RStateProperty", "Categories", "CategoriesModules", "CategoriesPortals", "Uploads", "AccessKeys"}
+            db.Execute("DELETE FROM " & table)
+        Next
+        db.Execute("INSERT INTO Members (UserID, Username, Active, AccessKeys) VALUES(1001, 'admin', 1, '|1|,|2|')")
+        db.Execute("INSERT INTO Members (UserID, Username, Active, AccessKeys) VALUES(1002, 'ann', 1, '|1|,|4|')")
+    End Sub
+
+    Private Shared Function Visit(ByVal page As String, Optional ByVal query As String = "", Optional ByVal userID As String = "") As HttpContext
+        Dim ctx = WebContext.Open(page, query)
+        ctx.Items("clsFunctions.SetupXML") = SetupXML
+        If userID <> "" Then ctx.Session("LakesUserID") = userID
+        Return ctx
+    End Function
+
+    Private Sub AddCategory(ByVal catID As String, ByVal name As String, ByVal listUnder As String, ByVal accessKeys As String, ByVal moduleID As String)
+        db.Execute("INSERT INTO Categories (CatID, ListUnder, CategoryName, AccessKeys, AccessHide, WriteKeys, ManageKeys, Weight) VALUES(" & catID & ", " & listUnder & ", '" & name & "', '" & accessKeys & "', 1, '|1|', '|2|', 0)")
+        db.Execute("INSERT INTO CategoriesModules (UniqueID, CatID, ModuleID) VALUES(" & catID & "1, " & catID & ", " & moduleID & ")")
+        db.Execute("INSERT INTO CategoriesPortals (UniqueID, CatID, PortalID) VALUES(" & catID & "2, " & catID & ", 0)")
+    End Sub
+
+    <Fact>
+    Public Sub NewestLinksAreOrderedByTheColumnTheBoxAsksFor()
+        db.Execute("INSERT INTO LinksWebsites (LinkID, LinkName, Approved, PortalID, CatID, Visits, DatePosted) VALUES(1, 'Old but busy', 1, 0, 5, 90, '2024-01-01')")
+        db.Execute("INSERT INTO LinksWebsites (LinkID, LinkName, Approved, PortalID, CatID, Visits, DatePosted) VALUES(2, 'New and quiet', 1, 0, 5, 3, '2025-06-01')")
+        db.Execute("INSERT INTO LinksWebsites (LinkID, LinkName, Approved, PortalID, CatID, Visits, DatePosted) VALUES(3, 'Waiting', 0, 0, 5, 500, '2025-07-01')")
+        Visit("default.aspx")
+        Dim popular = New clsLinks().PUB_Links_Newest(10, "Visits", False)
+        Assert.True(popular.IndexOf("Old but busy") < popular.IndexOf("New and quiet"))
+        Assert.DoesNotContain("Waiting", popular)
+        Dim newest = New clsLinks().PUB_Links_Newest(1, "DatePosted", False)
+        Assert.Contains("New and quiet", newest)
+        Assert.DoesNotContain("Old but busy", newest)
+    End Sub
+
+    <Fact>
+    Public Sub RealEstateBoxAddsItsForSaleConditionAndThePicture()
+        db.Execute("INSERT INTO RStateProperty (PropertyID, Title, ForSale, Price, City, PortalID) VALUES(11, 'Lake house', 1, '250000', 'Springfield', 0)")
+        db.Execute("INSERT INTO RStateProperty (PropertyID, Title, ForSale, Price, City, PortalID) VALUES(12, 'Flat to let', 0, '900', 'Springfield', 0)")
+        db.Execute("INSERT INTO Uploads (UploadID, UniqueID, ModuleID, FileName, pType, isTemp, pDir) VALUES(21, 11, 32, 'lake.jpg', 1, 0, 'ImageDir')")
+        Visit("default.aspx")
+        Dim html = New clsRealEstate().PUB_RState_Newest(5, False, 1)
+        Assert.Contains("Lake house", html)
+        Assert.DoesNotContain("Flat to let", html)
+        Assert.Contains("lake.jpg", html)
+    End Sub
+
+    <Fact>
+    Public Sub CategoryLayoutIsSavedOnceAndThenUpdated()
+        Visit("cwadmin/admcategory.aspx", "DoAction=SaveLayout&ScriptText=Layout02&PortalID=0", "1001")
+        Call New clsCategory().ADM_Category_Layout()
+        Visit("cwadmin/admcategory.aspx", "DoAction=SaveLayout&ScriptText=Layout01&PortalID=0", "1001")
+        Dim html = New clsCategory().ADM_Category_Layout()
+        Assert.Equal("1", db.Value("SELECT COUNT(*) FROM Scripts WHERE ScriptType='CATLAYOUT'"))
+        Assert.Equal("Layout01", db.Value("SELECT ScriptText FROM Scripts WHERE ScriptType='CATLAYOUT'"))
+        Assert.Equal("|0|", db.Value("SELECT ModuleIDs FROM Scripts WHERE ScriptType='CATLAYOUT'"))
+        Assert.Matches("Category Layout 1</b> -- <b>\(selected\)", html)
+    End Sub
+
+    <Fact>
+    Public Sub ParentChooserHidesCategoriesTheMemberHoldsNoKeyForAndTheCategoryItself()
+        AddCategory("100", "Town News", "0", "|1|", "19")
+        AddCategory("101", "Members Lounge", "0", "|4|", "19")
+        AddCategory("102", "Harbour", "100", "|1|", "19")
+        Visit("cwadmin/admcategory.aspx", "CatID=102&ModuleID=19&PortalID=0", "1002")
+        Dim html = New clsCategory().ADM_Category_Modify(19)
+        Assert.Contains(">Town News</option>", html)
+        Assert.Contains(">Members Lounge</option>", html)
+        Assert.DoesNotContain(">-- Harbour</option>", html)
+        Assert.Contains("<option value=""100"" selected=""selected"">", html)
+
+        Visit("cwadmin/admcategory.aspx", "CatID=102&ModuleID=19&PortalID=0", "1001")
+        html = New clsCategory().ADM_Category_Modify(19)
+        Assert.Contains(">Town News</option>", html)
+        Assert.DoesNotContain("Members Lounge", html)
+    End Sub
+
+    <Fact>
+    Public Sub CategoryPictureIsSavedShownAndRemovedWithItsThumbnails()
+        AddCategory("200", "Boats", "0", "|1|", "19")
+        For Each prefix In {"", "thumb_", "large_"}
+            File.WriteAllText(db.ImageDir & prefix & "boat.jpg", "x")
+        Next
+        Visit("cwadmin/admcategory.aspx", "DoAction=SaveCategory&CatID=200&ListUnder=0&CategoryName=Boats&FileName=boat.jpg&ModuleIDs=|19|&PortalIDs=|0|&PortalID=0", "1001")
+        Call New clsCategory().ADM_Category_Save(0, "200", False, False, False, False, False, False, False)
+        Assert.Equal("boat.jpg", db.Value("SELECT FileName FROM Uploads WHERE UniqueID=200 AND ModuleID=0 AND pType=1"))
+
+        ' Listed with its sizes (ADM_Category_Modify's own listing reads Categories.FileName, which db-create.sql adds).
+        Assert.Contains("<img src=""/images/large_boat.jpg""", New clsFunctions().Upload_Image_Display("200", 0))
+
+        Visit("cwadmin/admcategory.aspx", "CatID=200&Remove=Picture&PortalID=0", "1001")
+        Dim html = New clsCategory().ADM_Category_Modify(0)
+        Assert.DoesNotContain("boat.jpg", html)
+        Assert.Equal("0", db.Value("SELECT COUNT(*) FROM Uploads WHERE UniqueID=200"))
+        Assert.False(File.Exists(db.ImageDir & "boat.jpg"))
+        Assert.False(File.Exists(db.ImageDir & "thumb_boat.jpg"))
+    End Sub
+End Class
