@@ -1,8 +1,6 @@
 Imports System.Data.SqlClient
 Imports System.IO
 
-' Every database fixture of this project points the one web configuration at its own server: run the classes one at a time.
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>A portal database on the SQL Server stand-in, made by the installer's db-create.sql, for clsFunctions part 4.</summary>
 Public Class DataTestsDatabase
