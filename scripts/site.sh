@@ -20,8 +20,8 @@ SQL_PORT=${SQL_PORT:-1433}
 DB_NAME=${DB_NAME:-portal}
 DB_USER=${DB_USER:-sa}
 DB_PASS=${DB_PASS:-sa}
-PROJECTS=(001_ElnoVik/src/ElnoVik.vbproj)
-SITE_PARTS=(001_ElnoVik/site)
+PROJECTS=(001_ElnoVik/src/ElnoVik.vbproj 006_JalveTec/src/JalveTec.vbproj)
+SITE_PARTS=(001_ElnoVik/site 006_JalveTec/site)
 
 stop_pid() {   # stop_pid NAME: ends the process whose id start wrote to .run/NAME.pid
     local f=$RUN/$1.pid
@@ -78,6 +78,14 @@ cat >"$SITE/web.config" <<EOF
     <globalization requestEncoding="utf-8" responseEncoding="utf-8" />
     <pages validateRequest="false" />
     <httpRuntime maxRequestLength="200192" requestValidationMode="2.0" />
+    <!-- The install page is a page of its own; every other .aspx is a portal page (pages.tsv). -->
+    <httpHandlers>
+      <add verb="*" path="install.aspx" type="System.Web.UI.PageHandlerFactory" />
+      <add verb="*" path="*.aspx" type="JalveTec.clsPageHandler, JalveTec" />
+    </httpHandlers>
+    <httpModules>
+      <add name="RewriteURL" type="JalveTec.clsRewriteModule, JalveTec" />
+    </httpModules>
   </system.web>
 </configuration>
 EOF

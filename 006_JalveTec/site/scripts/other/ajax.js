@@ -1,0 +1,34 @@
+// AJAX helpers the module pages call.
+function ajaxRequest(method, url, body) {
+    var x = new XMLHttpRequest();
+    x.open(method, url, false);
+    if (body != null) x.setRequestHeader('Content-Type', 'application/x-www-form-urlencoded');
+    x.send(body);
+    return x.responseText;
+}
+// Loads a page fragment (an *_ajax.aspx page) into the element with id divID.
+function ajaxLoadPage(url, divID) {
+    var x = new XMLHttpRequest();
+    x.onreadystatechange = function () {
+        if (x.readyState == 4) {
+            var el = document.getElementById(divID);
+            if (el) {
+                el.innerHTML = x.responseText;
+                var s = el.getElementsByTagName('script');
+                for (var i = 0; i < s.length; i++) eval(s[i].text);
+            }
+        }
+    };
+    x.open('GET', url, true);
+    x.send(null);
+    return false;
+}
+// Posts the named fields of a form to url and returns the answer's text.
+function doPostBack(url, form, fields) {
+    var names = fields.split(','), parts = [];
+    for (var i = 0; i < names.length; i++) {
+        var f = form.elements[names[i]];
+        if (f) parts.push(encodeURIComponent(names[i]) + '=' + encodeURIComponent(f.value));
+    }
+    return ajaxRequest('POST', url, parts.join('&'));
+}

@@ -1,0 +1,11 @@
+// Embeds a Flash chart or player: new SWFObject(movie, id, width, height, version).addVariable(...).write(divID).
+function SWFObject(movie, id, width, height, version) {
+    this.movie = movie; this.id = id; this.width = width; this.height = height; this.vars = [];
+    this.addVariable = function (name, value) { this.vars.push(encodeURIComponent(name) + '=' + encodeURIComponent(value)); };
+    this.addParam = function () { };
+    this.write = function (divID) {
+        var el = document.getElementById(divID);
+        if (el) el.innerHTML = '<embed src="' + this.movie + '" id="' + this.id + '" width="' + this.width + '" height="' + this.height +
+            '" flashvars="' + this.vars.join('&') + '" type="application/x-shockwave-flash"></embed>';
+    };
+}
