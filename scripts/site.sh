@@ -7,13 +7,14 @@
 #                             sending the visitor to default.aspx
 #   scripts/site.sh stop      stop what start left running
 # Settings (environment): SITE_PORT (8080), FCGI_PORT (9101), SQL_PORT (1433), DB_NAME (portal),
-# DB_USER (sa), DB_PASS (sa). Logs and pids are in ./.run/; the stand-in's databases in ./.run/sqlserver/.
+# DB_USER (sa), DB_PASS (sa), SITE_DIR (./site), RUN_DIR (./.run). Logs and pids are in RUN_DIR; the
+# stand-in's databases in RUN_DIR/sqlserver/.
 # The web parts add their folders to SITE_PARTS and their projects to PROJECTS.
 set -euo pipefail
 cd "$(dirname "$0")/.."
 ROOT=$PWD
-SITE=$ROOT/site
-RUN=$ROOT/.run
+SITE=${SITE_DIR:-$ROOT/site}
+RUN=${RUN_DIR:-$ROOT/.run}
 SITE_PORT=${SITE_PORT:-8080}
 FCGI_PORT=${FCGI_PORT:-9101}
 SQL_PORT=${SQL_PORT:-1433}

@@ -33,7 +33,7 @@ Public Class clsPageHandler
 
         If strPage.StartsWith("cwadmin/", StringComparison.OrdinalIgnoreCase) Then
             ' The admin check the module pages make themselves: login first, then the page's key.
-            component.RequireLogin(component.Security(strRow(7)))
+            component.RequireLogin(component.Security(strRow(7)), True)
             If context.Response.IsRequestBeingRedirected Then Exit Sub
             If Not component.CompareKeys(component.Security(strRow(7)), True) Then
                 context.Response.Write(Admin_Layout(component.Error_Show(300), False))

@@ -8,13 +8,14 @@ function checkAll(form) {
     var all = form.elements['checkall'];
     boxcheck(form, all ? all.checked : true);
 }
-// The values of a list box's selected options, "|"-separated with "|" at both ends (as the saved key lists).
+// The values of a list box's selected options joined with "," (option values are keys such as "|2|", so the
+// result is a key list such as "|2|,|4|").
 function GatherIDs(list) {
-    var ids = '';
-    if (!list) return ids;
+    var ids = [];
+    if (!list) return '';
     for (var i = 0; i < list.options.length; i++)
-        if (list.options[i].selected) ids += '|' + list.options[i].value;
-    return ids == '' ? '' : ids + '|';
+        if (list.options[i].selected) ids.push(list.options[i].value);
+    return ids.join(',');
 }
 function AddSelectList(list, text, value) {
     if (list) list.options[list.options.length] = new Option(text, value);

@@ -1,0 +1,127 @@
+''' <summary>The portal's pages as a visitor uses them, on the site installed through its install page.</summary>
+Public Class PagesTests
+    Implements IClassFixture(Of PortalSite)
+
+    Private ReadOnly site As PortalSite
+
+    Public Sub New(ByVal fixture As PortalSite)
+        site = fixture
+    End Sub
+
+    Private Function LoggedIn(ByVal user As String, ByVal password As String) As Browser
+        Dim b As New Browser(site)
+        b.Post("login.aspx?DoAction=Validate", "Username=" & user & "&Password=" & password)
+        Assert.Equal(302, b.Status)
+        Assert.DoesNotContain("LoginError", b.Location)
+        Return b
+    End Function
+
+    <Fact>
+    Public Sub HomePageRendersInTheSkinLayoutWithItsZones()
+        Dim html As String = New Browser(site).Get("")
+        ' The skin's header and footer around the module zones, the [[tokens]] filled.
+        Assert.Contains("<div id=""leftcolumn""", html.Replace("<td id=""leftcolumn""", "<div id=""leftcolumn"""))
+        Assert.Contains("<span id=""idModuleContent"">", html)
+        Assert.Contains("<div id=""bottommenu"">", html)
+        Assert.Contains("href=""faq.aspx""", html)
+        Assert.Contains("signup.aspx", html)
+        Assert.DoesNotContain("[[SiteMenu1]]", html)
+        Assert.DoesNotContain("[[AccountMenu]]", html)
+        Assert.Contains("/skins/default/styles/layout.css", html)
+    End Sub
+
+    <Fact>
+    Public Sub GuestSignsUpLogsInAndSeesMyAccount()
+        Dim guest As New Browser(site)
+        Dim html As String = guest.Post("signup.aspx?DoAction=SaveSignup", "Username=&Password=Pass1&PasswordRe=Pass1&EmailAddress=nobody@example.com&FirstName=No&LastName=Body")
+        Assert.Contains("You must specify a username.", html)
+        Assert.Equal(0, CInt(site.Scalar("SELECT COUNT(*) FROM Members WHERE EmailAddress='nobody@example.com'")))
+
+        guest = New Browser(site)
+        guest.Post("signup.aspx?DoAction=SaveSignup", "Username=walter&Password=Pass1&PasswordRe=Pass1&EmailAddress=walter@example.com&FirstName=Walter&LastName=White")
+        Assert.Equal(1, CInt(site.Scalar("SELECT COUNT(*) FROM Members WHERE Username='walter'")))
+
+        Dim member As Browser = LoggedIn("walter", "Pass1")
+        html = member.Get("account.aspx")
+        Assert.Equal(200, member.Status)
+        Assert.Contains("My Account", html)
+        Assert.Contains("walter", html)
+
+        ' Without the session (the visitor left) the account page asks for a login again.
+        Dim stranger As New Browser(site)
+        stranger.Get("account.aspx")
+        Assert.Equal(302, stranger.Status)
+        Assert.Contains("login.aspx", stranger.Location)
+    End Sub
+
+    <Fact>
+    Public Sub WrongPasswordIsRefused()
+        Dim b As New Browser(site)
+        b.Post("login.aspx?DoAction=Validate", "Username=admin&Password=wrong")
+        Assert.Equal(302, b.Status)
+        Assert.Contains("LoginError=True", b.Location)
+    End Sub
+
+    <Fact>
+    Public Sub GuestIsRefusedTheAdminPages()
+        For Each page As String In {"cwadmin/default.aspx", "cwadmin/admsetup.aspx?ModuleID=992", "cwadmin/admsecurity.aspx?ModuleID=994"}
+            Dim b As New Browser(site)
+            Dim html As String = b.Get(page)
+            Assert.Equal(302, b.Status)
+            Assert.Contains("/login.aspx?fromAdmin=Yes", b.Location)
+            Assert.DoesNotContain("SetupForm", html)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub AdminSeesTheTreeAndSavesASettingAndASecurityRole()
+        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        Dim html As String = admin.Get("cwadmin/default.aspx")
+        Assert.Contains("/cwadmin/admfaq.aspx?PortalID=0", html)
+        Assert.Contains("/cwadmin/admsetup.aspx?ModuleID=33", html)
+        Assert.Contains("id=""adminnav""", html)
+
+        ' A module setting: the site name, which every page's title then carries.
+        html = admin.Get("cwadmin/admsetup.aspx?ModuleID=992")
+        admin.Submit(html, "SetupForm", New Dictionary(Of String, String) From {{"WebSiteName", "Walnut Portal"}})
+        Assert.Equal(302, admin.Status)
+        Assert.Contains("<WebSiteName>Walnut Portal</WebSiteName>", CStr(site.Scalar("SELECT ScriptText FROM Scripts WHERE ScriptType='SETUP'")))
+        Assert.Contains("Walnut Portal</title>", New Browser(site).Get(""))
+
+        ' A security role: FAQ administration given to key 4 (members) as well.
+        html = admin.Get("cwadmin/admsecurity.aspx?ModuleID=994")
+        admin.Submit(html, "frmSecurity", New Dictionary(Of String, String) From {{"FAQAdmin", "|2|,|4|"}})
+        Assert.Equal(302, admin.Status)
+        Assert.Contains("<FAQAdmin>|2|,|4|</FAQAdmin>", CStr(site.Scalar("SELECT ScriptText FROM Scripts WHERE ScriptType='SECURITY'")))
+        html = admin.Get("cwadmin/admsecurity.aspx?ModuleID=994")
+        Assert.Matches("<select[^>]*name=""SelItemsFAQAdmin""[^>]*>(?:(?!</select>).)*value=""\|4\|"" selected", html.Replace(vbCr, "").Replace(vbLf, ""))
+    End Sub
+
+    <Fact>
+    Public Sub CmsPageAndErrorPageRender()
+        site.Scalar("INSERT INTO ModulesNPages (ID,ModuleID,PageID,LinkText,PageTitle,UserPageName,MenuID,Activated,Enable,Weight,AccessKeys,EditKeys,PageText,Visits) VALUES(900,0,200,'About','About','viewpage.aspx',0,1,1,1,'','|2|','<p>About the walnut growers</p>',0)")
+        Dim b As New Browser(site)
+        Dim html As String = b.Get("viewpage.aspx?ID=900")
+        Assert.Equal(200, b.Status)
+        Assert.Contains("<p>About the walnut growers</p>", html)
+        Assert.Contains("<span id=""idModuleContent"">", html)
+
+        html = b.Get("error.aspx?ErrorID=491912")
+        Assert.Equal(200, b.Status)
+        Assert.Contains("Feature is disabled", html)
+    End Sub
+
+    <Fact>
+    Public Sub FriendlyUrlReachesItsModulePage()
+        site.Scalar("INSERT INTO Categories (CatID,ListUnder,CategoryName,CatType) VALUES(7001,0,'Garden Tips','9')")
+        site.Scalar("INSERT INTO ISAPI (ISAPIURL,PortalID,ModuleID,UniqueID,ViewPage) VALUES('garden-tips',0,9,7001,0)")
+        Dim b As New Browser(site)
+        Dim html As String = b.Get("garden-tips_9.aspx")
+        Assert.Equal(200, b.Status)
+        ' The FAQ category page, under the friendly address the browser keeps.
+        Dim direct As String = New Browser(site).Get("faq.aspx?CatID=7001&ListUnder=0")
+        Assert.StartsWith("FAQ", Regex.Match(html, "<title>(.*?)</title>").Groups(1).Value)
+        Assert.Equal(Regex.Match(direct, "<title>(.*?)</title>").Value, Regex.Match(html, "<title>(.*?)</title>").Value)
+    End Sub
+
+End Class
