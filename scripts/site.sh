@@ -7,21 +7,22 @@
 #                             sending the visitor to default.aspx
 #   scripts/site.sh stop      stop what start left running
 # Settings (environment): SITE_PORT (8080), FCGI_PORT (9101), SQL_PORT (1433), DB_NAME (portal),
-# DB_USER (sa), DB_PASS (sa). Logs and pids are in ./.run/; the stand-in's databases in ./.run/sqlserver/.
+# DB_USER (sa), DB_PASS (sa), SITE_DIR (./site), RUN_DIR (./.run). Logs and pids are in RUN_DIR; the
+# stand-in's databases in RUN_DIR/sqlserver/.
 # The web parts add their folders to SITE_PARTS and their projects to PROJECTS.
 set -euo pipefail
 cd "$(dirname "$0")/.."
 ROOT=$PWD
-SITE=$ROOT/site
-RUN=$ROOT/.run
+SITE=${SITE_DIR:-$ROOT/site}
+RUN=${RUN_DIR:-$ROOT/.run}
 SITE_PORT=${SITE_PORT:-8080}
 FCGI_PORT=${FCGI_PORT:-9101}
 SQL_PORT=${SQL_PORT:-1433}
 DB_NAME=${DB_NAME:-portal}
 DB_USER=${DB_USER:-sa}
 DB_PASS=${DB_PASS:-sa}
-PROJECTS=(001_ElnoVik/src/ElnoVik.vbproj)
-SITE_PARTS=(001_ElnoVik/site)
+PROJECTS=(001_ElnoVik/src/ElnoVik.vbproj 006_JalveTec/src/JalveTec.vbproj)
+SITE_PARTS=(001_ElnoVik/site 006_JalveTec/site)
 
 stop_pid() {   # stop_pid NAME: ends the process whose id start wrote to .run/NAME.pid
     local f=$RUN/$1.pid
@@ -78,6 +79,14 @@ cat >"$SITE/web.config" <<EOF
     <globalization requestEncoding="utf-8" responseEncoding="utf-8" />
     <pages validateRequest="false" />
     <httpRuntime maxRequestLength="200192" requestValidationMode="2.0" />
+    <!-- The install page is a page of its own; every other .aspx is a portal page (pages.tsv). -->
+    <httpHandlers>
+      <add verb="*" path="install.aspx" type="System.Web.UI.PageHandlerFactory" />
+      <add verb="*" path="*.aspx" type="JalveTec.clsPageHandler, JalveTec" />
+    </httpHandlers>
+    <httpModules>
+      <add name="RewriteURL" type="JalveTec.clsRewriteModule, JalveTec" />
+    </httpModules>
   </system.web>
 </configuration>
 EOF
