@@ -12,24 +12,28 @@ Public Class DataTestsDatabase
     Public ReadOnly ImageDir As String = Path.Combine(Path.GetTempPath(), "f13images-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
 
     Public Sub New()
-        Server.UseAsAppSetting()
-        Dim dir = AppDomain.CurrentDomain.BaseDirectory
-        AppDomain.CurrentDomain.SetData(".appPath", dir)
-        AppDomain.CurrentDomain.SetData(".appVPath", "/")
-        WebContext.Open("default.aspx")
-        Dim settings = System.Web.Configuration.WebConfigurationManager.OpenWebConfiguration("/").AppSettings.Settings
-        settings.Remove("CONNECTION_STRING")
-        settings.Add("CONNECTION_STRING", Server.ConnectionString())
-        ' The images folder the upload page saves into.
         Directory.CreateDirectory(ImageDir)
-        settings.Remove("ImageDir")
-        settings.Add("ImageDir", ImageDir)
+        Use()
+        Dim dir = AppDomain.CurrentDomain.BaseDirectory
         Do Until Directory.Exists(Path.Combine(dir, "001_ElnoVik"))
             dir = Path.GetDirectoryName(dir.TrimEnd(Path.DirectorySeparatorChar))
         Loop
         For Each statement In Split(File.ReadAllText(Path.Combine(dir, "001_ElnoVik", "site", "attachments", "sql", "db-create.sql")), "[[GO]]")
             If Trim(statement) <> "" Then Execute(statement)
         Next
+    End Sub
+
+    ''' <summary>Points the site's configuration at this server and images folder (other fixtures point it elsewhere).</summary>
+    Public Sub Use()
+        Server.UseAsAppSetting()
+        AppDomain.CurrentDomain.SetData(".appPath", AppDomain.CurrentDomain.BaseDirectory)
+        AppDomain.CurrentDomain.SetData(".appVPath", "/")
+        WebContext.Open("default.aspx")
+        Dim settings = System.Web.Configuration.WebConfigurationManager.OpenWebConfiguration("/").AppSettings.Settings
+        settings.Remove("CONNECTION_STRING")
+        settings.Add("CONNECTION_STRING", Server.ConnectionString())
+        settings.Remove("ImageDir")
+        settings.Add("ImageDir", ImageDir)
     End Sub
 
     Public Sub Execute(ByVal sql As String)
@@ -60,7 +64,8 @@ Public Class FunctionsDataTests
 
     Public Sub New(ByVal database As DataTestsDatabase)
         db = database
-        For Each table In {"Members", "Scripts", "LinksWebsites", "RStateProperty", "Categories", "CategoriesModules", "CategoriesPortals", "Uploads", "AccessKeys"}
+        db.Use()
+        For Each table In {"Members", "Scripts", "LinksWebsites", "RStateProperty", "Categories", "CategoriesModules", "CategoriesPortals", "Uploads", "AccessKeys", "News"}
             db.Execute("DELETE FROM " & table)
         Next
         db.Execute("INSERT INTO Members (UserID, Username, Active, AccessKeys) VALUES(1001, 'admin', 1, '|1|,|2|')")
@@ -85,7 +90,8 @@ Public Class FunctionsDataTests
         db.Execute("INSERT INTO LinksWebsites (LinkID, LinkName, Approved, PortalID, CatID, Visits, DatePosted) VALUES(1, 'Old but busy', 1, 0, 5, 90, '2024-01-01')")
         db.Execute("INSERT INTO LinksWebsites (LinkID, LinkName, Approved, PortalID, CatID, Visits, DatePosted) VALUES(2, 'New and quiet', 1, 0, 5, 3, '2025-06-01')")
         db.Execute("INSERT INTO LinksWebsites (LinkID, LinkName, Approved, PortalID, CatID, Visits, DatePosted) VALUES(3, 'Waiting', 0, 0, 5, 500, '2025-07-01')")
-        Visit("default.aspx")
+        ' Mono keeps the appSettings of a page as first read: open pages no other test class opens.
+        Visit("box/links.aspx")
         Dim popular = New clsLinks().PUB_Links_Newest(10, "Visits", False)
         Assert.True(popular.IndexOf("Old but busy") < popular.IndexOf("New and quiet"))
         Assert.DoesNotContain("Waiting", popular)
@@ -99,7 +105,7 @@ Public Class FunctionsDataTests
         db.Execute("INSERT INTO RStateProperty (PropertyID, Title, ForSale, Price, City, PortalID) VALUES(11, 'Lake house', 1, '250000', 'Springfield', 0)")
         db.Execute("INSERT INTO RStateProperty (PropertyID, Title, ForSale, Price, City, PortalID) VALUES(12, 'Flat to let', 0, '900', 'Springfield', 0)")
         db.Execute("INSERT INTO Uploads (UploadID, UniqueID, ModuleID, FileName, pType, isTemp, pDir) VALUES(21, 11, 32, 'lake.jpg', 1, 0, 'ImageDir')")
-        Visit("default.aspx")
+        Visit("box/realestate.aspx")
         Dim html = New clsRealEstate().PUB_RState_Newest(5, False, 1)
         Assert.Contains("Lake house", html)
         Assert.DoesNotContain("Flat to let", html)
@@ -155,5 +161,25 @@ Public Class FunctionsDataTests
         Assert.Equal("0", db.Value("SELECT COUNT(*) FROM Uploads WHERE UniqueID=200"))
         Assert.False(File.Exists(db.ImageDir & "boat.jpg"))
         Assert.False(File.Exists(db.ImageDir & "thumb_boat.jpg"))
+    End Sub
+
+    <Fact>
+    Public Sub PicturePickedBeforeTheNewsExistsIsAttachedWhenItIsSaved()
+        Visit("uploadimages.aspx", "DoAction=SaveImage&ModuleID=23&FileName=harbour.jpg&PortalID=0", "1001")
+        Call New clsUploadImages().USR_Upload_Main()
+        Assert.Equal("1", db.Value("SELECT COUNT(*) FROM Uploads WHERE ModuleID=23 AND UploadID=UniqueID AND isTemp=1"))
+        ' A picture another module's form left unattached stays so.
+        db.Execute("INSERT INTO Uploads (UploadID, UniqueID, UserID, ModuleID, FileName, pType, isTemp, pDir) VALUES(31, 31, 1001, 44, 'car.jpg', 1, 1, 'ImageDir')")
+
+        Visit("cwadmin/admnews.aspx", "NewsID=700&Topic=Regatta&Headline=Sails&Story=Sunday&PortalID=0", "1001")
+        Call New clsNews().ADM_News_Save()
+        Assert.Equal("harbour.jpg", db.Value("SELECT FileName FROM Uploads WHERE UniqueID=700 AND ModuleID=23 AND isTemp=0"))
+        Assert.Equal("31", db.Value("SELECT UniqueID FROM Uploads WHERE UploadID=31"))
+
+        Visit("news.aspx", "NewsID=700")
+        Dim html = New clsNews().USR_News_More()
+        Assert.Contains("Regatta", html)
+        Assert.Contains("/images/large_harbour.jpg", html)
+        Assert.DoesNotContain("car.jpg", html)
     End Sub
 End Class
