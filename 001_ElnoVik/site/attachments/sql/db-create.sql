@@ -160,7 +160,6 @@ CREATE TABLE [AuctionAds] (
 	[TotalBids] [int] NULL DEFAULT 0,
 	[Username] [varchar] (255) NULL DEFAULT '',
 	[BidUserID] [varchar] (50) NULL DEFAULT '',
-	[FileCount] [int] NULL DEFAULT 0,
 	[Quantity] [int] NULL DEFAULT 0,
 	[StartBid] [money] NULL DEFAULT 0
 )
@@ -233,7 +232,6 @@ CREATE TABLE [Categories] (
 	[Keywords] [text] NULL DEFAULT '',
 	[SEODescription] [text] NULL DEFAULT '',
 	[SEOPageTitle] [varchar] (255) NULL DEFAULT '',
-	[FileName] [varchar] (255) NULL DEFAULT '',
 	[ISAPIURL] [varchar] (255) NULL DEFAULT '',
 	[ShowList] [bit] NULL DEFAULT 0
 )
@@ -272,7 +270,6 @@ CREATE TABLE [CAuction] (
 	[TotalBids] [int] NULL DEFAULT 0,
 	[UserID] [varchar] (50) NULL DEFAULT '',
 	[EndDate] [datetime] NULL,
-	[FileCount] [int] NULL DEFAULT 0,
 	[MaxBid] [money] NULL DEFAULT 0,
 	[ReserveBid] [money] NULL DEFAULT 0,
 	[StartBid] [money] NULL DEFAULT 0,
@@ -316,8 +313,7 @@ CREATE TABLE [ClassifiedsAds] (
 	[Quantity] [int] NULL DEFAULT 0,
 	[ClassifiedLogo] [varchar] (255) NULL DEFAULT '',
 	[SoldUsername] [varchar] (255) NULL DEFAULT '',
-	[Username] [varchar] (255) NULL DEFAULT '',
-	[FileCount] [int] NULL DEFAULT 0
+	[Username] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [ClassifiedsFeedback] (
@@ -524,7 +520,6 @@ CREATE TABLE [EventCalendar] (
 	[Duration] [int] NULL DEFAULT 0,
 	[Recurring] [int] NULL DEFAULT 0,
 	[RecurringCycle] [varchar] (255) NULL DEFAULT '',
-	[FileCount] [int] NULL DEFAULT 0,
 	[ImageFile] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
@@ -931,7 +926,6 @@ CREATE TABLE [News] (
 	[DisplayType] [varchar] (255) NULL DEFAULT '',
 	[Message] [text] NULL DEFAULT '',
 	[ExpireDate] [datetime] NULL,
-	[FileCount] [int] NULL DEFAULT 0,
 	[Picture] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
@@ -1084,7 +1078,6 @@ CREATE TABLE [Profiles] (
 	[HotOrNot] [int] NULL DEFAULT 0,
 	[Counter] [int] NULL DEFAULT 0,
 	[ProfileType] [varchar] (255) NULL DEFAULT '',
-	[FileCount] [int] NULL DEFAULT 0,
 	[Username] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
@@ -1237,8 +1230,7 @@ CREATE TABLE [ShopProducts] (
 	[WeightType] [varchar] (255) NULL DEFAULT '',
 	[Manufacture] [varchar] (255) NULL DEFAULT '',
 	[SKU] [varchar] (255) NULL DEFAULT '',
-	[ShipOption] [varchar] (255) NULL DEFAULT '',
-	[FileCount] [int] NULL DEFAULT 0
+	[ShipOption] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [Speakers] (
