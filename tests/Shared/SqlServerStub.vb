@@ -38,11 +38,22 @@ Public Class SqlServerStub
         End Get
     End Property
 
+    ' One port for the stand-ins of a test process while they don't overlap: on Mono a page's appSettings
+    ' stay as first read, so a later fixture's server must answer at the address an earlier one had.
+    Private Shared thePort As Integer, theLive As Integer
+    Private myDisposed As Boolean
+
     Public Sub New()
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        Port = CType(listener.LocalEndpoint, IPEndPoint).Port
-        listener.Stop()
+        SyncLock GetType(SqlServerStub)
+            If theLive > 0 OrElse thePort = 0 Then
+                Dim listener As New TcpListener(IPAddress.Loopback, 0)
+                listener.Start()
+                thePort = CType(listener.LocalEndpoint, IPEndPoint).Port
+                listener.Stop()
+            End If
+            Port = thePort
+            theLive += 1
+        End SyncLock
         DataDirectory = Path.Combine(Path.GetTempPath(), "sqlstub-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(DataDirectory)
 
@@ -101,12 +112,17 @@ Public Class SqlServerStub
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        If myDisposed Then Return
+        myDisposed = True
         System.Data.SqlClient.SqlConnection.ClearAllPools()
         Try
             If Not myProcess.HasExited Then myProcess.Kill()
             myProcess.WaitForExit(5000)
         Catch ex As InvalidOperationException
         End Try
+        SyncLock GetType(SqlServerStub)
+            theLive -= 1
+        End SyncLock
         Try
             Directory.Delete(DataDirectory, True)
         Catch ex As IOException
