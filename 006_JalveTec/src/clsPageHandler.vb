@@ -34,7 +34,7 @@ Public Class clsPageHandler
         If strPage.StartsWith("cwadmin/", StringComparison.OrdinalIgnoreCase) Then
             ' The admin check the module pages make themselves: login first, then the page's key.
             component.RequireLogin(component.Security(strRow(7)), True)
-            If context.Response.IsRequestBeingRedirected Then Exit Sub
+            If Redirected(context) Then Exit Sub
             If Not component.CompareKeys(component.Security(strRow(7)), True) Then
                 context.Response.Write(Admin_Layout(component.Error_Show(300), False))
                 Exit Sub
@@ -43,7 +43,7 @@ Public Class clsPageHandler
 
         Dim objMethod As Reflection.MethodInfo = Nothing
         Dim objResult As Object = Call_Member(strRow, context.Request, objMethod)
-        If context.Response.IsRequestBeingRedirected OrElse objMethod.ReturnType Is GetType(Void) OrElse strRow(6) = "none" Then Exit Sub
+        If Redirected(context) OrElse objMethod.ReturnType Is GetType(Void) OrElse strRow(6) = "none" Then Exit Sub
         strHTML = CStr(objResult)
 
         Select Case strRow(6)
@@ -59,6 +59,11 @@ Public Class clsPageHandler
                 End If
         End Select
     End Sub
+
+    ''' <summary>Whether the member sent the browser elsewhere (Mono clears IsRequestBeingRedirected when Redirect returns).</summary>
+    Private Shared Function Redirected(ByVal context As HttpContext) As Boolean
+        Return context.Response.RedirectLocation <> "" OrElse (context.Response.StatusCode >= 300 AndAlso context.Response.StatusCode < 400)
+    End Function
 
     ''' <summary>The page's path under the site root, without a portal's /portals/N/ folder: "faq.aspx", "cwadmin/admfaq.aspx".</summary>
     Public Shared Function Page_Name(ByVal strPath As String) As String

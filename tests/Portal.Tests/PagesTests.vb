@@ -32,6 +32,11 @@ Public Class PagesTests
 
     <Fact>
     Public Sub GuestSignsUpLogsInAndSeesMyAccount()
+        ' New members may log in at once when the owner has turned the e-mail check off.
+        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        admin.Submit(admin.Get("cwadmin/admsetup.aspx?ModuleID=997"), "SetupForm", New Dictionary(Of String, String) From {{"SignupVerify", "No"}})
+        Assert.Equal(302, admin.Status)
+
         Dim guest As New Browser(site)
         Dim html As String = guest.Post("signup.aspx?DoAction=SaveSignup", "Username=&Password=Pass1&PasswordRe=Pass1&EmailAddress=nobody@example.com&FirstName=No&LastName=Body")
         Assert.Contains("You must specify a username.", html)
@@ -83,12 +88,14 @@ Public Class PagesTests
 
         ' A module setting: the site name, which every page's title then carries.
         html = admin.Get("cwadmin/admsetup.aspx?ModuleID=992")
-        admin.Submit(html, "SetupForm", New Dictionary(Of String, String) From {{"WebSiteName", "Walnut Portal"}})
-        Assert.Equal(302, admin.Status)
+        html = admin.Submit(html, "SetupForm", New Dictionary(Of String, String) From {{"WebSiteName", "Walnut Portal"}})
+        Assert.True(302 = admin.Status, html)
         Assert.Contains("<WebSiteName>Walnut Portal</WebSiteName>", CStr(site.Scalar("SELECT ScriptText FROM Scripts WHERE ScriptType='SETUP'")))
         Assert.Contains("Walnut Portal</title>", New Browser(site).Get(""))
 
-        ' A security role: FAQ administration given to key 4 (members) as well.
+        ' A security role: FAQ administration given to key 4 (members) as well. (The session names carry
+        ' the site name, so the new name asks for a new login.)
+        admin = LoggedIn("admin", "Secret1")
         html = admin.Get("cwadmin/admsecurity.aspx?ModuleID=994")
         admin.Submit(html, "frmSecurity", New Dictionary(Of String, String) From {{"FAQAdmin", "|2|,|4|"}})
         Assert.Equal(302, admin.Status)

@@ -67,6 +67,7 @@ Public Class Browser
     Private ReadOnly myCookies As New CookieContainer()
     Public Status As Integer
     Public Location As String = ""
+    Public Url As String = ""
 
     Public Sub New(ByVal site As PortalSite)
         mySite = site
@@ -111,11 +112,13 @@ Public Class Browser
         For Each field In fields
             body.Add(Uri.EscapeDataString(field.Key) & "=" & Uri.EscapeDataString(field.Value))
         Next
-        Return Post(action, String.Join("&", body))
+        ' The action is relative to the page the form came from.
+        Return Post(New Uri(New Uri(Url), action).ToString(), String.Join("&", body))
     End Function
 
     Private Function Send(ByVal method As String, ByVal page As String, ByVal body As String) As String
         Dim url As String = If(page.StartsWith("http"), page, "http://127.0.0.1:" & mySite.SitePort & "/" & page.TrimStart("/"c))
+        Me.Url = url
         Dim request As HttpWebRequest = CType(WebRequest.Create(url), HttpWebRequest)
         request.Method = method
         request.AllowAutoRedirect = False
