@@ -144,6 +144,8 @@ Public Class clsPageHandler
             End If
             Dim objParamType As Type = objParams(i).ParameterType
             If objParamType.IsByRef Then objParamType = objParamType.GetElementType()
+            ' A number the request may leave out (admcategory.aspx?PortalID=0 names no ModuleID) reads as 0, as Val gives.
+            If TypeOf objValue Is String AndAlso objParamType.IsPrimitive AndAlso objParamType IsNot GetType(Boolean) AndAlso objParamType IsNot GetType(Char) Then objValue = Val(objValue)
             objValues(i) = CTypeDynamic(objValue, objParamType)
         Next
 
