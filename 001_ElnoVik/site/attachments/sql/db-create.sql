@@ -160,7 +160,6 @@ CREATE TABLE [AuctionAds] (
 	[TotalBids] [int] NULL DEFAULT 0,
 	[Username] [varchar] (255) NULL DEFAULT '',
 	[BidUserID] [varchar] (50) NULL DEFAULT '',
-	[FileCount] [int] NULL DEFAULT 0,
 	[Quantity] [int] NULL DEFAULT 0,
 	[StartBid] [money] NULL DEFAULT 0
 )
@@ -233,7 +232,6 @@ CREATE TABLE [Categories] (
 	[Keywords] [text] NULL DEFAULT '',
 	[SEODescription] [text] NULL DEFAULT '',
 	[SEOPageTitle] [varchar] (255) NULL DEFAULT '',
-	[FileName] [varchar] (255) NULL DEFAULT '',
 	[ISAPIURL] [varchar] (255) NULL DEFAULT '',
 	[ShowList] [bit] NULL DEFAULT 0
 )
@@ -272,7 +270,6 @@ CREATE TABLE [CAuction] (
 	[TotalBids] [int] NULL DEFAULT 0,
 	[UserID] [varchar] (50) NULL DEFAULT '',
 	[EndDate] [datetime] NULL,
-	[FileCount] [int] NULL DEFAULT 0,
 	[MaxBid] [money] NULL DEFAULT 0,
 	[ReserveBid] [money] NULL DEFAULT 0,
 	[StartBid] [money] NULL DEFAULT 0,
@@ -316,8 +313,7 @@ CREATE TABLE [ClassifiedsAds] (
 	[Quantity] [int] NULL DEFAULT 0,
 	[ClassifiedLogo] [varchar] (255) NULL DEFAULT '',
 	[SoldUsername] [varchar] (255) NULL DEFAULT '',
-	[Username] [varchar] (255) NULL DEFAULT '',
-	[FileCount] [int] NULL DEFAULT 0
+	[Username] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [ClassifiedsFeedback] (
@@ -376,7 +372,8 @@ CREATE TABLE [CustomFields] (
 	[UniqueIDs] [varchar] (2000) NULL DEFAULT '',
 	[SectionID] [bigint] NULL DEFAULT 0,
 	[FieldType] [varchar] (255) NULL DEFAULT '',
-	[Searchable] [bit] NULL DEFAULT 0
+	[Searchable] [bit] NULL DEFAULT 0,
+	[ListUnder] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [CustomFieldUsers] (
@@ -523,7 +520,6 @@ CREATE TABLE [EventCalendar] (
 	[Duration] [int] NULL DEFAULT 0,
 	[Recurring] [int] NULL DEFAULT 0,
 	[RecurringCycle] [varchar] (255) NULL DEFAULT '',
-	[FileCount] [int] NULL DEFAULT 0,
 	[ImageFile] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
@@ -930,7 +926,6 @@ CREATE TABLE [News] (
 	[DisplayType] [varchar] (255) NULL DEFAULT '',
 	[Message] [text] NULL DEFAULT '',
 	[ExpireDate] [datetime] NULL,
-	[FileCount] [int] NULL DEFAULT 0,
 	[Picture] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
@@ -1065,7 +1060,8 @@ CREATE TABLE [PostcardsCat] (
 CREATE TABLE [PricingOptions] (
 	[Featured] [bit] NULL DEFAULT 0,
 	[ModuleID] [bigint] NULL DEFAULT 0,
-	[UniqueID] [bigint] NULL DEFAULT 0
+	[UniqueID] [bigint] NULL DEFAULT 0,
+	[BoldTitle] [bit] NULL DEFAULT 0
 )
 [[GO]]
 CREATE TABLE [Profiles] (
@@ -1082,12 +1078,17 @@ CREATE TABLE [Profiles] (
 	[HotOrNot] [int] NULL DEFAULT 0,
 	[Counter] [int] NULL DEFAULT 0,
 	[ProfileType] [varchar] (255) NULL DEFAULT '',
-	[FileCount] [int] NULL DEFAULT 0,
 	[Username] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [Ratings] (
-	[UserID] [varchar] (50) NULL DEFAULT ''
+	[UserID] [varchar] (50) NULL DEFAULT '',
+	[ModuleID] [bigint] NULL DEFAULT 0,
+	[UniqueID] [varchar] (50) NULL DEFAULT '',
+	[RateUserID] [varchar] (50) NULL DEFAULT '',
+	[Rating] [int] NULL DEFAULT 0,
+	[IPAddress] [varchar] (255) NULL DEFAULT '',
+	[DatePosted] [datetime] NULL
 )
 [[GO]]
 CREATE TABLE [ReferralAddresses] (
@@ -1229,8 +1230,7 @@ CREATE TABLE [ShopProducts] (
 	[WeightType] [varchar] (255) NULL DEFAULT '',
 	[Manufacture] [varchar] (255) NULL DEFAULT '',
 	[SKU] [varchar] (255) NULL DEFAULT '',
-	[ShipOption] [varchar] (255) NULL DEFAULT '',
-	[FileCount] [int] NULL DEFAULT 0
+	[ShipOption] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [Speakers] (
