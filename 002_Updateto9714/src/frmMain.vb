@@ -2,7 +2,7 @@ Imports Update_to_9714.FSOScript
 
 Public Class frmMain
     ''' <summary>
-    ''' One business layer serves every site in an ALLASP run. Load_Site_Info calls SetConnection
+    ''' One business layer serves every site in an ALLASP run. Load_Site_Info calls connection
     ''' for each site before querying.
     ''' </summary>
     Dim control As New BusinessLayer
@@ -105,9 +105,9 @@ TriState.False)
         sDBPassword = Replace_DBInfo(sTextArr(3))
         sDBName = Replace_DBInfo(sTextArr(0))
 
-        ' The rebuilt string is also passed to every query below, alongside SetConnection.
+        ' The rebuilt string is also passed to every query below, alongside connection.
         sConn = "DATABASE=" & sDBName & ";SERVER=" & sDBServer & ";user id=" & sDBUsername & ";PASSWORD=" & sDBPassword & ";"
-        control.SetConnection(sConn)
+        control.connection(sConn)
 
         Dim arrKeys() As String = Nothing
 
@@ -433,7 +433,7 @@ TriState.False)
             End If
 
             'SiteMenu2
-            If InStr(sLine, "[[SiteMenu2]", vbTextCompare) > 0 Then
+            If InStr(sLine, "[[SiteMenu2]]", vbTextCompare) > 0 Then
                 iCnt = iCnt + 1
                 sLine = Replace(sLine, "[[SiteMenu2]]", "<asp:Label ID=""idSiteMenu2" & iCnt & """ runat=""server""></asp:Label>")
                 FTemplate = FTemplate & "CType(Page.Master, clsMasterFile).functInsert(idSiteMenu2" & iCnt & ") = CLayout.REP_Site_Menu(2, iModuleID)" & vbCrLf
