@@ -15,8 +15,7 @@ Namespace FSOScript
         ''' encoding from the byte order mark. For writing and appending, only True gives UTF-16.
         ''' </summary>
         Friend Function Open(filename As String, Optional ByVal IOMode As IOMode = IOMode.ForReading, Optional ByVal Format As TriState = TriState.False, Optional ByVal Create As Boolean = True) As Boolean
-            If Create AndAlso Not System.IO.File.Exists(filename) Then System.IO.File.Create(filename).Close()
-            If Not System.IO.File.Exists(filename) Then Throw New FileNotFoundException("File not found", filename)
+            System.IO.File.Open(filename, If(Create, FileMode.OpenOrCreate, FileMode.Open), FileAccess.Read, FileShare.ReadWrite).Close()
             Select Case IOMode
                 Case IOMode.ForReading
                     If Format = TriState.False Then
