@@ -20,10 +20,14 @@ Partial Public Class clsFunctions
     '------------------------------------------------------------
     ' DATA VALUES
     '------------------------------------------------------------
-    ''' <summary>A database value with DBNull and Nothing as Nothing; the value keeps its type.</summary>
+    ''' <summary>
+    ''' A database value with DBNull and Nothing as Nothing; dates and flags keep their type, numbers come
+    ''' as text, since callers compare them with "" and with text.
+    ''' </summary>
     Public Function openNull(ByVal objValue As Object) As Object
         If objValue Is Nothing OrElse IsDBNull(objValue) Then Return Nothing
-        Return objValue
+        If TypeOf objValue Is Date OrElse TypeOf objValue Is Boolean Then Return objValue
+        Return CStr(objValue)
     End Function
 
     ''' <summary>A database value as text ("" for DBNull); with bFixWord True quoted for a SQL string literal.</summary>
