@@ -36,6 +36,7 @@ stop() {
     if [ -f "$RUN/nginx.pid" ]; then nginx -c "$RUN/nginx.conf" -s quit 2>/dev/null || stop_pid nginx; fi
     stop_pid fastcgi
     stop_pid sqlserver
+    stop_pid gateways
     sleep 1
 }
 
@@ -96,8 +97,14 @@ python3 stubs/sqlserver/server.py --port "$SQL_PORT" --dir "$RUN/sqlserver" >"$R
 echo $! >"$RUN/sqlserver.pid"
 wait_port "$SQL_PORT" sqlserver
 
+# Payment gateway stand-in, the portal's HTTP proxy: no call leaves the machine (stubs/gateways).
+python3 stubs/gateways/server.py --port 0 >"$RUN/gateways.log" 2>&1 &
+echo $! >"$RUN/gateways.pid"
+for _ in $(seq 1 60); do grep -q READY "$RUN/gateways.log" && break; sleep 0.2; done
+PROXY=http://127.0.0.1:$(sed -n 's/^READY //p' "$RUN/gateways.log")
+
 # ASP.NET through fastcgi.
-MONO_IOMAP=all fastcgi-mono-server4 /applications=/:"$SITE" /socket=tcp:127.0.0.1:"$FCGI_PORT" \
+http_proxy=$PROXY https_proxy=$PROXY no_proxy=127.0.0.1,localhost MONO_IOMAP=all fastcgi-mono-server4 /applications=/:"$SITE" /socket=tcp:127.0.0.1:"$FCGI_PORT" \
     /printlog=False >"$RUN/fastcgi.log" 2>&1 &
 echo $! >"$RUN/fastcgi.pid"
 wait_port "$FCGI_PORT" fastcgi

@@ -315,7 +315,7 @@ Public Class clsInvoices
             End If
 
             'CUSTOM FIELDS
-            If component.openNull(SQLRow.Item("ProductID")) <> "" Then
+            If component.openNull(SQLRow.Item("ProductID"), False) <> "" Then
                 sContent.Send("<br/>")
                 sContent.Send(component.Custom_Fields_ShopCart(component.openNull(SQLRow.Item("InvoiceProductID")), component.openNull(SQLRow.Item("ProductID"))))
             End If
@@ -625,7 +625,7 @@ Public Class clsInvoices
                 total3 = Val(component.openNull(r.Item("UnitPrice"))) * Val(component.openNull(r.Item("Quantity")))
 
                 ' HANDLING FEE
-                If component.openNull(r.Item("ProductID")) <> "" And component.Format_Double(component.openNull(r.Item("ModuleID"))) = 41 Then
+                If component.openNull(r.Item("ProductID"), False) <> "" And component.Format_Double(component.openNull(r.Item("ModuleID"))) = 41 Then
                     DsSQL2 = control.ExecuteSQL(1, "SELECT UnitPrice,RecurringPrice,TaxExempt,Handling FROM ShopProducts WHERE ProductID='" & component.FixWord(component.openNull(r.Item("ProductID"))) & "'")
                     If DsSQL2.Tables(0).Rows.Count > 0 Then
                         If component.Format_Double(component.openNull(DsSQL2.Tables(0).Rows(0).Item("Handling"))) > 0 Then

@@ -44,13 +44,14 @@ Public Class clsPageHandler
         Dim objMethod As Reflection.MethodInfo = Nothing
         Dim objResult As Object = Call_Member(strRow, context.Request, objMethod)
         ' A Sub that saved without sending the visitor on: the page goes on with its next row that fits (its list).
-        Do While objMethod.ReturnType Is GetType(Void) AndAlso strRow(6) = "page" AndAlso Not context.Response.IsRequestBeingRedirected
+        Do While objMethod.ReturnType Is GetType(Void) AndAlso strRow(6) = "page" AndAlso context.Response.RedirectLocation Is Nothing
             strRow = Page_Row(strPage, context.Request, strRow)
             If strRow Is Nothing Then Exit Sub
             objMethod = Nothing
             objResult = Call_Member(strRow, context.Request, objMethod)
         Loop
-        If context.Response.IsRequestBeingRedirected OrElse objMethod.ReturnType Is GetType(Void) OrElse strRow(6) = "none" Then Exit Sub
+        ' (Mono clears IsRequestBeingRedirected once Redirect returns; the Location stays.)
+        If context.Response.RedirectLocation IsNot Nothing OrElse objMethod.ReturnType Is GetType(Void) OrElse strRow(6) = "none" Then Exit Sub
         strHTML = CStr(objResult)
 
         Select Case strRow(6)

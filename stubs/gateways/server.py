@@ -1,0 +1,102 @@
+#!/usr/bin/env python3
+"""Stand-in for the card payment gateways the portal posts to (billing), for runs and tests.
+
+The site reaches it as its HTTP proxy (http_proxy/https_proxy, set by scripts/site.sh for the
+portal's process): no request leaves this machine. Authorize.Net (AIM transact.dll and the ARB XML
+API) is answered here; every other host and every tunnel (CONNECT, which an https address asks
+for) is refused, which the portal's code takes as a failed, unpaid charge. A charge is declined,
+unless a test's own call has asked for approvals first:
+
+    GET http://127.0.0.1:<port>/approve?count=N     the next N charges are approved
+    GET http://127.0.0.1:<port>/log                 the requests seen, one a line
+
+    python3 stubs/gateways/server.py [--port 0]     prints "READY <port>" once it listens
+Python 3 standard library only.
+"""
+import argparse
+import http.server
+import threading
+import urllib.parse
+import uuid
+
+LOCK = threading.Lock()
+STATE = {'approve': 0, 'log': []}
+
+
+class Handler(http.server.BaseHTTPRequestHandler):
+    protocol_version = 'HTTP/1.0'
+
+    def answer(self, code, body, ctype='text/plain'):
+        data = body.encode('utf-8')
+        self.send_response(code)
+        self.send_header('Content-Type', ctype)
+        self.send_header('Content-Length', str(len(data)))
+        self.end_headers()
+        self.wfile.write(data)
+
+    def do_CONNECT(self):
+        with LOCK:
+            STATE['log'].append('CONNECT ' + self.path)
+        self.answer(403, 'tunnels are refused by the gateway stand-in')
+
+    def do_GET(self):
+        self.handle_request(b'')
+
+    def do_POST(self):
+        length = int(self.headers.get('Content-Length') or 0)
+        self.handle_request(self.rfile.read(length))
+
+    def handle_request(self, body):
+        url = urllib.parse.urlsplit(self.path)
+        host = (url.hostname or '').lower()
+        with LOCK:
+            STATE['log'].append(self.command + ' ' + self.path)
+        if host in ('', '127.0.0.1', 'localhost'):
+            if url.path == '/approve':
+                count = int(urllib.parse.parse_qs(url.query).get('count', ['1'])[0])
+                with LOCK:
+                    STATE['approve'] = count
+                return self.answer(200, 'approving the next %d charges' % count)
+            if url.path == '/log':
+                with LOCK:
+                    return self.answer(200, '\n'.join(STATE['log']))
+            return self.answer(404, 'not found')
+        if not host.endswith('authorize.net'):
+            return self.answer(502, 'no stand-in for ' + host)
+        form = urllib.parse.parse_qs(body.decode('utf-8', 'replace'))
+        with LOCK:
+            approved = STATE['approve'] > 0
+            if approved:
+                STATE['approve'] -= 1
+        if url.path.endswith('.api'):  # ARB subscription (XML)
+            code = 'Ok' if approved else 'Error'
+            return self.answer(200, '<?xml version="1.0" encoding="utf-8"?><ARBCreateSubscriptionResponse>'
+                               '<messages><resultCode>%s</resultCode></messages></ARBCreateSubscriptionResponse>' % code,
+                               'text/xml')
+        amount = form.get('x_amount', ['0'])[0]
+        invoice = form.get('x_invoice_num', [''])[0]
+        fields = [''] * 40
+        if approved:
+            fields[0:4] = ['1', '1', '1', 'This transaction has been approved.']
+            fields[6] = uuid.uuid4().hex[:10]
+        else:
+            fields[0:4] = ['2', '2', '2', 'This transaction has been declined.']
+            fields[6] = '0'
+        fields[4], fields[7], fields[9] = ('STANDIN' if approved else ''), invoice, amount
+        self.answer(200, '|'.join(fields))
+
+    def log_message(self, fmt, *args):
+        pass
+
+
+def main():
+    parser = argparse.ArgumentParser()
+    parser.add_argument('--port', type=int, default=0)
+    args = parser.parse_args()
+    server = http.server.ThreadingHTTPServer(('127.0.0.1', args.port), Handler)
+    print('READY %d' % server.server_address[1], flush=True)
+    server.serve_forever()
+
+
+if __name__ == '__main__':
+    main()
