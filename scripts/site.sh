@@ -106,7 +106,8 @@ python3 stubs/sqlserver/server.py --port "$SQL_PORT" --dir "$RUN/sqlserver" >"$R
 echo $! >"$RUN/sqlserver.pid"
 wait_port "$SQL_PORT" sqlserver
 
-# Payment gateway stand-in, the portal's HTTP proxy: no call leaves the machine (stubs/gateways).
+# Payment gateway stand-in, the portal's HTTP proxy: no call leaves the machine (stubs/gateways; its port
+# is the READY line of RUN_DIR/gateways.log).
 python3 stubs/gateways/server.py --port 0 >"$RUN/gateways.log" 2>&1 &
 echo $! >"$RUN/gateways.pid"
 for _ in $(seq 1 60); do grep -q READY "$RUN/gateways.log" && break; sleep 0.2; done

@@ -1,0 +1,185 @@
+''' <summary>Shop, cart, invoices, memberships and advertising as buyers and the admin use them.</summary>
+Public Class ShopTests
+    Implements IClassFixture(Of PortalSite)
+
+    Private ReadOnly site As PortalSite
+
+    Public Sub New(ByVal fixture As PortalSite)
+        site = fixture
+    End Sub
+
+    Private Function LoggedIn(ByVal user As String, ByVal password As String) As Browser
+        Dim b As New Browser(site)
+        b.Post("login.aspx?DoAction=Validate", "Username=" & user & "&Password=" & password)
+        Assert.Equal("/account.aspx", b.Location)
+        Return b
+    End Function
+
+    ''' <summary>A new member, signed up through the site and logged in.</summary>
+    Private Function Member(ByVal user As String) As Browser
+        Dim guest As New Browser(site)
+        guest.Post("signup.aspx?DoAction=SaveSignup", "Username=" & user & "&Password=Pass1&PasswordRe=Pass1&EmailAddress=" & user & "@example.com&FirstName=" & user & "&LastName=Shopper")
+        ' The plan step after signing up; the site asks for the e-mailed link (not this batch's job), so the account is switched on here.
+        Assert.Contains("Thank you for signing up", guest.Get("memberships.aspx?DoAction=SelectPlan&UserID=" & CStr(site.Scalar("SELECT UserID FROM Members WHERE Username='" & user & "'"))))
+        site.Scalar("UPDATE Members SET Active=1 WHERE Username='" & user & "'")
+        Return LoggedIn(user, "Pass1")
+    End Function
+
+    Private Function Product(ByVal admin As Browser, ByVal name As String, ByVal price As String, ByVal handling As String) As String
+        If CInt(site.Scalar("SELECT COUNT(*) FROM Categories WHERE CatID=41001")) = 0 Then
+            site.Scalar("INSERT INTO Categories (CatID,ListUnder,CategoryName,CatType,AccessKeys,WriteKeys,ManageKeys,Sharing,Weight,ShowList) VALUES(41001,0,'Nuts','','|1|,|2|,|3|,|4|','|2|','|2|',0,1,1)")
+            site.Scalar("INSERT INTO CategoriesModules (UniqueID,CatID,ModuleID) VALUES(41001,41001,41)")
+        End If
+        admin.Post("cwadmin/admshopmall.aspx?DoAction=SaveProduct", "ProductID=&CatID=41001&ProductName=" & name & "&UnitPrice=" & price & "&Handling=" & handling & "&ShortDesc=About+" & name & "&ProductDescription=" & name & "+details&PortalID=0&NoInventory=1")
+        Return CStr(site.Scalar("SELECT ProductID FROM ShopProducts WHERE ProductName='" & name & "'"))
+    End Function
+
+    Private Function Cart(ByVal user As String) As String
+        Return CStr(site.Scalar("SELECT InvoiceID FROM Invoices WHERE inCart='1' AND UserID=(SELECT UserID FROM Members WHERE Username='" & user & "')"))
+    End Function
+
+    <Fact>
+    Public Sub AdminAddsProductsAGuestBrowsesFillsUpdatesAndEmptiesTheCart()
+        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        Dim nuts As String = Product(admin, "Pecan", "20", "0")
+        Dim shirt As String = Product(admin, "Acorn", "15", "2")
+        ' After the save the admin lands on the product list.
+        Assert.Contains("Acorn", admin.Post("cwadmin/admshopmall.aspx?DoAction=SaveProduct", "ProductID=" & shirt & "&CatID=41001&ProductName=Acorn&UnitPrice=15&SalePrice=12&Handling=2&PortalID=0&NoInventory=1"))
+
+        Dim guest As New Browser(site)
+        Dim html As String = guest.Get("shopmall.aspx?CatID=41001&ListUnder=0")
+        Assert.Contains("Pecan", html)
+        Assert.Contains("$12.00", html)
+        Assert.Contains("Pecan details", guest.Get("shopmall.aspx?DoAction=Display&ProductID=" & nuts))
+        Assert.Contains("invalid product", guest.Get("shopmall.aspx?DoAction=Display&ProductID=1"))
+
+        guest.Post("addcart.aspx", "ProductID=" & nuts & "&ModuleID=41&Quantity=1&ContinueURL=shopmall.aspx")
+        Assert.Equal("/viewcart.aspx?ContinueURL=shopmall.aspx", guest.Location)
+        guest.Post("addcart.aspx", "ProductID=" & shirt & "&ModuleID=41&Quantity=2")
+        html = guest.Get("viewcart.aspx")
+        ' 20 + 2 x 12 + 2 handling
+        Assert.Contains("$46.00", html)
+        Dim ids = Regex.Matches(html, "name=""(\d+)"" id=""Product\d+"" value=""(\d)""")
+        Assert.Equal(2, ids.Count)
+
+        guest.Post("viewcart.aspx?DoAction=UpdateQty", ids(0).Groups(1).Value & "=0&" & ids(1).Groups(1).Value & "=3")
+        Assert.Equal(1, CInt(site.Scalar("SELECT COUNT(*) FROM Invoices_Products WHERE InvoiceProductID IN (" & ids(0).Groups(1).Value & "," & ids(1).Groups(1).Value & ")")))
+        Assert.Contains("Sorry, the discount code you have entered is invalid.", guest.Get("viewcart.aspx?Discount=Error"))
+        guest.Get("viewcart.aspx?Discount=Yes&DiscountCode=NOPE")
+        Assert.Contains("Discount=Error", guest.Location)
+
+        guest.Get("viewcart.aspx?DoAction=EmptyCart")
+        Assert.Contains("Your Cart is Empty", guest.Get("viewcart.aspx"))
+        Assert.Equal(0, CInt(site.Scalar("SELECT COUNT(*) FROM Invoices_Products WHERE InvoiceProductID=" & ids(1).Groups(1).Value)))
+    End Sub
+
+    <Fact>
+    Public Sub MemberChecksOutWithTaxAndTheCardGatewaysDecline()
+        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        admin.Post("cwadmin/admshopcart.aspx?DoAction=GatewaySave", "PPEmail=pay@example.com&ANLogin=login1&ANTransactionKey=key1&ESPAPI=token1&ESPStoreID=store1&CMEmailTo=checks@example.com&CMAddress=1+Walnut+Rd&CMInstructions=Mail+a+check")
+        Assert.Contains("value=""login1""", admin.Get("cwadmin/admshopcart.aspx?DoAction=Gateways"))
+        admin.Post("cwadmin/admshopcart.aspx?DoAction=TaxSave", "TaxID=&TaxName=Ohio+Tax&TaxPercent=10&State=Ohio")
+        admin.Post("cwadmin/admshopcart.aspx?DoAction=TaxSave", "TaxID=&TaxName=Utah+Tax&TaxPercent=5&State=Utah")
+        Dim utah As String = CStr(site.Scalar("SELECT ID FROM TaxCalculator WHERE TaxName='Utah Tax'"))
+        Dim html As String = admin.Post("cwadmin/admshopcart.aspx?PortalID=0", "DoAction=DeleteTaxes&TaxID=" & utah)
+        Assert.Contains("Ohio Tax", html)
+        Assert.DoesNotContain("Utah Tax", html)
+
+        Dim buyer As Browser = Member("hank")
+        buyer.Post("addcart.aspx", "ProductID=" & Product(admin, "Hazel", "40", "0") & "&ModuleID=41&Quantity=1")
+        buyer.Post("viewcart_ajax.aspx?DoAction=SaveAddress", "EmailAddress=hank@example.com&StreetAddress=1+Main&City=Akron&State=Ohio&ZipCode=44301&Country=United+States")
+        Assert.Equal("Akron", CStr(site.Scalar("SELECT City FROM Members WHERE Username='hank'")))
+        html = buyer.Get("viewcart_ajax.aspx?DoAction=UpdateAddress")
+        Assert.Contains("Ohio Tax", html)
+        Assert.Contains("$44.00", html)
+        Assert.Contains("Pay by Check / Money Order", html)
+        Assert.Contains("Pay with PayPal", html)
+
+        ' The pay forms carry the invoice and the amount; both card gateways decline and the invoice stays unpaid.
+        html = buyer.Get("viewcart.aspx")
+        Dim invoice As String = Cart("hank")
+        Dim customer As String = Regex.Match(html, "name=""CustomerID"" value=""(\d+)""").Groups(1).Value
+        Assert.Contains("name=""SetupPrice"" value=""44""", html)
+        Dim card As String = "InvoiceID=" & invoice & "&CustomerID=" & customer & "&SetupPrice=44&x_first_name=Hank&x_last_name=S&x_address=1+Main&x_city=Akron&State=Ohio&x_zip=44301&Country=US&x_card_num=4111111111111111&x_card_code=123"
+        Assert.Contains("x_card_num", buyer.Post("authorizenet.aspx", "InvoiceID=" & invoice & "&CustomerID=" & customer & "&SetupPrice=44"))
+        Assert.Contains("There has been an error processing your credit card.", buyer.Post("authorizenet.aspx", "DoAction=Process&x_exp_date=12/2030&" & card))
+        Assert.Contains("DECLINED", buyer.Post("eselectplus.aspx", "DoAction=Process&exp_month=12&exp_year=30&" & card))
+        Assert.Contains("There has been an error loading the payment form.", buyer.Post("eselectplus.aspx", "CustomerID=" & customer))
+        Assert.Equal(0, CInt(site.Scalar("SELECT OrderStatus FROM Invoices WHERE InvoiceID=" & invoice)))
+        Assert.Contains("order number " & invoice, buyer.Get("viewcart_ajax.aspx?DoAction=PayCheck&InvoiceID=" & invoice))
+    End Sub
+
+    <Fact>
+    Public Sub AdminMarksAMembershipPaidAndTheMemberChangesClass()
+        site.Scalar("INSERT INTO ShopProducts (ProductID,ModuleID,ModelNumber,ProductName,UnitPrice,RecurringPrice,RecurringCycle,Active,CatID,PortalID) VALUES (3801,38,'Plan-3','Class Name - Moderators',0,9.95,'1m',1,0,0)")
+        Assert.Contains("Invalid request", New Browser(site).Get("memberships.aspx?DoAction=SelectPlan&UserID=nobody"))
+        Dim buyer As Browser = Member("marie")
+        Assert.Contains("$9.95/month", buyer.Get("memberships.aspx"))
+        Assert.Contains("Access Denied", buyer.Get("memberships.aspx?DoAction=Paying"))
+        buyer.Post("addcart.aspx", "ProductID=3801&ModuleID=38&Quantity=1")
+        Assert.Contains("Confirm Membership", buyer.Get("viewcart.aspx"))
+        Dim invoice As String = Cart("marie")
+
+        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        Assert.Contains(invoice, admin.Get("cwadmin/adminvoices.aspx"))
+        Dim html As String = admin.Post("cwadmin/adminvoices.aspx?PortalID=0", "DoAction=MarkPaid&InvoiceID=" & invoice & "&PageName=adminvoices.aspx")
+        Assert.Contains(invoice, html)
+        Assert.Equal(1, CInt(site.Scalar("SELECT OrderStatus FROM Invoices WHERE InvoiceID=" & invoice)))
+        Assert.Equal(3, CInt(site.Scalar("SELECT AccessClass FROM Members WHERE Username='marie'")))
+
+        admin.Post("cwadmin/adminvoices.aspx?PortalID=0", "DoAction=MarkNotPaid&InvoiceID=" & invoice)
+        Assert.Equal(0, CInt(site.Scalar("SELECT OrderStatus FROM Invoices WHERE InvoiceID=" & invoice)))
+        Assert.Equal(4, CInt(site.Scalar("SELECT AccessClass FROM Members WHERE Username='marie'")))
+
+        ' The invoice form: the status "Paid" pays it, the quantity is kept.
+        html = admin.Get("cwadmin/adminvoices.aspx?DoAction=ModifyInvoice&InvoiceID=" & invoice)
+        Assert.Contains("Edit Invoice", html)
+        admin.Submit(html.Replace("action=""adminvoices.aspx", "action=""cwadmin/adminvoices.aspx"), "frmProduct", New Dictionary(Of String, String) From {{"OrderStatus", "1"}})
+        Assert.Equal("/cwadmin/adminvoices.aspx?PortalID=0", admin.Location)
+        Assert.Equal(3, CInt(site.Scalar("SELECT AccessClass FROM Members WHERE Username='marie'")))
+        Assert.Contains("Moderators", admin.Get("cwadmin/adminvoices.aspx?DoAction=MonthlyStats"))
+
+        admin.Post("cwadmin/adminvoices.aspx?PortalID=0", "DoAction=DeleteOrders&InvoiceID=" & invoice)
+        Assert.Equal(0, CInt(site.Scalar("SELECT COUNT(*) FROM Invoices WHERE InvoiceID=" & invoice)))
+        Assert.Contains("no orders", admin.Get("cwadmin/admmembers.aspx?DoAction=Invoices&UserID=" & CStr(site.Scalar("SELECT UserID FROM Members WHERE Username='marie'"))))
+    End Sub
+
+    <Fact>
+    Public Sub AdvertiserOrdersAPlanAndTheAdGoesLiveWhenPaid()
+        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        admin.Post("cwadmin/admadvertising.aspx?DoAction=SavePrice&PortalID=0", "PriceID=&PlanName=Side+Banner&PlanPrice=25&RecurringCycle=1m&Description=Right+column&MaxClicks=100&MaxExposures=1000")
+        Dim plan As String = CStr(site.Scalar("SELECT ProductID FROM ShopProducts WHERE ProductName='Side Banner'"))
+        Assert.Contains("Side Banner", New Browser(site).Get("advertising.aspx"))
+
+        Dim buyer As Browser = Member("ted")
+        Assert.Contains("WebsiteURL", buyer.Get("advertising_ajax.aspx?PlanID=" & plan))
+        Dim html As String = buyer.Post("advertising_ajax.aspx?DoAction=ProcessOrder", "PlanID=" & plan & "&WebsiteURL=www.walnut.example&ZoneID=1&FileName=ad.gif")
+        Dim addCart As String = Regex.Match(html, "href='(addcart\.aspx[^']*)'").Groups(1).Value
+        Assert.False(CBool(site.Scalar("SELECT Status FROM Advertisements WHERE SiteURL='http://www.walnut.example'")))
+        buyer.Get(addCart)
+        Dim invoice As String = Cart("ted")
+        Assert.Contains("Side Banner", buyer.Get("viewcart.aspx"))
+
+        admin.Post("cwadmin/adminvoices.aspx?PortalID=0", "DoAction=MarkPaid&InvoiceID=" & invoice)
+        Assert.True(CBool(site.Scalar("SELECT Status FROM Advertisements WHERE SiteURL='http://www.walnut.example'")))
+        Assert.Contains("walnut.example", admin.Get("cwadmin/admadvertising.aspx?DoAction=ManageAds"))
+    End Sub
+
+    <Fact>
+    Public Sub AdminManagesResellerPackagesAndAffiliates()
+        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        Assert.Contains("Module Pricing", admin.Post("cwadmin/admvar.aspx?DoAction=SavePackage&PortalID=0", "ProductID=&ProductName=Starter+Pack&UnitPrice=99&RecurringPrice=10&RecurringCycle=1m&PortalID=0"))
+        admin.Post("cwadmin/admvar.aspx?DoAction=SaveSupport&PortalID=0", "ProductID=&ProductName=Phone+Support&UnitPrice=30&PortalID=0")
+        Dim html As String = admin.Get("cwadmin/admvar.aspx?DoAction=ManagePackages")
+        Assert.Contains("Starter Pack", html)
+        Assert.DoesNotContain("Phone Support", html)
+        Assert.Contains("Phone Support", admin.Get("cwadmin/admvar.aspx?DoAction=ManageSupport"))
+
+        Member("gus")
+        Dim affiliate As String = CStr(site.Scalar("SELECT AffiliateID FROM Members WHERE Username='gus'"))
+        admin.Post("cwadmin/admaffiliate.aspx?PortalID=0", "DoAction=ResetUsers&AffiliateID=" & affiliate)
+        Assert.NotEqual("", CStr(site.Scalar("SELECT AffiliatePaid FROM Members WHERE Username='gus'") & ""))
+        Assert.Contains("This user has never been paid.", admin.Get("cwadmin/admaffiliate.aspx?DoAction=History&AffiliateID=" & affiliate))
+    End Sub
+
+End Class
