@@ -34,7 +34,7 @@ Public Class clsPageHandler
         If strPage.StartsWith("cwadmin/", StringComparison.OrdinalIgnoreCase) Then
             ' The admin check the module pages make themselves: login first, then the page's key.
             component.RequireLogin(component.Security(strRow(7)), True)
-            If context.Response.IsRequestBeingRedirected Then Exit Sub
+            If Redirected(context) Then Exit Sub
             If Not component.CompareKeys(component.Security(strRow(7)), True) Then
                 context.Response.Write(Admin_Layout(component.Error_Show(300), False))
                 Exit Sub
@@ -44,14 +44,13 @@ Public Class clsPageHandler
         Dim objMethod As Reflection.MethodInfo = Nothing
         Dim objResult As Object = Call_Member(strRow, context.Request, objMethod)
         ' A Sub that saved without sending the visitor on: the page goes on with its next row that fits (its list).
-        Do While objMethod.ReturnType Is GetType(Void) AndAlso strRow(6) = "page" AndAlso context.Response.RedirectLocation Is Nothing
+        Do While objMethod.ReturnType Is GetType(Void) AndAlso strRow(6) = "page" AndAlso Not Redirected(context)
             strRow = Page_Row(strPage, context.Request, strRow)
             If strRow Is Nothing Then Exit Sub
             objMethod = Nothing
             objResult = Call_Member(strRow, context.Request, objMethod)
         Loop
-        ' (Mono clears IsRequestBeingRedirected once Redirect returns; the Location stays.)
-        If context.Response.RedirectLocation IsNot Nothing OrElse objMethod.ReturnType Is GetType(Void) OrElse strRow(6) = "none" Then Exit Sub
+        If Redirected(context) OrElse objMethod.ReturnType Is GetType(Void) OrElse strRow(6) = "none" Then Exit Sub
         strHTML = CStr(objResult)
 
         Select Case strRow(6)
@@ -67,6 +66,11 @@ Public Class clsPageHandler
                 End If
         End Select
     End Sub
+
+    ''' <summary>Whether the member sent the browser elsewhere (Mono clears IsRequestBeingRedirected when Redirect returns).</summary>
+    Private Shared Function Redirected(ByVal context As HttpContext) As Boolean
+        Return context.Response.RedirectLocation <> "" OrElse (context.Response.StatusCode >= 300 AndAlso context.Response.StatusCode < 400)
+    End Function
 
     ''' <summary>The page's path under the site root, without a portal's /portals/N/ folder: "faq.aspx", "cwadmin/admfaq.aspx".</summary>
     Public Shared Function Page_Name(ByVal strPath As String) As String
@@ -147,6 +151,8 @@ Public Class clsPageHandler
             End If
             Dim objParamType As Type = objParams(i).ParameterType
             If objParamType.IsByRef Then objParamType = objParamType.GetElementType()
+            ' A number the request may leave out (admcategory.aspx?PortalID=0 names no ModuleID) reads as 0, as Val gives.
+            If TypeOf objValue Is String AndAlso objParamType.IsPrimitive AndAlso objParamType IsNot GetType(Boolean) AndAlso objParamType IsNot GetType(Char) Then objValue = Val(objValue)
             objValues(i) = CTypeDynamic(objValue, objParamType)
         Next
 
