@@ -134,7 +134,7 @@ Public Class ShopTests
         ' The invoice form: the status "Paid" pays it, the quantity is kept.
         html = admin.Get("cwadmin/adminvoices.aspx?DoAction=ModifyInvoice&InvoiceID=" & invoice)
         Assert.Contains("Edit Invoice", html)
-        admin.Submit(html.Replace("action=""adminvoices.aspx", "action=""cwadmin/adminvoices.aspx"), "frmProduct", New Dictionary(Of String, String) From {{"OrderStatus", "1"}})
+        admin.Submit(html, "frmProduct", New Dictionary(Of String, String) From {{"OrderStatus", "1"}})
         Assert.Equal("/cwadmin/adminvoices.aspx?PortalID=0", admin.Location)
         Assert.Equal(3, CInt(site.Scalar("SELECT AccessClass FROM Members WHERE Username='marie'")))
         Assert.Contains("Moderators", admin.Get("cwadmin/adminvoices.aspx?DoAction=MonthlyStats"))
