@@ -137,6 +137,7 @@ Public Class clsGroupList
            ' New-list mode skips the lookup, because there is no existing list to load.
            If bMakeNew Then
                strHeading = "Add Users to New List"
+               strNewRec = "Y"
            Else
                myData = New DataSet
                myData = control.ExecuteSQL(1, "SELECT * FROM GroupLists WHERE ListID='" & component.FixWord(component.Request("ListID")) & "'")
@@ -249,7 +250,7 @@ Public Class clsGroupList
                myView.Send(component.endForm())
            End If
 
-           ADM_Groups_Modify(True)
+           myView.Send(ADM_Groups_Modify(True))
 
            Return myView.HTMLsource
        End Function

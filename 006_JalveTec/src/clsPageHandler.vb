@@ -43,6 +43,8 @@ Public Class clsPageHandler
 
         Dim objMethod As Reflection.MethodInfo = Nothing
         Dim objResult As Object = Call_Member(strRow, context.Request, objMethod)
+        ' goto:<url> - a member that saves and sends the browser nowhere: the browser goes on to the url (@Name = Request(Name)).
+        If strRow(6).StartsWith("goto:") AndAlso Not Redirected(context) Then component.Redirect(Text.RegularExpressions.Regex.Replace(strRow(6).Substring(5), "@(\w+)", Function(m) HttpUtility.UrlEncode(context.Request(m.Groups(1).Value) & "")))
         If Redirected(context) OrElse objMethod.ReturnType Is GetType(Void) OrElse strRow(6) = "none" Then Exit Sub
         strHTML = CStr(objResult)
 

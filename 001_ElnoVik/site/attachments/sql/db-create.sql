@@ -638,7 +638,10 @@ CREATE TABLE [Games] (
 [[GO]]
 CREATE TABLE [GroupLists] (
 	[ListName] [varchar] (255) NULL DEFAULT '',
-	[ListID] [bigint] NULL DEFAULT 0
+	[ListID] [bigint] NULL DEFAULT 0,
+	[Description] [text] NULL DEFAULT '',
+	[DatePosted] [datetime] NULL,
+	[UserID] [varchar] (50) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [GroupListsUsers] (
