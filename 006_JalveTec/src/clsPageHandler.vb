@@ -43,6 +43,8 @@ Public Class clsPageHandler
 
         Dim objMethod As Reflection.MethodInfo = Nothing
         Dim objResult As Object = Call_Member(strRow, context.Request, objMethod)
+        ' goto:<url> - a member that saves and sends the browser nowhere: the browser goes on to the url (@Name = Request(Name)).
+        If strRow(6).StartsWith("goto:") AndAlso Not Redirected(context) Then component.Redirect(Text.RegularExpressions.Regex.Replace(strRow(6).Substring(5), "@(\w+)", Function(m) HttpUtility.UrlEncode(context.Request(m.Groups(1).Value) & "")))
         ' A Sub that saved without sending the visitor on: the page goes on with its next row that fits (its list).
         Do While objMethod.ReturnType Is GetType(Void) AndAlso strRow(6) = "page" AndAlso Not Redirected(context)
             strRow = Page_Row(strPage, context.Request, strRow)
