@@ -61,7 +61,7 @@ Public Class clsLayout
         Dim xHTML As String = ""
         Select Case iModuleID
             Case 35
-                xPath = component.GetDirValue("SkinsDir", False) & "Public\xml\modify_article.xml"
+                xPath = component.GetDirValue("SkinsDir", False) & "public\xml\modify_article.xml"
         End Select
         objFile = FSOScript.FileSystemObject.OpenTextFile(xPath, FSOScript.IOMode.ForReading, False, _
           TriState.False)
