@@ -549,8 +549,10 @@ Public Class clsBlogs
 		End If
 
 		strFieldNames = "BlogName,UserID,Message,Comments"
+		' The member's form posts no UserID: a member's blog is his own.
+		If fromAdmin = False Then strFieldNames = "BlogName,Message,Comments"
 
-		component.UpdateRecord(strFieldNames, "Blog", "BlogID", lngDelBlogID, "EmailReply|$$|1", "BlogID|%|PortalID|%|DatePosted|$$|" & lngDelBlogID & "|%|" & component.intPortalID & "|%|" & component.Format_Date(Date.Now, 2))
+		component.UpdateRecord(strFieldNames, "Blog", "BlogID", lngDelBlogID, IIf(fromAdmin, "EmailReply|$$|1", "EmailReply|%|UserID|$$|1|%|" & component.Session_User_ID()), "BlogID|%|PortalID|%|DatePosted|$$|" & lngDelBlogID & "|%|" & component.intPortalID & "|%|" & component.Format_Date(Date.Now, 2))
 
 		If fromAdmin = False Then
 			component.Redirect("blogs.aspx?DoAction=BlogRead&UserID=" & component.Session_User_ID() & "&BlogID=" & clsEncoding.UrlEncode(lngDelBlogID) & "&Posted=Y")

@@ -183,7 +183,9 @@ CREATE TABLE [Blog] (
 	[DatePosted] [datetime] NULL,
 	[EmailReply] [bit] NULL DEFAULT 0,
 	[Message] [text] NULL DEFAULT '',
-	[TotalBlogs] [int] NULL DEFAULT 0
+	[TotalBlogs] [int] NULL DEFAULT 0,
+	[Comments] [bit] NULL DEFAULT 0,
+	[Hits] [int] NULL DEFAULT 0
 )
 [[GO]]
 CREATE TABLE [BusinessListings] (
