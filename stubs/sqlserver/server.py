@@ -500,6 +500,7 @@ TYPES = {'int': 'INT', 'integer': 'INT', 'smallint': 'SMALLINT', 'tinyint': 'TIN
          'sysname': 'NVARCHAR', 'image': 'BLOB', 'varbinary': 'BLOB', 'binary': 'BLOB', 'timestamp': 'BLOB',
          'rowversion': 'BLOB', 'sql_variant': 'TEXT'}
 TEXT_TYPES = ('VARCHAR', 'NVARCHAR', 'CHAR', 'NCHAR', 'TEXT', 'NTEXT')
+NUMERIC_TYPES = ('INT', 'SMALLINT', 'TINYINT', 'BIGINT', 'BIT', 'FLOAT', 'REAL', 'MONEY', 'SMALLMONEY', 'DECIMAL', 'NUMERIC')
 CAST_TYPES = {'money': 'REAL', 'smallmoney': 'REAL', 'decimal': 'REAL', 'numeric': 'REAL', 'float': 'REAL',
               'real': 'REAL', 'int': 'INTEGER', 'bigint': 'INTEGER', 'smallint': 'INTEGER', 'tinyint': 'INTEGER',
               'bit': 'INTEGER', 'varchar': 'TEXT', 'nvarchar': 'TEXT', 'char': 'TEXT', 'nchar': 'TEXT',
@@ -696,7 +697,7 @@ class Translator:
         name_toks = [t for t in toks[2:k] if not (name_of(t).lower() == 'dbo' or t.text == '.')]
         table = name_of(name_toks[-1])
         end = match_paren(toks, k)
-        cols, extra = [], []
+        cols, extra, numeric = [], [], []
         for item in split_commas(toks[k + 1:end]):
             if not item:
                 continue
@@ -755,6 +756,8 @@ class Translator:
                 i += 1
             if ctype in TEXT_TYPES:
                 parts.append('COLLATE NOCASE')
+            if ctype in NUMERIC_TYPES:
+                numeric.append(col)
             cols.append(' '.join(parts))
             if identity is not None:
                 seed, inc = identity
@@ -762,6 +765,12 @@ class Translator:
                              'UPDATE %s SET %s = tsql_note_identity((SELECT IFNULL(MAX(%s), %d) + %d FROM %s)) WHERE rowid = NEW.rowid; END'
                              % (qi('identity_%s_%s' % (table, col)), qi(table), qi(col), qi(table), qi(col), qi(col),
                                 seed - inc, inc, qi(table)))
+        # SQL Server stores '' written to a numeric column as 0 (a member form that posts no PortalID).
+        for event in ('INSERT', 'UPDATE') if numeric else ():
+            extra.append('CREATE TRIGGER %s AFTER %s ON %s FOR EACH ROW WHEN %s BEGIN UPDATE %s SET %s WHERE rowid = NEW.rowid; END'
+                         % (qi('empty_%s_%s' % (event.lower(), table)), event, qi(table),
+                            ' OR '.join("NEW.%s = ''" % qi(c) for c in numeric), qi(table),
+                            ', '.join("%s = CASE WHEN %s = '' THEN 0 ELSE %s END" % (qi(c), qi(c), qi(c)) for c in numeric)))
         return ['CREATE TABLE %s (%s)' % (qi(table), ', '.join(cols))] + extra
 
     def create_index(self, toks):
