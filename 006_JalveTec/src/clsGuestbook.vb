@@ -163,6 +163,8 @@ Public Class clsGuestbook
 			msg = msg & component.Request("Message", True) & vbCrLf
 			component.Activity_Write("SIGNGUESTBOOK", msg, GetModuleID, ID, "", "")
 		End If
+		' Back to the list, which tells of the saved entry (Posted=Y).
+		component.Redirect(IIf(fromAdmin, "/cwadmin/admguestbook.aspx?PortalID=" & component.intPortalID, "guestbook.aspx?Posted=Y"))
 	End Sub
 
 	Public Function PUB_Guestbook_Modify(ByVal fromAdmin As Boolean) As String
