@@ -45,10 +45,10 @@ Partial Public Class clsClassifieds
             iFeatured = 1
             NewID = IIf(i = 1, sCurrentID, GetIdentity())
 
-            xSql = "UserID,PortalID,CatID,Title,Price"
+            xSql = "PortalID,CatID,Title,Price"
             ContentData = "DatePosted|%|EndDate|%|Approved|%|Visits|%|Description|$$|" & component.Format_Date(CStr(Now), 2) & "|%|" & component.Format_Date(CStr(DateAdd("d", Val(component.Setup(GetModuleID, "ClassifiedDeleteDays")), Now)), 2) & "|%|" & iFeatured & "|%|0|%|" & component.Request("ClassifiedDescription", True)
 
-            component.UpdateRecord(xSql, "ClassifiedsAds", "AdID", NewID, ContentData, "AdID|%|LinkID|%|SoldUserID|%|SoldOut|$$|" & NewID & "|%|" & sCurrentID & "|%||%|0")
+            component.UpdateRecord(xSql, "ClassifiedsAds", "AdID", NewID, ContentData, "AdID|%|LinkID|%|SoldUserID|%|SoldOut|%|UserID|$$|" & NewID & "|%|" & sCurrentID & "|%||%|0|%|" & component.Session_User_ID)
         Next
 
         component.Upload_Save_Temp(GetModuleID, sCurrentID)

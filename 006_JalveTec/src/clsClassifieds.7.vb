@@ -292,7 +292,7 @@ Partial Public Class clsClassifieds
 
                     ' An empty price shows the translated "N/A" instead of being passed to
                     ' currency formatting.
-                    If component.openNull(objDataRow.Item("Price")) <> "" Then
+                    If component.openNull(objDataRow.Item("Price"), False) <> "" Then
                         objStringBlock.Send(component.drawColumn(2, intRowCount, strBoldStart & component.Format_Currency(component.openNull(objDataRow.Item("Price"))) & strBoldEnd, False,,,,,,,, strHighlight))
                     Else
                         objStringBlock.Send(component.drawColumn(2, intRowCount, strBoldStart & component.LangText("N/A", True) & strBoldEnd, False,,,,,,,, strHighlight))

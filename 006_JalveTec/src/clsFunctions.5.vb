@@ -343,7 +343,7 @@ Partial Public Class clsFunctions
 
     '------------------------------------------------------------
     ' PRICING PLANS AND THE CART (ShopProducts of a module are its plans; a plan's ShortDesc
-    ' holds <FEATURED>Yes</FEATURED><BOLDTITLE>Yes</BOLDTITLE>; PricingOptions keeps what a
+    ' holds <FEATURED>, <BOLDTITLE>, <HIGHLIGHT> Yes; PricingOptions keeps what a
     ' record has; cart lines are Invoices_Products of the session's open invoice)
     '------------------------------------------------------------
     ''' <summary>A price, a recurring price per cycle, or a setup fee with a recurring fee (as membership prices show).</summary>
@@ -358,12 +358,12 @@ Partial Public Class clsFunctions
     End Function
 
     ''' <summary>
-    ''' Select-list columns Featured and BoldTitle of each record (strIDColumn) from PricingOptions;
+    ''' Select-list columns Featured, BoldTitle and Highlight of each record (strIDColumn) from PricingOptions;
     ''' with bZero True a record without options gives 0 rather than NULL.
     ''' </summary>
     Public Function Pricing_Select_Tables_SQL(ByVal strIDColumn As String, ByVal lngModuleID As Long, Optional ByVal bZero As Boolean = False) As String
         Dim strSQL As String = ""
-        For Each strColumn As String In {"Featured", "BoldTitle"}
+        For Each strColumn As String In {"Featured", "BoldTitle", "Highlight"}
             Dim strSelect As String = "(SELECT TOP 1 " & strColumn & " FROM PricingOptions WHERE ModuleID='" & Val(lngModuleID) & "' AND UniqueID=" & strIDColumn & ")"
             strSQL &= IIf(strSQL = "", "", ",") & IIf(bZero, "ISNULL(" & strSelect & ",0)", strSelect) & " AS " & strColumn
         Next
@@ -408,7 +408,7 @@ Partial Public Class clsFunctions
     ''' <summary>Gives a record the options of a plan (its ShortDesc settings).</summary>
     Private Sub Pricing_Apply(ByVal lngModuleID As Long, ByVal strRecordID As String, ByVal strPlanXML As String)
         cDBO.ExecuteSQL(0, "DELETE FROM PricingOptions WHERE ModuleID='" & Val(lngModuleID) & "' AND UniqueID='" & FixWord(strRecordID) & "'")
-        cDBO.ExecuteSQL(0, "INSERT INTO PricingOptions (ModuleID,UniqueID,Featured,BoldTitle) VALUES('" & Val(lngModuleID) & "','" & FixWord(strRecordID) & "','" & IIf(UCase(ParseXML("FEATURED", strPlanXML)) = "YES", 1, 0) & "','" & IIf(UCase(ParseXML("BOLDTITLE", strPlanXML)) = "YES", 1, 0) & "')")
+        cDBO.ExecuteSQL(0, "INSERT INTO PricingOptions (ModuleID,UniqueID,Featured,BoldTitle,Highlight) VALUES('" & Val(lngModuleID) & "','" & FixWord(strRecordID) & "','" & IIf(UCase(ParseXML("FEATURED", strPlanXML)) = "YES", 1, 0) & "','" & IIf(UCase(ParseXML("BOLDTITLE", strPlanXML)) = "YES", 1, 0) & "','" & IIf(UCase(ParseXML("HIGHLIGHT", strPlanXML)) = "YES", 1, 0) & "')")
     End Sub
 
     ''' <summary>Adds a line to the session's open invoice (opened here when there is none).</summary>

@@ -1067,7 +1067,8 @@ CREATE TABLE [PricingOptions] (
 	[Featured] [bit] NULL DEFAULT 0,
 	[ModuleID] [bigint] NULL DEFAULT 0,
 	[UniqueID] [bigint] NULL DEFAULT 0,
-	[BoldTitle] [bit] NULL DEFAULT 0
+	[BoldTitle] [bit] NULL DEFAULT 0,
+	[Highlight] [bit] NULL DEFAULT 0
 )
 [[GO]]
 CREATE TABLE [Profiles] (
