@@ -149,7 +149,6 @@ CREATE TABLE [AuctionAds] (
 	[Description] [text] NULL DEFAULT '',
 	[UserID] [varchar] (50) NULL DEFAULT '',
 	[AuctionID] [bigint] NULL DEFAULT 0,
-	[BidUsername] [varchar] (255) NULL DEFAULT '',
 	[Approved] [bit] NULL DEFAULT 0,
 	[BidIncrease] [money] NULL DEFAULT 0,
 	[PortalID] [bigint] NULL DEFAULT 0,
@@ -158,7 +157,6 @@ CREATE TABLE [AuctionAds] (
 	[LinkID] [bigint] NULL DEFAULT 0,
 	[MaxBid] [money] NULL DEFAULT 0,
 	[TotalBids] [int] NULL DEFAULT 0,
-	[Username] [varchar] (255) NULL DEFAULT '',
 	[BidUserID] [varchar] (50) NULL DEFAULT '',
 	[Quantity] [int] NULL DEFAULT 0,
 	[StartBid] [money] NULL DEFAULT 0
@@ -209,7 +207,6 @@ CREATE TABLE [BusinessListings] (
 	[AlbumID] [bigint] NULL DEFAULT 0,
 	[FullDescription] [text] NULL DEFAULT '',
 	[ClaimID] [bigint] NULL DEFAULT 0,
-	[Username] [varchar] (255) NULL DEFAULT '',
 	[Categories] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
@@ -311,9 +308,7 @@ CREATE TABLE [ClassifiedsAds] (
 	[PortalID] [bigint] NULL DEFAULT 0,
 	[SoldDate] [datetime] NULL,
 	[Quantity] [int] NULL DEFAULT 0,
-	[ClassifiedLogo] [varchar] (255) NULL DEFAULT '',
-	[SoldUsername] [varchar] (255) NULL DEFAULT '',
-	[Username] [varchar] (255) NULL DEFAULT ''
+	[ClassifiedLogo] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [ClassifiedsFeedback] (
@@ -1442,7 +1437,6 @@ CREATE TABLE [Vouchers] (
 	[BuyEmailID] [bigint] NULL DEFAULT 0,
 	[CategoryURL] [varchar] (255) NULL DEFAULT '',
 	[Disclaimer] [text] NULL DEFAULT '',
-	[FileName2] [varchar] (255) NULL DEFAULT '',
 	[LongDescription] [text] NULL DEFAULT '',
 	[PhoneNumber] [varchar] (255) NULL DEFAULT '',
 	[RedemptionStart] [datetime] NULL,
@@ -1450,10 +1444,8 @@ CREATE TABLE [Vouchers] (
 	[ContactEmail] [varchar] (255) NULL DEFAULT '',
 	[ContactName] [varchar] (255) NULL DEFAULT '',
 	[Country] [varchar] (255) NULL DEFAULT '',
-	[FileName] [varchar] (255) NULL DEFAULT '',
 	[TotalPurchases] [int] NULL DEFAULT 0,
-	[DatePosted] [datetime] NULL,
-	[FileName1] [varchar] (255) NULL DEFAULT ''
+	[DatePosted] [datetime] NULL
 )
 [[GO]]
 CREATE TABLE [VouchersPurchased] (
