@@ -9,7 +9,8 @@
 # Settings (environment): SITE_PORT (8080), FCGI_PORT (9101), SQL_PORT (1433), DB_NAME (portal),
 # DB_USER (sa), DB_PASS (sa), SITE_DIR (./site), RUN_DIR (./.run). Logs and pids are in RUN_DIR; the
 # stand-in's databases in RUN_DIR/sqlserver/; the mail the site sends (SMTP stand-in, on a free port
-# web.config names as MailServerIP) in RUN_DIR/mail/.
+# web.config names as MailServerIP) in RUN_DIR/mail/. Outside web addresses (the Oodle feed) reach
+# the stand-in stubs/oodle/ as the site's http_proxy.
 # The web parts add their folders to SITE_PARTS and their projects to PROJECTS.
 set -euo pipefail
 cd "$(dirname "$0")/.."
@@ -37,6 +38,7 @@ stop() {
     if [ -f "$RUN/nginx.pid" ]; then nginx -c "$RUN/nginx.conf" -s quit 2>/dev/null || stop_pid nginx; fi
     stop_pid fastcgi
     stop_pid sqlserver
+    stop_pid oodle
     stop_pid smtp
     sleep 1
 }
@@ -105,8 +107,14 @@ python3 stubs/sqlserver/server.py --port "$SQL_PORT" --dir "$RUN/sqlserver" >"$R
 echo $! >"$RUN/sqlserver.pid"
 wait_port "$SQL_PORT" sqlserver
 
+# Oodle category feed stand-in, reached as the site's web proxy (the feed is an outside service).
+python3 stubs/oodle/server.py --port 0 >"$RUN/oodle.log" 2>&1 &
+echo $! >"$RUN/oodle.pid"
+for _ in $(seq 1 60); do grep -q READY "$RUN/oodle.log" && break; sleep 0.2; done
+PROXY_PORT=$(sed -n 's/^READY //p' "$RUN/oodle.log")
+
 # ASP.NET through fastcgi.
-MONO_IOMAP=all fastcgi-mono-server4 /applications=/:"$SITE" /socket=tcp:127.0.0.1:"$FCGI_PORT" \
+http_proxy=http://127.0.0.1:$PROXY_PORT no_proxy=127.0.0.1,localhost MONO_IOMAP=all fastcgi-mono-server4 /applications=/:"$SITE" /socket=tcp:127.0.0.1:"$FCGI_PORT" \
     /printlog=False >"$RUN/fastcgi.log" 2>&1 &
 echo $! >"$RUN/fastcgi.pid"
 wait_port "$FCGI_PORT" fastcgi

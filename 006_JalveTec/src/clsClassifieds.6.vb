@@ -142,7 +142,7 @@ Partial Public Class clsClassifieds
         strHTML.Send("<p align=""center""><a href=""messenger.aspx?DoAction=Compose&ToUsername=" & clsEncoding.UrlEncode(component.UserIDRead(strUserID)) & """>" & component.LangText("Contact the Seller", True) & "</a></p>")
         '
         If intCompany <> "" Then
-            strHTML.Send("<p align=""center"">" & component.insHref("https://www.paypal.com/cwadmin/webscr?cmd=_xclick&business=" & intCompany & "&item_name=" & CompanyTitle & "&item_number=" & component.Request("AdID", True) & "&amount=" & component.Request("GrandTotal", True) & "&no_shipping=0&no_note=1", "Pay seller via PayPal", "_blank", True, "", "", "", "", "", True, "") & "</p>")
+            strHTML.Send("<p align=""center"">" & component.insHref("https://www.paypal.com/cgi-bin/webscr?cmd=_xclick&business=" & intCompany & "&item_name=" & CompanyTitle & "&item_number=" & component.Request("AdID", True) & "&amount=" & component.Request("GrandTotal", True) & "&no_shipping=0&no_note=1", "Pay seller via PayPal", "_blank", True, "", "", "", "", "", True, "") & "</p>")
         End If
         '
         Return strHTML.HTMLsource
