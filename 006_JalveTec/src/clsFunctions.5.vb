@@ -547,7 +547,7 @@ Partial Public Class clsFunctions
         End If
         S.Send("<table class=""RatingGraph"" align=""center"">")
         For i As Integer = 5 To 1 Step -1
-            Dim intWidth As Integer = IIf(lngTotal = 0, 0, CInt(lngCounts(i) * 100 / lngTotal))
+            Dim intWidth As Integer = If(lngTotal = 0, 0, CInt(lngCounts(i) * 100 / lngTotal))
             S.Send("<tr><td>" & GetRateStars(i) & "</td><td width=""110""><div style=""background-color:#f0a000;height:10px;width:" & intWidth & "px""></div></td><td>" & lngCounts(i) & "</td></tr>")
         Next
         S.Send("</table>")
