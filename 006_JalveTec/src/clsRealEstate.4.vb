@@ -5,7 +5,7 @@ Partial Public Class clsRealEstate
     Public Sub PUB_RState_Property_Save(ByVal isAdmin As Boolean)
         Dim PropertyID As String = ""
         Dim strDetails As String = ""
-        Dim strFld As String = "AgentID,UserID,PortalID,Title,MLSNumber,PropertyType,Status,StreetAddress,City,State,PostalCode,County,Country,YearBuilt,NumBedrooms,NumBathrooms,NumRooms,SQFeet,Type,Style,SizeMBedroom,SizeLivingRoom,SizeDiningRoom,SizeKitchen,SizeLot,Garage,Heating,FeatureInterior,FeatureExterior"
+        Dim strFld As String = "AgentID,PortalID,Title,MLSNumber,PropertyType,Status,StreetAddress,City,State,PostalCode,County,Country,YearBuilt,NumBedrooms,NumBathrooms,NumRooms,SQFeet,Type,Style,SizeMBedroom,SizeLivingRoom,SizeDiningRoom,SizeKitchen,SizeLot,Garage,Heating,FeatureInterior,FeatureExterior"
         Dim strSQL As String
 
         If component.Request("NewRec", True) <> "Y" Then
@@ -26,9 +26,10 @@ Partial Public Class clsRealEstate
                  "Price|%|" & _
                  "ForSale|$$|" & component.Request("RStateDescription", True) & "|%|" & component.Format_Double(component.Request("Price", True)) & "|%|" & component.Request("ForSale", True)
         component.UpdateRecord(strFld, "RStateProperty", "PropertyID", PropertyID, strSQL, "PropertyID|%|" & _
+                 "UserID|%|" & _
                  "Visits|%|" & _
                  "ListingID|%|" & _
-                 "DatePosted|$$|" & PropertyID & "|%|0|%|" & GetIdentity() & "|%|" & component.Format_Date(CStr(Date.Now), 2, 0))
+                 "DatePosted|$$|" & PropertyID & "|%|" & component.Session_User_ID() & "|%|0|%|" & GetIdentity() & "|%|" & component.Format_Date(CStr(Date.Now), 2, 0))
 
         component.Upload_Save_Temp(GetModuleID, PropertyID, "")
         component.Custom_Fields_Answers_Save(GetModuleID, PropertyID, component.Session_User_ID(), "")

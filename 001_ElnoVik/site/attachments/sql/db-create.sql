@@ -403,7 +403,11 @@ CREATE TABLE [DiscountSystem] (
 	[CatID] [bigint] NULL DEFAULT 0,
 	[UserID] [varchar] (50) NULL DEFAULT '',
 	[DatePosted] [datetime] NULL,
-	[Visits] [int] NULL DEFAULT 0
+	[Visits] [int] NULL DEFAULT 0,
+	[City] [varchar] (255) NULL DEFAULT '',
+	[State] [varchar] (255) NULL DEFAULT '',
+	[PostalCode] [varchar] (255) NULL DEFAULT '',
+	[Country] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [ELearnCourses] (
@@ -703,7 +707,16 @@ CREATE TABLE [JobListCompanies] (
 	[PortalID] [bigint] NULL DEFAULT 0,
 	[CompanyName] [varchar] (255) NULL DEFAULT '',
 	[UserID] [varchar] (50) NULL DEFAULT '',
-	[DatePosted] [datetime] NULL
+	[DatePosted] [datetime] NULL,
+	[Address1] [varchar] (255) NULL DEFAULT '',
+	[Address2] [varchar] (255) NULL DEFAULT '',
+	[City] [varchar] (255) NULL DEFAULT '',
+	[State] [varchar] (255) NULL DEFAULT '',
+	[PostalCode] [varchar] (255) NULL DEFAULT '',
+	[Country] [varchar] (255) NULL DEFAULT '',
+	[Description] [text] NULL DEFAULT '',
+	[EmailAddress] [varchar] (255) NULL DEFAULT '',
+	[Employees] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [JobListings] (
@@ -716,20 +729,30 @@ CREATE TABLE [JobListings] (
 	[CompanyID] [bigint] NULL DEFAULT 0,
 	[DatePosted] [datetime] NULL,
 	[TitleID] [bigint] NULL DEFAULT 0,
-	[EmailAddress] [varchar] (255) NULL DEFAULT ''
+	[EmailAddress] [varchar] (255) NULL DEFAULT '',
+	[JobType] [varchar] (255) NULL DEFAULT '',
+	[Salary] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [JobListResumes] (
 	[PortalID] [bigint] NULL DEFAULT 0,
 	[ResumeID] [bigint] NULL DEFAULT 0,
 	[UserID] [varchar] (50) NULL DEFAULT '',
-	[ViewAble] [bit] NULL DEFAULT 0
+	[ViewAble] [bit] NULL DEFAULT 0,
+	[JobTitle1] [varchar] (255) NULL DEFAULT '',
+	[JobTitle2] [varchar] (255) NULL DEFAULT '',
+	[JobTitle3] [varchar] (255) NULL DEFAULT '',
+	[JobTitle4] [varchar] (255) NULL DEFAULT '',
+	[JobTitle5] [varchar] (255) NULL DEFAULT '',
+	[ResumeText] [text] NULL DEFAULT '',
+	[DatePosted] [datetime] NULL
 )
 [[GO]]
 CREATE TABLE [JobListTitles] (
 	[TitleName] [varchar] (255) NULL DEFAULT '',
 	[PortalID] [bigint] NULL DEFAULT 0,
-	[TitleID] [bigint] NULL DEFAULT 0
+	[TitleID] [bigint] NULL DEFAULT 0,
+	[PageText] [text] NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [LibrariesFiles] (
@@ -1150,7 +1173,27 @@ CREATE TABLE [RStateProperty] (
 	[Price] [money] NULL DEFAULT 0,
 	[CatID] [bigint] NULL DEFAULT 0,
 	[PortalID] [bigint] NULL DEFAULT 0,
-	[StreetAddress] [varchar] (255) NULL DEFAULT ''
+	[StreetAddress] [varchar] (255) NULL DEFAULT '',
+	[AgentID] [bigint] NULL DEFAULT 0,
+	[MLSNumber] [varchar] (255) NULL DEFAULT '',
+	[Status] [varchar] (255) NULL DEFAULT '',
+	[Country] [varchar] (255) NULL DEFAULT '',
+	[YearBuilt] [varchar] (255) NULL DEFAULT '',
+	[NumRooms] [int] NULL DEFAULT 0,
+	[SQFeet] [varchar] (255) NULL DEFAULT '',
+	[Type] [varchar] (255) NULL DEFAULT '',
+	[Style] [varchar] (255) NULL DEFAULT '',
+	[SizeMBedroom] [varchar] (255) NULL DEFAULT '',
+	[SizeLivingRoom] [varchar] (255) NULL DEFAULT '',
+	[SizeDiningRoom] [varchar] (255) NULL DEFAULT '',
+	[SizeKitchen] [varchar] (255) NULL DEFAULT '',
+	[SizeLot] [varchar] (255) NULL DEFAULT '',
+	[Garage] [varchar] (255) NULL DEFAULT '',
+	[Heating] [varchar] (255) NULL DEFAULT '',
+	[FeatureInterior] [text] NULL DEFAULT '',
+	[FeatureExterior] [text] NULL DEFAULT '',
+	[ListingID] [bigint] NULL DEFAULT 0,
+	[DatePosted] [datetime] NULL
 )
 [[GO]]
 CREATE TABLE [RStatePropertyPics] (
