@@ -1,0 +1,182 @@
+''' <summary>
+''' Classifieds, auctions and directories (issue 19) as members and the admin use them on the
+''' installed site: post, list, view, buy, bid, rate, approve.
+''' </summary>
+Public Class ListingsTests
+    Implements IClassFixture(Of PortalSite)
+
+    Private ReadOnly site As PortalSite
+
+    Public Sub New(ByVal fixture As PortalSite)
+        site = fixture
+    End Sub
+
+    ''' <summary>A member signed up through signup.aspx, active, logged in.</summary>
+    Private Function Member(ByVal user As String) As Browser
+        If CInt(site.Scalar("SELECT COUNT(*) FROM Members WHERE Username='" & user & "'")) = 0 Then
+            Call New Browser(site).Post("signup.aspx?DoAction=SaveSignup", "Username=" & user & "&Password=Pass1&PasswordRe=Pass1&EmailAddress=" & user & "@example.com&FirstName=" & user & "&LastName=Test&PayPal=" & user & "-pay@example.com")
+            site.Scalar("UPDATE Members SET Active=1 WHERE Username='" & user & "'")
+        End If
+        Dim b As New Browser(site)
+        b.Post("login.aspx?DoAction=Validate", "Username=" & user & "&Password=" & If(user = "admin", "Secret1", "Pass1"))
+        Assert.Contains("account.aspx", b.Location)
+        Return b
+    End Function
+
+    ''' <summary>A top category of a module, stored as the install scripts store them.</summary>
+    Private Sub Category(ByVal catID As Long, ByVal moduleID As Long, ByVal name As String)
+        If CInt(site.Scalar("SELECT COUNT(*) FROM Categories WHERE CatID='" & catID & "'")) > 0 Then Exit Sub
+        site.Scalar("INSERT INTO Categories (CatID,ListUnder,CategoryName,CatType,AccessKeys,WriteKeys,ManageKeys,AccessHide,WriteHide,ExcPortalSecurity,Weight,ShowList,Sharing,HasSubs) VALUES('" & catID & "','0','" & name & "','','|1|,|2|,|3|,|4|','|2|,|3|,|4|','|2|','0','0','0','1','1','0','0')")
+        site.Scalar("INSERT INTO CategoriesModules (UniqueID,CatID,ModuleID) VALUES('" & catID & "','" & catID & "','" & moduleID & "')")
+        site.Scalar("INSERT INTO CategoriesPortals (UniqueID,CatID,PortalID) VALUES('" & catID & "','" & catID & "','0')")
+    End Sub
+
+    ''' <summary>The admin gives members (key 4) a module action on the security page.</summary>
+    Private Sub Allow(ByVal ParamArray keys() As String)
+        Dim admin As Browser = Member("admin")
+        Dim changes As New Dictionary(Of String, String)
+        For Each key As String In keys
+            changes(key) = "|2|,|4|"
+        Next
+        admin.Submit(admin.Get("cwadmin/admsecurity.aspx?ModuleID=44"), "frmSecurity", changes)
+        Assert.Equal(302, admin.Status)
+    End Sub
+
+    Private Function Post(ByVal b As Browser, ByVal formPage As String, ByVal form As String, ByVal ParamArray fields() As String) As String
+        Dim changes As New Dictionary(Of String, String)
+        For i As Integer = 0 To fields.Length - 1 Step 2
+            changes(fields(i)) = fields(i + 1)
+        Next
+        Dim html As String = b.Submit(b.Get(formPage), form, changes)
+        Assert.Equal(302, b.Status)
+        Return b.Location
+    End Function
+
+    Private Function Id(ByVal sql As String) As String
+        Return CStr(site.Scalar(sql))
+    End Function
+
+    <Fact>
+    Public Sub MembersPostAdsThatListUnderTheirNames()
+        Category(44101, 44, "Bikes")
+        Allow("ClassifiedPost")
+        Dim ann As Browser = Member("ann"), ben As Browser = Member("ben")
+        Post(ann, "classifieds.aspx?DoAction=Modify&CatID=44101", "frmClassified", "Title", "Red bicycle", "ClassifiedDescription", "Barely used", "Price", "120")
+        Post(ben, "classifieds.aspx?DoAction=Modify&CatID=44101", "frmClassified", "Title", "Blue tandem", "ClassifiedDescription", "For two", "Price", "300", "Quantity", "2")
+        Assert.Equal(Id("SELECT UserID FROM Members WHERE Username='ann'"), Id("SELECT UserID FROM ClassifiedsAds WHERE Title='Red bicycle'"))
+        Assert.Equal(2, CInt(site.Scalar("SELECT COUNT(*) FROM ClassifiedsAds WHERE Title='Blue tandem'")))
+
+        ' The newest list (with the plans' highlight column) names each poster; the ad shows its seller.
+        Dim html As String = New Browser(site).Get("classifieds.aspx")
+        Assert.Matches("Red bicycle(.|\n)*\$120\.00(.|\n)*ann", html)
+        Dim adID As String = Id("SELECT AdID FROM ClassifiedsAds WHERE Title='Red bicycle'")
+        Assert.Contains("ToUsername=ann", New Browser(site).Get("classifieds.aspx?DoAction=Display&AdID=" & adID & "&CatID=44101"))
+        Assert.Contains("Red bicycle", ann.Get("classifieds.aspx?DoAction=MyAds"))
+        Assert.DoesNotContain("Blue tandem", ann.Get("classifieds.aspx?DoAction=MyAds"))
+        Assert.Contains("could not be found", New Browser(site).Get("classifieds.aspx?DoAction=Display&AdID=1&CatID=44101"))
+
+        ' The admin takes an ad off the site and back through the list's approve actions.
+        Dim admin As Browser = Member("admin")
+        Assert.Contains("Manage Classified Ads", admin.Post("cwadmin/admclassifieds.aspx?PortalID=0", "DoAction=UnapproveClassified&AdID=" & adID))
+        Assert.DoesNotContain("Red bicycle", New Browser(site).Get("classifieds.aspx"))
+        admin.Post("cwadmin/admclassifieds.aspx?PortalID=0", "DoAction=ApproveClassified&AdID=" & adID)
+        Assert.Contains("Red bicycle", New Browser(site).Get("classifieds.aspx"))
+    End Sub
+
+    <Fact>
+    Public Sub BuyerBuysAnAdPaysThroughPayPalAndRatesTheSeller()
+        Category(44102, 44, "Lamps")
+        Allow("ClassifiedPost")
+        Dim cat As Browser = Member("cat"), dan As Browser = Member("dan")
+        Post(cat, "classifieds.aspx?DoAction=Modify&CatID=44102", "frmClassified", "Title", "Desk lamp", "ClassifiedDescription", "Brass", "Price", "15")
+        Dim adID As String = Id("SELECT AdID FROM ClassifiedsAds WHERE Title='Desk lamp'")
+
+        ' More than there is: back to the ad, nothing sold.
+        dan.Post("classifieds.aspx?DoAction=Proceed", "AdID=" & adID & "&CatID=44102&Quantity=3&Price=15")
+        Assert.Contains("Error=Qty", dan.Location)
+        Assert.Equal(0, CInt(site.Scalar("SELECT COUNT(*) FROM ClassifiedsAds WHERE AdID='" & adID & "' AND SoldOut='1'")))
+
+        Dim html As String = dan.Submit(dan.Get("classifieds.aspx?DoAction=Display&AdID=" & adID & "&CatID=44102"), "frmBuy", New Dictionary(Of String, String))
+        Assert.Contains("Proceed with the order", html)
+        dan.Get("classifieds.aspx?DoAction=Proceed&AdID=" & adID & "&Quantity=1&GrandTotal=15&CatID=44102")
+        Assert.Contains("DoAction=Ordered", dan.Location)
+        Assert.Equal(Id("SELECT UserID FROM Members WHERE Username='dan'"), Id("SELECT SoldUserID FROM ClassifiedsAds WHERE AdID='" & adID & "'"))
+        html = dan.Get(dan.Location)
+        Assert.Matches("https://www\.paypal\.com/cgi-bin/webscr\?cmd=_xclick&(amp;)?business=cat-pay@example\.com", html)
+
+        Dim catID As String = Id("SELECT UserID FROM Members WHERE Username='cat'")
+        dan.Post("classifieds.aspx?DoAction=SaveRate", "ToUserID=" & catID & "&BORS=S&AdID=" & adID & "&Rating=4&Comments=Quick+and+friendly")
+        html = New Browser(site).Get("classifieds.aspx?DoAction=Feedback&UserID=" & catID)
+        Assert.Contains("Quick and friendly", html)
+        Assert.Contains("dan", html)
+    End Sub
+
+    <Fact>
+    Public Sub OodlePageListsTheCategoryFeedFromItsStandIn()
+        Dim html As String = New Browser(site).Get("oodle.aspx")
+        Assert.Matches("id: sale\s*,\s*name: For Sale", html)
+        Assert.Matches("id: vehicle\s*,\s*name: Vehicles", html)
+    End Sub
+
+    <Fact>
+    Public Sub SellerPostsAnAuctionAndBiddersOutbidEachOther()
+        Category(31101, 31, "Radios")
+        Dim eve As Browser = Member("eve"), fay As Browser = Member("fay"), gus As Browser = Member("gus")
+        Post(eve, "auction.aspx?DoAction=ModifyAd&CatID=31101", "frmAuction", "Title", "Valve radio", "AuctionDescription", "Works", "StartingBid", "20", "BidIncrease", "5")
+        Dim adID As String = Id("SELECT AdID FROM AuctionAds WHERE Title='Valve radio'")
+        Assert.Equal(Id("SELECT UserID FROM Members WHERE Username='eve'"), Id("SELECT UserID FROM AuctionAds WHERE AdID='" & adID & "'"))
+        Assert.Contains("Valve radio", eve.Get("auction.aspx?DoAction=Ads"))
+
+        Dim html As String = fay.Submit(fay.Get("auction.aspx?DoAction=Display&AdID=" & adID & "&CatID=31101"), "BidForm", New Dictionary(Of String, String) From {{"MaxBid", "40"}})
+        Assert.Contains("Confirm Bid", html)
+        fay.Post("auction.aspx?DoAction=Proceed", "AdID=" & adID & "&CatID=31101&MaxBid=40&CurrentBid=25")
+        Assert.Contains("DoAction=Ordered", fay.Location)
+        ' The confirmed bid is the one bid: the current bid is the next step up, fay the high bidder.
+        Assert.Equal(25, CInt(site.Scalar("SELECT CurrentBid FROM AuctionAds WHERE AdID='" & adID & "'")))
+        Assert.Equal(1, CInt(site.Scalar("SELECT TotalBids FROM AuctionAds WHERE AdID='" & adID & "'")))
+
+        ' A lower maximum loses and raises the current bid to it.
+        Assert.Contains("out bidded", gus.Post("auction.aspx?DoAction=PlaceBid", "AdID=" & adID & "&CatID=31101&MaxBid=30"))
+        Assert.Equal(30, CInt(site.Scalar("SELECT CurrentBid FROM AuctionAds WHERE AdID='" & adID & "'")))
+        Assert.Contains("fay", New Browser(site).Get("auction.aspx?DoAction=Display&AdID=" & adID & "&CatID=31101"))
+    End Sub
+
+    <Fact>
+    Public Sub SecondAuctionModuleKeepsTheSellerAndTheAdminApproves()
+        Category(62101, 62, "Antiques")
+        Dim hal As Browser = Member("hal")
+        Post(hal, "cauction.aspx?DoAction=ModifyAd&CatID=62101", "frmAuction", "Title", "Oak chair", "AuctionDescription", "Victorian", "StartingBid", "100", "ReserveBid", "150", "BidIncrease", "10")
+        Dim auctionID As String = Id("SELECT AuctionID FROM CAuction WHERE Title='Oak chair'")
+        Assert.Equal(Id("SELECT UserID FROM Members WHERE Username='hal'"), Id("SELECT UserID FROM CAuction WHERE AuctionID='" & auctionID & "'"))
+        Member("admin").Post("cwadmin/admcauction.aspx?PortalID=0", "DoAction=ApproveAuction&AuctionID=" & auctionID)
+        Assert.Equal(1, CInt(site.Scalar("SELECT COUNT(*) FROM CAuction WHERE AuctionID='" & auctionID & "' AND Approved='1'")))
+    End Sub
+
+    <Fact>
+    Public Sub MemberListsABusinessThatShowsWithItsRatingGraph()
+        Category(20101, 20, "Restaurants")
+        Allow("BusinessPost", "BusinessMyListings")
+        Dim ivy As Browser = Member("ivy")
+        Dim location As String = Post(ivy, "businesses.aspx?DoAction=ModifyBusiness&CatID=20101", "frmBusiness", "BusinessName", "Luigi Pizza", "Description", "Wood oven", "City", "Springfield", "SiteURL", "http://luigi.example")
+        Dim html As String = New Browser(site).Get(location)
+        Assert.Contains("Luigi Pizza", html)
+        Assert.Contains("Springfield", html)
+        Assert.Contains("Average Visit Rating", html)
+        Assert.Contains("could not be found", New Browser(site).Get("businesses.aspx?DoAction=Display&CatID=20101&BusinessID=1"))
+        Assert.Contains("Luigi Pizza", ivy.Get("businesses.aspx?DoAction=Manage"))
+    End Sub
+
+    <Fact>
+    Public Sub MemberPostsAPropertyThatSearchFinds()
+        Allow("RStatePost")
+        Dim jon As Browser = Member("jon")
+        Post(jon, "realestate.aspx?DoAction=ModifyProperty", "frmProperty", "Title", "Cosy cottage", "City", "Springfield", "State", "Ohio", "PostalCode", "45501", "Price", "150000", "NumBedrooms", "2", "RStateDescription", "Garden", "SQFeet", "900")
+        Assert.Equal(Id("SELECT UserID FROM Members WHERE Username='jon'"), Id("SELECT UserID FROM RStateProperty WHERE Title='Cosy cottage'"))
+        Assert.Contains("Cosy cottage", jon.Get("realestate.aspx?DoAction=ManageProperties"))
+        Dim html As String = New Browser(site).Get("realestate.aspx?DoAction=Search&Location=Springfield&Miles=ANY")
+        Assert.Contains("Cosy cottage", html)
+        Assert.Contains("$150,000.00", html)
+        Assert.DoesNotContain("Cosy cottage", New Browser(site).Get("realestate.aspx?DoAction=Search&Location=Dayton&Miles=ANY"))
+    End Sub
+
+End Class
