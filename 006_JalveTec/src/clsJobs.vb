@@ -212,9 +212,9 @@ Public Class clsJobs
             component.Activity_Write("ADDCOMPANY", strSql, GetModuleID, strID)
         End If
 
-        strFields = "DatePosted,UserID,CompanyName,Description,Employees,Address1,Address2,City,State,PostalCode,Country,EmailAddress"
+        strFields = "DatePosted,CompanyName,Description,Employees,Address1,Address2,City,State,PostalCode,Country,EmailAddress"
 
-        component.UpdateRecord(strFields, "JobListCompanies", "CompanyID", strID, "", "CompanyID|%|PortalID|$$|" & strID & "|%|" & component.intPortalID)
+        component.UpdateRecord(strFields, "JobListCompanies", "CompanyID", strID, "", "CompanyID|%|PortalID|%|UserID|$$|" & strID & "|%|" & component.intPortalID & "|%|" & component.Session_User_ID)
     End Sub
 
     Public Sub ADM_Jobs_Title_Save()
