@@ -9,7 +9,8 @@
 # Settings (environment): SITE_PORT (8080), FCGI_PORT (9101), SQL_PORT (1433), DB_NAME (portal),
 # DB_USER (sa), DB_PASS (sa), SITE_DIR (./site), RUN_DIR (./.run). Logs and pids are in RUN_DIR; the
 # stand-in's databases in RUN_DIR/sqlserver/; the mail the site sends (SMTP stand-in, on a free port
-# web.config names as MailServerIP) in RUN_DIR/mail/.
+# web.config names as MailServerIP) in RUN_DIR/mail/. Outside web addresses (the Oodle feed) and payment gateways
+# reach their stand-ins through stubs/gateways/, the site's http_proxy.
 # The web parts add their folders to SITE_PARTS and their projects to PROJECTS.
 set -euo pipefail
 cd "$(dirname "$0")/.."
@@ -39,6 +40,7 @@ stop() {
     stop_pid sqlserver
     stop_pid smtp
     stop_pid gateways
+    stop_pid oodle
     sleep 1
 }
 
@@ -106,9 +108,16 @@ python3 stubs/sqlserver/server.py --port "$SQL_PORT" --dir "$RUN/sqlserver" >"$R
 echo $! >"$RUN/sqlserver.pid"
 wait_port "$SQL_PORT" sqlserver
 
+# Oodle category feed stand-in (the feed is an outside service), reached through the proxy below.
+python3 stubs/oodle/server.py --port 0 >"$RUN/oodle.log" 2>&1 &
+echo $! >"$RUN/oodle.pid"
+for _ in $(seq 1 60); do grep -q READY "$RUN/oodle.log" && break; sleep 0.2; done
+OODLE_PORT=$(sed -n 's/^READY //p' "$RUN/oodle.log")
+
 # Payment gateway stand-in, the portal's HTTP proxy: no call leaves the machine (stubs/gateways; its port
-# is the READY line of RUN_DIR/gateways.log).
-python3 stubs/gateways/server.py --port 0 >"$RUN/gateways.log" 2>&1 &
+# is the READY line of RUN_DIR/gateways.log); the hosts of the other outside services are handed on to
+# their stand-ins.
+python3 stubs/gateways/server.py --port 0 --route developer.oodle.com="$OODLE_PORT" >"$RUN/gateways.log" 2>&1 &
 echo $! >"$RUN/gateways.pid"
 for _ in $(seq 1 60); do grep -q READY "$RUN/gateways.log" && break; sleep 0.2; done
 PROXY=http://127.0.0.1:$(sed -n 's/^READY //p' "$RUN/gateways.log")

@@ -30,6 +30,7 @@ Partial Public Class clsClassifieds
         '
         If component.Session_User_Name = "" Then
             component.Redirect("login.aspx?ComeBackTo=" & clsEncoding.UrlEncode("classifieds.aspx?DoAction=Display&CatID=" & component.Request("CatID", True) & "&AdID=" & component.Request("AdID", True) & "&ListUnder=" & component.Request("ListUnder", True)))
+            Return ""
         End If
         '
         'Check Users Points / Check Users Date Joined
@@ -43,6 +44,7 @@ Partial Public Class clsClassifieds
         '
         If Val(component.Request("Quantity", True)) > ItemsSold Or Val(component.Request("Quantity", True)) = 0 Then
             component.Redirect("classifieds.aspx?DoAction=Display&AdID=" & clsEncoding.UrlEncode(component.Request("AdID", True)) & "&CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&Error=Qty")
+            Return ""
         End If
         '
         rstRead.Dispose()
@@ -142,7 +144,7 @@ Partial Public Class clsClassifieds
         strHTML.Send("<p align=""center""><a href=""messenger.aspx?DoAction=Compose&ToUsername=" & clsEncoding.UrlEncode(component.UserIDRead(strUserID)) & """>" & component.LangText("Contact the Seller", True) & "</a></p>")
         '
         If intCompany <> "" Then
-            strHTML.Send("<p align=""center"">" & component.insHref("https://www.paypal.com/cwadmin/webscr?cmd=_xclick&business=" & intCompany & "&item_name=" & CompanyTitle & "&item_number=" & component.Request("AdID", True) & "&amount=" & component.Request("GrandTotal", True) & "&no_shipping=0&no_note=1", "Pay seller via PayPal", "_blank", True, "", "", "", "", "", True, "") & "</p>")
+            strHTML.Send("<p align=""center"">" & component.insHref("https://www.paypal.com/cgi-bin/webscr?cmd=_xclick&business=" & intCompany & "&item_name=" & CompanyTitle & "&item_number=" & component.Request("AdID", True) & "&amount=" & component.Request("GrandTotal", True) & "&no_shipping=0&no_note=1", "Pay seller via PayPal", "_blank", True, "", "", "", "", "", True, "") & "</p>")
         End If
         '
         Return strHTML.HTMLsource

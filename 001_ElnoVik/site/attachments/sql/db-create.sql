@@ -149,7 +149,6 @@ CREATE TABLE [AuctionAds] (
 	[Description] [text] NULL DEFAULT '',
 	[UserID] [varchar] (50) NULL DEFAULT '',
 	[AuctionID] [bigint] NULL DEFAULT 0,
-	[BidUsername] [varchar] (255) NULL DEFAULT '',
 	[Approved] [bit] NULL DEFAULT 0,
 	[BidIncrease] [money] NULL DEFAULT 0,
 	[PortalID] [bigint] NULL DEFAULT 0,
@@ -158,7 +157,6 @@ CREATE TABLE [AuctionAds] (
 	[LinkID] [bigint] NULL DEFAULT 0,
 	[MaxBid] [money] NULL DEFAULT 0,
 	[TotalBids] [int] NULL DEFAULT 0,
-	[Username] [varchar] (255) NULL DEFAULT '',
 	[BidUserID] [varchar] (50) NULL DEFAULT '',
 	[Quantity] [int] NULL DEFAULT 0,
 	[StartBid] [money] NULL DEFAULT 0
@@ -211,7 +209,6 @@ CREATE TABLE [BusinessListings] (
 	[AlbumID] [bigint] NULL DEFAULT 0,
 	[FullDescription] [text] NULL DEFAULT '',
 	[ClaimID] [bigint] NULL DEFAULT 0,
-	[Username] [varchar] (255) NULL DEFAULT '',
 	[Categories] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
@@ -313,9 +310,7 @@ CREATE TABLE [ClassifiedsAds] (
 	[PortalID] [bigint] NULL DEFAULT 0,
 	[SoldDate] [datetime] NULL,
 	[Quantity] [int] NULL DEFAULT 0,
-	[ClassifiedLogo] [varchar] (255) NULL DEFAULT '',
-	[SoldUsername] [varchar] (255) NULL DEFAULT '',
-	[Username] [varchar] (255) NULL DEFAULT ''
+	[ClassifiedLogo] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [ClassifiedsFeedback] (
@@ -410,7 +405,11 @@ CREATE TABLE [DiscountSystem] (
 	[CatID] [bigint] NULL DEFAULT 0,
 	[UserID] [varchar] (50) NULL DEFAULT '',
 	[DatePosted] [datetime] NULL,
-	[Visits] [int] NULL DEFAULT 0
+	[Visits] [int] NULL DEFAULT 0,
+	[City] [varchar] (255) NULL DEFAULT '',
+	[State] [varchar] (255) NULL DEFAULT '',
+	[PostalCode] [varchar] (255) NULL DEFAULT '',
+	[Country] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [ELearnCourses] (
@@ -713,7 +712,16 @@ CREATE TABLE [JobListCompanies] (
 	[PortalID] [bigint] NULL DEFAULT 0,
 	[CompanyName] [varchar] (255) NULL DEFAULT '',
 	[UserID] [varchar] (50) NULL DEFAULT '',
-	[DatePosted] [datetime] NULL
+	[DatePosted] [datetime] NULL,
+	[Address1] [varchar] (255) NULL DEFAULT '',
+	[Address2] [varchar] (255) NULL DEFAULT '',
+	[City] [varchar] (255) NULL DEFAULT '',
+	[State] [varchar] (255) NULL DEFAULT '',
+	[PostalCode] [varchar] (255) NULL DEFAULT '',
+	[Country] [varchar] (255) NULL DEFAULT '',
+	[Description] [text] NULL DEFAULT '',
+	[EmailAddress] [varchar] (255) NULL DEFAULT '',
+	[Employees] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [JobListings] (
@@ -726,20 +734,30 @@ CREATE TABLE [JobListings] (
 	[CompanyID] [bigint] NULL DEFAULT 0,
 	[DatePosted] [datetime] NULL,
 	[TitleID] [bigint] NULL DEFAULT 0,
-	[EmailAddress] [varchar] (255) NULL DEFAULT ''
+	[EmailAddress] [varchar] (255) NULL DEFAULT '',
+	[JobType] [varchar] (255) NULL DEFAULT '',
+	[Salary] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [JobListResumes] (
 	[PortalID] [bigint] NULL DEFAULT 0,
 	[ResumeID] [bigint] NULL DEFAULT 0,
 	[UserID] [varchar] (50) NULL DEFAULT '',
-	[ViewAble] [bit] NULL DEFAULT 0
+	[ViewAble] [bit] NULL DEFAULT 0,
+	[JobTitle1] [varchar] (255) NULL DEFAULT '',
+	[JobTitle2] [varchar] (255) NULL DEFAULT '',
+	[JobTitle3] [varchar] (255) NULL DEFAULT '',
+	[JobTitle4] [varchar] (255) NULL DEFAULT '',
+	[JobTitle5] [varchar] (255) NULL DEFAULT '',
+	[ResumeText] [text] NULL DEFAULT '',
+	[DatePosted] [datetime] NULL
 )
 [[GO]]
 CREATE TABLE [JobListTitles] (
 	[TitleName] [varchar] (255) NULL DEFAULT '',
 	[PortalID] [bigint] NULL DEFAULT 0,
-	[TitleID] [bigint] NULL DEFAULT 0
+	[TitleID] [bigint] NULL DEFAULT 0,
+	[PageText] [text] NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [LibrariesFiles] (
@@ -1066,7 +1084,8 @@ CREATE TABLE [PricingOptions] (
 	[Featured] [bit] NULL DEFAULT 0,
 	[ModuleID] [bigint] NULL DEFAULT 0,
 	[UniqueID] [bigint] NULL DEFAULT 0,
-	[BoldTitle] [bit] NULL DEFAULT 0
+	[BoldTitle] [bit] NULL DEFAULT 0,
+	[Highlight] [bit] NULL DEFAULT 0
 )
 [[GO]]
 CREATE TABLE [Profiles] (
@@ -1159,7 +1178,27 @@ CREATE TABLE [RStateProperty] (
 	[Price] [money] NULL DEFAULT 0,
 	[CatID] [bigint] NULL DEFAULT 0,
 	[PortalID] [bigint] NULL DEFAULT 0,
-	[StreetAddress] [varchar] (255) NULL DEFAULT ''
+	[StreetAddress] [varchar] (255) NULL DEFAULT '',
+	[AgentID] [bigint] NULL DEFAULT 0,
+	[MLSNumber] [varchar] (255) NULL DEFAULT '',
+	[Status] [varchar] (255) NULL DEFAULT '',
+	[Country] [varchar] (255) NULL DEFAULT '',
+	[YearBuilt] [varchar] (255) NULL DEFAULT '',
+	[NumRooms] [int] NULL DEFAULT 0,
+	[SQFeet] [varchar] (255) NULL DEFAULT '',
+	[Type] [varchar] (255) NULL DEFAULT '',
+	[Style] [varchar] (255) NULL DEFAULT '',
+	[SizeMBedroom] [varchar] (255) NULL DEFAULT '',
+	[SizeLivingRoom] [varchar] (255) NULL DEFAULT '',
+	[SizeDiningRoom] [varchar] (255) NULL DEFAULT '',
+	[SizeKitchen] [varchar] (255) NULL DEFAULT '',
+	[SizeLot] [varchar] (255) NULL DEFAULT '',
+	[Garage] [varchar] (255) NULL DEFAULT '',
+	[Heating] [varchar] (255) NULL DEFAULT '',
+	[FeatureInterior] [text] NULL DEFAULT '',
+	[FeatureExterior] [text] NULL DEFAULT '',
+	[ListingID] [bigint] NULL DEFAULT 0,
+	[DatePosted] [datetime] NULL
 )
 [[GO]]
 CREATE TABLE [RStatePropertyPics] (
@@ -1446,7 +1485,6 @@ CREATE TABLE [Vouchers] (
 	[BuyEmailID] [bigint] NULL DEFAULT 0,
 	[CategoryURL] [varchar] (255) NULL DEFAULT '',
 	[Disclaimer] [text] NULL DEFAULT '',
-	[FileName2] [varchar] (255) NULL DEFAULT '',
 	[LongDescription] [text] NULL DEFAULT '',
 	[PhoneNumber] [varchar] (255) NULL DEFAULT '',
 	[RedemptionStart] [datetime] NULL,
@@ -1454,10 +1492,8 @@ CREATE TABLE [Vouchers] (
 	[ContactEmail] [varchar] (255) NULL DEFAULT '',
 	[ContactName] [varchar] (255) NULL DEFAULT '',
 	[Country] [varchar] (255) NULL DEFAULT '',
-	[FileName] [varchar] (255) NULL DEFAULT '',
 	[TotalPurchases] [int] NULL DEFAULT 0,
-	[DatePosted] [datetime] NULL,
-	[FileName1] [varchar] (255) NULL DEFAULT ''
+	[DatePosted] [datetime] NULL
 )
 [[GO]]
 CREATE TABLE [VouchersPurchased] (
