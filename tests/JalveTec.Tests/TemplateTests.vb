@@ -140,7 +140,7 @@ Public Class TemplateTests
     Public Sub PageTextAndSeoTextsComeFromThePagesRowAndTheSeoTitles()
         AddPage("200", "About Us", "1", "0", "")
         db.Execute("UPDATE ModulesNPages SET PageText='<p>Earn with us.</p>[[SiteMenu5]]' WHERE PageID=39")
-        Visit("account.aspx", "DoAction=AffiliateImages")
+        Visit("affiliates/account.aspx", "DoAction=AffiliateImages")
         Dim html = New clsAccount().USR_Affiliate_Images()
         Assert.Contains("<p>Earn with us.</p>", html)
         Assert.Contains("About Us", html)
