@@ -472,7 +472,7 @@ Public Class clsNewsletters
 		items.Send("<script type=""text/javascript"" language=""JavaScript"">document.getElementById('SentTo').innerHTML='" & component.LangText("~~" & ctr & "~~ newsletters sent successful", True) & "'</script>")
 
 		NewsletterSentID = modIdentity.GetIdentity()
-		control.ExecuteSQL(0, "INSERT INTO NewslettersSent (SentID, LetterID, AccessKey, EmailSubject, EmailBody, DateSent) VALUES('" & component.FixWord(NewsletterSentID) & "','" & component.FixWord(component.Request("LetterID", True)) & "', '" & component.FixWord(component.Request("SendToKey", True)) & "', '" & component.FixWord(component.Request("Subject", True)) & "', '" & component.FixWord(component.Request("NewsletBody", True)) & "', '" & Now & "')")
+		control.ExecuteSQL(0, "INSERT INTO NewslettersSent (SentID, LetterID, AccessKey, EmailSubject, EmailBody, DateSent) VALUES('" & component.FixWord(NewsletterSentID) & "','" & component.FixWord(Replace(component.Request("LetterID", True), "LTR:", "")) & "', '" & component.FixWord(component.Request("SendToKey", True)) & "', '" & component.FixWord(component.Request("Subject", True)) & "', '" & component.FixWord(component.Request("NewsletBody", True)) & "', '" & Now & "')")
 		component.Upload_Save_Record(GetModuleID, NewsletterSentID, "AttachmentDir", "", "", "", "")
 		ADM_Newsletters_Send_Email = items.HTMLsource
 	End Function

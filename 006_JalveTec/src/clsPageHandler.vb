@@ -43,6 +43,13 @@ Public Class clsPageHandler
 
         Dim objMethod As Reflection.MethodInfo = Nothing
         Dim objResult As Object = Call_Member(strRow, context.Request, objMethod)
+        ' A Sub that saved without sending the visitor on: the page goes on with its next row that fits (its list).
+        Do While objMethod.ReturnType Is GetType(Void) AndAlso strRow(6) = "page" AndAlso Not Redirected(context)
+            strRow = Page_Row(strPage, context.Request, strRow)
+            If strRow Is Nothing Then Exit Sub
+            objMethod = Nothing
+            objResult = Call_Member(strRow, context.Request, objMethod)
+        Loop
         If Redirected(context) OrElse objMethod.ReturnType Is GetType(Void) OrElse strRow(6) = "none" Then Exit Sub
         strHTML = CStr(objResult)
 
@@ -76,8 +83,8 @@ Public Class clsPageHandler
         Return LCase(strPath)
     End Function
 
-    ''' <summary>The first row of the page whose condition fits the request (Nothing for a page the table lacks).</summary>
-    Public Shared Function Page_Row(ByVal strPage As String, ByVal objRequest As HttpRequest) As String()
+    ''' <summary>The first row of the page (after the row strAfter, when given) whose condition fits the request (Nothing for a page the table lacks).</summary>
+    Public Shared Function Page_Row(ByVal strPage As String, ByVal objRequest As HttpRequest, Optional ByVal strAfter() As String = Nothing) As String()
         Dim objRows As List(Of String()) = Nothing
         SyncLock PageRows
             Dim strFile As String = IO.Path.Combine(HttpRuntime.AppDomainAppPath, "pages.tsv")
@@ -95,7 +102,7 @@ Public Class clsPageHandler
             If Not PageRows.TryGetValue(strPage, objRows) Then Return Nothing
         End SyncLock
 
-        For Each strRow() As String In objRows
+        For Each strRow() As String In Linq.Enumerable.Skip(objRows, objRows.IndexOf(strAfter) + 1)
             Dim bFits As Boolean = True
             For Each strCondition As String In Split(strRow(1), "&")
                 If strCondition = "" Then Continue For
