@@ -133,7 +133,7 @@ Public Class clsPoints
             sSource.Send("</table>")
         Next
 
-        sSource.Send("<p align=""center"">" & component.InsButton("Save", "javascript:SetupForm.submit()") & "</p>")
+        sSource.Send("<p align=""center"">" & component.InsButton("Save", "javascript:document.frmPoints.submit()") & "</p>")
 		sSource.Send(component.endForm())
 
 		Return sSource.HTMLsource
