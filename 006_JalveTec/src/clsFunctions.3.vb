@@ -658,8 +658,9 @@ Partial Public Class clsFunctions
     End Function
 
     ''' <summary>
-    ''' Stores the friendly name of a record, made from its title: module 0 a site page, 60 a
-    ''' portal (intViewPage 1: a portal page), 35 an article, other modules a category.
+    ''' Stores the friendly name of a record, the one typed in its form's ISAPIURL field, else made
+    ''' from its title: module 0 a site page (a module's own page, whose form has no such field,
+    ''' gets none), 60 a portal (intViewPage 1: a portal page), 35 an article, other modules a category.
     ''' </summary>
     Public Sub ISAPI_Save_Record(ByVal lngModuleID As Long, ByVal objUniqueID As Object, Optional ByVal intViewPage As Integer = 0, Optional ByVal lngPortalID As Long = 0)
         Dim strID As String = FixWord(objUniqueID)
@@ -678,6 +679,12 @@ Partial Public Class clsFunctions
         End If
         If objData IsNot Nothing AndAlso objData.Tables(0).Rows.Count > 0 Then strTitle = openNull(objData.Tables(0).Rows(0)(0), False)
 
+        Dim strTyped As String = If(HttpContext.Current Is Nothing, Nothing, HttpContext.Current.Request("ISAPIURL"))
+        If strTyped <> "" Then strTitle = strTyped
+        If strTyped Is Nothing AndAlso lngModuleID = 0 Then
+            ISAPI_Delete_Record(lngModuleID, openNull(objUniqueID, False))
+            Exit Sub
+        End If
         Dim strName As String = Trim(System.Text.RegularExpressions.Regex.Replace(LCase(RemoveHTML(strTitle)), "[^a-z0-9]+", "-").Trim("-"c))
         If strName = "" Then strName = ReplaceSpecial(openNull(objUniqueID, False))
 

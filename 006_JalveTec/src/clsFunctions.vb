@@ -185,11 +185,11 @@ Partial Public Class clsFunctions
 
 #Region "Security: access keys and roles"
 
-    ''' <summary>The key ids of a stored list, in either form the code writes: "|1|,|2|" or "1,2".</summary>
+    ''' <summary>The key ids of a stored list, in either form the code writes: "|1|,|2|" or "1,2" ("0", which a module's own web page form posts for its keys, is none).</summary>
     Private Function Keys_Split(ByVal strKeys As String) As ArrayList
         Dim arrKeys As New ArrayList
         For Each strKey As String In Split(Replace(strKeys, "|", ""), ",")
-            If Trim(strKey) <> "" Then arrKeys.Add(Trim(strKey))
+            If Trim(strKey) <> "" AndAlso Trim(strKey) <> "0" Then arrKeys.Add(Trim(strKey))
         Next
         Return arrKeys
     End Function
