@@ -1,0 +1,178 @@
+''' <summary>The site administration tools under /cwadmin/ as the install's admin uses them.</summary>
+Public Class SiteAdminTests
+    Implements IClassFixture(Of PortalSite)
+
+    Private ReadOnly site As PortalSite
+
+    Public Sub New(ByVal fixture As PortalSite)
+        site = fixture
+    End Sub
+
+    Private Function Admin() As Browser
+        Dim b As New Browser(site)
+        b.Post("login.aspx?DoAction=Validate", "Username=admin&Password=Secret1")
+        Assert.Equal(302, b.Status)
+        Return b
+    End Function
+
+    Private Sub SignUp(ByVal user As String, ByVal email As String, Optional ByVal extra As String = "")
+        Call New Browser(site).Post("signup.aspx?DoAction=SaveSignup", "Username=" & user & "&Password=Pass1&PasswordRe=Pass1&FirstName=" & user & "&LastName=L&EmailAddress=" & email & extra)
+        Assert.Equal(1, CInt(site.Scalar("SELECT COUNT(*) FROM Members WHERE Username='" & user & "'")))
+    End Sub
+
+    <Fact>
+    Public Sub MemberErrorsListsBadAccountsAndDeletesTheTickedOnes()
+        SignUp("eve", "evemail")
+        SignUp("finn", "finn@example.com")
+        SignUp("gus", "gus@example.com")
+        site.Scalar("UPDATE Members SET EmailAddress='finn@example.com' WHERE Username='gus'")
+        Dim b As Browser = Admin()
+        Dim html As String = b.Get("cwadmin/admmembererrors.aspx")
+        Assert.Contains("Members with an Invalid Email Address", html)
+        Assert.Contains("Members with a Duplicate Email Addresses", html)
+        Dim eve As String = CStr(site.Scalar("SELECT UserID FROM Members WHERE Username='eve'"))
+        ' A wrong id deletes nobody; the ticked account is deleted and leaves the list.
+        b.Post("cwadmin/admmembererrors.aspx?DoAction=MemberErrorsDelete&PortalID=0", "UserID=00000000-0000-0000-0000-000000000000")
+        Assert.Equal(0, CInt(site.Scalar("SELECT COUNT(*) FROM Members WHERE Deleted='1'")))
+        html = b.Post("cwadmin/admmembererrors.aspx?DoAction=MemberErrorsDelete&PortalID=0", "UserID=" & eve)
+        Assert.True(CBool(site.Scalar("SELECT Deleted FROM Members WHERE Username='eve'")))
+        Assert.DoesNotContain("Members with an Invalid Email Address", html)
+        Assert.Contains("finn@example.com", html)
+    End Sub
+
+    <Fact>
+    Public Sub ModuleStatsShowTheBoxesTheAdminChose()
+        Dim b As Browser = Admin()
+        Dim html As String = b.Get("cwadmin/admmodulestats.aspx")
+        Assert.Contains("value=""[[advertising]]""", html)
+        Assert.Contains("assign(&#39;[[members]]&#39;)", b.Get("cwadmin/admmodulestats.aspx?DoAction=Dropdown&TopMenu=False&Field=Field3"))
+        ' An unknown box name draws nothing.
+        b.Submit(html, "frmCustom", New Dictionary(Of String, String) From {{"Field1", "[[members]]"}, {"Field2", "[[polls]]"}, {"Field3", "[[nothing]]"}, {"Field4", ""}, {"Field5", ""}, {"Field6", ""}, {"Field7", ""}, {"Field8", ""}})
+        Assert.Contains("<FIELD2>[[polls]]</FIELD2>", CStr(site.Scalar("SELECT ScriptText FROM Scripts WHERE ScriptType='ADMMAIN'")))
+        html = b.Get("cwadmin/admmodulestats.aspx?DoAction=ModuleStats&PortalID=0")
+        Assert.Contains("<b>Polls</b>", html)
+        Assert.DoesNotContain("<b>Advertising</b>", html)
+        Assert.Matches("Total Users</td><td[^>]*>" & CInt(site.Scalar("SELECT COUNT(*) FROM Members WHERE Deleted='0'")) & "<", html)
+    End Sub
+
+    <Fact>
+    Public Sub NewsletterIsSavedJoinedAndSentThroughTheMailServer()
+        Dim b As Browser = Admin()
+        For Each name As String In {"Garden News", "Walnut Weekly"}
+            b.Post("cwadmin/admnewsletters.aspx?DoAction=NewsletterSave&PortalID=0", "LetterID=&NewsletName=" & name & "&Description=About&Sel1=|1|,|4|&PortalIDs=|0|")
+        Next
+        Dim id As String = CStr(site.Scalar("SELECT LetterID FROM Newsletters WHERE NewsletName='Garden News'"))
+        Assert.Contains("Walnut Weekly", b.Get("cwadmin/admnewsletters.aspx"))
+        SignUp("hana", "hana@example.com", "&" & id & "=1")
+        SignUp("ivo", "ivo@example.com", "&" & id & "=1")
+        ' The send form goes through the upload page, which hands its fields on to the send.
+        Dim form As String = b.Get("cwadmin/admnewsletters.aspx?DoAction=ChangeTemplate&PortalID=0")
+        Dim upload As String = b.Submit(form, "frmNewsletter", New Dictionary(Of String, String) From {{"LetterID", "LTR:" & id}, {"SendPortal", "All"}, {"Subject", "Spring planting"}, {"NewsletBody", "Dear [[FirstName]], plant walnuts now."}})
+        Dim html As String = b.Submit(upload, "frmUpload", New Dictionary(Of String, String))
+        Assert.Contains("2 newsletters sent successful", html)
+        Dim mails As New List(Of String)
+        For Each f As String In Directory.GetFiles(Path.Combine(site.WorkDir, "run", "mail"))
+            If File.ReadAllText(f).Contains("Spring planting") Then mails.Add(File.ReadAllText(f))
+        Next
+        Assert.Equal(2, mails.Count)
+        Assert.Contains(mails, Function(m) m.Contains("<ivo@example.com>") AndAlso m.Contains("Dear ivo,"))
+        ' The letter's page lists its members and what was sent; a wrong id shows no letter.
+        html = b.Get("cwadmin/admnewsletters.aspx?LetterID=" & id & "&DoAction=NewsletterModify")
+        Assert.Contains("hana@example.com", html)
+        Dim sent As String = CStr(site.Scalar("SELECT SentID FROM NewslettersSent WHERE LetterID='" & id & "'"))
+        Assert.Contains("SentID=" & sent, html)
+        Assert.Contains("Spring planting", b.Get("cwadmin/admnewsletters.aspx?SentID=" & sent & "&DoAction=ViewLetter"))
+        Assert.Contains("Invalid Newsletter", b.Get("cwadmin/admnewsletters.aspx?SentID=1&DoAction=ViewLetter"))
+        ' Deleting a member from the letter, then the other letter.
+        Dim nuser As String = CStr(site.Scalar("SELECT NUserID FROM NewslettersUsers WHERE EmailAddress='hana@example.com'"))
+        Assert.DoesNotContain("hana@example.com", b.Post("cwadmin/admnewsletters.aspx?LetterID=" & id, "DoAction=DeleteMembers&UserID=" & nuser))
+        html = b.Post("cwadmin/admnewsletters.aspx?PortalID=0", "DoAction=DeleteNewsletters&LetterID=" & CStr(site.Scalar("SELECT LetterID FROM Newsletters WHERE NewsletName='Walnut Weekly'")))
+        Assert.DoesNotContain("Walnut Weekly", html)
+        Assert.Contains("Garden News", html)
+    End Sub
+
+    <Fact>
+    Public Sub PointsAreSavedPerAction()
+        Dim b As Browser = Admin()
+        Dim html As String = b.Get("cwadmin/admpoints.aspx")
+        Assert.Contains("javascript:document.frmPoints.submit()", html)
+        b.Submit(html, "frmPoints", New Dictionary(Of String, String) From {{"PostViewArticle", "5"}, {"GetViewArticle", "12pts"}, {"GetClass2", "abc"}})
+        Assert.Equal(302, b.Status)
+        Dim points As String = CStr(site.Scalar("SELECT ScriptText FROM Scripts WHERE ScriptType='POINTS'"))
+        Assert.Contains("<GetViewArticle>12</GetViewArticle>", points)
+        Assert.Contains("<GetClass2>0</GetClass2>", points)
+        Assert.Contains("name=""PostViewArticle"" id=""PostViewArticle"" value=""5""", b.Get("cwadmin/admpoints.aspx"))
+    End Sub
+
+    <Fact>
+    Public Sub ReportsRunTheSqlTheAdminSaved()
+        Dim b As Browser = Admin()
+        Dim form As String = b.Get("cwadmin/admreports.aspx?DoAction=Modify")
+        Dim canned As String = WebUtility.HtmlDecode(Regex.Match(form, "<option value=""([^""]*)"">List All Members").Groups(1).Value)
+        b.Submit(form, "frmReports", New Dictionary(Of String, String) From {{"ReportTitle", "All members"}, {"SqlStatement", canned}, {"Head1", "User"}, {"Body1", "Username"}, {"Body2", "AccessKeys"}})
+        Dim html As String = b.Submit(form, "frmReports", New Dictionary(Of String, String) From {{"ReportTitle", "Letters"}, {"SqlStatement", "SELECT Username,EmailAddress FROM Members WHERE Username='admin'"}, {"Head1", "Name"}, {"Body1", "Username"}, {"Body2", "EmailAddress"}})
+        Assert.Contains("Letters", html)
+        Dim members As String = CStr(site.Scalar("SELECT ID FROM Scripts WHERE Description='All members'"))
+        html = b.Post("cwadmin/admreports.aspx", "DoAction=Print&ScriptID=" & members)
+        Assert.StartsWith("<table width=""640""><tr><td valign=""top"">User</td>", html)
+        Assert.Contains("Administrators<br/>", html)
+        html = b.Post("cwadmin/admreports.aspx", "DoAction=Export&ScriptID=" & CStr(site.Scalar("SELECT ID FROM Scripts WHERE Description='Letters'")))
+        Assert.Equal("Name,admin,admin@example.com," & vbCrLf, html.Replace(vbCrLf & "admin", "admin"))
+        Assert.Contains("No valid report found", b.Post("cwadmin/admreports.aspx", "DoAction=Print&ScriptID=0"))
+        Assert.Contains("Invalid SQL Statement", b.Get("cwadmin/admreports.aspx?DoAction=SelectFields&FieldName=1&SqlStatement=DELETE+FROM+Members"))
+        Assert.Contains("PortalName", b.Get("cwadmin/admreports.aspx?DoAction=SelectFields&FieldName=1&SqlStatement=SELECT+Username,PortalID+FROM+Members"))
+    End Sub
+
+    <Fact>
+    Public Sub SiteStatsCountTheVisits()
+        Call New Browser(site).Get("")
+        Call New Browser(site).Get("")
+        Dim views As Integer = CInt(site.Scalar("SELECT SUM(PageViews) FROM PageStats"))
+        Dim html As String = Admin().Get("cwadmin/admsitestats.aspx")
+        Assert.Contains("Page Views</b> " & views & "<br/>", html)
+        Assert.True(File.Exists(Path.Combine(site.WorkDir, "site", "images", "admin", "statdarkyellow.gif")))
+    End Sub
+
+    <Fact>
+    Public Sub ZonesAreAddedRenamedAndDeleted()
+        Dim b As Browser = Admin()
+        For Each name As String In {"Sidebar", "Footer"}
+            b.Submit(b.Get("cwadmin/admzones.aspx?DoAction=ModifyZone&ModuleID=2&PortalID=0"), "frmZones", New Dictionary(Of String, String) From {{"ZoneName", name}})
+        Next
+        Dim footer As String = CStr(site.Scalar("SELECT ZoneID FROM TargetZones WHERE ZoneName='Footer'"))
+        b.Submit(b.Get("cwadmin/admzones.aspx?DoAction=ModifyZone&ZoneID=" & footer & "&ModuleID=2"), "frmZones", New Dictionary(Of String, String) From {{"ZoneName", "Bottom"}})
+        Assert.Equal("Bottom", CStr(site.Scalar("SELECT ZoneName FROM TargetZones WHERE ZoneID='" & footer & "'")))
+        ' Another module's zone list holds none of them.
+        Assert.Contains("Add Zone", b.Get("cwadmin/admzones.aspx?DoAction=ModifyZone&ZoneID=" & footer & "&ModuleID=1"))
+        Dim html As String = b.Post("cwadmin/admzones.aspx?ModuleID=2&PortalID=0", "DoAction=DeleteZone&ZoneID=" & CStr(site.Scalar("SELECT ZoneID FROM TargetZones WHERE ZoneName='Sidebar'")))
+        Assert.DoesNotContain("Sidebar", html)
+        Assert.Contains("Bottom", html)
+    End Sub
+
+    <Fact>
+    Public Sub WebPagesAndMenuLinksAreAddedEditedAndDeleted()
+        Dim b As Browser = Admin()
+        For Each name As String In {"About Us", "Orchard"}
+            b.Submit(b.Get("cwadmin/admwpages.aspx?DoAction=AddPage&MenuID=1&PortalID=0"), "frmWebPages", New Dictionary(Of String, String) From {{"LinkText", name}, {"ISAPIURL", If(name = "Orchard", "", "about-walnuts")}, {"txtContent", "<p>" & name & " text</p>"}})
+            Assert.Equal(302, b.Status)
+        Next
+        Assert.Contains("<p>About Us text</p>", New Browser(site).Get("about-walnuts.aspx"))
+        Dim orchard As String = CStr(site.Scalar("SELECT ID FROM ModulesNPages WHERE LinkText='Orchard'"))
+        b.Get("cwadmin/admwpages.aspx?PageID=" & orchard & "&MenuID=1&Enabled=0&PortalID=0")
+        Assert.False(CBool(site.Scalar("SELECT Enable FROM ModulesNPages WHERE ID=" & orchard)))
+        ' A module's own page text: the module keeps its page and its menu link.
+        b.Submit(b.Get("cwadmin/admwpages.aspx?DoAction=EditPage&ModuleID=9&PortalID=0"), "frmWebPages", New Dictionary(Of String, String) From {{"txtContent", "<p>Questions about walnuts</p>"}})
+        Dim home As String = New Browser(site).Get("faq.aspx")
+        Assert.Contains("<p>Questions about walnuts</p>", home)
+        Assert.Contains(">FAQ</a>", home)
+        ' A menu link, edited; then deleted with a wrong id beside it.
+        b.Submit(b.Get("cwadmin/admwpages.aspx?DoAction=AddLink&MenuID=3"), "frmMenuLinks", New Dictionary(Of String, String) From {{"LinkText", "Nut Council"}, {"PageName", "http://nuts.example.org"}})
+        Dim link As String = CStr(site.Scalar("SELECT ID FROM ModulesNPages WHERE LinkText='Nut Council'"))
+        b.Submit(b.Get("cwadmin/admwpages.aspx?PageID=" & link & "&DoAction=EditLink&MenuID=3"), "frmMenuLinks", New Dictionary(Of String, String) From {{"LinkText", "Walnut Council"}})
+        Assert.Contains(">Walnut Council</a>", New Browser(site).Get(""))
+        Dim html As String = b.Post("cwadmin/admwpages.aspx", "DoAction=Delete&MenuID=1&PageID=" & orchard & ",99999")
+        Assert.Equal(0, CInt(site.Scalar("SELECT COUNT(*) FROM ModulesNPages WHERE LinkText='Orchard'")))
+        Assert.Contains("Manage Web Pages", html)
+    End Sub
+
+End Class
