@@ -11,7 +11,7 @@ Public Class clsSiteLooks
             Dim fullPath As String = System.IO.Path.GetFullPath(strPath)
             For Each baseDir As String In New String() {component.GetDirValue("SkinsDir", False), component.GetDirValue("PortalsDir", False)}
                 Dim fullBase As String = System.IO.Path.GetFullPath(If(baseDir = "", ".", baseDir))
-                If Not fullBase.EndsWith("\") Then fullBase &= "\"
+                If Not fullBase.EndsWith("\") AndAlso Not fullBase.EndsWith("/") Then fullBase &= "\"
                 If fullPath.Length > fullBase.Length AndAlso fullPath.StartsWith(fullBase, StringComparison.OrdinalIgnoreCase) Then Return True
             Next
         Catch ex As Exception

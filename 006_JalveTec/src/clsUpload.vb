@@ -48,7 +48,7 @@ Public Class clsUpload
             bTheme = True
         End If
 
-        If InStr(component.Request("UploadDirectory", True), ":\", CompareMethod.Text) > 0 Then
+        If InStr(component.Request("UploadDirectory", True), ":\", CompareMethod.Text) > 0 Or Left(component.Request("UploadDirectory", True), 1) = "/" Then
             sUploadDIR = component.Request("UploadDirectory", True)
         End If
 

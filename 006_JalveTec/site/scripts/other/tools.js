@@ -32,3 +32,23 @@ function adminnav_Width(id, offset) {
     var el = document.getElementById(id);
     if (el) el.style.width = Math.max(0, (window.innerWidth || document.documentElement.clientWidth) - offset) + 'px';
 }
+// Site looks file manager (admlooks.aspx): a folder clicked becomes the one the create-directory and
+// upload forms use (their CurrentDir/parent/sublevel fields); its files load into the file list and
+// its sub-folders under it in the tree.
+function fm_uploadUpdate(dir, sublevel, link) {
+    var v = { DirCurDir: encodeURIComponent(dir), UplCurDir: encodeURIComponent(dir), DirCurPar: link, UplCurPar: link, DirCurLev: sublevel, UplCurLev: sublevel };
+    for (var id in v) { var el = document.getElementById(id); if (el) el.value = v[id]; }
+    if (document.frmUpload) document.frmUpload.UploadDirectory.value = dir;
+}
+function fm_openFiles(dir, link) {
+    ajaxLoadPage('/cwadmin/admlooks.aspx?DoAction=OpenFiles&Directory=' + dir + '&parent=' + (link || ''), 'filelist');
+}
+function fm_expandTree(dir, index, sublevel, link) {
+    var el = document.getElementById('opensubs' + link);
+    var portal = arguments[arguments.length - 1];
+    if (el && el.style.display == 'none') {
+        el.style.display = '';
+        ajaxLoadPage('/cwadmin/admlooks.aspx?DoAction=OpenFolder&Directory=' + dir + '&parent=' + link + '&sublevel=' + sublevel + '&PortalID=' + portal, 'opensubs' + link);
+    } else if (el) el.style.display = 'none';
+    fm_openFiles(dir, link);
+}
