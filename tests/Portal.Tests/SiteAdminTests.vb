@@ -175,4 +175,67 @@ Public Class SiteAdminTests
         Assert.Contains("Manage Web Pages", html)
     End Sub
 
+    <Fact>
+    Public Sub SiteLooksCreatesUploadsAndDeletesSkinFilesAndSwitchesTheTemplate()
+        Dim b As Browser = Admin()
+        Dim skins As String = Path.Combine(site.WorkDir, "site", "skins")
+        Dim root As String = Uri.EscapeDataString(skins & "\")
+        Assert.Contains("fm_openFiles(", b.Get("cwadmin/admlooks.aspx?PortalID=0"))
+        For Each name As String In {"winter", "summer"}
+            b.Post("cwadmin/admlooks.aspx", "DoAction=CreateDirectory&CurrentDir=" & root & "&DirectoryName=" & name)
+        Next
+        Assert.True(Directory.Exists(Path.Combine(skins, "winter")) AndAlso Directory.Exists(Path.Combine(skins, "summer")))
+        ' No name, or a folder outside the skins, makes no folder.
+        Assert.Contains("No directory name specified", b.Post("cwadmin/admlooks.aspx", "DoAction=CreateDirectory&CurrentDir=" & root & "&DirectoryName="))
+        Assert.Contains("Error creating directory", b.Post("cwadmin/admlooks.aspx", "DoAction=CreateDirectory&CurrentDir=" & Uri.EscapeDataString(site.WorkDir & "\") & "&DirectoryName=evil"))
+        ' The upload page hands the skin folder on to the page's upload step; a file there is listed and deleted.
+        Dim winter As String = skins & "\winter\"
+        Dim upload As String = b.Post("cwadmin/upload.aspx?DoAction=UploadFile", "UploadDirectory=" & Uri.EscapeDataString(winter) & "&PageName=/cwadmin/admlooks.aspx&CurrentDir=" & Uri.EscapeDataString(winter))
+        Assert.Contains("action=""/cwadmin/admlooks.aspx?DoAction=UploadFile""", upload)
+        File.WriteAllText(Path.Combine(skins, "winter", "winter.css"), "body{}")
+        Assert.Contains("winter.css", b.Get("cwadmin/admlooks.aspx?DoAction=OpenFiles&Directory=" & Uri.EscapeDataString(Uri.EscapeDataString(winter))))
+        b.Get("cwadmin/admlooks.aspx?DoAction=DeleteFile&CurrentDir=" & Uri.EscapeDataString(winter) & "&FileName=winter.css")
+        Assert.False(File.Exists(Path.Combine(skins, "winter", "winter.css")))
+        b.Get("cwadmin/admlooks.aspx?DoAction=DeleteDirectory&CurrentDir=" & root & "&DirectoryName=summer")
+        Assert.False(Directory.Exists(Path.Combine(skins, "summer")))
+        ' The predefined template replaces the site's, which goes to backups; an unknown one changes nothing.
+        b.Post("cwadmin/admlooks.aspx", "DoAction=SaveTemplate&PortalID=0&Template=Nothing.master")
+        Assert.False(Directory.Exists(Path.Combine(skins, "backups")))
+        b.Post("cwadmin/admlooks.aspx", "DoAction=SaveTemplate&PortalID=0&Template=Plain.master")
+        Assert.Equal(2, Directory.GetFiles(Path.Combine(skins, "backups")).Length)
+    End Sub
+
+    <Fact>
+    Public Sub PortalIsCreatedSetUpAndGivenPagesWithinTheLicence()
+        Dim b As Browser = Admin()
+        Dim form As String = b.Get("cwadmin/admportals.aspx?DoAction=ModifyPortal")
+        For Each title As String In {"Walnut Growers", "Pecan Club"}
+            Dim upload As String = b.Submit(form, "frmPortal", New Dictionary(Of String, String) From {{"PortalTitle", title}, {"Description", "Growers"}, {"ISAPIURL", ""}})
+            b.Submit(upload, "frmUpload", New Dictionary(Of String, String))
+        Next
+        ' The licence allows one portal: the second is not made.
+        Assert.Equal(1, CInt(site.Scalar("SELECT COUNT(*) FROM Portals")))
+        Dim id As Integer = CInt(site.Scalar("SELECT PortalID FROM Portals WHERE PortalTitle='Walnut Growers'"))
+        Dim folder As String = Path.Combine(site.WorkDir, "site", "portals", CStr(id))
+        Assert.Equal(CStr(id), File.ReadAllText(Path.Combine(folder, "_portalid.cfg")).Trim())
+        Assert.True(File.Exists(Path.Combine(folder, "skins", "template.master")))
+        Assert.Contains("Walnut Growers", New Browser(site).Get("portals.aspx"))
+        ' Two pages of its own, one disabled; setup and payment settings.
+        For Each page As String In {"Harvest", "Pruning"}
+            b.Submit(b.Get("cwadmin/admportals.aspx?DoAction=ModifyWPage&MenuID=1&PortalID=" & id), "frmWebPages", New Dictionary(Of String, String) From {{"LinkText", page}, {"txtContent", page & " tips"}})
+        Next
+        Dim pruning As String = CStr(site.Scalar("SELECT ID FROM PortalPages WHERE LinkText='Pruning'"))
+        Dim html As String = b.Get("cwadmin/admportals.aspx?DoAction=WPagesEnable&PageID=" & pruning & "&Enabled=0&MenuID=1&PortalID=" & id)
+        Assert.Contains("Harvest", html)
+        Assert.False(CBool(site.Scalar("SELECT Enable FROM PortalPages WHERE ID=" & pruning)))
+        Assert.DoesNotContain("Harvest", b.Post("cwadmin/admportals.aspx", "DoAction=DeleteWPages&MenuID=1&PortalID=" & id & "&PageID=" & CStr(site.Scalar("SELECT ID FROM PortalPages WHERE LinkText='Harvest'"))))
+        b.Submit(b.Get("cwadmin/admportals.aspx?DoAction=Setup&PortalID=" & id), "frmSetup", New Dictionary(Of String, String) From {{"CompanyName", "Nut Co"}})
+        Assert.Contains("<COMPANYNAME>Nut Co</COMPANYNAME>", CStr(site.Scalar("SELECT ScriptText FROM PortalScripts WHERE ScriptType='SETTINGS' AND PortalID=" & id)))
+        b.Post("cwadmin/admportals.aspx?DoAction=SavePayment&PortalID=" & id, "PayPal=pay@example.com")
+        Assert.Contains("<PayPal>pay@example.com</PayPal>", CStr(site.Scalar("SELECT ScriptText FROM PortalScripts WHERE ScriptType='PayGateways' AND PortalID=" & id)))
+        ' Deleted with its folder.
+        Assert.Contains("No portals have been added.", b.Post("cwadmin/admportals.aspx", "DoAction=DeletePortal&PortalID=" & id))
+        Assert.False(Directory.Exists(folder))
+    End Sub
+
 End Class
