@@ -6,9 +6,9 @@
 #                             CONNECTION_STRING, so install.aspx shows the wizard instead of
 #                             sending the visitor to default.aspx
 #   scripts/site.sh stop      stop what start left running
-# Settings (environment): SITE_PORT (8080), FCGI_PORT (9101), SQL_PORT (1433), DB_NAME (portal),
+# Settings (environment): SITE_PORT (8080), FCGI_PORT (9101), SQL_PORT (1433), SMTP_PORT (2525), DB_NAME (portal),
 # DB_USER (sa), DB_PASS (sa), SITE_DIR (./site), RUN_DIR (./.run). Logs and pids are in RUN_DIR; the
-# stand-in's databases in RUN_DIR/sqlserver/.
+# stand-in's databases in RUN_DIR/sqlserver/; the mail the site sends (SMTP stand-in) in RUN_DIR/mail/.
 # The web parts add their folders to SITE_PARTS and their projects to PROJECTS.
 set -euo pipefail
 cd "$(dirname "$0")/.."
@@ -18,6 +18,7 @@ RUN=${RUN_DIR:-$ROOT/.run}
 SITE_PORT=${SITE_PORT:-8080}
 FCGI_PORT=${FCGI_PORT:-9101}
 SQL_PORT=${SQL_PORT:-1433}
+SMTP_PORT=${SMTP_PORT:-2525}
 DB_NAME=${DB_NAME:-portal}
 DB_USER=${DB_USER:-sa}
 DB_PASS=${DB_PASS:-sa}
@@ -36,6 +37,7 @@ stop() {
     if [ -f "$RUN/nginx.pid" ]; then nginx -c "$RUN/nginx.conf" -s quit 2>/dev/null || stop_pid nginx; fi
     stop_pid fastcgi
     stop_pid sqlserver
+    stop_pid smtp
     sleep 1
 }
 
@@ -54,7 +56,7 @@ case "${1:-start}" in
     *) echo "usage: $0 [start|install|stop]" >&2; exit 2 ;;
 esac
 stop
-mkdir -p "$RUN/sqlserver" "$RUN/nginx-tmp"
+mkdir -p "$RUN/sqlserver" "$RUN/nginx-tmp" "$RUN/mail"
 
 # Build and lay out the site root.
 for p in "${PROJECTS[@]}"; do dotnet build "$p" -nologo -v q -c Debug >"$RUN/build.log" 2>&1 || { cat "$RUN/build.log"; exit 1; }; done
@@ -72,6 +74,7 @@ cat >"$SITE/web.config" <<EOF
     $CONN_LINE
     <add key="CONNECTION_DATABASETYPE" value="OleDb" />
     <add key="PortalID" value="0" />
+    <add key="MailServerIP" value="127.0.0.1:$SMTP_PORT" />
   </appSettings>
   <system.web>
     <compilation debug="true" defaultLanguage="C#" />
@@ -95,6 +98,11 @@ EOF
 python3 stubs/sqlserver/server.py --port "$SQL_PORT" --dir "$RUN/sqlserver" >"$RUN/sqlserver.log" 2>&1 &
 echo $! >"$RUN/sqlserver.pid"
 wait_port "$SQL_PORT" sqlserver
+
+# SMTP stand-in (web.config's MailServerIP).
+python3 stubs/smtp/server.py --port "$SMTP_PORT" --dir "$RUN/mail" >"$RUN/smtp.log" 2>&1 &
+echo $! >"$RUN/smtp.pid"
+wait_port "$SMTP_PORT" smtp
 
 # ASP.NET through fastcgi.
 MONO_IOMAP=all fastcgi-mono-server4 /applications=/:"$SITE" /socket=tcp:127.0.0.1:"$FCGI_PORT" \

@@ -21,7 +21,7 @@ Public Class clsPageHandler
         Dim component As New clsFunctions
         Dim strPage As String = Page_Name(context.Request.Path)
         Dim strRow() As String = Page_Row(strPage, context.Request)
-        Dim strHTML As String
+        Dim strHTML As String = ""
         Dim lngModuleID As Long
 
         If strRow Is Nothing Then
@@ -43,8 +43,15 @@ Public Class clsPageHandler
 
         Dim objMethod As Reflection.MethodInfo = Nothing
         Dim objResult As Object = Call_Member(strRow, context.Request, objMethod)
+        ' Mode "then": what the member shows (a Sub shows nothing) heads the page of the next row that fits.
+        Do While strRow(6) = "then" AndAlso Not Redirected(context)
+            strHTML &= CStr(objResult)
+            strRow = Page_Row(strPage, context.Request, strRow)
+            objMethod = Nothing
+            objResult = Call_Member(strRow, context.Request, objMethod)
+        Loop
         If Redirected(context) OrElse objMethod.ReturnType Is GetType(Void) OrElse strRow(6) = "none" Then Exit Sub
-        strHTML = CStr(objResult)
+        strHTML &= CStr(objResult)
 
         Select Case strRow(6)
             Case "bare"
@@ -76,8 +83,8 @@ Public Class clsPageHandler
         Return LCase(strPath)
     End Function
 
-    ''' <summary>The first row of the page whose condition fits the request (Nothing for a page the table lacks).</summary>
-    Public Shared Function Page_Row(ByVal strPage As String, ByVal objRequest As HttpRequest) As String()
+    ''' <summary>The first row of the page whose condition fits the request, after the row strAfter when given (Nothing for a page the table lacks).</summary>
+    Public Shared Function Page_Row(ByVal strPage As String, ByVal objRequest As HttpRequest, Optional ByVal strAfter() As String = Nothing) As String()
         Dim objRows As List(Of String()) = Nothing
         SyncLock PageRows
             Dim strFile As String = IO.Path.Combine(HttpRuntime.AppDomainAppPath, "pages.tsv")
@@ -96,6 +103,10 @@ Public Class clsPageHandler
         End SyncLock
 
         For Each strRow() As String In objRows
+            If strAfter IsNot Nothing Then
+                If strRow Is strAfter Then strAfter = Nothing
+                Continue For
+            End If
             Dim bFits As Boolean = True
             For Each strCondition As String In Split(strRow(1), "&")
                 If strCondition = "" Then Continue For
