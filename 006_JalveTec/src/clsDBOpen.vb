@@ -82,6 +82,28 @@ Public Class clsDBOpen
 
     End Function
 
+    ''' <summary>
+    ''' ExecuteSQL for statements that take their values as parameters: objValues are @p0, @p1, ... in
+    ''' SQLStatement. Mode 0 changes records (returns Nothing), any other mode returns the records.
+    ''' </summary>
+    Public Function ExecuteSQL(ByVal mode As Integer, ByVal SQLStatement As String, ByVal ParamArray objValues() As Object) As DataSet
+        Using cn As New SqlConnection(ConfigurationManager.AppSettings("CONNECTION_STRING")), cmd As New SqlCommand(SQLStatement, cn)
+            For i As Integer = 0 To UBound(objValues)
+                cmd.Parameters.AddWithValue("@p" & i, objValues(i))
+            Next
+            cn.Open()
+            If mode = 0 Then
+                cmd.ExecuteNonQuery()
+                Return Nothing
+            End If
+            Dim ds As New DataSet
+            Using da As New SqlDataAdapter(cmd)
+                da.Fill(ds)
+            End Using
+            Return ds
+        End Using
+    End Function
+
     Public Enum expSqlCommand
         Non = 0
         Text = 1

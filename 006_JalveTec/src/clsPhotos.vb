@@ -411,4 +411,34 @@ Public Class clsPhotos
         RS.Dispose()
         Return strHTML.HTMLsource
     End Function
+    ''' <summary>
+    ''' What the album page's links and its upload form ask for (upload.aspx hands the saved picture on
+    ''' as FileName): UploadImage adds the picture to the album, DefaultPicture and DeletePicture act on
+    ''' one of the member's pictures, DeleteAlbum removes the album with its pictures; then the album page.
+    ''' </summary>
+    Public Sub USR_Photos_Album_Save()
+        Dim strAlbumID As String = component.Request("AlbumID", True)
+        Dim strUserID As String = component.Session_User_ID()
+
+        If strUserID = "" Then
+            component.Redirect("login.aspx?ComeBackTo=" & clsEncoding.UrlEncode("photos.aspx?DoAction=Modify"))
+            Exit Sub
+        End If
+        Select Case component.Request("DoAction", True)
+            Case "UploadImage"
+                component.Upload_Save_Record(GetModuleID, strAlbumID, "ImageDir", "0")
+                component.Redirect("photos.aspx?DoAction=Modify&AlbumID=" & clsEncoding.UrlEncode(strAlbumID) & "&Posted=P")
+                Exit Sub
+            Case "DefaultPicture"
+                control.ExecuteSQL(0, "UPDATE Uploads SET pType=CASE WHEN UploadID=@p0 THEN '1' ELSE '0' END WHERE ModuleID=@p1 AND UniqueID=@p2 AND UserID=@p3", component.Request("UploadID", True), GetModuleID, strAlbumID, strUserID)
+            Case "DeletePicture"
+                component.Upload_Delete_File("UploadID,UserID", component.Request("UploadID", True) & "," & strUserID, GetModuleID)
+            Case "DeleteAlbum"
+                component.Upload_Delete_File("UniqueID,UserID", strAlbumID & "," & strUserID, GetModuleID)
+                control.ExecuteSQL(0, "DELETE FROM PhotoAlbums WHERE AlbumID=@p0 AND UserID=@p1", strAlbumID, strUserID)
+                strAlbumID = ""
+        End Select
+        component.Redirect("photos.aspx?DoAction=Modify&AlbumID=" & clsEncoding.UrlEncode(strAlbumID))
+    End Sub
+
 End Class

@@ -293,6 +293,21 @@ Public Class clsHotOrNot
         USR_Hot_My_Pictures = TABLE.HTMLsource
         Exit Function
     End Function
+    ''' <summary>
+    ''' What the My Pictures page's links and upload form ask for (upload.aspx hands the saved picture on
+    ''' as FileName): UploadImage adds the picture to the member's hot or not pictures, DeletePic removes
+    ''' one of them. The page shows My Pictures after it (pages.tsv).
+    ''' </summary>
+    Public Sub USR_Hot_Picture_Save()
+        component.RequireLogin(component.Security("HotNotUpload"))
+        If component.Session_User_ID() = "" Then Exit Sub
+        If component.Request("DoAction", True) = "UploadImage" And component.CompareKeys(component.Security("HotNotUpload"), True) Then
+            component.Upload_Save_Record(GetModuleID, "", "ImageDir", "0")
+        ElseIf component.Request("DoAction", True) = "DeletePic" Then
+            component.Upload_Delete_File("UploadID,UserID", component.Request("UploadID", True) & "," & component.Session_User_ID(), GetModuleID)
+        End If
+    End Sub
+
 #End Region
 
 End Class
