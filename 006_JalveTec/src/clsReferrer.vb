@@ -134,6 +134,8 @@ Public Class clsReferrer
 			End If
 		Next
 		dsReferrals.Dispose()
+		' Redirect does not end the request here: an address sent to before stops the sending.
+		If System.Web.HttpContext.Current.Response.RedirectLocation <> "" Then Return ""
 		If component.Request("FromEmailAddress") <> "" Then
 
 			'-------------------------------------------------------------
