@@ -41,7 +41,7 @@ Public Class clsPostcards
             For Each CategoryRow As DataRow In rs.Tables(0).Rows
                 ' The option whose CatID matches the request is marked selected, so the dropdown
                 ' keeps the current category across the card list, preview and send pages.
-                sb.Send("<option value=""" & component.openNull(CategoryRow.Item("CatID")) & """" & IIf(component.openNull(CategoryRow.Item("CatID")) = component.Request("CatID", True), " selected=""selected""", "") & ">" & component.openNull(CategoryRow.Item("CategoryName")) & "</option>")
+                sb.Send("<option value=""" & component.openNull(CategoryRow.Item("CatID")) & """" & IIf(component.openNull(CategoryRow.Item("CatID"), False) = component.Request("CatID", True), " selected=""selected""", "") & ">" & component.openNull(CategoryRow.Item("CategoryName")) & "</option>")
             Next
             sb.Send("</select></p>")
             sb.Send(component.endForm)

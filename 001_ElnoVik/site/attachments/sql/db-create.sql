@@ -1047,8 +1047,7 @@ CREATE TABLE [Postcards] (
 	[SentCount] [int] NULL DEFAULT 0,
 	[CatID] [bigint] NULL DEFAULT 0,
 	[DateAdded] [datetime] NULL,
-	[PortalID] [bigint] NULL DEFAULT 0,
-	[FileName] [varchar] (255) NULL DEFAULT ''
+	[PortalID] [bigint] NULL DEFAULT 0
 )
 [[GO]]
 CREATE TABLE [PostcardsCat] (
