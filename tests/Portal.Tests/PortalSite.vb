@@ -8,7 +8,7 @@ Public Class PortalSite
 
     Public ReadOnly Root As String
     Public ReadOnly WorkDir As String = Path.Combine(Path.GetTempPath(), "portal-tests-" & Guid.NewGuid().ToString("N"))
-    Public ReadOnly SitePort As Integer = FreePort(), FcgiPort As Integer = FreePort(), SqlPort As Integer = FreePort()
+    Public ReadOnly SitePort As Integer = FreePort(), FcgiPort As Integer = FreePort(), SqlPort As Integer = FreePort(), SmtpPort As Integer = FreePort()
 
     Public Sub New()
         Root = AppDomain.CurrentDomain.BaseDirectory
@@ -27,6 +27,7 @@ Public Class PortalSite
         info.EnvironmentVariables("SITE_PORT") = SitePort.ToString()
         info.EnvironmentVariables("FCGI_PORT") = FcgiPort.ToString()
         info.EnvironmentVariables("SQL_PORT") = SqlPort.ToString()
+        info.EnvironmentVariables("SMTP_PORT") = SmtpPort.ToString()
         info.EnvironmentVariables("SITE_DIR") = Path.Combine(WorkDir, "site")
         info.EnvironmentVariables("RUN_DIR") = Path.Combine(WorkDir, "run")
         Using p As Process = Process.Start(info)

@@ -1,0 +1,291 @@
+''' <summary>
+''' The members and social modules (messenger, who's online, profiles, match maker, photo albums, hot or
+''' not, gallery, refer-a-friend, referrals, postcards) as members use them on the installed site.
+''' </summary>
+Public Class MembersTests
+    Implements IClassFixture(Of PortalSite)
+
+    Private ReadOnly site As PortalSite
+    Private Shared ReadOnly Picture As Byte() = Convert.FromBase64String("R0lGODlhAQABAIAAAP///wAAACH5BAEAAAAALAAAAAABAAEAAAICRAEAOw==")
+
+    Public Sub New(ByVal fixture As PortalSite)
+        site = fixture
+        SyncLock fixture
+            If CInt(site.Scalar("SELECT COUNT(*) FROM Members WHERE Username='alice'")) = 0 Then
+                ' The admin opens the members' modules to the Members key (4), as a new site's admin does.
+                Dim admin As Browser = LoggedIn("admin", "Secret1")
+                Dim keys As New Dictionary(Of String, String)
+                For Each strKey As String In Split("MessengerAccess MessengerRead MessengerFind MessengerCompose MessengerReply MatchModify PhotosCreate PhotosPassword HotNotUpload PostcardsSend GalleryUpload ProfilesModify")
+                    keys(strKey) = "|2|,|4|"
+                Next
+                admin.Submit(admin.Get("cwadmin/admsecurity.aspx?ModuleID=17"), "frmSecurity", keys)
+                SignUp("alice")
+                SignUp("bob")
+                site.Scalar("INSERT INTO Categories (CatID,ListUnder,CategoryName,Sharing,WriteKeys,AccessKeys,ManageKeys) VALUES (52001,0,'Events',0,'|2|,|4|','|1|,|2|,|4|','|2|')")
+            End If
+        End SyncLock
+    End Sub
+
+    Private ReadOnly Property MailDir As String
+        Get
+            Return Path.Combine(site.WorkDir, "run", "mail")
+        End Get
+    End Property
+
+    Private Function Mails() As List(Of String)
+        Dim texts As New List(Of String)
+        For Each strFile As String In Directory.GetFiles(MailDir, "*.eml")
+            texts.Add(File.ReadAllText(strFile))
+        Next
+        Return texts
+    End Function
+
+    ''' <summary>Signs a member up and follows the confirmation link of the e-mail.</summary>
+    Private Sub SignUp(ByVal user As String)
+        Dim guest As New Browser(site)
+        guest.Post("signup.aspx?DoAction=SaveSignup", "Username=" & user & "&Password=Pass1&PasswordRe=Pass1&EmailAddress=" & user & "@example.com&FirstName=" & user & "&LastName=Test")
+        For Each mail As String In Mails()
+            Dim link As Match = Regex.Match(mail, "login\.aspx\?Activate=Yes&UserID=" & UserID(user))
+            If link.Success Then guest.Get(link.Value)
+        Next
+        If guest.Location <> "" Then guest.Get(guest.Location)
+    End Sub
+
+    Private Function LoggedIn(ByVal user As String, Optional ByVal password As String = "Pass1") As Browser
+        Dim b As New Browser(site)
+        b.Post("login.aspx?DoAction=Validate", "Username=" & user & "&Password=" & password)
+        Assert.EndsWith("/account.aspx", b.Location)
+        Return b
+    End Function
+
+    Private Function UserID(ByVal user As String) As String
+        Return CStr(site.Scalar("SELECT UserID FROM Members WHERE Username='" & user & "'"))
+    End Function
+
+    ''' <summary>Posts a form with a picture to upload.aspx, then the form it hands on, as its script does.</summary>
+    Private Function Upload(ByVal b As Browser, ByVal fields As String, ByVal fileName As String) As String
+        Dim cookies As CookieContainer = CType(GetType(Browser).GetField("myCookies", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(b), CookieContainer)
+        Dim boundary As String = Guid.NewGuid().ToString("N")
+        Dim body As New MemoryStream()
+        Dim write = Sub(s As String) body.Write(Text.Encoding.UTF8.GetBytes(s), 0, Text.Encoding.UTF8.GetByteCount(s))
+        For Each pair As String In fields.Split("&"c)
+            write("--" & boundary & vbCrLf & "Content-Disposition: form-data; name=""" & pair.Split("="c)(0) & """" & vbCrLf & vbCrLf & Uri.UnescapeDataString(pair.Split("="c)(1)) & vbCrLf)
+        Next
+        write("--" & boundary & vbCrLf & "Content-Disposition: form-data; name=""FileName""; filename=""" & fileName & """" & vbCrLf & "Content-Type: image/gif" & vbCrLf & vbCrLf)
+        body.Write(Picture, 0, Picture.Length)
+        write(vbCrLf & "--" & boundary & "--" & vbCrLf)
+        Dim request As HttpWebRequest = CType(WebRequest.Create("http://127.0.0.1:" & site.SitePort & "/upload.aspx?DoAction=" & Regex.Match(fields, "DoAction=(\w+)").Groups(1).Value), HttpWebRequest)
+        request.Method = "POST"
+        request.CookieContainer = cookies
+        request.ContentType = "multipart/form-data; boundary=" & boundary
+        Using s As Stream = request.GetRequestStream()
+            body.WriteTo(s)
+        End Using
+        Dim html As String
+        Using response As WebResponse = request.GetResponse(), reader As New StreamReader(response.GetResponseStream())
+            html = reader.ReadToEnd()
+        End Using
+        Return b.Submit(html, "frmUpload", New Dictionary(Of String, String))
+    End Function
+
+    <Fact>
+    Public Sub MessengerSendsReadsBlocksAndDeletes()
+        Dim alice As Browser = LoggedIn("alice"), bob As Browser = LoggedIn("bob")
+        Assert.Contains("successfully sent to bob", alice.Post("messenger.aspx?DoAction=Send", "txtToUsername=bob&txtSubject=Hello&Message=First"))
+        Assert.Contains("successfully sent to bob", alice.Post("messenger.aspx?DoAction=Send", "txtToUsername=bob&txtSubject=Again&Message=Second"))
+        Assert.Contains("The username nobody wasn't found", alice.Post("messenger.aspx?DoAction=Send", "txtToUsername=nobody&txtSubject=X&Message=Y"))
+        Assert.Contains("bob@example.com", String.Join("", Mails()))
+
+        Dim inbox As String = bob.Get("messenger.aspx")
+        Assert.Contains(">Hello</a>", inbox)
+        Assert.Contains(">Again</a>", inbox)
+        Dim id As String = CStr(site.Scalar("SELECT ID FROM Messenger WHERE Subject='Hello'"))
+        Assert.Contains("First", bob.Get("messenger.aspx?DoAction=Display&Type=Inbox&ID=" & id))
+        Assert.Equal(1, CInt(site.Scalar("SELECT ReadNew FROM Messenger WHERE ID=" & id)))
+        Assert.Contains("could not be found", bob.Get("messenger.aspx?DoAction=Display&Type=Inbox&ID=99999"))
+        Assert.Contains("ToUsername=alice", bob.Get("messenger.aspx?DoAction=Find&Keywords=ali"))
+
+        Assert.Contains("Username successfully added.", bob.Post("messenger.aspx?DoAction=SaveBlock", "Username=alice"))
+        Assert.Contains("Username does not exist.", bob.Post("messenger.aspx?DoAction=SaveBlock", "Username=ghost"))
+        Assert.Contains("wasn't found", alice.Post("messenger.aspx?DoAction=Send", "txtToUsername=bob&txtSubject=Blocked&Message=Z"))
+        bob.Get("messenger.aspx?DoAction=DeleteBlock&ID=" & CStr(site.Scalar("SELECT ID FROM MessengerBlocked")))
+        Assert.Equal(0, CInt(site.Scalar("SELECT COUNT(*) FROM MessengerBlocked")))
+
+        bob.Post("messenger.aspx?DoAction=Delete", "msgID=" & id)
+        Assert.EndsWith("messenger.aspx", bob.Location)
+        Assert.DoesNotContain(">Hello</a>", bob.Get("messenger.aspx"))
+    End Sub
+
+    <Fact>
+    Public Sub WhosOnlineListsTheMembersLoggedIn()
+        LoggedIn("alice")
+        LoggedIn("bob")
+        Dim html As String = New Browser(site).Get("whoson.aspx")
+        Assert.Contains("ToUsername=alice", html)
+        Assert.Contains("ToUsername=bob", html)
+    End Sub
+
+    <Fact>
+    Public Sub ProfilesAreSavedViewedSearchedAndApproved()
+        Dim alice As Browser = LoggedIn("alice"), bob As Browser = LoggedIn("bob")
+        Assert.Contains("successfully saved", alice.Post("profiles.aspx?DoAction=SaveProfile", "EnableComment=1&HotOrNot=1&AboutMe=I+like+tea"))
+        bob.Post("profiles.aspx?DoAction=SaveProfile", "EnableComment=1&HotOrNot=1&AboutMe=Bob+likes+coffee")
+        Dim guest As New Browser(site)
+        Assert.Contains("I like tea", guest.Get("profiles.aspx?DoAction=ViewProfile&UserID=" & UserID("alice")))
+        Assert.Contains("could not be found", guest.Get("profiles.aspx?DoAction=ViewProfile&UserID=nobody"))
+        Assert.Contains("ViewProfile&amp;UserID=" & UserID("bob"), guest.Get("profiles.aspx?DoAction=Search&Keywords=bob&Standard=Yes"))
+        Assert.Contains("no matching record", guest.Get("profiles.aspx?DoAction=Search&Keywords=zed&Standard=Yes"))
+
+        ' Friends: the full list of a member's approved friends.
+        site.Scalar("INSERT INTO FriendsList (UserID,AddedUserID,Approved) VALUES ('" & UserID("alice") & "','" & UserID("bob") & "',1)")
+        Dim friends As String = guest.Get("profiles.aspx?DoAction=Friends&UserID=" & UserID("alice"))
+        Assert.Contains("<b>alice Friends</b>", friends)
+        Assert.Contains("userinfo.aspx?UserID=" & UserID("bob"), friends.Substring(friends.IndexOf("alice Friends")))
+
+        ' Review: the ratings are saved and the profile is shown again.
+        site.Scalar("INSERT INTO Reviews (ReviewID,Question,ModuleIDs,Weight) VALUES (7,'Friendly?','|18|,|63|',0)")
+        Assert.Contains("I like tea", bob.Post("profiles.aspx?DoAction=ReviewMe", "UserID=" & UserID("alice") & "&Review7=4"))
+        Assert.Equal(4, CInt(site.Scalar("SELECT TotalStars FROM ReviewsUsers WHERE UserID='" & UserID("alice") & "'")))
+
+        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        Assert.Contains("Manage User Profiles", admin.Post("cwadmin/admprofiles.aspx?PortalID=0", "DoAction=UnapproveProfile&UserID=" & UserID("alice")))
+        Assert.Contains("no matching record", guest.Get("profiles.aspx?DoAction=Search&Keywords=alice&Standard=Yes"))
+        admin.Post("cwadmin/admprofiles.aspx?PortalID=0", "DoAction=ApproveProfile&UserID=" & UserID("alice"))
+        admin.Post("cwadmin/admprofiles.aspx?DoAction=SaveProfile&PortalID=0", "UserID=" & UserID("alice") & "&EnableComment=1&AboutMe=Edited")
+        Assert.Equal("Edited", CStr(site.Scalar("SELECT AboutMe FROM Profiles WHERE UserID='" & UserID("alice") & "'")))
+        Assert.True(CBool(site.Scalar("SELECT Approved FROM Profiles WHERE UserID='" & UserID("alice") & "'")))
+    End Sub
+
+    <Fact>
+    Public Sub MatchMakerProfilesAreSavedSearchedAndViewed()
+        Dim alice As Browser = LoggedIn("alice"), bob As Browser = LoggedIn("bob")
+        Assert.Contains("action=""matchmaker.aspx?DoAction=SaveMatch""", alice.Get("matchmaker.aspx?DoAction=EditProfile"))
+        Assert.Contains("successfully saved", alice.Post("matchmaker.aspx?DoAction=SaveMatch", "AboutMe=Alice+here&AboutMyMatch=Tall+people"))
+        bob.Post("matchmaker.aspx?DoAction=SaveMatch", "AboutMe=Bob+here&AboutMyMatch=Anyone")
+        Dim guest As New Browser(site)
+        Assert.Contains("ViewMatch&amp;UserID=" & UserID("alice"), guest.Get("matchmaker.aspx"))
+        Assert.Contains("ViewProfile&amp;UserID=" & UserID("bob"), guest.Get("matchmaker.aspx?DoAction=Search&ToSex=1&FromAge=18&ToAge=99&Miles=ANY"))
+        Assert.Contains("no matching record", guest.Get("matchmaker.aspx?DoAction=Search&ToSex=0&Miles=ANY"))
+        Assert.Contains("Tall people", bob.Get("matchmaker.aspx?DoAction=ViewMatch&UserID=" & UserID("alice")))
+
+        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        admin.Post("cwadmin/admmatchmaker.aspx?PortalID=0", "DoAction=UnapproveProfile&UserID=" & UserID("bob"))
+        Assert.DoesNotContain("ViewMatch&amp;UserID=" & UserID("bob"), guest.Get("matchmaker.aspx"))
+        Assert.Contains("Manage Profiles", admin.Post("cwadmin/admmatchmaker.aspx?DoAction=SaveMatch&PortalID=0", "UserID=" & UserID("bob") & "&AboutMe=Bob+edited&AboutMyMatch=Anyone"))
+        Assert.Equal("Bob edited", CStr(site.Scalar("SELECT AboutMe FROM MatchMaker WHERE UserID='" & UserID("bob") & "'")))
+    End Sub
+
+    <Fact>
+    Public Sub PhotoAlbumsTakePicturesAndPasswords()
+        Dim alice As Browser = LoggedIn("alice"), bob As Browser = LoggedIn("bob")
+        alice.Post("photos.aspx?DoAction=SaveAlbum", "AlbumID=&AlbumName=Holiday&Description=Beach&SharedAlbum=1")
+        alice.Post("photos.aspx?DoAction=SaveAlbum", "AlbumID=&AlbumName=Family&Description=Home&SharedAlbum=1&Password=sesame")
+        Dim album As String = CStr(site.Scalar("SELECT AlbumID FROM PhotoAlbums WHERE AlbumName='Holiday'"))
+        Dim locked As String = CStr(site.Scalar("SELECT AlbumID FROM PhotoAlbums WHERE AlbumName='Family'"))
+        Upload(alice, "DoAction=UploadImage&UploadDirectory=ImageDir&PageName=photos.aspx&ModuleID=28&AlbumID=" & album, "one.gif")
+        Assert.Contains("Posted=P", alice.Location)
+        Upload(alice, "DoAction=UploadImage&UploadDirectory=ImageDir&PageName=photos.aspx&ModuleID=28&AlbumID=" & album, "two.gif")
+        Assert.Equal(2, CInt(site.Scalar("SELECT COUNT(*) FROM Uploads WHERE ModuleID=28 AND UniqueID=" & album)))
+
+        Dim guest As New Browser(site)
+        Assert.Contains(">Holiday</a>", guest.Get("photos.aspx"))
+        Assert.Contains(CStr(site.Scalar("SELECT MAX(FileName) FROM Uploads WHERE ModuleID=28")), guest.Get("photos.aspx?DoAction=ViewAlbum&AlbumID=" & album))
+        Assert.Contains("invalid password", guest.Post("photos.aspx?DoAction=ViewAlbum&AlbumID=" & locked, "EnterPass=Yes&Password=wrong"))
+        Assert.DoesNotContain("Enter Password", guest.Post("photos.aspx?DoAction=ViewAlbum&AlbumID=" & locked, "EnterPass=Yes&Password=sesame"))
+
+        Dim second As String = CStr(site.Scalar("SELECT MAX(UploadID) FROM Uploads WHERE ModuleID=28"))
+        alice.Get("photos.aspx?DoAction=DefaultPicture&UploadID=" & second & "&AlbumID=" & album)
+        Assert.Equal(1, CInt(site.Scalar("SELECT pType FROM Uploads WHERE UploadID=" & second)))
+        bob.Get("photos.aspx?DoAction=DeletePicture&UploadID=" & second & "&AlbumID=" & album)
+        alice.Get("photos.aspx?DoAction=DeletePicture&UploadID=" & CStr(site.Scalar("SELECT MIN(UploadID) FROM Uploads WHERE ModuleID=28")) & "&AlbumID=" & album)
+        Assert.Equal(second, CStr(site.Scalar("SELECT UploadID FROM Uploads WHERE ModuleID=28")))
+        alice.Get("photos.aspx?DoAction=DeleteAlbum&AlbumID=" & locked & "&Action=ConfirmDelAlbum")
+        Assert.Equal(1, CInt(site.Scalar("SELECT COUNT(*) FROM PhotoAlbums")))
+    End Sub
+
+    <Fact>
+    Public Sub HotOrNotPicturesAreUploadedRatedOnceAndDeleted()
+        Dim alice As Browser = LoggedIn("alice")
+        Assert.Contains("Upload a Photo", alice.Get("hotornot.aspx?DoAction=MyPictures"))
+        Assert.Contains("DoAction=DeletePic", Upload(alice, "DoAction=UploadImage&UploadDirectory=ImageDir&PageName=hotornot.aspx&ModuleID=40", "hot.gif"))
+        Dim id As String = CStr(site.Scalar("SELECT UploadID FROM Uploads WHERE ModuleID=40"))
+        Dim voter As New Browser(site)
+        voter.Get("hotornot.aspx?DoAction=Rate&Rate=7&UploadID=" & id)
+        Assert.Contains("already rated", voter.Get("hotornot.aspx?DoAction=Rate&Rate=3&UploadID=" & id))
+        Assert.Equal(7, CInt(site.Scalar("SELECT UserRates FROM Uploads WHERE UploadID=" & id)))
+        Assert.Equal(1, CInt(site.Scalar("SELECT TotalRates FROM Uploads WHERE UploadID=" & id)))
+        Assert.Contains("Invalid request.", voter.Get("hotornot.aspx?DoAction=ViewPicture&UploadID=1"))
+        alice.Get("hotornot.aspx?DoAction=DeletePic&UploadID=" & id)
+        Assert.Equal(0, CInt(site.Scalar("SELECT COUNT(*) FROM Uploads WHERE ModuleID=40")))
+    End Sub
+
+    <Fact>
+    Public Sub GalleryPhotosArePostedRatedAndApproved()
+        Dim alice As Browser = LoggedIn("alice"), bob As Browser = LoggedIn("bob")
+        Assert.Contains("upload.aspx?DoAction=SavePost", alice.Get("gallery.aspx?DoAction=Post&CatID=52001"))
+        Upload(alice, "DoAction=SavePost&UploadDirectory=ImageDir&PageName=gallery.aspx&ModuleID=52&CatID=52001&Caption=Sunset", "sun.gif")
+        Assert.Contains("Posted=Y", alice.Location)
+        Upload(bob, "DoAction=SavePost&UploadDirectory=ImageDir&PageName=gallery.aspx&ModuleID=52&CatID=52001&Caption=Mountains", "hill.gif")
+        Dim photo As String = CStr(site.Scalar("SELECT PhotoID FROM GalleryPhotos WHERE Caption='Sunset'"))
+        Dim guest As New Browser(site)
+        Dim html As String = guest.Get("gallery.aspx?CatID=52001")
+        Assert.Contains("Sunset", html)
+        Assert.Contains("Mountains", html)
+        guest.Post("gallery.aspx?DoAction=Rate&CatID=52001&PhotoID=" & photo, "Rating=4")
+        Assert.Equal(4, CInt(site.Scalar("SELECT TotalRatings FROM GalleryPhotos WHERE PhotoID=" & photo)))
+        Assert.Equal(1, CInt(site.Scalar("SELECT RatingUsers FROM GalleryPhotos WHERE PhotoID=" & photo)))
+
+        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        admin.Post("cwadmin/admgallery.aspx?PortalID=0", "DoAction=UnapproveGallery&PhotoID=" & photo)
+        Assert.DoesNotContain("Sunset", guest.Get("gallery.aspx?CatID=52001"))
+        admin.Post("cwadmin/admgallery.aspx?PortalID=0", "DoAction=ApproveGallery&PhotoID=" & photo)
+        Assert.Contains("Sunset", guest.Get("gallery.aspx?CatID=52001"))
+    End Sub
+
+    <Fact>
+    Public Sub ReferralsAreMailedOnceAndTheirVisitsCounted()
+        Dim guest As New Browser(site)
+        guest.Post("referrer.aspx?DoAction=Send", "FromEmailAddress=carol%40example.com&ToEmailAddress1=dan%40example.com&ToEmailAddress2=erin%40example.com")
+        Assert.Equal(2, Mails().FindAll(Function(m) m.Contains("ReferralFrom=carol%40example.com")).Count)
+        guest.Post("referrer.aspx?DoAction=Send", "FromEmailAddress=carol%40example.com&ToEmailAddress1=dan%40example.com")
+        Assert.Contains("DoAction=Exists", guest.Location)
+        Assert.Equal(2, CInt(site.Scalar("SELECT COUNT(*) FROM ReferralAddresses WHERE FromEmailAddress='carol@example.com'")))
+        guest.Post("referrer.aspx?DoAction=Send", "FromEmailAddress=&ToEmailAddress1=zed%40example.com")
+        Assert.Contains("DoAction=NoEmail", guest.Location)
+
+        guest.Get("referrer.aspx?ReferralFrom=carol%40example.com&ReferralTo=dan%40example.com")
+        Assert.Matches("<td>carol@example.com</td>\s*<td align=""center"">1</td>", guest.Post("referrer.aspx?DoAction=Stats", "LookupEmail=carol%40example.com"))
+    End Sub
+
+    <Fact>
+    Public Sub ReferAFriendAsksForTheImageCode()
+        Dim guest As New Browser(site)
+        Assert.Contains("signup.aspx?DoAction=Verification", guest.Get("refer.aspx?URL=/articles.aspx"))
+        guest.Get("signup.aspx?DoAction=Verification")
+        guest.Post("refer.aspx?DoAction=Send", "rndNumber=0&URL=/articles.aspx&FromEmailAddress=me%40example.com&ToEmailAddress1=pal%40example.com&Subject=Look&EmailBody=Hi")
+        Assert.Contains("Error=InvalidCode", guest.Location)
+        Assert.Contains("invalid validation code", guest.Get(guest.Location))
+        Assert.DoesNotContain(Mails(), Function(m) m.Contains("pal@example.com"))
+    End Sub
+
+    <Fact>
+    Public Sub PostcardsAreChosenPreviewedAndMailed()
+        Dim alice As Browser = LoggedIn("alice")
+        Dim cat As String = CStr(site.Scalar("SELECT CatID FROM PostcardsCat WHERE CategoryName='Anniversary'"))
+        Dim card As String = CStr(site.Scalar("SELECT MIN(CardID) FROM Postcards WHERE CatID=" & cat))
+        Assert.Contains("<option value=""" & cat & """", alice.Get("postcards.aspx"))
+        Assert.Contains("DoAction=Preview&amp;CatID=" & cat & "&amp;CardID=" & card, alice.Get("postcards.aspx?DoAction=SelectCard&CatID=" & cat))
+        Assert.Contains("FriendsEmail", alice.Get("postcards.aspx?DoAction=Selected&CatID=" & cat & "&CardID=" & card))
+        Dim fields As String = "CatID=" & cat & "&CardID=" & card & "&FriendsName=Dan&FriendsEmail=dan%40example.com&HeaderText=Happy+Day&Message=Congrats"
+        Assert.Contains("postcards.aspx?DoAction=SendCard", alice.Post("postcards.aspx?DoAction=PreviewSend", fields))
+        alice.Post("postcards.aspx?DoAction=SendCard", fields)
+        Assert.Contains("DoAction=CardSent", alice.Location)
+        Dim mail As String = Mails().FindLast(Function(m) m.Contains("you've been sent a postcard"))
+        Assert.Contains("Happy Day", mail)
+        Assert.Contains("slarge_postcard_", mail)
+        Dim guest As New Browser(site)
+        guest.Post("postcards.aspx?DoAction=SendCard", fields)
+        Assert.Contains("login.aspx", guest.Location)
+    End Sub
+
+End Class
