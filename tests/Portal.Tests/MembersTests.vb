@@ -288,4 +288,46 @@ Public Class MembersTests
         Assert.Contains("login.aspx", guest.Location)
     End Sub
 
+    <Fact>
+    Public Sub UserPagesWriteTheMembersPagesUnderTheMembersFolder()
+        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        admin.Post("cwadmin/admuserpages.aspx?DoAction=SaveTemplate&PortalID=0", "TemplateID=&TemplateName=Plain&HTMLCode=%3Cb%3Esite%3C%2Fb%3E&Sel1=%7C1%7C")
+        Dim template As String = CStr(site.Scalar("SELECT TemplateID FROM UPagesTemplates WHERE TemplateName='Plain'"))
+        Dim alice As Browser = LoggedIn("alice"), bob As Browser = LoggedIn("bob")
+        Dim html As String = alice.Submit(alice.Post("userpages.aspx?DoAction=SaveSite", "SiteName=Alice+Site&Description=My+site&Guestbook=1"), "frmCreateSite", New Dictionary(Of String, String))
+        Assert.Contains("userpages.aspx?DoAction=SavePage", html)
+        alice.Post("userpages.aspx?DoAction=SavePage", "SiteName=Alice+Site&Description=My+site&Guestbook=1&TemplateID=" & template & "&PageID=&PageName=default&PageTitle=Welcome&PageText=Hello")
+        Assert.Contains("DoAction=PageSaved", alice.Location)
+        alice.Post("userpages.aspx?DoAction=SavePage", "TemplateID=" & template & "&PageID=&PageName=About+Me&PageTitle=About&PageText=Second")
+        Dim folder As String = Path.Combine(site.WorkDir, "site", "members", "alice")
+        ' The page the member's site is visited through: it loads the page's text for this member and page.
+        Assert.Contains("cModule.USR_Load_User_Page(""" & UserID("alice") & """, ""default"")", File.ReadAllText(Path.Combine(folder, "default.aspx")))
+        Assert.Contains("USR_Load_User_Page(""" & UserID("alice") & """, ""About_Me"")", File.ReadAllText(Path.Combine(folder, "About_Me.aspx")))
+        Assert.Contains("Alice Site", New Browser(site).Get("userpages.aspx"))
+
+        Dim page As String = CStr(site.Scalar("SELECT PageID FROM UPagesPages WHERE PageName='About_Me'"))
+        alice.Post("userpages.aspx?DoAction=SavePage", "TemplateID=" & template & "&PageID=" & page & "&PageName=About_Me&PageTitle=About+Alice&PageText=Changed")
+        Assert.Equal("Changed", CStr(site.Scalar("SELECT PageText FROM UPagesPages WHERE PageID=" & page)))
+        bob.Get("userpages.aspx?DoAction=DeletePage&PageID=" & page & "&PageName=About_Me")
+        Assert.True(File.Exists(Path.Combine(folder, "About_Me.aspx")))
+        alice.Get("userpages.aspx?DoAction=DeletePage&PageID=" & page & "&PageName=About_Me")
+        Assert.False(File.Exists(Path.Combine(folder, "About_Me.aspx")))
+        Assert.Equal(0, CInt(site.Scalar("SELECT COUNT(*) FROM UPagesPages WHERE PageID=" & page)))
+
+        admin.Post("cwadmin/admuserpages.aspx?DoAction=SaveUser&PortalID=0", "UserID=" & UserID("alice") & "&SiteName=Alice+Renamed&Description=By+admin")
+        Assert.Equal("Alice Renamed", CStr(site.Scalar("SELECT SiteName FROM UPagesSites WHERE UserID='" & UserID("alice") & "'")))
+    End Sub
+
+    <Fact>
+    Public Sub AdminFindsAndEditsMembers()
+        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        Dim list As String = admin.Get("cwadmin/admmembers.aspx?DoAction=Main&Letter=B")
+        Assert.Contains("ModifyMember&amp;UserID=" & UserID("bob"), list)
+        Assert.DoesNotContain("ModifyMember&amp;UserID=" & UserID("alice"), list)
+        Assert.Contains(">bob<", admin.Get("cwadmin/admmembers.aspx?DoAction=SelectUser&Keywords=bo"))
+        Dim form As String = admin.Get("cwadmin/admmembers.aspx?DoAction=ModifyMember&UserID=" & UserID("bob"))
+        Assert.Contains("ModifyMember&amp;UserID=" & UserID("bob"), admin.Submit(form, "frmEditMember", New Dictionary(Of String, String) From {{"FirstName", "Robert"}}))
+        Assert.Equal("Robert", CStr(site.Scalar("SELECT FirstName FROM Members WHERE Username='bob'")))
+    End Sub
+
 End Class
