@@ -59,7 +59,7 @@ case "${1:-start}" in
     *) echo "usage: $0 [start|install|stop]" >&2; exit 2 ;;
 esac
 stop
-mkdir -p "$RUN/sqlserver" "$RUN/nginx-tmp"
+mkdir -p "$RUN/sqlserver" "$RUN/nginx-tmp" "$RUN/mail"
 
 # Build and lay out the site root.
 for p in "${PROJECTS[@]}"; do dotnet build "$p" -nologo -v q -c Debug >"$RUN/build.log" 2>&1 || { cat "$RUN/build.log"; exit 1; }; done

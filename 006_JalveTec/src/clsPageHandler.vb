@@ -21,7 +21,7 @@ Public Class clsPageHandler
         Dim component As New clsFunctions
         Dim strPage As String = Page_Name(context.Request.Path)
         Dim strRow() As String = Page_Row(strPage, context.Request)
-        Dim strHTML As String
+        Dim strHTML As String = ""
         Dim lngModuleID As Long
 
         If strRow Is Nothing Then
@@ -45,15 +45,17 @@ Public Class clsPageHandler
         Dim objResult As Object = Call_Member(strRow, context.Request, objMethod)
         ' goto:<url> - a member that saves and sends the browser nowhere: the browser goes on to the url (@Name = Request(Name)).
         If strRow(6).StartsWith("goto:") AndAlso Not Redirected(context) Then component.Redirect(Text.RegularExpressions.Regex.Replace(strRow(6).Substring(5), "@(\w+)", Function(m) HttpUtility.UrlEncode(context.Request(m.Groups(1).Value) & "")))
-        ' A Sub that saved without sending the visitor on: the page goes on with its next row that fits (its list).
-        Do While objMethod.ReturnType Is GetType(Void) AndAlso strRow(6) = "page" AndAlso Not Redirected(context)
+        ' A Sub that saved without sending the visitor on, or a member in mode "then" (what it shows heads the
+        ' page): the page goes on with its next row that fits (its list).
+        Do While (strRow(6) = "then" OrElse (objMethod.ReturnType Is GetType(Void) AndAlso strRow(6) = "page")) AndAlso Not Redirected(context)
+            If strRow(6) = "then" Then strHTML &= CStr(objResult)
             strRow = Page_Row(strPage, context.Request, strRow)
             If strRow Is Nothing Then Exit Sub
             objMethod = Nothing
             objResult = Call_Member(strRow, context.Request, objMethod)
         Loop
         If Redirected(context) OrElse objMethod.ReturnType Is GetType(Void) OrElse strRow(6) = "none" Then Exit Sub
-        strHTML = CStr(objResult)
+        strHTML &= CStr(objResult)
 
         Select Case strRow(6)
             Case "bare"
