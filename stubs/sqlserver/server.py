@@ -340,6 +340,9 @@ def open_db(name):
     conn = sqlite3.connect(os.path.join(DATA_DIR, safe + '.db'), timeout=20, isolation_level=None,
                            detect_types=sqlite3.PARSE_DECLTYPES, check_same_thread=False)
     conn.execute('PRAGMA journal_mode=WAL')
+    for (table,) in conn.execute("SELECT name FROM sqlite_master WHERE type='table'").fetchall():
+        for row in conn.execute('PRAGMA table_info(%s)' % qi(table)).fetchall():
+            note_column(row[1], (row[2] or '').split('(')[0].strip().upper() in NUMERIC_TYPES)
     conn.create_collation('NOCASE', ci_compare)
     conn.create_function('like', 2, f_like)
     conn.create_function('like', 3, lambda p, v, e: f_like(p, v, e))
@@ -501,6 +504,18 @@ TYPES = {'int': 'INT', 'integer': 'INT', 'smallint': 'SMALLINT', 'tinyint': 'TIN
          'rowversion': 'BLOB', 'sql_variant': 'TEXT'}
 TEXT_TYPES = ('VARCHAR', 'NVARCHAR', 'CHAR', 'NCHAR', 'TEXT', 'NTEXT')
 NUMERIC_TYPES = ('INT', 'SMALLINT', 'TINYINT', 'BIGINT', 'BIT', 'FLOAT', 'REAL', 'MONEY', 'SMALLMONEY', 'DECIMAL', 'NUMERIC')
+# Column names declared numeric (and never text) in the tables made so far: SQL Server compares '' with
+# such a column as 0, so "col = ''" is sent to SQLite as "col = 0".
+COLUMN_KINDS = {}
+
+
+def note_column(col, numeric):
+    kinds = COLUMN_KINDS.setdefault(col.lower(), set())
+    kinds.add('numeric' if numeric else 'text')
+
+
+def is_numeric_column(col):
+    return COLUMN_KINDS.get(col.lower()) == {'numeric'}
 CAST_TYPES = {'money': 'REAL', 'smallmoney': 'REAL', 'decimal': 'REAL', 'numeric': 'REAL', 'float': 'REAL',
               'real': 'REAL', 'int': 'INTEGER', 'bigint': 'INTEGER', 'smallint': 'INTEGER', 'tinyint': 'INTEGER',
               'bit': 'INTEGER', 'varchar': 'TEXT', 'nvarchar': 'TEXT', 'char': 'TEXT', 'nchar': 'TEXT',
@@ -586,7 +601,10 @@ class Translator:
                 out.append('tsql_now()')
                 i += 1
                 continue
-            if t.kind == 'str':
+            if t.kind == 'str' and t.value == '' and prev is not None and prev.text in ('=', '<>', '!=') and i >= 2 \
+                    and toks[i - 2].kind in ('word', 'ident') and is_numeric_column(name_of(toks[i - 2])):
+                out.append('0')
+            elif t.kind == 'str':
                 dt = parse_date(t.value)
                 out.append(sq(canon(dt)) if dt is not None else sq(t.value))
             elif t.kind == 'ident':
@@ -758,6 +776,7 @@ class Translator:
                 parts.append('COLLATE NOCASE')
             if ctype in NUMERIC_TYPES:
                 numeric.append(col)
+            note_column(col, ctype in NUMERIC_TYPES)
             cols.append(' '.join(parts))
             if identity is not None:
                 seed, inc = identity
