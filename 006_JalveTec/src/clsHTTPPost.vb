@@ -25,6 +25,7 @@ Public Class clsHTTPPost
         sendStream.Write(PostData)
         receiveStream = New StreamReader(response.GetResponseStream())
         Send = receiveStream.ReadLine()
+        response.Close()
 
 
     End Function
@@ -43,6 +44,7 @@ Public Class clsHTTPPost
         response = Request.GetResponse()
         receiveStream = New StreamReader(response.GetResponseStream())
         Send_Get = receiveStream.ReadToEnd()
+        response.Close()
 
     End Function
 

@@ -61,7 +61,7 @@ Public Class clsVTiger
         ' The service path is appended directly to this value, so it must supply any separating
         ' slash.
         vTigerURL = component.Get_URL(component.Setup(GetModuleID, "vTigerURL"))
-        xmlhttpPost = HttpContext.Current.Server.CreateObject("Microsoft.XMLHTTP")
+        xmlhttpPost = CreateObject("Microsoft.XMLHTTP")
         If Not sUserID = "" Then
             Query = New DataSet
             ' Only members flagged vTigerLead='0' match, so a member flagged as a lead is skipped
@@ -137,7 +137,7 @@ Public Class clsVTiger
         vTigerAdmin = component.Setup(GetModuleID, "vTigerAdmin")
         vTigerPass = component.Setup(GetModuleID, "vTigerPass")
         vTigerURL = component.Get_URL(component.Setup(GetModuleID, "vTigerURL"))
-        xmlhttpPost = HttpContext.Current.Server.CreateObject("Microsoft.XMLHTTP")
+        xmlhttpPost = CreateObject("Microsoft.XMLHTTP")
         If Not sUserID = "" Then
             Query = New DataSet
             ' Only members flagged vTigerLead='1' match, so a member flagged as a contact is
@@ -205,7 +205,7 @@ Public Class clsVTiger
         vTigerPass = component.Setup(GetModuleID, "vTigerPass")
         vTigerURL = component.Get_URL(component.Setup(GetModuleID, "vTigerURL"))
         sContactID = ""
-        xmlhttpPost = HttpContext.Current.Server.CreateObject("Microsoft.XMLHTTP")
+        xmlhttpPost = CreateObject("Microsoft.XMLHTTP")
         Query = New DataSet
         Query = control.ExecuteSQL(1, "SELECT * FROM Invoices WHERE InvoiceID='" & component.FixWord(sInvoiceID) & "'")
         ' An unknown invoice ID returns no row, and nothing is sent.
@@ -257,7 +257,7 @@ Public Class clsVTiger
         vTigerAdmin = component.Setup(GetModuleID, "vTigerAdmin")
         vTigerPass = component.Setup(GetModuleID, "vTigerPass")
         vTigerURL = component.Get_URL(component.Setup(GetModuleID, "vTigerURL"))
-        xmlhttpPost = HttpContext.Current.Server.CreateObject("Microsoft.XMLHTTP")
+        xmlhttpPost = CreateObject("Microsoft.XMLHTTP")
         Query = New DataSet
         ' The inner join on CatID means a product without a matching category returns no row, so
         ' nothing is sent.

@@ -27,7 +27,7 @@ Public Class clsSugarCRM
 		Dim SugarCRMPass As String = component.Setup(GetModuleID, "SugarCRMPass")
 		Dim SugarCRMURL As String = component.Setup(GetModuleID, "SugarCRMURL")
 		
-		X = System.Web.HttpContext.Current.Server.CreateObject("Microsoft.XMLHTTP")
+		X = CreateObject("Microsoft.XMLHTTP")
 		
 		'CONSTRUCT XML FOR LOGIN
 		Message = Message & "<?xml version=""1.0"" encoding=""utf-8""?>" & vbNewLine
@@ -87,7 +87,7 @@ Public Class clsSugarCRM
 		SugarCRMPass = component.Setup(GetModuleID, "SugarCRMPass")
 		SugarCRMURL = component.Setup(GetModuleID, "SugarCRMURL")
 		
-		X = System.Web.HttpContext.Current.Server.CreateObject("Microsoft.XMLHTTP")
+		X = CreateObject("Microsoft.XMLHTTP")
 		
 		If sEmail <> "" Then
 			'CONSTRUCT XML
@@ -133,7 +133,7 @@ Public Class clsSugarCRM
 		Dim SugarCRMPass As String = component.Setup(GetModuleID, "SugarCRMPass")
 		Dim SugarCRMURL As String = component.Setup(GetModuleID, "SugarCRMURL")
 		
-		xmlObj = System.Web.HttpContext.Current.Server.CreateObject("Microsoft.XMLHTTP")
+		xmlObj = CreateObject("Microsoft.XMLHTTP")
 		
 		' An empty user id ends the call before any request is sent.
 		If sUserID = "" Then Exit Sub

@@ -3,7 +3,7 @@
 
 The site reaches it as its HTTP proxy (http_proxy/https_proxy, set by scripts/site.sh for the
 portal's process): no request leaves this machine. Authorize.Net (AIM transact.dll and the ARB XML
-API) is answered here; every other host and every tunnel (CONNECT, which an https address asks
+API) is answered here, the other outside services by stubs/services/services.py; every other host and every tunnel (CONNECT, which an https address asks
 for) is refused, which the portal's code takes as a failed, unpaid charge. A charge is declined,
 unless a test's own call has asked for approvals first:
 
@@ -15,9 +15,14 @@ Python 3 standard library only.
 """
 import argparse
 import http.server
+import os
+import sys
 import threading
 import urllib.parse
 import uuid
+
+sys.path.insert(0, os.path.join(os.path.dirname(os.path.abspath(__file__)), '..', 'services'))
+import services  # noqa: E402
 
 LOCK = threading.Lock()
 STATE = {'approve': 0, 'log': []}
@@ -61,6 +66,9 @@ class Handler(http.server.BaseHTTPRequestHandler):
                 with LOCK:
                     return self.answer(200, '\n'.join(STATE['log']))
             return self.answer(404, 'not found')
+        reply = services.answer(self.command, url, body)
+        if reply:
+            return self.answer(*reply)
         if not host.endswith('authorize.net'):
             return self.answer(502, 'no stand-in for ' + host)
         form = urllib.parse.parse_qs(body.decode('utf-8', 'replace'))
