@@ -294,7 +294,7 @@ Partial Public Class clsFunctions
         Dim strPath As String = System.Configuration.ConfigurationManager.AppSettings(strDir)
         If strPath = "" Then strPath = Site_Root() & strFolder & "\"
         If Not strPath.EndsWith("\") AndAlso Not strPath.EndsWith("/") Then strPath &= "\"
-        Return strPath
+        Return LocalPath(strPath)
     End Function
 
     Private Function Site_Root() As String

@@ -20,7 +20,7 @@ Public Class clsGetUpload
             If component.Request("Download", True) = "Yes" Then
                 context.Response.AddHeader("content-disposition", "filename=" + component.openNull(RetrieveDS.Tables(0).Rows(0).Item("FileName"), False))
             End If
-            context.Response.BinaryWrite(clsEncoding.StringToBytes(clsEncoding.Base64Decode(component.openNull(RetrieveDS.Tables(0).Rows(0).Item("FileContents"), False))))
+            context.Response.BinaryWrite(Convert.FromBase64String(component.openNull(RetrieveDS.Tables(0).Rows(0).Item("FileContents"), False)))
             context.ApplicationInstance.CompleteRequest()
 
         End If
