@@ -11,13 +11,11 @@ Imports System.Runtime.InteropServices
 Public Class clsXMLHTTP
     Private myRequest As HttpWebRequest
     Private myBody As String = ""
-    Private myStatus As Integer
 
     Public Sub open(ByVal strMethod As String, ByVal strURL As String, Optional ByVal bAsync As Boolean = False)
         myRequest = CType(WebRequest.Create(strURL), HttpWebRequest)
         myRequest.Method = strMethod
         myBody = ""
-        myStatus = 0
     End Sub
 
     Public Sub setRequestHeader(ByVal strName As String, ByVal strValue As String)
@@ -39,7 +37,6 @@ Public Class clsXMLHTTP
             objResponse = CType(ex.Response, HttpWebResponse)
         End Try
         Using objResponse
-            myStatus = CInt(objResponse.StatusCode)
             Using objReader As New StreamReader(objResponse.GetResponseStream())
                 myBody = objReader.ReadToEnd()
             End Using
@@ -49,12 +46,6 @@ Public Class clsXMLHTTP
     Public ReadOnly Property responseText As String
         Get
             Return myBody
-        End Get
-    End Property
-
-    Public ReadOnly Property status As Integer
-        Get
-            Return myStatus
         End Get
     End Property
 End Class
