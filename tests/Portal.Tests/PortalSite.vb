@@ -44,11 +44,23 @@ Public Class PortalSite
         End Using
     End Function
 
+    ' Below the system's ephemeral range, where the stand-ins that site.sh starts on port 0 land, so no
+    ' port handed out here is taken by one of them before its site binds it.
+    Private Shared lastPort As Integer = 20000 + (Process.GetCurrentProcess().Id Mod 250) * 40
+
     Private Shared Function FreePort() As Integer
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        FreePort = CType(listener.LocalEndpoint, IPEndPoint).Port
-        listener.Stop()
+        SyncLock GetType(PortalSite)
+            Do
+                lastPort += 1
+                Try
+                    Dim listener As New TcpListener(IPAddress.Loopback, lastPort)
+                    listener.Start()
+                    listener.Stop()
+                    Return lastPort
+                Catch ex As SocketException
+                End Try
+            Loop
+        End SyncLock
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
