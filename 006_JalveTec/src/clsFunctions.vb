@@ -343,8 +343,9 @@ Partial Public Class clsFunctions
     End Sub
 
     ''' <summary>
-    ''' Sends the browser elsewhere and ends the response: the callers return right after, so no
-    ''' exception is thrown; a later Redirect in the same request does not change where it goes.
+    ''' Sends the browser elsewhere and ends the response, as Response.Redirect does: in a request the
+    ''' site runs, nothing after the call runs; a later Redirect in the same request does not change
+    ''' where it goes.
     ''' </summary>
     Public Sub Redirect(ByVal strURL As String)
         Dim ctx As HttpContext = HttpContext.Current
@@ -352,7 +353,10 @@ Partial Public Class clsFunctions
         If ctx Is Nothing Then Exit Sub
         If ctx.Response.IsRequestBeingRedirected Then Exit Sub
         ctx.Response.Redirect(strURL, False)
-        If Not ctx.ApplicationInstance Is Nothing Then ctx.ApplicationInstance.CompleteRequest()
+        If Not ctx.ApplicationInstance Is Nothing Then
+            ctx.ApplicationInstance.CompleteRequest()
+            ctx.Response.End()
+        End If
     End Sub
 
 #End Region
