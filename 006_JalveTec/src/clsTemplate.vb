@@ -143,7 +143,7 @@ Public Class clsTemplate
 
         If component.Session_User_ID() <> "" Then
             dr = Page_Row(lModuleID)
-            control.ExecuteSQL(0, "UPDATE OnlineUsers SET LastActive='" & component.Format_Date(Now, 2, 0) & "'" & IIf(dr Is Nothing, "", ",Location='" & component.FixWord(component.openNull(dr("LinkText"), False)) & "'") & " WHERE UserID='" & component.FixWord(component.Session_User_ID()) & "'")
+            control.ExecuteSQL(0, "UPDATE OnlineUsers SET LastActive='" & component.Format_Date(Now, 2, 0) & "'" & If(dr Is Nothing, "", ",Location='" & component.FixWord(component.openNull(dr("LinkText"), False)) & "'") & " WHERE UserID='" & component.FixWord(component.Session_User_ID()) & "'")
         End If
 
         ' The home page (16) draws the counter itself (clsDefault.USR_Load).

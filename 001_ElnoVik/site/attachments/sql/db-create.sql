@@ -485,8 +485,7 @@ CREATE TABLE [ELearnHomework] (
 	[HomeID] [bigint] NULL DEFAULT 0,
 	[CourseID] [bigint] NULL DEFAULT 0,
 	[HWTitle] [varchar] (255) NULL DEFAULT '',
-	[Description] [text] NULL DEFAULT '',
-	[FileName] [varchar] (255) NULL DEFAULT ''
+	[Description] [text] NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [ELearnStudents] (
