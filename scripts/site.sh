@@ -8,7 +8,8 @@
 #   scripts/site.sh stop      stop what start left running
 # Settings (environment): SITE_PORT (8080), FCGI_PORT (9101), SQL_PORT (1433), DB_NAME (portal),
 # DB_USER (sa), DB_PASS (sa), SITE_DIR (./site), RUN_DIR (./.run). Logs and pids are in RUN_DIR; the
-# stand-in's databases in RUN_DIR/sqlserver/.
+# stand-in's databases in RUN_DIR/sqlserver/; the mail the site sends (SMTP stand-in, on a free port
+# web.config names as MailServerIP) in RUN_DIR/mail/.
 # The web parts add their folders to SITE_PARTS and their projects to PROJECTS.
 set -euo pipefail
 cd "$(dirname "$0")/.."
@@ -36,6 +37,7 @@ stop() {
     if [ -f "$RUN/nginx.pid" ]; then nginx -c "$RUN/nginx.conf" -s quit 2>/dev/null || stop_pid nginx; fi
     stop_pid fastcgi
     stop_pid sqlserver
+    stop_pid smtp
     sleep 1
 }
 
@@ -63,6 +65,12 @@ mkdir -p "$SITE/bin" "$SITE/attachments/sql"
 for p in "${PROJECTS[@]}"; do cp "$(dirname "$p")"/bin/Debug/*.dll "$SITE/bin/"; done
 for d in "${SITE_PARTS[@]}"; do cp -r "$d"/. "$SITE/"; done
 
+# SMTP stand-in: the mail the site sends is kept as files in RUN_DIR/mail/.
+python3 stubs/smtp/server.py --port 0 --dir "$RUN/mail" >"$RUN/smtp.log" 2>&1 &
+echo $! >"$RUN/smtp.pid"
+for _ in $(seq 1 60); do grep -q READY "$RUN/smtp.log" && break; sleep 0.2; done
+MAIL_PORT=$(sed -n 's/^READY //p' "$RUN/smtp.log")
+
 CONN="DATABASE=$DB_NAME;SERVER=127.0.0.1,$SQL_PORT;user id=$DB_USER;PASSWORD=$DB_PASS;"
 [ "${1:-start}" = install ] && CONN_LINE="" || CONN_LINE="<add key=\"CONNECTION_STRING\" value=\"$CONN\" />"
 cat >"$SITE/web.config" <<EOF
@@ -72,6 +80,7 @@ cat >"$SITE/web.config" <<EOF
     $CONN_LINE
     <add key="CONNECTION_DATABASETYPE" value="OleDb" />
     <add key="PortalID" value="0" />
+    <add key="MailServerIP" value="127.0.0.1:$MAIL_PORT" />
   </appSettings>
   <system.web>
     <compilation debug="true" defaultLanguage="C#" />
