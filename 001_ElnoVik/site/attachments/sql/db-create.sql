@@ -1269,13 +1269,19 @@ CREATE TABLE [Sports] (
 	[SportName] [varchar] (255) NULL DEFAULT '',
 	[SportID] [bigint] NULL DEFAULT 0,
 	[PortalID] [bigint] NULL DEFAULT 0,
-	[MenSport] [varchar] (255) NULL DEFAULT ''
+	[MenSport] [varchar] (255) NULL DEFAULT '',
+	[TeamYear] [varchar] (255) NULL DEFAULT '',
+	[SeasonOutlook] [text] NULL DEFAULT '',
+	[Recap] [text] NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [SportsCoaches] (
 	[CoachID] [bigint] NULL DEFAULT 0,
 	[PortalID] [bigint] NULL DEFAULT 0,
-	[FullName] [varchar] (255) NULL DEFAULT ''
+	[FullName] [varchar] (255) NULL DEFAULT '',
+	[SportID] [bigint] NULL DEFAULT 0,
+	[CoachTitle] [varchar] (255) NULL DEFAULT '',
+	[Bios] [text] NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [SportsGames] (
