@@ -756,6 +756,12 @@ class Translator:
             if ctype in TEXT_TYPES:
                 parts.append('COLLATE NOCASE')
             cols.append(' '.join(parts))
+            if ctype in ('INT', 'SMALLINT', 'TINYINT', 'BIGINT', 'BIT'):
+                # SQL Server stores '' given to a number column as 0.
+                for ev in ('INSERT', 'UPDATE OF %s' % qi(col)):
+                    extra.append('CREATE TRIGGER %s AFTER %s ON %s FOR EACH ROW WHEN NEW.%s = \'\' BEGIN '
+                                 'UPDATE %s SET %s = 0 WHERE rowid = NEW.rowid; END'
+                                 % (qi('zero_%s_%s_%s' % (table, col, ev[0])), ev, qi(table), qi(col), qi(table), qi(col)))
             if identity is not None:
                 seed, inc = identity
                 extra.append('CREATE TRIGGER %s AFTER INSERT ON %s FOR EACH ROW WHEN NEW.%s IS NULL BEGIN '
