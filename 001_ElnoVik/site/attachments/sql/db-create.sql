@@ -560,8 +560,7 @@ CREATE TABLE [FormAnswers] (
 	[FormID] [bigint] NULL DEFAULT 0,
 	[QuestionID] [bigint] NULL DEFAULT 0,
 	[AnswerID] [bigint] NULL DEFAULT 0,
-	[SubmitDate] [datetime] NULL,
-	[Username] [varchar] (255) NULL DEFAULT ''
+	[SubmitDate] [datetime] NULL
 )
 [[GO]]
 CREATE TABLE [FormOptions] (
@@ -1306,7 +1305,6 @@ CREATE TABLE [SportsPlayers] (
 	[PlayerOfTheWeek] [bit] NULL DEFAULT 0,
 	[PlayerYear] [varchar] (255) NULL DEFAULT '',
 	[SportID] [bigint] NULL DEFAULT 0,
-	[FileName] [varchar] (255) NULL DEFAULT '',
 	[HighSchool] [varchar] (255) NULL DEFAULT '',
 	[PlayerHeight] [varchar] (255) NULL DEFAULT '',
 	[PlayerPosition] [varchar] (255) NULL DEFAULT '',
