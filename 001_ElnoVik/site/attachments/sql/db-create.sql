@@ -793,7 +793,6 @@ CREATE TABLE [LiveChatLogs] (
 	[Message] [text] NULL DEFAULT '',
 	[UserID] [varchar] (50) NULL DEFAULT '',
 	[LogID] [bigint] NULL DEFAULT 0,
-	[Username] [varchar] (255) NULL DEFAULT '',
 	[DateTime] [datetime] NULL
 )
 [[GO]]
@@ -1398,7 +1397,6 @@ CREATE TABLE [UserReviewAnswers] (
 	[Answer] [text] NULL DEFAULT '',
 	[CatID] [bigint] NULL DEFAULT 0,
 	[UserID] [varchar] (50) NULL DEFAULT '',
-	[Username] [varchar] (255) NULL DEFAULT '',
 	[PortalID] [bigint] NULL DEFAULT 0
 )
 [[GO]]
