@@ -64,7 +64,7 @@ Public Class clsLibrary
 
             strStringBuilder.Send("function PlayAudioFile(intid,strFile){")
             strStringBuilder.Send("var s2 = new SWFObject(""audioplayer.swf"", ""single"", ""240"", ""17"", ""7"");")
-            strStringBuilder.Send("s2.addVariable(""file"",""" & component.GetDirValue("LibraryDir") & """+strFile);")
+            strStringBuilder.Send("s2.addVariable(""file"",""" & component.GetDirValue("LibraryDir", True) & """+strFile);")
             strStringBuilder.Send("s2.addVariable(""backcolor"",""0xFFFFFF"");")
             strStringBuilder.Send("s2.addVariable(""frontcolor"",""0x000000"");")
             strStringBuilder.Send("s2.addVariable(""lightcolor"",""0xAAAAAA"");")
@@ -127,7 +127,7 @@ Public Class clsLibrary
         dsCount = control.ExecuteSQL(1, "SELECT FileName FROM Uploads WHERE UniqueID='" & component.FixWord(strFileID) & "' AND ModuleID='" & GetModuleID & "'")
         If dsCount.Tables(0).Rows.Count > 0 Then
             If component.Request("DownloadFile", True) = "Yes" Then
-                component.Redirect(component.GetDirValue("LibraryDir") & component.openNull(dsCount.Tables(0).Rows(0)("FileName")))
+                component.Redirect(component.GetDirValue("LibraryDir", True) & component.openNull(dsCount.Tables(0).Rows(0)("FileName")))
             End If
         End If
         dsCount.Dispose()
@@ -211,7 +211,7 @@ Public Class clsLibrary
             Call component.Activity_Write("ADDFILE", component.LangText("File has been successfully uploaded in the file libraries.") & vbNewLine, GetModuleID, strUniqueID)
         End If
 
-        Call component.UpdateRecord("CatID,UserID,Field1,Field2,Field3,Field4,PortalID", "LibrariesFiles", "FileID", strUniqueID, "Approved|%|eDownload|$$|0|%|" & Val(component.Request("OfferPrice", True)), "Downloads|%|FileID|%|DatePosted|$$|0|%|" & strUniqueID & "|%|" & component.Format_Date(Date.Now(), 2))
+        Call component.UpdateRecord("CatID,Field1,Field2,Field3,Field4,PortalID", "LibrariesFiles", "FileID", strUniqueID, "Approved|%|eDownload|$$|0|%|" & Val(component.Request("OfferPrice", True)), "Downloads|%|FileID|%|DatePosted|%|UserID|$$|0|%|" & strUniqueID & "|%|" & component.Format_Date(Date.Now(), 2) & "|%|" & component.Session_User_ID())
 
         Call component.Upload_Save_Record(GetModuleID, strUniqueID, "LibraryDir", "1", strNewFileName)
         Call objApproval.USR_Approval_Check(GetModuleID, strUniqueID, False)
@@ -679,7 +679,7 @@ Public Class clsLibrary
 
                 strStringBuilder.Send("<table align=""center"" width=""80%"" class=""Table"" cellpadding=""0"" cellspacing=""0"">")
                 strStringBuilder.Send("<tr class=""TableBody1"">")
-                strStringBuilder.Send("<td><table cellpadding=""2"" cellspacing=""1""><tr><td width=""98"" align=""center"" valign=""top"">" & component.insImage("" & component.GetDirValue("LibraryDir") & "thumb_" & component.openNull(dsDatabase.Tables(0).Rows(intLoopNum)("FileName")), component.openNull(dsDatabase.Tables(0).Rows(intLoopNum)("Field1")), "", "", False) & "<br/>")
+                strStringBuilder.Send("<td><table cellpadding=""2"" cellspacing=""1""><tr><td width=""98"" align=""center"" valign=""top"">" & component.insImage("" & component.GetDirValue("LibraryDir", True) & "thumb_" & component.openNull(dsDatabase.Tables(0).Rows(intLoopNum)("FileName")), component.openNull(dsDatabase.Tables(0).Rows(intLoopNum)("Field1")), "", "", False) & "<br/>")
                 strStringBuilder.Send("" & component.insHref(component.GetMasterDomain() & "/library/" & component.openNull(dsDatabase.Tables(0).Rows(intLoopNum)("FileName")), "Open Image", "", True, , "UpdateCount('" & strFileID & "');", , , , True, "lightbox") & "</td>")
                 strStringBuilder.Send("<td width=""190"" valign=""top""><b>" & component.openNull(dsDatabase.Tables(0).Rows(intLoopNum)("Field1")) & "</b><br/>")
                 strStringBuilder.Send("<b>" & component.LangText("Date Posted") & "</b> " & component.Format_Date(component.openNull(dsDatabase.Tables(0).Rows(intLoopNum)("DatePosted")), 1, 1) & "<br/>")
@@ -1296,13 +1296,13 @@ Public Class clsLibrary
                 strStringBuilder.Send("s1.addParam(""allowfullscreen"",""true"");")
                 strStringBuilder.Send("s1.addVariable(""width"",""480"");")
                 strStringBuilder.Send("s1.addVariable(""height"",""360"");")
-                strStringBuilder.Send("s1.addVariable(""file"",""" & clsEncoding.UrlEncode(component.GetDirValue("LibraryDir") & strVideoName) & """);")
+                strStringBuilder.Send("s1.addVariable(""file"",""" & clsEncoding.UrlEncode(component.GetDirValue("LibraryDir", True) & strVideoName) & """);")
                 strStringBuilder.Send("s1.addVariable(""autostart"",""true"");")
                 strStringBuilder.Send("s1.write(""container"");")
                 strStringBuilder.Send("</script>")
             Else
                 strStringBuilder.Send("<object id=""VIDEO"" width=""480"" height=""360"" CLASSID=""CLSID:6BF52A52-394A-11d3-B153-00C04F79FAA6"" type=""application/x-oleobject"">")
-                strStringBuilder.Send("<param name=""URL"" value=""" & component.GetDirValue("LibraryDir") & strVideoName & """>'")
+                strStringBuilder.Send("<param name=""URL"" value=""" & component.GetDirValue("LibraryDir", True) & strVideoName & """>'")
                 strStringBuilder.Send("<param name=""SendPlayStateChangeEvents"" value=""True"">")
                 strStringBuilder.Send("<param name=""AutoStart"" value=""True"">")
                 strStringBuilder.Send("<param name=""uiMode"" value=""none"">")
@@ -1386,7 +1386,7 @@ Public Class clsLibrary
                 strStringBuilder.Send("function PlayAudioFile(){")
                 strStringBuilder.Send("var strText = '';")
                 strStringBuilder.Send("strText = strText + '<OBJECT id=""audiofile"" width=""320"" height=""240"" CLASSID=""CLSID:6BF52A52-394A-11d3-B153-00C04F79FAA6"" type=""application/x-oleobject"">';")
-                strStringBuilder.Send("strText = strText + '<PARAM name=""URL"" value=""" & component.GetDirValue("LibraryDir") & strAudioName & """>';")
+                strStringBuilder.Send("strText = strText + '<PARAM name=""URL"" value=""" & component.GetDirValue("LibraryDir", True) & strAudioName & """>';")
                 strStringBuilder.Send("strText = strText + '<PARAM name=""SendPlayStateChangeEvents"" value=""True"">';")
                 strStringBuilder.Send("strText = strText + '<PARAM name=""AutoStart"" value=""True"">';")
                 strStringBuilder.Send("strText = strText + '<PARAM name=""uiMode"" value=""none"">';")
@@ -1400,7 +1400,7 @@ Public Class clsLibrary
 
                 strStringBuilder.Send("function PlayAudioFile(){")
                 strStringBuilder.Send("var s2 = new SWFObject(""audioplayer.swf"", ""single"", ""240"", ""17"", ""7"");")
-                strStringBuilder.Send("s2.addVariable(""file"",""" & component.GetDirValue("LibraryDir") & strAudioName & """);")
+                strStringBuilder.Send("s2.addVariable(""file"",""" & component.GetDirValue("LibraryDir", True) & strAudioName & """);")
                 strStringBuilder.Send("s2.addVariable(""backcolor"",""0xFFFFFF"");")
                 strStringBuilder.Send("s2.addVariable(""frontcolor"",""0x000000"");")
                 strStringBuilder.Send("s2.addVariable(""lightcolor"",""0xAAAAAA"");")
