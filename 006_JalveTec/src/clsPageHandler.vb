@@ -34,7 +34,7 @@ Public Class clsPageHandler
         If strPage.StartsWith("cwadmin/", StringComparison.OrdinalIgnoreCase) Then
             ' The admin check the module pages make themselves: login first, then the page's key.
             component.RequireLogin(component.Security(strRow(7)), True)
-            If context.Response.IsRequestBeingRedirected Then Exit Sub
+            If Redirected(context) Then Exit Sub
             If Not component.CompareKeys(component.Security(strRow(7)), True) Then
                 context.Response.Write(Admin_Layout(component.Error_Show(300), False))
                 Exit Sub
@@ -43,7 +43,16 @@ Public Class clsPageHandler
 
         Dim objMethod As Reflection.MethodInfo = Nothing
         Dim objResult As Object = Call_Member(strRow, context.Request, objMethod)
-        If context.Response.IsRequestBeingRedirected OrElse objMethod.ReturnType Is GetType(Void) OrElse strRow(6) = "none" Then Exit Sub
+        ' goto:<url> - a member that saves and sends the browser nowhere: the browser goes on to the url (@Name = Request(Name)).
+        If strRow(6).StartsWith("goto:") AndAlso Not Redirected(context) Then component.Redirect(Text.RegularExpressions.Regex.Replace(strRow(6).Substring(5), "@(\w+)", Function(m) HttpUtility.UrlEncode(context.Request(m.Groups(1).Value) & "")))
+        ' A Sub that saved without sending the visitor on: the page goes on with its next row that fits (its list).
+        Do While objMethod.ReturnType Is GetType(Void) AndAlso strRow(6) = "page" AndAlso Not Redirected(context)
+            strRow = Page_Row(strPage, context.Request, strRow)
+            If strRow Is Nothing Then Exit Sub
+            objMethod = Nothing
+            objResult = Call_Member(strRow, context.Request, objMethod)
+        Loop
+        If Redirected(context) OrElse objMethod.ReturnType Is GetType(Void) OrElse strRow(6) = "none" Then Exit Sub
         strHTML = CStr(objResult)
 
         Select Case strRow(6)
@@ -60,6 +69,11 @@ Public Class clsPageHandler
         End Select
     End Sub
 
+    ''' <summary>Whether the member sent the browser elsewhere (Mono clears IsRequestBeingRedirected when Redirect returns).</summary>
+    Private Shared Function Redirected(ByVal context As HttpContext) As Boolean
+        Return context.Response.RedirectLocation <> "" OrElse (context.Response.StatusCode >= 300 AndAlso context.Response.StatusCode < 400)
+    End Function
+
     ''' <summary>The page's path under the site root, without a portal's /portals/N/ folder: "faq.aspx", "cwadmin/admfaq.aspx".</summary>
     Public Shared Function Page_Name(ByVal strPath As String) As String
         Dim strRoot As String = HttpRuntime.AppDomainAppVirtualPath
@@ -71,8 +85,8 @@ Public Class clsPageHandler
         Return LCase(strPath)
     End Function
 
-    ''' <summary>The first row of the page whose condition fits the request (Nothing for a page the table lacks).</summary>
-    Public Shared Function Page_Row(ByVal strPage As String, ByVal objRequest As HttpRequest) As String()
+    ''' <summary>The first row of the page (after the row strAfter, when given) whose condition fits the request (Nothing for a page the table lacks).</summary>
+    Public Shared Function Page_Row(ByVal strPage As String, ByVal objRequest As HttpRequest, Optional ByVal strAfter() As String = Nothing) As String()
         Dim objRows As List(Of String()) = Nothing
         SyncLock PageRows
             Dim strFile As String = IO.Path.Combine(HttpRuntime.AppDomainAppPath, "pages.tsv")
@@ -90,7 +104,7 @@ Public Class clsPageHandler
             If Not PageRows.TryGetValue(strPage, objRows) Then Return Nothing
         End SyncLock
 
-        For Each strRow() As String In objRows
+        For Each strRow() As String In Linq.Enumerable.Skip(objRows, objRows.IndexOf(strAfter) + 1)
             Dim bFits As Boolean = True
             For Each strCondition As String In Split(strRow(1), "&")
                 If strCondition = "" Then Continue For
@@ -139,6 +153,8 @@ Public Class clsPageHandler
             End If
             Dim objParamType As Type = objParams(i).ParameterType
             If objParamType.IsByRef Then objParamType = objParamType.GetElementType()
+            ' A number the request may leave out (admcategory.aspx?PortalID=0 names no ModuleID) reads as 0, as Val gives.
+            If TypeOf objValue Is String AndAlso objParamType.IsPrimitive AndAlso objParamType IsNot GetType(Boolean) AndAlso objParamType IsNot GetType(Char) Then objValue = Val(objValue)
             objValues(i) = CTypeDynamic(objValue, objParamType)
         Next
 

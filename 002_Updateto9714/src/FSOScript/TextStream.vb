@@ -15,6 +15,7 @@ Namespace FSOScript
         ''' encoding from the byte order mark. For writing and appending, only True gives UTF-16.
         ''' </summary>
         Friend Function Open(filename As String, Optional ByVal IOMode As IOMode = IOMode.ForReading, Optional ByVal Format As TriState = TriState.False, Optional ByVal Create As Boolean = True) As Boolean
+            System.IO.File.Open(filename, If(Create, FileMode.OpenOrCreate, FileMode.Open), FileAccess.Read, FileShare.ReadWrite).Close()
             Select Case IOMode
                 Case IOMode.ForReading
                     If Format = TriState.False Then

@@ -149,7 +149,6 @@ CREATE TABLE [AuctionAds] (
 	[Description] [text] NULL DEFAULT '',
 	[UserID] [varchar] (50) NULL DEFAULT '',
 	[AuctionID] [bigint] NULL DEFAULT 0,
-	[BidUsername] [varchar] (255) NULL DEFAULT '',
 	[Approved] [bit] NULL DEFAULT 0,
 	[BidIncrease] [money] NULL DEFAULT 0,
 	[PortalID] [bigint] NULL DEFAULT 0,
@@ -158,9 +157,7 @@ CREATE TABLE [AuctionAds] (
 	[LinkID] [bigint] NULL DEFAULT 0,
 	[MaxBid] [money] NULL DEFAULT 0,
 	[TotalBids] [int] NULL DEFAULT 0,
-	[Username] [varchar] (255) NULL DEFAULT '',
 	[BidUserID] [varchar] (50) NULL DEFAULT '',
-	[FileCount] [int] NULL DEFAULT 0,
 	[Quantity] [int] NULL DEFAULT 0,
 	[StartBid] [money] NULL DEFAULT 0
 )
@@ -184,7 +181,9 @@ CREATE TABLE [Blog] (
 	[DatePosted] [datetime] NULL,
 	[EmailReply] [bit] NULL DEFAULT 0,
 	[Message] [text] NULL DEFAULT '',
-	[TotalBlogs] [int] NULL DEFAULT 0
+	[TotalBlogs] [int] NULL DEFAULT 0,
+	[Comments] [bit] NULL DEFAULT 0,
+	[Hits] [int] NULL DEFAULT 0
 )
 [[GO]]
 CREATE TABLE [BusinessListings] (
@@ -210,7 +209,6 @@ CREATE TABLE [BusinessListings] (
 	[AlbumID] [bigint] NULL DEFAULT 0,
 	[FullDescription] [text] NULL DEFAULT '',
 	[ClaimID] [bigint] NULL DEFAULT 0,
-	[Username] [varchar] (255) NULL DEFAULT '',
 	[Categories] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
@@ -233,7 +231,6 @@ CREATE TABLE [Categories] (
 	[Keywords] [text] NULL DEFAULT '',
 	[SEODescription] [text] NULL DEFAULT '',
 	[SEOPageTitle] [varchar] (255) NULL DEFAULT '',
-	[FileName] [varchar] (255) NULL DEFAULT '',
 	[ISAPIURL] [varchar] (255) NULL DEFAULT '',
 	[ShowList] [bit] NULL DEFAULT 0
 )
@@ -272,7 +269,6 @@ CREATE TABLE [CAuction] (
 	[TotalBids] [int] NULL DEFAULT 0,
 	[UserID] [varchar] (50) NULL DEFAULT '',
 	[EndDate] [datetime] NULL,
-	[FileCount] [int] NULL DEFAULT 0,
 	[MaxBid] [money] NULL DEFAULT 0,
 	[ReserveBid] [money] NULL DEFAULT 0,
 	[StartBid] [money] NULL DEFAULT 0,
@@ -314,10 +310,7 @@ CREATE TABLE [ClassifiedsAds] (
 	[PortalID] [bigint] NULL DEFAULT 0,
 	[SoldDate] [datetime] NULL,
 	[Quantity] [int] NULL DEFAULT 0,
-	[ClassifiedLogo] [varchar] (255) NULL DEFAULT '',
-	[SoldUsername] [varchar] (255) NULL DEFAULT '',
-	[Username] [varchar] (255) NULL DEFAULT '',
-	[FileCount] [int] NULL DEFAULT 0
+	[ClassifiedLogo] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [ClassifiedsFeedback] (
@@ -412,7 +405,11 @@ CREATE TABLE [DiscountSystem] (
 	[CatID] [bigint] NULL DEFAULT 0,
 	[UserID] [varchar] (50) NULL DEFAULT '',
 	[DatePosted] [datetime] NULL,
-	[Visits] [int] NULL DEFAULT 0
+	[Visits] [int] NULL DEFAULT 0,
+	[City] [varchar] (255) NULL DEFAULT '',
+	[State] [varchar] (255) NULL DEFAULT '',
+	[PostalCode] [varchar] (255) NULL DEFAULT '',
+	[Country] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [ELearnCourses] (
@@ -523,7 +520,6 @@ CREATE TABLE [EventCalendar] (
 	[Duration] [int] NULL DEFAULT 0,
 	[Recurring] [int] NULL DEFAULT 0,
 	[RecurringCycle] [varchar] (255) NULL DEFAULT '',
-	[FileCount] [int] NULL DEFAULT 0,
 	[ImageFile] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
@@ -641,7 +637,10 @@ CREATE TABLE [Games] (
 [[GO]]
 CREATE TABLE [GroupLists] (
 	[ListName] [varchar] (255) NULL DEFAULT '',
-	[ListID] [bigint] NULL DEFAULT 0
+	[ListID] [bigint] NULL DEFAULT 0,
+	[Description] [text] NULL DEFAULT '',
+	[DatePosted] [datetime] NULL,
+	[UserID] [varchar] (50) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [GroupListsUsers] (
@@ -711,7 +710,16 @@ CREATE TABLE [JobListCompanies] (
 	[PortalID] [bigint] NULL DEFAULT 0,
 	[CompanyName] [varchar] (255) NULL DEFAULT '',
 	[UserID] [varchar] (50) NULL DEFAULT '',
-	[DatePosted] [datetime] NULL
+	[DatePosted] [datetime] NULL,
+	[Address1] [varchar] (255) NULL DEFAULT '',
+	[Address2] [varchar] (255) NULL DEFAULT '',
+	[City] [varchar] (255) NULL DEFAULT '',
+	[State] [varchar] (255) NULL DEFAULT '',
+	[PostalCode] [varchar] (255) NULL DEFAULT '',
+	[Country] [varchar] (255) NULL DEFAULT '',
+	[Description] [text] NULL DEFAULT '',
+	[EmailAddress] [varchar] (255) NULL DEFAULT '',
+	[Employees] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [JobListings] (
@@ -724,20 +732,30 @@ CREATE TABLE [JobListings] (
 	[CompanyID] [bigint] NULL DEFAULT 0,
 	[DatePosted] [datetime] NULL,
 	[TitleID] [bigint] NULL DEFAULT 0,
-	[EmailAddress] [varchar] (255) NULL DEFAULT ''
+	[EmailAddress] [varchar] (255) NULL DEFAULT '',
+	[JobType] [varchar] (255) NULL DEFAULT '',
+	[Salary] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [JobListResumes] (
 	[PortalID] [bigint] NULL DEFAULT 0,
 	[ResumeID] [bigint] NULL DEFAULT 0,
 	[UserID] [varchar] (50) NULL DEFAULT '',
-	[ViewAble] [bit] NULL DEFAULT 0
+	[ViewAble] [bit] NULL DEFAULT 0,
+	[JobTitle1] [varchar] (255) NULL DEFAULT '',
+	[JobTitle2] [varchar] (255) NULL DEFAULT '',
+	[JobTitle3] [varchar] (255) NULL DEFAULT '',
+	[JobTitle4] [varchar] (255) NULL DEFAULT '',
+	[JobTitle5] [varchar] (255) NULL DEFAULT '',
+	[ResumeText] [text] NULL DEFAULT '',
+	[DatePosted] [datetime] NULL
 )
 [[GO]]
 CREATE TABLE [JobListTitles] (
 	[TitleName] [varchar] (255) NULL DEFAULT '',
 	[PortalID] [bigint] NULL DEFAULT 0,
-	[TitleID] [bigint] NULL DEFAULT 0
+	[TitleID] [bigint] NULL DEFAULT 0,
+	[PageText] [text] NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [LibrariesFiles] (
@@ -928,7 +946,6 @@ CREATE TABLE [News] (
 	[DisplayType] [varchar] (255) NULL DEFAULT '',
 	[Message] [text] NULL DEFAULT '',
 	[ExpireDate] [datetime] NULL,
-	[FileCount] [int] NULL DEFAULT 0,
 	[Picture] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
@@ -1064,7 +1081,8 @@ CREATE TABLE [PricingOptions] (
 	[Featured] [bit] NULL DEFAULT 0,
 	[ModuleID] [bigint] NULL DEFAULT 0,
 	[UniqueID] [bigint] NULL DEFAULT 0,
-	[BoldTitle] [bit] NULL DEFAULT 0
+	[BoldTitle] [bit] NULL DEFAULT 0,
+	[Highlight] [bit] NULL DEFAULT 0
 )
 [[GO]]
 CREATE TABLE [Profiles] (
@@ -1081,7 +1099,6 @@ CREATE TABLE [Profiles] (
 	[HotOrNot] [int] NULL DEFAULT 0,
 	[Counter] [int] NULL DEFAULT 0,
 	[ProfileType] [varchar] (255) NULL DEFAULT '',
-	[FileCount] [int] NULL DEFAULT 0,
 	[Username] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
@@ -1158,7 +1175,27 @@ CREATE TABLE [RStateProperty] (
 	[Price] [money] NULL DEFAULT 0,
 	[CatID] [bigint] NULL DEFAULT 0,
 	[PortalID] [bigint] NULL DEFAULT 0,
-	[StreetAddress] [varchar] (255) NULL DEFAULT ''
+	[StreetAddress] [varchar] (255) NULL DEFAULT '',
+	[AgentID] [bigint] NULL DEFAULT 0,
+	[MLSNumber] [varchar] (255) NULL DEFAULT '',
+	[Status] [varchar] (255) NULL DEFAULT '',
+	[Country] [varchar] (255) NULL DEFAULT '',
+	[YearBuilt] [varchar] (255) NULL DEFAULT '',
+	[NumRooms] [int] NULL DEFAULT 0,
+	[SQFeet] [varchar] (255) NULL DEFAULT '',
+	[Type] [varchar] (255) NULL DEFAULT '',
+	[Style] [varchar] (255) NULL DEFAULT '',
+	[SizeMBedroom] [varchar] (255) NULL DEFAULT '',
+	[SizeLivingRoom] [varchar] (255) NULL DEFAULT '',
+	[SizeDiningRoom] [varchar] (255) NULL DEFAULT '',
+	[SizeKitchen] [varchar] (255) NULL DEFAULT '',
+	[SizeLot] [varchar] (255) NULL DEFAULT '',
+	[Garage] [varchar] (255) NULL DEFAULT '',
+	[Heating] [varchar] (255) NULL DEFAULT '',
+	[FeatureInterior] [text] NULL DEFAULT '',
+	[FeatureExterior] [text] NULL DEFAULT '',
+	[ListingID] [bigint] NULL DEFAULT 0,
+	[DatePosted] [datetime] NULL
 )
 [[GO]]
 CREATE TABLE [RStatePropertyPics] (
@@ -1234,8 +1271,7 @@ CREATE TABLE [ShopProducts] (
 	[WeightType] [varchar] (255) NULL DEFAULT '',
 	[Manufacture] [varchar] (255) NULL DEFAULT '',
 	[SKU] [varchar] (255) NULL DEFAULT '',
-	[ShipOption] [varchar] (255) NULL DEFAULT '',
-	[FileCount] [int] NULL DEFAULT 0
+	[ShipOption] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [Speakers] (
@@ -1450,7 +1486,6 @@ CREATE TABLE [Vouchers] (
 	[BuyEmailID] [bigint] NULL DEFAULT 0,
 	[CategoryURL] [varchar] (255) NULL DEFAULT '',
 	[Disclaimer] [text] NULL DEFAULT '',
-	[FileName2] [varchar] (255) NULL DEFAULT '',
 	[LongDescription] [text] NULL DEFAULT '',
 	[PhoneNumber] [varchar] (255) NULL DEFAULT '',
 	[RedemptionStart] [datetime] NULL,
@@ -1458,10 +1493,8 @@ CREATE TABLE [Vouchers] (
 	[ContactEmail] [varchar] (255) NULL DEFAULT '',
 	[ContactName] [varchar] (255) NULL DEFAULT '',
 	[Country] [varchar] (255) NULL DEFAULT '',
-	[FileName] [varchar] (255) NULL DEFAULT '',
 	[TotalPurchases] [int] NULL DEFAULT 0,
-	[DatePosted] [datetime] NULL,
-	[FileName1] [varchar] (255) NULL DEFAULT ''
+	[DatePosted] [datetime] NULL
 )
 [[GO]]
 CREATE TABLE [VouchersPurchased] (
