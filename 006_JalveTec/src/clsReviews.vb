@@ -438,7 +438,7 @@ Public Class clsReviews
                     '** START SCRAPE **
                     '******************
                     HoldQuestion = component.openNull(rsData.Tables(0).Rows(i).Item("QuestionID"))
-                    If component.openNull(rsData.Tables(0).Rows(i).Item("ReviewID"), False) <> strPreviousReview Then
+                    If component.openNull(rsData.Tables(0).Rows(i).Item("ReviewID")) <> strPreviousReview Then
                         strPreviousReview = component.openNull(rsData.Tables(0).Rows(i).Item("ReviewID"))
                         strOutput.Send("</table><br/>")
                         strOutput.Send("<table width=""80%"" align=""center"" class=""Table"">")

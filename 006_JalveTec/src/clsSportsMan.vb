@@ -855,13 +855,13 @@ Public Class clsSportsMan
                 HTML.Send("<select name=""SportID"" class=""Dropdown"">")
                 For Each rsList In FoundBoards.Tables(0).Rows
                     If component.openBoolean(rsList("MenSport")) = True Then
-                        If strSportID = component.openNull(rsList("SportID"), False) Then
+                        If strSportID = component.openNull(rsList("SportID")) Then
                             HTML.Send("<option value=""" & component.openNull(rsList("SportID")) & """ selected=""selected"">" & component.LangText("Men's") & " " & component.openNull(rsList("SportName")) & "</option>")
                         Else
                             HTML.Send("<option value=""" & component.openNull(rsList("SportID")) & """>" & component.LangText("Men's") & " " & component.openNull(rsList("SportName")) & "</option>")
                         End If
                     Else
-                        If strSportID = component.openNull(rsList("SportID"), False) Then
+                        If strSportID = component.openNull(rsList("SportID")) Then
                             HTML.Send("<option value=""" & component.openNull(rsList("SportID")) & """ selected=""selected"">" & component.LangText("Women's") & " " & component.openNull(rsList("SportName")) & "</option>")
                         Else
                             HTML.Send("<option value=""" & component.openNull(rsList("SportID")) & """>" & component.LangText("Women's") & " " & component.openNull(rsList("SportName")) & "</option>")

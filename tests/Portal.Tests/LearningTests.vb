@@ -16,16 +16,14 @@ Public Class LearningTests
     Private Function Member(ByVal user As String) As Browser
         Dim b As New Browser(site)
         If user <> "admin" AndAlso CInt(site.Scalar("SELECT COUNT(*) FROM Members WHERE Username='" & user & "'")) = 0 Then
+            Dim admin As Browser = Member("admin")
+            admin.Submit(admin.Get("cwadmin/admsetup.aspx?ModuleID=997"), "SetupForm", New Dictionary(Of String, String) From {{"SignupVerify", "No"}})
             b.Post("signup.aspx?DoAction=SaveSignup", "Username=" & user & "&Password=Pass1&PasswordRe=Pass1&EmailAddress=" & user & "@example.com&FirstName=" & user & "&LastName=Test")
         End If
         b.Post("login.aspx?DoAction=Validate", "Username=" & user & "&Password=" & If(user = "admin", "Secret1", "Pass1"))
-        Assert.DoesNotContain("LoginError", b.Location)
+        Assert.Contains("account.aspx", b.Location)
         Return b
     End Function
-
-    Private Shared Sub Dump(ByVal name As String, ByVal html As String)
-        File.WriteAllText("/tmp/batch21/dbg_" & name & ".html", html)
-    End Sub
 
     Private Function Q(ByVal sql As String) As String
         Return Convert.ToString(site.Scalar(sql))
@@ -53,9 +51,6 @@ Public Class LearningTests
         Dim q1 As String = Q("SELECT QuestionID FROM ELearnExamQuestions WHERE QuestionNo=1"), q2 As String = Q("SELECT QuestionID FROM ELearnExamQuestions WHERE QuestionNo=2")
 
         Dim ann As Browser = Member("ann")
-        Dump("c1", ann.Get("elearning.aspx?CatID=37101&ListUnder=0"))
-        Dump("c2", ann.Post("elearning.aspx?DoAction=Search", "SearchText=Advanced"))
-        Dump("c3", ann.Get("elearning.aspx?DoAction=ViewCourse&CourseID=12345"))
         Assert.Contains("Intro VB", ann.Get("elearning.aspx?CatID=37101&ListUnder=0"))
         Assert.Contains("Advanced VB", ann.Post("elearning.aspx?DoAction=Search", "SearchText=Advanced"))
         Assert.Contains("The record you requested could not be found", ann.Get("elearning.aspx?DoAction=ViewCourse&CourseID=12345"))
@@ -68,9 +63,9 @@ Public Class LearningTests
         bob.Post("elearning.aspx?DoAction=SaveCourse", "CatID=37101&CourseID=" & paid)
         Assert.Contains("addcart.aspx", bob.Location)
         Dim student As String = Q("SELECT StudentID FROM ELearnStudents WHERE CourseID=" & paid)
-        Assert.Equal("0", Q("SELECT Active FROM ELearnStudents WHERE StudentID=" & student))
+        Assert.False(CBool(site.Scalar("SELECT Active FROM ELearnStudents WHERE StudentID=" & student)))
         admin.Get("cwadmin/admelearning.aspx?DoAction=ApproveStudent&Active=Yes&StudentID=" & student & "&CourseID=" & paid)
-        Assert.Equal("1", Q("SELECT Active FROM ELearnStudents WHERE StudentID=" & student))
+        Assert.True(CBool(site.Scalar("SELECT Active FROM ELearnStudents WHERE StudentID=" & student)))
 
         ' The exam: its list, its questions, one try only, the grade.
         Assert.Contains("ExamID=" & exam, ann.Get("elearning.aspx?DoAction=TakeExam"))
@@ -96,7 +91,6 @@ Public Class LearningTests
         Dim cid As Browser = Member("cid")
         cid.Post("elearning.aspx?DoAction=SaveCourse", "CatID=37201&CourseID=" & course)
         html = cid.Get("elearning.aspx?DoAction=Homework")
-        Dump("hw", html)
         Dim file As String = Regex.Match(html, "href=""/attachments/([^""]+)""[^>]*>Download").Groups(1).Value
         Assert.Equal("etre avoir", New Browser(site).Get("attachments/" & file))
         html = cid.PostFile("upload.aspx?DoAction=SaveHomework", "UploadDirectory=AttachmentDir&PageName=elearning.aspx&ModuleID=37&FileType=All&CourseID=" & course & "&HomeID=" & home, "FileName", "answer.txt", "je suis")
@@ -205,8 +199,8 @@ Public Class LearningTests
         Dim html As String = admin.Get("cwadmin/admalumni.aspx")
         Assert.Contains("fay@example.com", html)
         admin.Post("cwadmin/admalumni.aspx?PortalID=0", "DoAction=ApproveUsers&AlumniID=" & eli)
-        Assert.Equal("1", Q("SELECT Approved FROM Alumni WHERE AlumniID=" & eli))
-        Assert.Equal("0", Q("SELECT Approved FROM Alumni WHERE FirstName='Fay'"))
+        Assert.True(CBool(site.Scalar("SELECT Approved FROM Alumni WHERE AlumniID=" & eli)))
+        Assert.False(CBool(site.Scalar("SELECT Approved FROM Alumni WHERE FirstName='Fay'")))
         Assert.Contains("value=""Eli""", admin.Get("cwadmin/admalumni.aspx?DoAction=EditAlumni&AlumniID=" & eli))
         admin.Post("cwadmin/admalumni.aspx?DoAction=SaveAlumni&PortalID=0", "AlumniID=" & eli & "&FirstName=Elias&LastName=Grad&EmailAddress=eli@example.com&PortalID=0")
         Assert.Equal("Elias", Q("SELECT FirstName FROM Alumni WHERE AlumniID=" & eli))
@@ -250,9 +244,10 @@ Public Class LearningTests
         Assert.Equal("0", Q("SELECT COUNT(*) FROM FormAnswers"))
 
         ' A submission as the form saves it, then read by the admin.
-        site.Scalar("INSERT INTO FormAnswers (AnswerID,SubmitDate,FormID,QuestionID,UserID,Answer) VALUES(1,'2030-01-01'," & form & ",701,'" & Q("SELECT UserID FROM Members WHERE Username='gus'") & "','Gus')")
+        For Each answer As String In {"1,701,'Gus'", "2,702,'1'"}
+            site.Scalar("INSERT INTO FormAnswers (AnswerID,QuestionID,Answer,SubmitDate,FormID,UserID) VALUES(" & answer & ",'2030-01-01'," & form & ",'" & Q("SELECT UserID FROM Members WHERE Username='gus'") & "')")
+        Next
         html = admin.Get("cwadmin/admforms.aspx?DoAction=ViewSubmission")
-        Dump("forms", html)
         Assert.Contains(">gus<", html)
         Dim link As String = WebUtility.HtmlDecode(Regex.Match(html, "/cwadmin/admforms.aspx\?DoAction=ViewSubmission&(?:(?!&#39;)[^""'])+").Value)
         Assert.Contains("Your name", admin.Get(link))
@@ -272,7 +267,6 @@ Public Class LearningTests
             Assert.Contains("Posted=Y", b.Location)
         Next
         Dim html As String = New Browser(site).Get("reviews.aspx?CatID=36101&ListUnder=0")
-        Dump("rev", html)
         Assert.Matches("Review by hal.*?Posted by:</b> hal", html.Replace(vbCr, "").Replace(vbLf, ""))
         Assert.Contains("Posted by:</b> ivy", html)
         Assert.Contains("Review by ivy", admin.Get("cwadmin/admreviews.aspx?DoAction=ModifyReview&CatID=36101"))
@@ -292,7 +286,6 @@ Public Class LearningTests
 
         Dim kim As Browser = Member("kim")
         html = kim.Get("library.aspx?CatID=10101")
-        Dump("lib", html)
         Assert.Contains("User Guide", html)
         Assert.Contains(">jo<", html)
         kim.Get("library.aspx?DoAction=UpdateCount&DownloadFile=Yes&FileID=" & fileID)
@@ -321,7 +314,6 @@ Public Class LearningTests
         Assert.Contains("EnterChat&amp;RoomID=" & room, lea.Get("teleconference_ajax.aspx"))
         lea.Get("teleconference_ajax.aspx?DoAction=EnterChat&RoomID=" & room)
         max.Get("teleconference_ajax.aspx?DoAction=EnterChat&RoomID=" & room)
-        Dump("chat", max.Get("teleconference_ajax.aspx?DoAction=UserCount&RoomID=" & room))
         Assert.StartsWith("2 users online", max.Get("teleconference_ajax.aspx?DoAction=UserCount&RoomID=" & room))
         lea.Post("teleconference_ajax.aspx?DoAction=SaveMessage", "RoomID=" & room & "&ToUserID=ALL&Message=Hi+all")
         max.Post("teleconference_ajax.aspx?DoAction=SaveMessage", "RoomID=" & room & "&ToUserID=" & Q("SELECT UserID FROM Members WHERE Username='lea'") & "&Message=Psst")
