@@ -3,8 +3,9 @@
 
 The site reaches it as its HTTP proxy (http_proxy/https_proxy, set by scripts/site.sh for the
 portal's process): no request leaves this machine. Authorize.Net (AIM transact.dll and the ARB XML
-API) is answered here; a host given with --route HOST=PORT is handed on to the stand-in on that
-127.0.0.1 port (the request as a proxy gets it); every other host and every tunnel (CONNECT, which an https address asks
+API) is answered here, the other outside services by stubs/services/services.py, and a host given with
+--route HOST=PORT is handed on to the stand-in on that 127.0.0.1 port (the request as a proxy gets it);
+every other host and every tunnel (CONNECT, which an https address asks
 for) is refused, which the portal's code takes as a failed, unpaid charge. A charge is declined,
 unless a test's own call has asked for approvals first:
 
@@ -18,9 +19,14 @@ Python 3 standard library only.
 import argparse
 import http.client
 import http.server
+import os
+import sys
 import threading
 import urllib.parse
 import uuid
+
+sys.path.insert(0, os.path.join(os.path.dirname(os.path.abspath(__file__)), '..', 'services'))
+import services  # noqa: E402
 
 LOCK = threading.Lock()
 STATE = {'approve': 0, 'log': []}
@@ -67,6 +73,9 @@ class Handler(http.server.BaseHTTPRequestHandler):
             return self.answer(404, 'not found')
         if host in ROUTES:
             return self.hand_on(ROUTES[host], body)
+        reply = services.answer(self.command, url, body)
+        if reply:
+            return self.answer(*reply)
         if not host.endswith('authorize.net'):
             return self.answer(502, 'no stand-in for ' + host)
         form = urllib.parse.parse_qs(body.decode('utf-8', 'replace'))
