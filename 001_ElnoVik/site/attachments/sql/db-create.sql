@@ -482,8 +482,7 @@ CREATE TABLE [ELearnHomework] (
 	[HomeID] [bigint] NULL DEFAULT 0,
 	[CourseID] [bigint] NULL DEFAULT 0,
 	[HWTitle] [varchar] (255) NULL DEFAULT '',
-	[Description] [text] NULL DEFAULT '',
-	[FileName] [varchar] (255) NULL DEFAULT ''
+	[Description] [text] NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [ELearnStudents] (
@@ -557,8 +556,7 @@ CREATE TABLE [FormAnswers] (
 	[FormID] [bigint] NULL DEFAULT 0,
 	[QuestionID] [bigint] NULL DEFAULT 0,
 	[AnswerID] [bigint] NULL DEFAULT 0,
-	[SubmitDate] [datetime] NULL,
-	[Username] [varchar] (255) NULL DEFAULT ''
+	[SubmitDate] [datetime] NULL
 )
 [[GO]]
 CREATE TABLE [FormOptions] (
@@ -813,7 +811,6 @@ CREATE TABLE [LiveChatLogs] (
 	[Message] [text] NULL DEFAULT '',
 	[UserID] [varchar] (50) NULL DEFAULT '',
 	[LogID] [bigint] NULL DEFAULT 0,
-	[Username] [varchar] (255) NULL DEFAULT '',
 	[DateTime] [datetime] NULL
 )
 [[GO]]
@@ -1305,13 +1302,19 @@ CREATE TABLE [Sports] (
 	[SportName] [varchar] (255) NULL DEFAULT '',
 	[SportID] [bigint] NULL DEFAULT 0,
 	[PortalID] [bigint] NULL DEFAULT 0,
-	[MenSport] [varchar] (255) NULL DEFAULT ''
+	[MenSport] [varchar] (255) NULL DEFAULT '',
+	[TeamYear] [varchar] (255) NULL DEFAULT '',
+	[SeasonOutlook] [text] NULL DEFAULT '',
+	[Recap] [text] NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [SportsCoaches] (
 	[CoachID] [bigint] NULL DEFAULT 0,
 	[PortalID] [bigint] NULL DEFAULT 0,
-	[FullName] [varchar] (255) NULL DEFAULT ''
+	[FullName] [varchar] (255) NULL DEFAULT '',
+	[SportID] [bigint] NULL DEFAULT 0,
+	[CoachTitle] [varchar] (255) NULL DEFAULT '',
+	[Bios] [text] NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [SportsGames] (
@@ -1336,7 +1339,6 @@ CREATE TABLE [SportsPlayers] (
 	[PlayerOfTheWeek] [bit] NULL DEFAULT 0,
 	[PlayerYear] [varchar] (255) NULL DEFAULT '',
 	[SportID] [bigint] NULL DEFAULT 0,
-	[FileName] [varchar] (255) NULL DEFAULT '',
 	[HighSchool] [varchar] (255) NULL DEFAULT '',
 	[PlayerHeight] [varchar] (255) NULL DEFAULT '',
 	[PlayerPosition] [varchar] (255) NULL DEFAULT '',
@@ -1430,7 +1432,6 @@ CREATE TABLE [UserReviewAnswers] (
 	[Answer] [text] NULL DEFAULT '',
 	[CatID] [bigint] NULL DEFAULT 0,
 	[UserID] [varchar] (50) NULL DEFAULT '',
-	[Username] [varchar] (255) NULL DEFAULT '',
 	[PortalID] [bigint] NULL DEFAULT 0
 )
 [[GO]]
