@@ -77,7 +77,7 @@ Public Class clsApproval
                 PageHandler = "/cwadmin/admapproval.aspx?DoAction=WaitingModify&ModuleID=" & component.openNull(ds.Tables(0).Rows(i).Item("ModuleID"), False) & "&XMLID=" & component.openNull(ds.Tables(0).Rows(i).Item("XMLID"), False) & "&Page=" & clsEncoding.UrlEncode(component.Request("Page", True)) & "&PortalID=" & component.intPortalID
                 sb.Send(component.startRow(Counter))
                 sb.Send(component.drawColumn(1, Counter, IIf(Not fromDashboard, component.insCheckbox("XMLID", component.openNull(ds.Tables(0).Rows(i).Item("XMLID"), False)), ""), False))
-                sb.Send(component.drawColumn(2, Counter, component.openNull(ds.Tables(0).Rows(i).Item("ChainName"), False), False))
+                sb.Send(component.drawColumn(2, Counter, component.openNull(ds.Tables(0).Rows(i).Item("ChainName"), False), False, , , PageHandler))
                 sb.Send(component.drawColumn(3, Counter, component.openNull(ds.Tables(0).Rows(i).Item("ModuleID"), False), False))
                 If fromDashboard Then
                     sb.Send(component.drawColumn(4, Counter, component.insHref("/cwadmin/dashboard.aspx?DoAction=WaitingApproval&Resend=Yes&ModuleID=" & component.openNull(ds.Tables(0).Rows(i).Item("ModuleID"), False) & "&UniqueID=" & component.openNull(ds.Tables(0).Rows(i).Item("UniqueID"), False) & "&PortalID=" & component.intPortalID, "Resend Email"), False))

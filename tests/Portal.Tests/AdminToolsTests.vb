@@ -274,4 +274,38 @@ Public Class AdminToolsTests
         Assert.Equal(0, CInt(site.Scalar("SELECT COUNT(*) FROM ApprovalEmails WHERE ApproveID=5002")))
     End Sub
 
+    <Fact>
+    Public Sub SubmittedLinkWaitsForTheMailedApproverAndGoesLive()
+        Admin().Post("cwadmin/admapproval.aspx?PortalID=0&DoAction=ApprovalSave", "ApproveID=5003&ChainName=Links+check&ModuleIDs=|19|&PortalIDs=|0|&ApprovalName1=Dora&ApprovalEmail1=dora@example.com&Weight1=1")
+        Member("dora") : Member("ella")
+        site.Scalar("UPDATE Members SET Active=1 WHERE Username IN ('dora','ella')")
+        Dim ella As New Browser(site), dora As New Browser(site)
+        ella.Post("login.aspx?DoAction=Validate", "Username=ella&Password=Pass1")
+        For Each name As String In {"Site+One", "Site+Two"}
+            ella.Post("links.aspx?DoAction=SaveLink", "CatID=&LinkID=&NewRec=Y&LinkName=" & name & "&LinkURL=http://x.example/&Description=d")
+            Assert.EndsWith("links.aspx?DoAction=WaitingApproval", ella.Location)
+        Next
+        ' The approver's mail links to the waiting item; a member named in the chain approves it.
+        Dim mails As New SortedList(Of Integer, String)
+        For Each f As String In Directory.GetFiles(Path.Combine(site.WorkDir, "run", "mail"))
+            If Regex.IsMatch(File.ReadAllText(f), "To: dora@example.com\s+Subject: Website Waiting for Approval") Then mails.Add(CInt(Path.GetFileNameWithoutExtension(f)), File.ReadAllText(f))
+        Next
+        Assert.Equal(2, mails.Count)
+        Dim link As String = WebUtility.HtmlDecode(Regex.Match(mails.Values(0), "href=""([^""]*)""").Groups(1).Value)
+        dora.Post("login.aspx?DoAction=Validate", "Username=dora&Password=Pass1")
+        Assert.Contains("Invalid request.", dora.Get(link.Replace("EmailID=", "EmailID=9")))
+        Dim form As String = dora.Get(link)
+        Assert.Contains("value=""Site One""", form)
+        Assert.Contains("You have successfully approved this content.", dora.Submit(form, "frmApprove", New Dictionary(Of String, String) From {{"Approve", "Yes"}}))
+        Assert.True(CBool(site.Scalar("SELECT Approved FROM LinksWebsites WHERE LinkName='Site One'")))
+        Assert.False(CBool(site.Scalar("SELECT Approved FROM LinksWebsites WHERE LinkName='Site Two'")))
+        ' The other one waits in the admin's list until deleted there.
+        Dim b As Browser = Admin()
+        Dim waiting As String = b.Get("cwadmin/admapproval.aspx?DoAction=Waiting&PortalID=0")
+        Assert.Contains("Links check", Cells(waiting))
+        Assert.Contains("value=""Site Two""", b.Get(Regex.Match(WebUtility.HtmlDecode(waiting), "'(/cwadmin/admapproval.aspx\?DoAction=WaitingModify[^']*)'").Groups(1).Value))
+        b.Post("cwadmin/admapproval.aspx?PortalID=0", "DoAction=DeleteWaiting&XMLID=" & CStr(site.Scalar("SELECT XMLID FROM ApprovalXML")))
+        Assert.Contains("No approval chains have been added.", b.Get("cwadmin/admapproval.aspx?DoAction=Waiting&PortalID=0"))
+    End Sub
+
 End Class
