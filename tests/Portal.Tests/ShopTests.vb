@@ -16,9 +16,9 @@ Public Class ShopTests
     End Function
 
     ''' <summary>A new member, signed up through the site and logged in.</summary>
-    Private Function Member(ByVal user As String) As Browser
+    Private Function Member(ByVal user As String, Optional ByVal extra As String = "") As Browser
         Dim guest As New Browser(site)
-        guest.Post("signup.aspx?DoAction=SaveSignup", "Username=" & user & "&Password=Pass1&PasswordRe=Pass1&EmailAddress=" & user & "@example.com&FirstName=" & user & "&LastName=Shopper")
+        guest.Post("signup.aspx?DoAction=SaveSignup", "Username=" & user & "&Password=Pass1&PasswordRe=Pass1&EmailAddress=" & user & "@example.com&FirstName=" & user & "&LastName=Shopper" & extra)
         ' The plan step after signing up; the site asks for the e-mailed link (not this batch's job), so the account is switched on here.
         Assert.Contains("Thank you for signing up", guest.Get("memberships.aspx?DoAction=SelectPlan&UserID=" & CStr(site.Scalar("SELECT UserID FROM Members WHERE Username='" & user & "'"))))
         site.Scalar("UPDATE Members SET Active=1 WHERE Username='" & user & "'")
@@ -180,6 +180,52 @@ Public Class ShopTests
         admin.Post("cwadmin/admaffiliate.aspx?PortalID=0", "DoAction=ResetUsers&AffiliateID=" & affiliate)
         Assert.NotEqual("", CStr(site.Scalar("SELECT AffiliatePaid FROM Members WHERE Username='gus'") & ""))
         Assert.Contains("This user has never been paid.", admin.Get("cwadmin/admaffiliate.aspx?DoAction=History&AffiliateID=" & affiliate))
+    End Sub
+
+    <Fact>
+    Public Sub GuestPutsAResellerPackageAndAPortalInTheCart()
+        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        admin.Post("cwadmin/admvar.aspx?DoAction=SavePackage&PortalID=0", "ProductID=&ProductName=Oak+Pack&UnitPrice=99&RecurringPrice=10&RecurringCycle=1m&PortalID=0")
+        Dim guest As New Browser(site)
+        Dim html As String = guest.Get("var.aspx?DoAction=Packages")
+        Assert.Contains("Oak Pack", html)
+        guest.Get(WebUtility.HtmlDecode(Regex.Match(html, "href=""(addcart\.aspx[^""]*ModuleID=6[^""]*)""").Groups(1).Value))
+        ' The purchase form as it comes (hosted, $39 a month) goes into the cart with its price.
+        html = guest.Get("var.aspx?DomainName=www.oak.example")
+        Assert.Contains("www.oak.example", html)
+        guest.Submit(html, "frmCreditCard", New Dictionary(Of String, String) From {{"DoAction", "AddPortal"}})
+        html = guest.Get("viewcart.aspx")
+        Assert.Contains("Reseller Package", html)
+        ' 99 + 10 a month + 39
+        Assert.Contains("$148.00", html)
+    End Sub
+
+    <Fact>
+    Public Sub TheAffiliateListShowsMembersOnceTheyHoldTheJoinKeys()
+        Member("amy")
+        Member("ben", "&AffiliateOptions=Username&ReferralID=amy")
+        Assert.Equal(site.Scalar("SELECT AffiliateID FROM Members WHERE Username='amy'"), site.Scalar("SELECT ReferralID FROM Members WHERE Username='ben'"))
+        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        ' The list shows the members holding the keys to join the programme: Administrators until the admin gives them to Members.
+        Assert.DoesNotContain(">amy<", admin.Get("cwadmin/admaffiliate.aspx"))
+        admin.Submit(admin.Get("cwadmin/admsecurity.aspx"), "frmSecurity", New Dictionary(Of String, String) From {{"AffiliateJoin", "|4|"}})
+        Dim html As String = admin.Get("cwadmin/admaffiliate.aspx")
+        Assert.Contains(">amy<", html)
+        Assert.Contains(">ben<", html)
+    End Sub
+
+    <Fact>
+    Public Sub ADiscountCodeLowersTheCartTotalOnce()
+        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        admin.Post("cwadmin/admdiscounts.aspx?DoAction=DiscountSave", "NewRec=Y&CatID=0&DiscountCode=OAK5&CompanyName=Oak&Quantity=5&PriceType=0&MarkOff=5&ExpireDate=2040-01-01&PortalID=0")
+        Dim guest As New Browser(site)
+        guest.Post("addcart.aspx", "ProductID=" & Product(admin, "Chestnut", "20", "0") & "&ModuleID=41&Quantity=1")
+        guest.Get("viewcart.aspx?Discount=Yes&DiscountCode=OAK5")
+        Assert.Equal("/viewcart.aspx?ContinueURL=", guest.Location)
+        Assert.Contains("$15.00", guest.Get("viewcart.aspx"))
+        guest.Get("viewcart.aspx?Discount=Yes&DiscountCode=OAK5")
+        Assert.Contains("Discount=Entered", guest.Location)
+        Assert.Equal(4, CInt(site.Scalar("SELECT Quantity FROM DiscountSystem WHERE DiscountCode='OAK5'")))
     End Sub
 
 End Class

@@ -52,3 +52,38 @@ function fm_expandTree(dir, index, sublevel, link) {
     } else if (el) el.style.display = 'none';
     fm_openFiles(dir, link);
 }
+// The admin invoice form (clsInvoices.PUB_Invoices_Modify): Add User / Add Product open the member and
+// shop product pickers in a box on the form; a pick (invApplyUser / invApplyProduct, run in the
+// picker's frame) fills the form's UserID or AddedProducts, and the totals follow the quantities.
+function invPicker(url) {
+    var box = document.getElementById('filterDropdown');
+    if (!box) { box = document.createElement('div'); box.id = 'filterDropdown'; box.style.position = 'absolute'; document.body.appendChild(box); }
+    box.innerHTML = box.innerHTML == '' ? '<iframe id="filterframe" name="filterframe" width="400" height="320" src="' + url + '"></iframe>' : '';
+}
+function invAddUser(portalID) { invPicker('/cwadmin/admmembers.aspx?DoAction=SelectUser&PortalID=' + portalID); }
+function invAddProduct(portalID) { invPicker('/cwadmin/admshopmall.aspx?DoAction=SelectProduct&Populate=Invoice&TopMenu=False&PortalID=' + portalID); }
+function invApplyUser(userID, username) {
+    var d = parent.document;
+    d.getElementsByName('UserID')[0].value = userID;
+    d.getElementById('invuser').innerHTML = username;
+    d.getElementById('filterDropdown').innerHTML = '';
+}
+// price already holds the handling fee (the product picker adds it).
+function invApplyProduct(productID, name, price, handling) {
+    var d = parent.document;
+    d.getElementsByName('AddedProducts')[0].value += ',' + productID;
+    d.getElementById('NewProductList').innerHTML += '<div>' + name + ' - $' + parseFloat(price).toFixed(2) + '</div>';
+    parent.invAdded = (parent.invAdded || 0) + parseFloat(price);
+    parent.invCalculateTotal('');
+    d.getElementById('filterDropdown').innerHTML = '';
+}
+var invAdded = 0;
+// A row's total is its unit price (hidden subprice<id>) times its quantity (Qty<id>); the grand total
+// adds the rows of the form's InvoiceProductID list and the products added since.
+function invCalculateTotal(id) {
+    var f = function (n) { var e = document.getElementsByName(n)[0]; return e ? (parseFloat(e.value) || 0) : 0; };
+    if (id != '' && document.getElementById('itemprice' + id)) document.getElementById('itemprice' + id).innerHTML = '$' + (f('subprice' + id) * f('Qty' + id)).toFixed(2);
+    var ids = document.getElementsByName('InvoiceProductID')[0].value.split(','), total = invAdded;
+    for (var i = 0; i < ids.length; i++) if (ids[i] != '') total += f('subprice' + ids[i]) * f('Qty' + ids[i]);
+    document.getElementById('idGrandTotal').innerHTML = '$' + total.toFixed(2);
+}
