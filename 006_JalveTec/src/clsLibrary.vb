@@ -183,6 +183,8 @@ Public Class clsLibrary
         Dim fso As New FSOScript.FileSystemObject
         Dim strNewFileName As String = component.Request("FileName", True)
         Dim arrNewFileName() As String
+        ' The library's uploader (clsUpload.Library_Upload) saves the file as the form's FileName and the end of the file's own name.
+        If strNewFileName <> "" AndAlso Not fso.FileExists(component.GetDirValue("LibraryDir", False) & strNewFileName) Then strNewFileName = IO.Path.GetFileName(Linq.Enumerable.FirstOrDefault(IO.Directory.GetFiles(component.GetDirValue("LibraryDir", False), IO.Path.GetFileName(strNewFileName) & "*")) & "")
 
         If Microsoft.VisualBasic.Right(strNewFileName, 4) = ".avi" Or Microsoft.VisualBasic.Right(strNewFileName, 5) = ".mpeg" Or Microsoft.VisualBasic.Right(strNewFileName, 4) = ".wmv" Or Microsoft.VisualBasic.Right(strNewFileName, 4) = ".mpg" Or Microsoft.VisualBasic.Right(strNewFileName, 4) = ".asf" Or Microsoft.VisualBasic.Right(strNewFileName, 4) = ".mov" Or Microsoft.VisualBasic.Right(strNewFileName, 5) = ".movi" Or Microsoft.VisualBasic.Right(strNewFileName, 4) = ".mp4" Or Microsoft.VisualBasic.Right(strNewFileName, 4) = ".swf" Then
             arrNewFileName = Split(strNewFileName, ".")

@@ -397,7 +397,7 @@ Public Class clsTeleconference
         strHTML.Send(component.insHidden("applyiItalic", ""))
         strHTML.Send(component.insHidden("applyiUnderline", ""))
         strHTML.Send(component.insHidden("applyBG", "000000"))
-        strHTML.Send(component.insHidden("ToUserID", ""))
+        strHTML.Send(component.insHidden("ToUserID", "", "ToUserID"))
         strHTML.Send("<span style=""padding-left:15px;"">")
         strHTML.Send(component.insImage("/images/admin/text_bold.png", "Bold Text", , "chatImgNotClick", True, "iBold", " onClick=""clickImage('iBold')""") & " ")
         strHTML.Send(component.insImage("/images/admin/text_italic.png", "Italic Text", , "chatImgNotClick", True, "iItalic", " onClick=""clickImage('iItalic')""") & " ")

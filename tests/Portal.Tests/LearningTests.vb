@@ -281,7 +281,7 @@ Public Class LearningTests
         Dim upload As String = Regex.Match(html, "name=""FileName"" value=""([^""]+)""").Groups(1).Value
         jo.PostFile("library_upload.aspx?FileName=" & upload & "&FileType=Text", "", "Filedata", "guide.txt", "Read me first")
         Dim saved As String = Path.GetFileName(Directory.GetFiles(Path.Combine(site.WorkDir, "site", "library"), upload & "*")(0))
-        jo.Post("library.aspx", "CatID=10101&DoAction=SaveFile&CatType=Document&FileID=" & fileID & "&NewRec=Y&FileName=" & saved & "&PortalID=0&Field1=User+Guide&Field3=How+to")
+        jo.Post("library.aspx", "CatID=10101&DoAction=SaveFile&CatType=Document&FileID=" & fileID & "&NewRec=Y&FileName=" & upload & "&PortalID=0&Field1=User+Guide&Field3=How+to")
         Assert.Contains("Posted=Y", jo.Location)
 
         Dim kim As Browser = Member("kim")
@@ -300,6 +300,41 @@ Public Class LearningTests
         Assert.DoesNotContain("User Guide", kim.Get("library.aspx?CatID=10101"))
         admin.Post("cwadmin/admlibrary.aspx?PortalID=0", "DoAction=ApproveFile&FileID=" & fileID)
         Assert.Contains("value=""User Guide""", admin.Get("cwadmin/admlibrary.aspx?DoAction=ModifyFile&FileID=" & fileID & "&CatID=10101"))
+    End Sub
+
+    <Fact>
+    Public Sub LibraryAudioAndVideoPagesPlayTheirFiles()
+        Category(10201, 10, "Music", "Audio")
+        Category(10301, 10, "Movies", "Video")
+        Dim jo As Browser = Member("jo"), saved As New List(Of String)
+        For Each item As String() In {New String() {"10201", "Audio", "tone.mp3", "Field1=Tone&Field2=Tests"}, New String() {"10301", "Video", "clip.flv", "Field1=Clip&Field3=Bars"}}
+            Dim html As String = jo.Get("library.aspx?DoAction=ModifyFile&CatID=" & item(0))
+            Dim upload As String = Regex.Match(html, "name=""FileName"" value=""([^""]+)""").Groups(1).Value
+            jo.PostFile("library_upload.aspx?FileName=" & upload & "&FileType=" & item(1), "", "Filedata", item(2), "media bytes")
+            jo.Post("library.aspx", "DoAction=SaveFile&CatType=" & item(1) & "&NewRec=Y&PortalID=0&CatID=" & item(0) & "&FileID=" & Regex.Match(html, "name=""FileID"" value=""(\d+)""").Groups(1).Value & "&FileName=" & upload & "&" & item(3))
+            saved.Add(Q("SELECT FileName FROM Uploads WHERE FileName LIKE '" & upload & "%'"))
+        Next
+        Dim kim As Browser = Member("kim")
+        Dim audio As String = Regex.Match(kim.Get("library.aspx?CatID=10201"), "library.aspx\?DoAction=ViewAudio&amp;FileID=(\d+)").Groups(1).Value
+        Assert.Contains("s2.addVariable(""file"",""/library/" & saved(0) & """);", kim.Get("library.aspx?DoAction=ViewAudio&FileID=" & audio))
+        Dim video As String = Regex.Match(kim.Get("library.aspx?CatID=10301"), "library.aspx\?DoAction=ViewVideo&amp;FileID=(\d+)").Groups(1).Value
+        Assert.Contains("s1.addVariable(""file"",""" & WebUtility.UrlEncode("/library/" & saved(1)).ToLower() & """);", kim.Get("library.aspx?DoAction=ViewVideo&FileID=" & video))
+        Assert.Equal("media bytes", kim.Get("library/" & saved(1)))
+        Assert.Contains("could not be found", kim.Get("library.aspx?DoAction=ViewVideo&FileID=12345"))
+    End Sub
+
+    <Fact>
+    Public Sub ChatWindowsLoadTheScriptsTheyCall()
+        Dim lea As Browser = Member("lea")
+        For Each page As String In {"teleconference_ajax.aspx?DoAction=EnterChat&RoomID=0", "livesupport.aspx?DoAction=SaveUser&FName=Uma&Email=uma@example.com"}
+            Dim html As String = lea.Get(page), scripts As String = ""
+            For Each src As Match In Regex.Matches(html, "<script src=""/([^""]+)""")
+                scripts &= lea.Get(src.Groups(1).Value)
+            Next
+            For Each called As Match In Regex.Matches(html, "(?:on\w+=""|javascript:|\n)(?:return )?(?!if\()([A-Za-z]\w+)\(")
+                Assert.Matches("function " & called.Groups(1).Value & "\(", scripts)
+            Next
+        Next
     End Sub
 
     <Fact>

@@ -1,7 +1,7 @@
-// Embeds a Flash chart or player: new SWFObject(movie, id, width, height, version).addVariable(...).write(divID).
+// Embeds a Flash chart or player: new SWFObject(movie, id, width, height, version).addVariable(...).write(divID); values go into the FlashVars as given (callers encode them).
 function SWFObject(movie, id, width, height, version) {
     this.movie = movie; this.id = id; this.width = width; this.height = height; this.vars = [];
-    this.addVariable = function (name, value) { this.vars.push(encodeURIComponent(name) + '=' + encodeURIComponent(value)); };
+    this.addVariable = function (name, value) { this.vars.push(name + '=' + value); };
     this.addParam = function () { };
     this.write = function (divID) {
         var el = document.getElementById(divID);
