@@ -609,7 +609,7 @@ CREATE TABLE [ForumsMessages] (
 )
 [[GO]]
 CREATE TABLE [FriendsList] (
-	[AddedUserID] [bigint] NULL DEFAULT 0,
+	[AddedUserID] [varchar] (50) NULL DEFAULT '',
 	[UserID] [varchar] (50) NULL DEFAULT '',
 	[Approved] [bit] NULL DEFAULT 0,
 	[ID] [int] IDENTITY (1, 1) NOT NULL PRIMARY KEY
