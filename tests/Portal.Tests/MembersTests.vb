@@ -330,4 +330,72 @@ Public Class MembersTests
         Assert.Equal("Robert", CStr(site.Scalar("SELECT FirstName FROM Members WHERE Username='bob'")))
     End Sub
 
+    <Fact>
+    Public Sub FriendsAreAddedAndApproved()
+        Dim alice As Browser = LoggedIn("alice"), bob As Browser = LoggedIn("bob")
+        Assert.Contains("New Friend Added", bob.Post("account.aspx?DoAction=SaveFriend", "Username=alice"))
+        bob.Post("account.aspx?DoAction=SaveFriend", "Username=nobody")
+        Assert.Equal(1, CInt(site.Scalar("SELECT COUNT(*) FROM FriendsList WHERE UserID='" & UserID("bob") & "'")))
+        Dim waiting As String = alice.Get("account_ajax.aspx?DoAction=Friends")
+        Assert.Contains("Waiting Approval", waiting)
+        Assert.Contains("DoAction=ApproveFriend&amp;UserID=" & UserID("bob"), waiting)
+        alice.Get("account.aspx?DoAction=ApproveFriend&UserID=" & UserID("bob"))
+        Assert.Contains("userinfo.aspx?UserID=" & UserID("alice"), bob.Get("account_ajax.aspx?DoAction=Friends"))
+        Assert.Contains("userinfo.aspx?UserID=" & UserID("bob"), alice.Get("account_ajax.aspx?DoAction=Friends"))
+        Assert.DoesNotContain("Waiting Approval", alice.Get("account_ajax.aspx?DoAction=Friends"))
+    End Sub
+
+    <Fact>
+    Public Sub AdminRunsBulkActionsOnMembers()
+        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        site.Scalar("INSERT INTO Members (UserID,Username,EmailAddress,Active,Deleted,AccessClass,AccessKeys) VALUES ('zed-1','zed','zed@example.com',1,0,4,'|1|,|4|')")
+        site.Scalar("INSERT INTO Members (UserID,Username,EmailAddress,Active,Deleted,AccessClass,AccessKeys) VALUES ('yan-1','yan','yan@example.com',1,0,4,'|1|,|4|')")
+        Assert.Contains("value=""MarkNotActive""", admin.Get("cwadmin/admmembers.aspx"))
+        admin.Post("cwadmin/admmembers.aspx", "DoAction=MarkNotActive&UserID=zed-1&UserID=yan-1")
+        Assert.Equal(0, CInt(site.Scalar("SELECT COUNT(*) FROM Members WHERE Active=1 AND UserID IN ('zed-1','yan-1')")))
+        admin.Post("cwadmin/admmembers.aspx", "DoAction=MarkActive&UserID=zed-1")
+        Assert.True(CBool(site.Scalar("SELECT Active FROM Members WHERE UserID='zed-1'")))
+        Assert.Contains("value=""ClassChange""", admin.Post("cwadmin/admmembers.aspx", "DoAction=MoveClass&UserID=zed-1,yan-1"))
+        admin.Post("cwadmin/admmembers.aspx", "DoAction=ClassChange&UserID=zed-1,yan-1&ClassName=3")
+        Assert.Equal("|1|,|3|,|4|", CStr(site.Scalar("SELECT AccessKeys FROM Members WHERE UserID='yan-1' AND AccessClass=3")))
+        Assert.Contains("value=""KeyChange""", admin.Post("cwadmin/admmembers.aspx", "DoAction=AddKey&UserID=zed-1"))
+        admin.Post("cwadmin/admmembers.aspx", "DoAction=KeyChange&UserID=zed-1&KeyName=2")
+        Assert.Equal("|1|,|3|,|4|,2", CStr(site.Scalar("SELECT AccessKeys FROM Members WHERE UserID='zed-1'")))
+        Assert.Contains("value=""RKeyChange""", admin.Post("cwadmin/admmembers.aspx", "DoAction=RemoveKey&UserID=zed-1"))
+        admin.Post("cwadmin/admmembers.aspx", "DoAction=RKeyChange&UserID=zed-1&KeyName=2")
+        Assert.Equal("|1|,|3|,|4|", CStr(site.Scalar("SELECT AccessKeys FROM Members WHERE UserID='zed-1'")))
+        Dim confirm As String = admin.Post("cwadmin/admmembers.aspx", "DoAction=ConfirmDeleteUsers&UserID=zed-1")
+        Assert.Contains("Are you sure you want to delete the selected records?", confirm)
+        admin.Submit(confirm, "frmConfirm", New Dictionary(Of String, String))
+        Assert.True(CBool(site.Scalar("SELECT Deleted FROM Members WHERE UserID='zed-1'")))
+        Assert.False(CBool(site.Scalar("SELECT Deleted FROM Members WHERE UserID='yan-1'")))
+    End Sub
+
+    <Fact>
+    Public Sub AdminMailsNotesAndExportsAMember()
+        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        Dim form As String = admin.Get("cwadmin/admmembers.aspx?DoAction=EmailUser&UserID=" & UserID("bob"))
+        Assert.Contains("Email has been sent successfully", admin.Submit(form, "frmContact", New Dictionary(Of String, String) From {{"Subject", "Account check"}, {"EmailBody", "Hello Bob"}}))
+        Assert.Contains(Mails(), Function(m) m.Contains("To: bob@example.com") AndAlso m.Contains("Subject: Account check"))
+        admin.Post("cwadmin/admmembers.aspx?DoAction=SaveNote", "UserID=" & UserID("bob") & "&UserNotes=Called+him")
+        Assert.Contains("Called him", admin.Post("cwadmin/admmembers.aspx?DoAction=SaveNote", "UserID=" & UserID("bob") & "&UserNotes=Wrote+back"))
+        Assert.Matches("(?s)Wrote back.*Called him", CStr(site.Scalar("SELECT UserNotes FROM Members WHERE Username='bob'")))
+        Assert.Contains("EMAIL;INTERNET:bob@example.com", admin.Get("cwadmin/admmembers.aspx?DoAction=ExportVCard&UserID=" & UserID("bob")))
+    End Sub
+
+    <Fact>
+    Public Sub UploadImagesStoresAMembersPictureOnly()
+        Dim guest As New Browser(site)
+        guest.Post("uploadimages.aspx?DoAction=SaveImage", "ModuleID=5&UniqueID=&FileName=guest.gif")
+        Assert.Contains("login.aspx", guest.Location)
+        Assert.Equal(0, CInt(site.Scalar("SELECT COUNT(*) FROM Uploads WHERE ModuleID=5")))
+        Dim alice As Browser = LoggedIn("alice")
+        Assert.Contains("upload.aspx?DoAction=SaveImage", alice.Get("uploadimages.aspx?ModuleID=5&UniqueID=0"))
+        Upload(alice, "DoAction=SaveImage&UploadDirectory=ImageDir&PageName=uploadimages.aspx&ModuleID=5&UniqueID=", "item.gif")
+        Dim name As String = CStr(site.Scalar("SELECT FileName FROM Uploads WHERE ModuleID=5 AND UserID='" & UserID("alice") & "'"))
+        For Each copy As String In {"", "thumb_", "large_"}
+            Assert.True(File.Exists(Path.Combine(site.WorkDir, "site", "images", copy & name)), copy & name)
+        Next
+    End Sub
+
 End Class
