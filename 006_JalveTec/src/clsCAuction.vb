@@ -276,7 +276,7 @@ Public Class clsCAuction
         objCategoryHTML.Send(component.Category_Layout_Load(GetModuleID, "cauction.aspx"))
 
         dstDataSet = New DataSet
-        dstDataSet = control.ExecuteSQL(1, "SELECT AA.AuctionID,AA.Title,AA.Description,AA.CatID,AA.CurrentBid,M.Username FROM AuctionAds AS AA, Categories AS CAT, Members AS M WHERE AA.UserID=M.UserID AND AA.CatID=CAT.CatID AND AA.Approved='1' AND AA.AuctionID=AA.LinkID AND AA.OldAd='0' AND (CAT.CatID='" & component.FixWord(component.Request("CatID")) & "' AND CAT.Sharing='1' OR CAT.CatID='" & component.FixWord(component.Request("CatID")) & "' AND CAT.Sharing='0' AND AA.PortalID='" & component.intPortalID & "') ORDER BY AA.DatePosted DESC")
+        dstDataSet = control.ExecuteSQL(1, "SELECT AA.AuctionID,AA.Title,AA.Description,AA.CatID,AA.CurrentBid,M.Username FROM CAuction AS AA, Categories AS CAT, Members AS M WHERE AA.UserID=M.UserID AND AA.CatID=CAT.CatID AND AA.Approved='1' AND AA.OldAd='0' AND (CAT.CatID='" & component.FixWord(component.Request("CatID")) & "' AND CAT.Sharing='1' OR CAT.CatID='" & component.FixWord(component.Request("CatID")) & "' AND CAT.Sharing='0' AND AA.PortalID='" & component.intPortalID & "') ORDER BY AA.StartDate DESC")
 
         intCurrentPage = Val(component.Request("Page"))
         intRecPerPage = (numRows * numItems) - 1
@@ -392,14 +392,14 @@ Public Class clsCAuction
             If component.ParseXML("PRICE" & component.Request("CatID"), component.openNull(dstDataSet.Tables(0).Rows(0).Item("ScriptText"))) <> "No" Then strCustomSplit = "Yes"
         End If
         dstDataSet.Dispose()
-        dstDataSet = control.ExecuteSQL(1, "SELECT AA.*,(SELECT Username FROM Members WHERE UserID=AA.UserID) AS Username,(SELECT Username FROM Members WHERE UserID=AA.BidUserID) AS BidUsername FROM AuctionAds AS AA WHERE AA.OldAd='0' AND AA.AuctionID='" & component.FixWord(component.Request("AuctionID")) & "'")
+        dstDataSet = control.ExecuteSQL(1, "SELECT AA.*,(SELECT Username FROM Members WHERE UserID=AA.UserID) AS Username,(SELECT Username FROM Members WHERE UserID=AA.BidUserID) AS BidUsername FROM CAuction AS AA WHERE AA.OldAd='0' AND AA.AuctionID='" & component.FixWord(component.Request("AuctionID")) & "'")
 
         If dstDataSet.Tables(0).Rows.Count = 0 Then
             objAuctionHTML.Send(component.Error_Show(102))
         Else
             If component.Request("Posted") <> "Y" Then component.Points_Check_Redirect(GetModuleID, "PostViewAuction")
 
-            control.ExecuteSQL(0, "UPDATE AuctionAds SET Visits=Visits+1 WHERE AuctionID='" & component.FixWord(component.Request("AuctionID")) & "'")
+            control.ExecuteSQL(0, "UPDATE CAuction SET Visits=Visits+1 WHERE AuctionID='" & component.FixWord(component.Request("AuctionID")) & "'")
 
             strActivity = component.LangText("[[Username]] has viewed an auction") & vbCrLf
             strActivity = strActivity & component.LangText("Auction title: ~~" & component.openNull(dstDataSet.Tables(0).Rows(0).Item("Title")) & "~~") & vbCrLf
@@ -508,7 +508,7 @@ Public Class clsCAuction
             objAuctionHTML.Send("<td>" & strUserCity & "</td>")
             objAuctionHTML.Send("</tr><tr>")
             objAuctionHTML.Send("<td width=""70"" valign=""top""><b>" & component.LangText("Started") & "</b></td>")
-            objAuctionHTML.Send("<td>" & component.openNull(dstDataSet.Tables(0).Rows(0).Item("DatePosted")) & "</td>")
+            objAuctionHTML.Send("<td>" & component.openNull(dstDataSet.Tables(0).Rows(0).Item("StartDate")) & "</td>")
             objAuctionHTML.Send("</tr><tr>")
             objAuctionHTML.Send("<td width=""70"" valign=""top""><b>" & component.LangText("Ends") & "</b></td>")
             objAuctionHTML.Send("<td>" & component.openNull(dstDataSet.Tables(0).Rows(0).Item("EndDate")) & "</td>")
@@ -587,7 +587,7 @@ Public Class clsCAuction
         strFields = "CatID,Title,ReserveBid,BidIncrease,PortalID,UserID"
         strValues = "AuctionID|%|StartDate|%|Description|%|Approved|%|StartBid|$$|" & strRecordID & "|%|" & component.Format_Date(Now(), 6) & "|%|" & component.Request("AuctionDescription") & "|%|" & lApproved & "|%|" & component.Request("StartingBid")
 
-        component.UpdateRecord(strFields, "CAuction", "AuctionID", strRecordID, strValues, "CurrentBid|%|TotalBids|$$|" & component.Request("StartingBid") & "|%|0")
+        component.UpdateRecord(strFields, "CAuction", "AuctionID", strRecordID, strValues, "CurrentBid|%|TotalBids|%|EndDate|$$|" & component.Request("StartingBid") & "|%|0|%|" & component.Format_Date(DateAdd("h", Val(component.Setup(GetModuleID, "CAuctionPostHours")), Now()), 6))
 
         component.Upload_Save_Temp(GetModuleID, strRecordID)
 

@@ -272,7 +272,8 @@ CREATE TABLE [CAuction] (
 	[MaxBid] [money] NULL DEFAULT 0,
 	[ReserveBid] [money] NULL DEFAULT 0,
 	[StartBid] [money] NULL DEFAULT 0,
-	[Visits] [int] NULL DEFAULT 0
+	[Visits] [int] NULL DEFAULT 0,
+	[BidUserID] [varchar] (50) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [ChatMessages] (
