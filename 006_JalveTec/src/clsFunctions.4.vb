@@ -195,7 +195,8 @@ Partial Public Class clsFunctions
     ''' <summary>
     ''' Saves one record: updates the row whose strKeyFields (comma list) hold strKeyValues (comma
     ''' list), or inserts it when there is none. The columns of strRequestFields take the posted
-    ''' values of the same names (DatePosted, when nothing is posted for it, the current time);
+    ''' values of the same names ([[INT]]Name: as a number; DatePosted, when nothing is posted for it, the
+    ''' current time; a key column, its key value);
     ''' strFieldList ("names|$$|values") is written on both paths, strNewFieldList only on insert.
     ''' </summary>
     Public Sub UpdateRecord(ByVal strRequestFields As String, ByVal strTable As String, ByVal strKeyFields As String, ByVal strKeyValues As String, Optional ByVal strFieldList As String = "", Optional ByVal strNewFieldList As String = "")
@@ -212,8 +213,10 @@ Partial Public Class clsFunctions
         For Each strName As String In Split(strRequestFields, ",")
             strName = Trim(strName)
             If strName <> "" Then
-                strValue = Request(strName, True)
+                Dim blnInt As Boolean = strName.StartsWith("[[INT]]") : strName = Replace(strName, "[[INT]]", "")
+                strValue = Request(strName, True) : If blnInt Then strValue = CStr(Val(strValue))
                 If strValue = "" And LCase(strName) = "dateposted" Then strValue = Format(Now, "yyyy-MM-dd HH:mm:ss")
+                If strValue = "" And Array.IndexOf(arrKeys, strName) >= 0 And Array.IndexOf(arrKeys, strName) <= UBound(arrKeyValues) Then strValue = arrKeyValues(Array.IndexOf(arrKeys, strName))
                 objFields(strName) = strValue
             End If
         Next

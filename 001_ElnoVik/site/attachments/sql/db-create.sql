@@ -756,7 +756,14 @@ CREATE TABLE [JobListTitles] (
 	[TitleName] [varchar] (255) NULL DEFAULT '',
 	[PortalID] [bigint] NULL DEFAULT 0,
 	[TitleID] [bigint] NULL DEFAULT 0,
-	[PageText] [text] NULL DEFAULT ''
+	[PageText] [text] NULL DEFAULT '',
+	[ViewKeys] [varchar] (2000) NULL DEFAULT '',
+	[PostKeys] [varchar] (2000) NULL DEFAULT '',
+	[ApplyKeys] [varchar] (2000) NULL DEFAULT '',
+	[ManageKeys] [varchar] (2000) NULL DEFAULT '',
+	[ViewHide] [int] NULL DEFAULT 0,
+	[PostHide] [int] NULL DEFAULT 0,
+	[ApplyHide] [int] NULL DEFAULT 0
 )
 [[GO]]
 CREATE TABLE [LibrariesFiles] (
