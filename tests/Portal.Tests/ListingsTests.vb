@@ -144,12 +144,64 @@ Public Class ListingsTests
     <Fact>
     Public Sub SecondAuctionModuleKeepsTheSellerAndTheAdminApproves()
         Category(62101, 62, "Antiques")
-        Dim hal As Browser = Member("hal")
+        Dim admin As Browser = Member("admin")
+        admin.Submit(admin.Get("cwadmin/admsetup.aspx?ModuleID=62"), "SetupForm", New Dictionary(Of String, String) From {{"CAuctionPostHours", "72"}})
+        Dim hal As Browser = Member("hal"), kim As Browser = Member("kim")
         Post(hal, "cauction.aspx?DoAction=ModifyAd&CatID=62101", "frmAuction", "Title", "Oak chair", "AuctionDescription", "Victorian", "StartingBid", "100", "ReserveBid", "150", "BidIncrease", "10")
         Dim auctionID As String = Id("SELECT AuctionID FROM CAuction WHERE Title='Oak chair'")
         Assert.Equal(Id("SELECT UserID FROM Members WHERE Username='hal'"), Id("SELECT UserID FROM CAuction WHERE AuctionID='" & auctionID & "'"))
-        Member("admin").Post("cwadmin/admcauction.aspx?PortalID=0", "DoAction=ApproveAuction&AuctionID=" & auctionID)
+        admin.Post("cwadmin/admcauction.aspx?PortalID=0", "DoAction=ApproveAuction&AuctionID=" & auctionID)
         Assert.Equal(1, CInt(site.Scalar("SELECT COUNT(*) FROM CAuction WHERE AuctionID='" & auctionID & "' AND Approved='1'")))
+
+        ' The category lists it; its page takes a bid of at least one step, which the confirm records.
+        Assert.Contains("Oak chair", New Browser(site).Get("cauction.aspx?CatID=62101"))
+        Dim html As String = kim.Submit(kim.Get("cauction.aspx?DoAction=Display&AuctionID=" & auctionID & "&CatID=62101"), "BidForm", New Dictionary(Of String, String) From {{"MaxBid", "130"}})
+        Assert.Contains("$110.00", html)
+        kim.Submit(html, "BidForm", New Dictionary(Of String, String))
+        Assert.Contains("DoAction=Ordered", kim.Location)
+        Assert.Equal(110, CInt(site.Scalar("SELECT CurrentBid FROM CAuction WHERE AuctionID='" & auctionID & "' AND TotalBids=1")))
+        Assert.Contains("out bidded", kim.Post("cauction.aspx?DoAction=Proceed", "AuctionID=" & auctionID & "&CatID=62101&CurrentBid=115"))
+    End Sub
+
+    <Fact>
+    Public Sub EmployerPostsAJobThatAMemberAppliesForWithAResume()
+        Allow("JobListPost", "JobListAResume", "JobListBResume")
+        Dim lee As Browser = Member("lee"), max As Browser = Member("max")
+        Assert.Contains("NoCompany=Yes", lee.Get("jobs.aspx?DoAction=ModifyJobs") & lee.Location)
+        lee.Submit(lee.Get("jobs.aspx?DoAction=ModifyCompany&NoCompany=Yes"), "frmCompany", New Dictionary(Of String, String) From {{"CompanyName", "Acme Tools"}, {"EmailAddress", "hr@acme.example"}})
+        Assert.Contains("ManageJobs&Posted=Y", Post(lee, "jobs.aspx?DoAction=ModifyJobs", "frmJobs", "JobTitle", "Tool maker", "Salary", "40000", "JobDescription", "Lathes"))
+        Dim jobID As String = Id("SELECT JobID FROM JobListings WHERE JobTitle='Tool maker'")
+        Assert.Equal(Id("SELECT UserID FROM Members WHERE Username='lee'"), Id("SELECT UserID FROM JobListings WHERE JobID='" & jobID & "'"))
+        Assert.Contains("Tool maker", lee.Get("jobs.aspx?DoAction=ManageJobs"))
+        Assert.Contains("Tool maker", New Browser(site).Get("jobs.aspx?DoAction=Search&Keywords=Tool&JobType=All&Miles=ANY"))
+        Assert.Contains("no longer exists", New Browser(site).Get("jobs.aspx?DoAction=Display&JobID=1"))
+
+        ' Applying without a resume asks for one first, then the application goes through.
+        max.Get("jobs.aspx?DoAction=Apply&JobID=" & jobID)
+        Post(max, max.Location, "frmResume", "ResumeText", "Ten years at the lathe", "Viewable", "1")
+        Assert.Contains("Thank you for applying", max.Get(max.Location))
+        Assert.Contains("max", lee.Get("jobs.aspx?DoAction=BrowseResumes"))
+        Assert.Contains("Ten years at the lathe", lee.Get("jobs.aspx?DoAction=ShowResume&ResumeID=" & Id("SELECT ResumeID FROM JobListResumes WHERE Viewable='1'")))
+    End Sub
+
+    <Fact>
+    Public Sub AdminKeepsJobTitlesAndResumes()
+        Dim admin As Browser = Member("admin")
+        Post(admin, "cwadmin/admjobs.aspx?DoAction=ModifyTitle&PortalID=0", "frmTitle", "TitleName", "Welding")
+        Dim titleID As String = Id("SELECT TitleID FROM JobListTitles WHERE TitleName='Welding'")
+        Post(admin, "cwadmin/admjobs.aspx?DoAction=ModifyTitle&TitleID=" & titleID & "&PortalID=0", "frmTitle", "TitleName", "Welding and cutting")
+        Assert.Contains("Welding and cutting", admin.Get("cwadmin/admjobs.aspx?DoAction=Titles&PortalID=0"))
+        admin.Post("cwadmin/admjobs.aspx?PortalID=0", "DoAction=DeleteTitles&TitleID=" & titleID)
+        Assert.Equal(0, CInt(site.Scalar("SELECT COUNT(*) FROM JobListTitles WHERE TitleID='" & titleID & "'")))
+
+        Allow("JobListAResume")
+        Post(Member("ned"), "jobs.aspx?DoAction=Resume", "frmResume", "ResumeText", "Forklift driver")
+        Dim resumeID As String = Id("SELECT R.ResumeID FROM JobListResumes AS R,Members AS M WHERE R.UserID=M.UserID AND M.Username='ned'")
+        Assert.Contains("ned", admin.Get("cwadmin/admjobs.aspx?PortalID=0"))
+        admin.Submit(admin.Get("cwadmin/admjobs.aspx?DoAction=ModifyResume&ResumeID=" & resumeID & "&PortalID=0"), "frmResume", New Dictionary(Of String, String) From {{"ResumeText", "Crane driver"}})
+        Assert.Equal("Crane driver", Id("SELECT ResumeText FROM JobListResumes WHERE ResumeID='" & resumeID & "'"))
+        admin.Post("cwadmin/admjobs.aspx?PortalID=0", "DoAction=DeleteResumes&ResumeID=" & resumeID)
+        Assert.Equal(0, CInt(site.Scalar("SELECT COUNT(*) FROM JobListResumes WHERE ResumeID='" & resumeID & "'")))
     End Sub
 
     <Fact>
