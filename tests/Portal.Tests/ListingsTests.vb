@@ -231,4 +231,27 @@ Public Class ListingsTests
         Assert.DoesNotContain("Cosy cottage", New Browser(site).Get("realestate.aspx?DoAction=Search&Location=Dayton&Miles=ANY"))
     End Sub
 
+    <Fact>
+    Public Sub BoughtVoucherPrintsUntilTheMerchantRedeemsIt()
+        Category(65101, 65, "Dining")
+        Allow("VoucherModify", "VoucherPurchase")
+        Dim oli As Browser = Member("oli"), pam As Browser = Member("pam")
+        Dim html As String = oli.Submit(oli.Get("vouchers.aspx?DoAction=ModifyVoucher&CatID=65101"), "frmVouchers", New Dictionary(Of String, String) From {{"BuyTitle", "Pizza for two"}, {"SalePrice", "10"}, {"RegularPrice", "20"}, {"Quantity", "50"}, {"RedemptionStart", "2026-01-01"}, {"RedemptionEnd", "2099-12-31"}})
+        oli.Submit(html, "frmUpload", New Dictionary(Of String, String))
+        Dim voucherID As String = Id("SELECT VoucherID FROM Vouchers WHERE BuyTitle='Pizza for two'")
+
+        ' The cart takes it; the admin marks the invoice paid, which records the purchase.
+        pam.Get("vouchers.aspx?DoAction=BuyNow&VoucherID=" & voucherID)
+        pam.Get(pam.Location)
+        Dim invoice As String = Id("SELECT InvoiceID FROM Invoices WHERE inCart='1' AND UserID=(SELECT UserID FROM Members WHERE Username='pam')")
+        Member("admin").Post("cwadmin/adminvoices.aspx?PortalID=0", "DoAction=MarkPaid&InvoiceID=" & invoice & "&PageName=adminvoices.aspx")
+        Dim cartID As String = Id("SELECT CartID FROM VouchersPurchased WHERE VoucherID='" & voucherID & "'")
+        Assert.Contains("Pizza for two :", pam.Get("vouchers.aspx?DoAction=Print&CartID=" & cartID))
+        Assert.Matches("Pizza for two(.|\n)*pam(.|\n)*No", oli.Get("vouchers.aspx?DoAction=MyVouchers"))
+
+        oli.Get("vouchers.aspx?DoAction=Redeem&Value=1&PurchaseID=" & Id("SELECT PurchaseID FROM VouchersPurchased WHERE CartID='" & cartID & "'"))
+        Assert.DoesNotContain("Pizza for two :", pam.Get("vouchers.aspx?DoAction=Print&CartID=" & cartID))
+        Assert.Matches("Yes(.|\n)*pam(.|\n)*oli", Member("admin").Get("cwadmin/admvouchers.aspx?DoAction=Purchased&PortalID=0"))
+    End Sub
+
 End Class
