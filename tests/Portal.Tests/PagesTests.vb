@@ -51,6 +51,9 @@ Public Class PagesTests
         Assert.Equal(200, member.Status)
         Assert.Contains("My Account", html)
         Assert.Contains("walter", html)
+        ' The account page's tabs load their own fragments, not the account page again.
+        Assert.Contains("name=""EmailAddress""", member.Get("account_ajax.aspx?DoAction=Account"))
+        Assert.Contains("do not have any orders", member.Get("account_ajax.aspx?DoAction=Orders"))
 
         ' Without the session (the visitor left) the account page asks for a login again.
         Dim stranger As New Browser(site)
