@@ -12,10 +12,12 @@ weather, quote and horoscope feeds, the billing API) or by the addresses its mod
     SugarCRM SOAP    POST .../soap.php       create_session, contact_by_email, create_contact
     vTiger SOAP      POST .../vtigerservice.php              AddContact, AddLead, AddInvoice, AddProduct -> new id
     PC Recruiter     GET/POST <domain>/pcrbin/commwiz.exe    GetSession, CheckCandidate, WriteCandidate (XML)
+    postcode lookup  GET  api.pro6pp.nl/v1/autocomplete?nl_sixpp=<code>   JSON street and city from POSTCODES
 
 Contacts and candidates are kept in memory for the life of the process. Python 3 standard library only.
 """
 import base64
+import json
 import re
 import threading
 import urllib.parse
@@ -25,6 +27,18 @@ LOCK = threading.Lock()
 STATE = {'next': 100, 'sugar': {}, 'vtiger': {}, 'pcr': {}}
 SIGNS = ['Aries', 'Taurus', 'Gemini', 'Cancer', 'Leo', 'Virgo', 'Libra', 'Scorpio', 'Sagittarius',
          'Capricorn', 'Aquarius', 'Pisces']
+
+
+# The postcodes the lookup knows (a Dutch postcode's six characters): street and city.
+POSTCODES = {'1012JS': ('Dam', 'Amsterdam'), '3011AD': ('Coolsingel', 'Rotterdam'), '3511LX': ('Domplein', 'Utrecht')}
+
+
+def pro6pp(query):
+    code = query.get('nl_sixpp', [''])[0].replace(' ', '').upper()
+    if code not in POSTCODES:
+        return json.dumps({'status': 'error', 'error': {'message': 'nl_sixpp not found'}})
+    street, city = POSTCODES[code]
+    return json.dumps({'status': 'ok', 'results': [{'nl_sixpp': code, 'street': street, 'city': city}]})
 
 
 def new_id():
@@ -138,6 +152,8 @@ def answer(method, url, body):
         reply = weather(query)
     elif host == 'feeds.astrology.com':
         reply = horoscopes()
+    elif host == 'api.pro6pp.nl':
+        return 200, pro6pp(query), 'application/json'
     elif host == 'api.finance.yahoo.com' and '/badge' in path:
         return 200, quotes(path), 'text/html'
     elif path.endswith('/includes/api.php'):

@@ -262,4 +262,10 @@ Public Class ServicesTests
         Assert.DoesNotContain("billing.example", ProxyLog())
     End Sub
 
+    <Fact>
+    Public Sub PostcodeLookupFillsTheSignupAddress()
+        Assert.Contains("unescape('Amsterdam')", New Browser(site).Get("account_ajax.aspx?DoAction=Pro6pp&PostalCode=1012%20JS"))
+        Assert.Contains("Postal Code does not exist.", New Browser(site).Get("account_ajax.aspx?DoAction=Pro6pp&PostalCode=9999ZZ"))
+    End Sub
+
 End Class
