@@ -202,6 +202,7 @@ Public Class clsSignup
 
         ' Create JSON Response Object
         Dim ResponseString As String = Reader.ReadToEnd
+        Reader.Close()
         Dim Serializer As New JavaScriptSerializer
         Dim APIResponse As APIResponse = Serializer.Deserialize(Of APIResponse)(ResponseString)
 

@@ -264,7 +264,10 @@ Public Class ServicesTests
 
     <Fact>
     Public Sub PostcodeLookupFillsTheSignupAddress()
-        Assert.Contains("unescape('Amsterdam')", New Browser(site).Get("account_ajax.aspx?DoAction=Pro6pp&PostalCode=1012%20JS"))
+        ' More lookups than the connections a host gets: each lookup hands its connection back.
+        For i As Integer = 1 To 3
+            Assert.Contains("unescape('Amsterdam')", New Browser(site).Get("account_ajax.aspx?DoAction=Pro6pp&PostalCode=1012%20JS"))
+        Next
         Assert.Contains("Postal Code does not exist.", New Browser(site).Get("account_ajax.aspx?DoAction=Pro6pp&PostalCode=9999ZZ"))
     End Sub
 
