@@ -1,6 +1,3 @@
-Imports System.IO
-
-
     Public Class File
         Private m_name As String = ""
         Private m_path As String = ""

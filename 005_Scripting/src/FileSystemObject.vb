@@ -1,6 +1,3 @@
-Imports System.IO
-
-
     Public Class FileSystemObject
         ''' <summary>
         ''' Set only by the constructor, so shared members that read it, including trimslash and the

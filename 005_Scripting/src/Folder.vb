@@ -1,7 +1,3 @@
-Imports System.IO
-
-
-
     Public Class Folder
         Private m_path As String = ""
         Private m_filewildcard As String = ""

@@ -1,7 +1,3 @@
-Imports System.Globalization
-Imports System.IO
-Imports System.Xml
-
 ' clsFunctions, part 3: settings, text, formatting and site values.
 Partial Public Class clsFunctions
 

@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' clsFunctions, part 4: the newest-records readers, saving a record from the request, categories
 ''' and uploads. clsDBOpen has no parameter path, so values in the SQL below go through FixWord.

@@ -1,5 +1,3 @@
-Imports System.Web
-
 Partial Public Class clsFunctions
 
 #Region "Request and session"

@@ -1,6 +1,3 @@
-Imports System.Web
-Imports System.IO
-
 ''' <summary>
 ''' Renders the zones of the site template: the skin's [[tokens]] (clsReplace) and the labels of
 ''' the generated master page (page text, menus, title, SEO texts, page counter), from the

@@ -1,7 +1,3 @@
-Imports System.IO
-Imports System.Net
-Imports System.Runtime.InteropServices
-
 ''' <summary>
 ''' The HTTP request object the CRM exports make with CreateObject("Microsoft.XMLHTTP"): open a
 ''' request, set its headers, send a body and read the reply, over System.Net (synchronous only,

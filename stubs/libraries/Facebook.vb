@@ -1,9 +1,5 @@
 ' Stand-in for the Facebook sign-in SDK: it reads the registration data from the request's
 ' "signed_request" field (signature.payload, payload base64url JSON) and checks no signature.
-Imports System.Dynamic
-Imports System.Text
-Imports System.Web
-Imports System.Web.Script.Serialization
 
 Namespace Facebook
 

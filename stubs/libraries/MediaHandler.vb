@@ -1,7 +1,5 @@
 ' Stand-in for the MediaHandler video conversion library: it hands the work on to ffmpeg (Debian's
 ' ffmpeg on PATH when the configured FFMPEGPath does not exist) and reports its exit code as ErrorCode.
-Imports System.Diagnostics
-Imports System.IO
 
 Public Class MediaHandler
     Public FFMPEGPath, InputPath, OutputPath, FileName, OutputFileName As String

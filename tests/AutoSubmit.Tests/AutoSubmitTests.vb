@@ -1,8 +1,3 @@
-Imports System.Net
-Imports System.Reflection
-Imports System.Runtime.CompilerServices
-Imports AutoSubmit
-
 ' The forms need an X display (run under xvfb-run) and share the program folder, so the tests
 ' run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>

@@ -1,7 +1,3 @@
-Imports System.Data.SqlClient
-Imports System.IO
-
-
 ''' <summary>A portal database on the SQL Server stand-in, made by the installer's db-create.sql, for clsFunctions part 4.</summary>
 Public Class DataTestsDatabase
     Implements IDisposable

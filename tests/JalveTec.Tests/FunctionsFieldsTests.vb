@@ -1,6 +1,3 @@
-Imports System.Diagnostics
-Imports System.IO
-
 ''' <summary>The portal's database (db-create.sql on the SQL Server stand-in) and the SMTP stand-in.</summary>
 Public Class PortalStubs
     Implements IDisposable

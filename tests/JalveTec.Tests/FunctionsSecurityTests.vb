@@ -1,6 +1,3 @@
-Imports System.Data.SqlClient
-Imports System.IO
-
 ''' <summary>
 ''' A portal database on the SQL Server stand-in, made by the installer's db-create.sql, shared by
 ''' the tests of clsFunctions part 1 (login, keys, licence, points).

@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' clsFunctions part 3 (settings, language, formats) through the module classes that use it.
 ''' The SETUP script is the one Setup reads from table Scripts once per request; these tests

@@ -1,6 +1,3 @@
-Imports System.Data.SqlClient
-Imports System.IO
-
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>

@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Web.SessionState
-
 ''' <summary>
 ''' Sets HttpContext.Current to a request for the given page and query, with a session, as the
 ''' portal's page handler would have it, so module classes can be called directly.

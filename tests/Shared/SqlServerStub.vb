@@ -1,10 +1,6 @@
 ' Test helper: starts the SQL Server stand-in (stubs/sqlserver/server.py) on a free port with its own
 ' data folder, and stops it on Dispose. Link this file into a test project:
 '   <Compile Include="..\Shared\SqlServerStub.vb" Link="SqlServerStub.vb" />
-Imports System.Diagnostics
-Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
 
 Public Class SqlServerStub
     Implements IDisposable
@@ -105,7 +101,7 @@ Public Class SqlServerStub
         Dim dir = AppDomain.CurrentDomain.BaseDirectory
         Do While dir IsNot Nothing
             Dim candidate = Path.Combine(dir, "stubs", "sqlserver", "server.py")
-            If File.Exists(candidate) Then Return candidate
+            If IO.File.Exists(candidate) Then Return candidate
             dir = Path.GetDirectoryName(dir.TrimEnd(Path.DirectorySeparatorChar))
         Loop
         Throw New FileNotFoundException("stubs/sqlserver/server.py not found above " & AppDomain.CurrentDomain.BaseDirectory)

@@ -1,7 +1,3 @@
-Imports System.IO
-Imports System.Web
-Imports Xunit
-
 ' The SQL Server stand-in (stubs/sqlserver) through the program's own database classes:
 ' 006 clsDBOpen (linked), 002 BusinessLayer (linked) and 001 clsDBOpen (SqlServer.Tests.ElnoVik).
 Public Class StubFixture

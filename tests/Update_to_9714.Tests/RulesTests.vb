@@ -1,6 +1,3 @@
-Imports Update_to_9714
-Imports Update_to_9714.FSOScript
-
 ''' <summary>Rules of the upgrade that need no database.</summary>
 Public Class RulesTests
 

@@ -1,6 +1,3 @@
-Imports System.Data.SqlClient
-Imports Update_to_9714
-
 ''' <summary>Load_Site_Info on a site folder made here, against the SQL Server stand-in. The code joins
 ''' paths with "\": run with MONO_IOMAP=all, or it never finds web.config and loops forever.</summary>
 Public Class SiteRunTests

@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-
 Namespace JalveTec
 Partial Public Class clsComponent
 

@@ -1,7 +1,3 @@
-Imports System
-Imports System.Data
-Imports System.Windows.Forms
-
 Namespace ZENVITECGrid
 ''' <summary>
 ''' Shared helpers that bind a DataTable to a DataGrid through one table style built from the
