@@ -16,11 +16,19 @@ Public Class AutoSubmitTests
         If Path.GetFullPath(Environment.GetCommandLineArgs()(0)) = exe Then Return False
         Dim psi As New ProcessStartInfo("mono", """" & exe & """ " & name) With {.UseShellExecute = False, .RedirectStandardError = True}
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        Using p As Process = Process.Start(psi)
-            Dim err As String = p.StandardError.ReadToEnd()
-            p.WaitForExit()
-            Assert.True(p.ExitCode = 0, err)
-        End Using
+        ' A display the X server is slow to hand out under load is asked for once more.
+        For attempt As Integer = 1 To 2
+            Using p As Process = Process.Start(psi)
+                Dim err As String = p.StandardError.ReadToEnd()
+                p.WaitForExit()
+                If p.ExitCode <> 0 AndAlso attempt = 1 AndAlso err.Contains("Could not open display") Then
+                    Threading.Thread.Sleep(1000)
+                    Continue For
+                End If
+                Assert.True(p.ExitCode = 0, err)
+            End Using
+            Exit For
+        Next
         Return True
     End Function
 
