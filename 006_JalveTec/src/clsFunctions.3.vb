@@ -485,11 +485,12 @@ Partial Public Class clsFunctions
     ''' <summary>Smiley codes in a message become the face images in ImageDir\faces.</summary>
     Public Function CleanFaces(ByVal objText As Object) As String
         Dim strText As String = openNull(objText, False)
-        Dim strCodes() As String = {":-)", ":)", ":-(", ":(", ";-)", ";)", ":-D", ":D", ":-P", ":P", ":-O", ":O"}
-        Dim strFaces() As String = {"smile", "smile", "sad", "sad", "wink", "wink", "biggrin", "biggrin", "tongue", "tongue", "surprised", "surprised"}
+        ' The codes and images of the chat's face picker (clsTeleconference).
+        Dim strCodes() As String = {"[:)]", "[:D]", "[8D]", "[:I]", "[:p]", "[}:)]", "[;)]", "[:o)]", "[B)]", "[8]", "[:(]", "[8)]", "[:0]", "[:(!]", "[xx(]", "[|)]", "[:X]", "[^]", "[V]", "[?]"}
+        Dim strFaces() As String = {"smile", "big", "cool", "blush", "tongue", "evil", "wink", "clown", "blackeye", "8ball", "sad", "shy", "shock", "angry", "dead", "sleepy", "kisses", "approve", "disapprove", "question"}
         Dim i As Integer
         For i = 0 To UBound(strCodes)
-            strText = Replace(strText, strCodes(i), "<img src=""" & GetDirValue("ImageDir", True) & "faces/" & strFaces(i) & ".gif"" alt=""" & strFaces(i) & """ border=""0"" />", 1, -1, CompareMethod.Text)
+            strText = Replace(strText, strCodes(i), "<img src=""" & GetDirValue("ImageDir", True) & "admin/" & strFaces(i) & ".gif"" alt=""" & strFaces(i) & """ border=""0"" />", 1, -1, CompareMethod.Text)
         Next
         Return strText
     End Function

@@ -33,7 +33,7 @@ Partial Public Class clsMembers
         myString.Send("<td width=""160""><select name=""KeyName"" style=""width:160px"">")
         objDS = control.ExecuteSQL(1, "SELECT * FROM AccessKeys ORDER BY KeyName")
         For Each objDR In objDS.Tables(0).Rows
-            myString.Send("<option value=""" & component.openNull(objDR.Item("ID"), False) & """>" & component.openNull(objDR.Item("KeyName"), False) & "</option>")
+            myString.Send("<option value=""|" & component.openNull(objDR.Item("ID"), False) & "|"">" & component.openNull(objDR.Item("KeyName"), False) & "</option>")
         Next
         myString.Send("</select></td>")
         myString.Send("</tr><tr class=""TableBody1"">")
@@ -110,7 +110,7 @@ Partial Public Class clsMembers
         myString.Send("<td width=""160""><select name=""KeyName"" style=""width:160px"">")
         objDS = control.ExecuteSQL(1, "SELECT * FROM AccessKeys ORDER BY KeyName")
         For Each objDR In objDS.Tables(0).Rows
-            myString.Send("<option value=""" & component.openNull(objDR.Item("ID"), False) & """>" & component.openNull(objDR.Item("KeyName"), False) & "</option>")
+            myString.Send("<option value=""|" & component.openNull(objDR.Item("ID"), False) & "|"">" & component.openNull(objDR.Item("KeyName"), False) & "</option>")
         Next
         myString.Send("</select></td>")
         myString.Send("</tr><tr class=""TableBody1"">")

@@ -118,4 +118,13 @@ Public Class FunctionsSettingsTests
         Assert.Equal("Hi Tom & Ann", New clsFunctions().RemoveHTML("<p>Hi <b>Tom</b> &amp; Ann<script>alert(1)</script></p><!-- x -->"))
         Assert.Equal("My_page1", New clsUserPages().USR_UPages_Get_PageName("My page-1!"))
     End Sub
+
+    <Fact>
+    Public Sub FacesOfTheChatPickerBecomeItsImages()
+        WebContext.Open("default.aspx")
+        Dim html As String = New clsFunctions().CleanFaces("Hi [:D] and [8]")
+        Assert.Contains("admin/big.gif", html)
+        Assert.Contains("admin/8ball.gif", html)
+        Assert.DoesNotContain("[:D]", html)
+    End Sub
 End Class
