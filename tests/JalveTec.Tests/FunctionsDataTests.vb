@@ -1,51 +1,24 @@
-''' <summary>A portal database on the SQL Server stand-in, made by the installer's db-create.sql, for clsFunctions part 4.</summary>
+''' <summary>The portal database for clsFunctions part 4, with an images folder of its own.</summary>
 Public Class DataTestsDatabase
-    Implements IDisposable
+    Inherits PortalDatabase
 
-    Public ReadOnly Server As New SqlServerStub()
     Public ReadOnly ImageDir As String = Path.Combine(Path.GetTempPath(), "f13images-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
 
     Public Sub New()
+        MyBase.New("db-create.sql")
         Directory.CreateDirectory(ImageDir)
         Use()
-        Dim dir = AppDomain.CurrentDomain.BaseDirectory
-        Do Until Directory.Exists(Path.Combine(dir, "001_ElnoVik"))
-            dir = Path.GetDirectoryName(dir.TrimEnd(Path.DirectorySeparatorChar))
-        Loop
-        For Each statement In Split(File.ReadAllText(Path.Combine(dir, "001_ElnoVik", "site", "attachments", "sql", "db-create.sql")), "[[GO]]")
-            If Trim(statement) <> "" Then Execute(statement)
-        Next
     End Sub
 
-    ''' <summary>Points the site's configuration at this server and images folder (other fixtures point it elsewhere).</summary>
-    Public Sub Use()
-        Server.UseAsAppSetting()
-        AppDomain.CurrentDomain.SetData(".appPath", AppDomain.CurrentDomain.BaseDirectory)
-        AppDomain.CurrentDomain.SetData(".appVPath", "/")
-        WebContext.Open("default.aspx")
-        Dim settings = System.Web.Configuration.WebConfigurationManager.OpenWebConfiguration("/").AppSettings.Settings
-        settings.Remove("CONNECTION_STRING")
-        settings.Add("CONNECTION_STRING", Server.ConnectionString())
-        settings.Remove("ImageDir")
-        settings.Add("ImageDir", ImageDir)
+    ''' <summary>Points the site's configuration at this server and images folder.</summary>
+    Public Shadows Sub Use()
+        MyBase.Use()
+        Settings.Remove("ImageDir")
+        Settings.Add("ImageDir", ImageDir)
     End Sub
 
-    Public Sub Execute(ByVal sql As String)
-        Using connection As New SqlConnection(Server.ConnectionString())
-            connection.Open()
-            Call New SqlCommand(sql, connection).ExecuteNonQuery()
-        End Using
-    End Sub
-
-    Public Function Value(ByVal sql As String) As String
-        Using connection As New SqlConnection(Server.ConnectionString())
-            connection.Open()
-            Return Convert.ToString(New SqlCommand(sql, connection).ExecuteScalar())
-        End Using
-    End Function
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Server.Dispose()
+    Public Overrides Sub Dispose()
+        MyBase.Dispose()
         Directory.Delete(ImageDir, True)
     End Sub
 End Class

@@ -1,46 +1,9 @@
-''' <summary>
-''' A portal database on the SQL Server stand-in, made by the installer's db-create.sql, shared by
-''' the tests of clsFunctions part 1 (login, keys, licence, points).
-''' </summary>
+''' <summary>The portal database shared by the tests of clsFunctions part 1 (login, keys, licence, points).</summary>
 Public Class SecurityTestsDatabase
-    Implements IDisposable
-
-    Public ReadOnly Server As New SqlServerStub()
+    Inherits PortalDatabase
 
     Public Sub New()
-        Server.UseAsAppSetting()
-        ' Within a request Mono reads appSettings from the site's web configuration: give it the key there.
-        Dim dir = AppDomain.CurrentDomain.BaseDirectory
-        AppDomain.CurrentDomain.SetData(".appPath", dir)
-        AppDomain.CurrentDomain.SetData(".appVPath", "/")
-        WebContext.Open("default.aspx")
-        Dim settings = System.Web.Configuration.WebConfigurationManager.OpenWebConfiguration("/").AppSettings.Settings
-        settings.Remove("CONNECTION_STRING")
-        settings.Add("CONNECTION_STRING", Server.ConnectionString())
-        Do Until Directory.Exists(Path.Combine(dir, "001_ElnoVik"))
-            dir = Path.GetDirectoryName(dir.TrimEnd(Path.DirectorySeparatorChar))
-        Loop
-        For Each statement In Split(File.ReadAllText(Path.Combine(dir, "001_ElnoVik", "site", "attachments", "sql", "db-create.sql")), "[[GO]]")
-            If Trim(statement) <> "" Then Execute(statement)
-        Next
-    End Sub
-
-    Public Sub Execute(ByVal sql As String)
-        Using connection As New SqlConnection(Server.ConnectionString())
-            connection.Open()
-            Call New SqlCommand(sql, connection).ExecuteNonQuery()
-        End Using
-    End Sub
-
-    Public Function Value(ByVal sql As String) As String
-        Using connection As New SqlConnection(Server.ConnectionString())
-            connection.Open()
-            Return CStr(New SqlCommand(sql, connection).ExecuteScalar())
-        End Using
-    End Function
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Server.Dispose()
+        MyBase.New("db-create.sql")
     End Sub
 End Class
 

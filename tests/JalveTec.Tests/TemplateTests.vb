@@ -1,50 +1,11 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-''' <summary>
-''' A portal database on the SQL Server stand-in, made by the installer's db-create.sql and
-''' db-data.sql, for the template zones (clsTemplate).
-''' </summary>
+''' <summary>The portal database with the installer's default rows, for the template zones (clsTemplate).</summary>
 Public Class TemplateDatabase
-    Implements IDisposable
-
-    Public ReadOnly Server As New SqlServerStub()
+    Inherits PortalDatabase
 
     Public Sub New()
-        Dim dir = AppDomain.CurrentDomain.BaseDirectory
-        Server.UseAsAppSetting()
-        ' Within a request Mono reads appSettings from the site's web configuration: give it the key there.
-        AppDomain.CurrentDomain.SetData(".appPath", dir)
-        AppDomain.CurrentDomain.SetData(".appVPath", "/")
-        WebContext.Open("default.aspx")
-        Dim settings = System.Web.Configuration.WebConfigurationManager.OpenWebConfiguration("/").AppSettings.Settings
-        settings.Remove("CONNECTION_STRING")
-        settings.Add("CONNECTION_STRING", Server.ConnectionString())
-        Do Until Directory.Exists(Path.Combine(dir, "001_ElnoVik"))
-            dir = Path.GetDirectoryName(dir.TrimEnd(Path.DirectorySeparatorChar))
-        Loop
-        For Each script In {"db-create.sql", "db-data.sql"}
-            For Each statement In Split(File.ReadAllText(Path.Combine(dir, "001_ElnoVik", "site", "attachments", "sql", script)), "[[GO]]")
-                If Trim(statement) <> "" Then Execute(statement)
-            Next
-        Next
-    End Sub
-
-    Public Sub Execute(ByVal sql As String)
-        Using connection As New SqlConnection(Server.ConnectionString())
-            connection.Open()
-            Call New SqlCommand(sql, connection).ExecuteNonQuery()
-        End Using
-    End Sub
-
-    Public Function Value(ByVal sql As String) As String
-        Using connection As New SqlConnection(Server.ConnectionString())
-            connection.Open()
-            Return Convert.ToString(New SqlCommand(sql, connection).ExecuteScalar())
-        End Using
-    End Function
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Server.Dispose()
+        MyBase.New("db-create.sql", "db-data.sql")
     End Sub
 End Class
 
