@@ -52,10 +52,7 @@ Public Class MembersTests
     End Sub
 
     Private Function LoggedIn(ByVal user As String, Optional ByVal password As String = "Pass1") As Browser
-        Dim b As New Browser(site)
-        b.Post("login.aspx?DoAction=Validate", "Username=" & user & "&Password=" & password)
-        Assert.EndsWith("/account.aspx", b.Location)
-        Return b
+        Return site.LoggedIn(user, password)
     End Function
 
     Private Function UserID(ByVal user As String) As String

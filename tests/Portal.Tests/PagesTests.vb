@@ -8,14 +8,6 @@ Public Class PagesTests
         site = fixture
     End Sub
 
-    Private Function LoggedIn(ByVal user As String, ByVal password As String) As Browser
-        Dim b As New Browser(site)
-        b.Post("login.aspx?DoAction=Validate", "Username=" & user & "&Password=" & password)
-        Assert.Equal(302, b.Status)
-        Assert.DoesNotContain("LoginError", b.Location)
-        Return b
-    End Function
-
     <Fact>
     Public Sub HomePageRendersInTheSkinLayoutWithItsZones()
         Dim html As String = New Browser(site).Get("")
@@ -33,7 +25,7 @@ Public Class PagesTests
     <Fact>
     Public Sub GuestSignsUpLogsInAndSeesMyAccount()
         ' New members may log in at once when the owner has turned the e-mail check off.
-        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
         admin.Submit(admin.Get("cwadmin/admsetup.aspx?ModuleID=997"), "SetupForm", New Dictionary(Of String, String) From {{"SignupVerify", "No"}})
         Assert.Equal(302, admin.Status)
 
@@ -46,7 +38,7 @@ Public Class PagesTests
         guest.Post("signup.aspx?DoAction=SaveSignup", "Username=walter&Password=Pass1&PasswordRe=Pass1&EmailAddress=walter@example.com&FirstName=Walter&LastName=White")
         Assert.Equal(1, CInt(site.Scalar("SELECT COUNT(*) FROM Members WHERE Username='walter'")))
 
-        Dim member As Browser = LoggedIn("walter", "Pass1")
+        Dim member As Browser = site.LoggedIn("walter", "Pass1")
         html = member.Get("account.aspx")
         Assert.Equal(200, member.Status)
         Assert.Contains("My Account", html)
@@ -83,7 +75,7 @@ Public Class PagesTests
 
     <Fact>
     Public Sub AdminSeesTheTreeAndSavesASettingAndASecurityRole()
-        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
         Dim html As String = admin.Get("cwadmin/default.aspx")
         Assert.Contains("/cwadmin/admfaq.aspx?PortalID=0", html)
         Assert.Contains("/cwadmin/admsetup.aspx?ModuleID=33", html)
@@ -98,7 +90,7 @@ Public Class PagesTests
 
         ' A security role: FAQ administration given to key 4 (members) as well. (The session names carry
         ' the site name, so the new name asks for a new login.)
-        admin = LoggedIn("admin", "Secret1")
+        admin = site.LoggedIn("admin", "Secret1")
         html = admin.Get("cwadmin/admsecurity.aspx?ModuleID=994")
         admin.Submit(html, "frmSecurity", New Dictionary(Of String, String) From {{"FAQAdmin", "|2|,|4|"}})
         Assert.Equal(302, admin.Status)

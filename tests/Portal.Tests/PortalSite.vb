@@ -36,6 +36,14 @@ Public Class PortalSite
         End Using
     End Sub
 
+    ''' <summary>A browser logged in through the login page, which sends the member on to My Account.</summary>
+    Public Function LoggedIn(ByVal user As String, ByVal password As String) As Browser
+        Dim b As New Browser(Me)
+        b.Post("login.aspx?DoAction=Validate", "Username=" & user & "&Password=" & password)
+        Assert.Equal("/account.aspx", b.Location)
+        Return b
+    End Function
+
     ''' <summary>The first column of the first row a query gives, from the site's database.</summary>
     Public Function Scalar(ByVal sql As String) As Object
         Using cn As New SqlConnection("DATABASE=portal;SERVER=127.0.0.1," & SqlPort & ";user id=sa;PASSWORD=sa;")

@@ -13,18 +13,11 @@ Public Class ServicesTests
         site = fixture
     End Sub
 
-    Private Function LoggedIn(ByVal user As String, ByVal password As String) As Browser
-        Dim b As New Browser(site)
-        b.Post("login.aspx?DoAction=Validate", "Username=" & user & "&Password=" & password)
-        Assert.Equal("/account.aspx", b.Location)
-        Return b
-    End Function
-
     ''' <summary>A new member, signed up through the site (switched on here) and logged in.</summary>
     Private Function Member(ByVal user As String) As Browser
         Call New Browser(site).Post("signup.aspx?DoAction=SaveSignup", "Username=" & user & "&Password=Pass1&PasswordRe=Pass1&EmailAddress=" & user & "@example.com&FirstName=" & user & "&LastName=Tester&PhoneNumber=15557654321")
         site.Scalar("UPDATE Members SET Active=1 WHERE Username='" & user & "'")
-        Return LoggedIn(user, "Pass1")
+        Return site.LoggedIn(user, "Pass1")
     End Function
 
     Private Function UserID(ByVal user As String) As String
@@ -144,7 +137,7 @@ Public Class ServicesTests
 
     <Fact>
     Public Sub AdminExportsMembersToTheCRMsAndPCRecruiter()
-        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
         Call Member("crmann") : Call Member("crmbob")
         Settings(admin, New Dictionary(Of String, String) From {
             {"SugarCRMEnable", "Enable"}, {"SugarCRMURL", "http://crm.example/sugar/"}, {"SugarCRMPass", "crmpass"},
@@ -175,7 +168,7 @@ Public Class ServicesTests
         Assert.Equal(0, CInt(site.Scalar("SELECT COUNT(*) FROM Members WHERE PCRID<>'' AND Username NOT IN ('crmann','crmbob')")))
 
         ' PC Recruiter opens signed in for an exported member, at its sign-up page for a guest.
-        Assert.Contains("pcr.example/pcrbin/empl3.exe?email=crmann@example.com", LoggedIn("crmann", "Pass1").Get("pcr.aspx"))
+        Assert.Contains("pcr.example/pcrbin/empl3.exe?email=crmann@example.com", site.LoggedIn("crmann", "Pass1").Get("pcr.aspx"))
         Assert.Contains("pcr.example/pcrbin/regmenu.exe?uid=DB7", New Browser(site).Get("pcr.aspx"))
     End Sub
 
@@ -186,7 +179,7 @@ Public Class ServicesTests
         Using phone As Process = Process.Start(info)
             Try
                 Dim port As String = phone.StandardOutput.ReadLine().Replace("READY", "").Trim()
-                Dim admin As Browser = LoggedIn("admin", "Secret1")
+                Dim admin As Browser = site.LoggedIn("admin", "Secret1")
                 Call Member("callann")
                 site.Scalar("UPDATE Members SET AsteriskExt='201' WHERE Username='admin'")
                 Settings(admin, New Dictionary(Of String, String) From {{"AsteriskEnable", "Enable"}, {"AsteriskAddress", "127.0.0.1"}, {"AsteriskPort", port}, {"AsteriskUser", "admin"}, {"AsteriskPass", "amp111"}, {"AsteriskC2C", "300"}})

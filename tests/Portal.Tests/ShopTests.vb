@@ -8,13 +8,6 @@ Public Class ShopTests
         site = fixture
     End Sub
 
-    Private Function LoggedIn(ByVal user As String, ByVal password As String) As Browser
-        Dim b As New Browser(site)
-        b.Post("login.aspx?DoAction=Validate", "Username=" & user & "&Password=" & password)
-        Assert.Equal("/account.aspx", b.Location)
-        Return b
-    End Function
-
     ''' <summary>A new member, signed up through the site and logged in.</summary>
     Private Function Member(ByVal user As String, Optional ByVal extra As String = "") As Browser
         Dim guest As New Browser(site)
@@ -22,7 +15,7 @@ Public Class ShopTests
         ' The plan step after signing up; the site asks for the e-mailed link (not this batch's job), so the account is switched on here.
         Assert.Contains("Thank you for signing up", guest.Get("memberships.aspx?DoAction=SelectPlan&UserID=" & CStr(site.Scalar("SELECT UserID FROM Members WHERE Username='" & user & "'"))))
         site.Scalar("UPDATE Members SET Active=1 WHERE Username='" & user & "'")
-        Return LoggedIn(user, "Pass1")
+        Return site.LoggedIn(user, "Pass1")
     End Function
 
     Private Function Product(ByVal admin As Browser, ByVal name As String, ByVal price As String, ByVal handling As String) As String
@@ -40,7 +33,7 @@ Public Class ShopTests
 
     <Fact>
     Public Sub AdminAddsProductsAGuestBrowsesFillsUpdatesAndEmptiesTheCart()
-        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
         Dim nuts As String = Product(admin, "Pecan", "20", "0")
         Dim shirt As String = Product(admin, "Acorn", "15", "2")
         ' After the save the admin lands on the product list.
@@ -75,7 +68,7 @@ Public Class ShopTests
 
     <Fact>
     Public Sub MemberChecksOutWithTaxAndTheCardGatewaysDecline()
-        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
         admin.Post("cwadmin/admshopcart.aspx?DoAction=GatewaySave", "PPEmail=pay@example.com&ANLogin=login1&ANTransactionKey=key1&ESPAPI=token1&ESPStoreID=store1&CMEmailTo=checks@example.com&CMAddress=1+Walnut+Rd&CMInstructions=Mail+a+check")
         Assert.Contains("value=""login1""", admin.Get("cwadmin/admshopcart.aspx?DoAction=Gateways"))
         admin.Post("cwadmin/admshopcart.aspx?DoAction=TaxSave", "TaxID=&TaxName=Ohio+Tax&TaxPercent=10&State=Ohio")
@@ -120,7 +113,7 @@ Public Class ShopTests
         Assert.Contains("Confirm Membership", buyer.Get("viewcart.aspx"))
         Dim invoice As String = Cart("marie")
 
-        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
         Assert.Contains(invoice, admin.Get("cwadmin/adminvoices.aspx"))
         Dim html As String = admin.Post("cwadmin/adminvoices.aspx?PortalID=0", "DoAction=MarkPaid&InvoiceID=" & invoice & "&PageName=adminvoices.aspx")
         Assert.Contains(invoice, html)
@@ -146,7 +139,7 @@ Public Class ShopTests
 
     <Fact>
     Public Sub AdvertiserOrdersAPlanAndTheAdGoesLiveWhenPaid()
-        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
         admin.Post("cwadmin/admadvertising.aspx?DoAction=SavePrice&PortalID=0", "PriceID=&PlanName=Side+Banner&PlanPrice=25&RecurringCycle=1m&Description=Right+column&MaxClicks=100&MaxExposures=1000")
         Dim plan As String = CStr(site.Scalar("SELECT ProductID FROM ShopProducts WHERE ProductName='Side Banner'"))
         Assert.Contains("Side Banner", New Browser(site).Get("advertising.aspx"))
@@ -167,7 +160,7 @@ Public Class ShopTests
 
     <Fact>
     Public Sub AdminManagesResellerPackagesAndAffiliates()
-        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
         Assert.Contains("Module Pricing", admin.Post("cwadmin/admvar.aspx?DoAction=SavePackage&PortalID=0", "ProductID=&ProductName=Starter+Pack&UnitPrice=99&RecurringPrice=10&RecurringCycle=1m&PortalID=0"))
         admin.Post("cwadmin/admvar.aspx?DoAction=SaveSupport&PortalID=0", "ProductID=&ProductName=Phone+Support&UnitPrice=30&PortalID=0")
         Dim html As String = admin.Get("cwadmin/admvar.aspx?DoAction=ManagePackages")
@@ -184,7 +177,7 @@ Public Class ShopTests
 
     <Fact>
     Public Sub GuestPutsAResellerPackageAndAPortalInTheCart()
-        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
         admin.Post("cwadmin/admvar.aspx?DoAction=SavePackage&PortalID=0", "ProductID=&ProductName=Oak+Pack&UnitPrice=99&RecurringPrice=10&RecurringCycle=1m&PortalID=0")
         Dim guest As New Browser(site)
         Dim html As String = guest.Get("var.aspx?DoAction=Packages")
@@ -205,7 +198,7 @@ Public Class ShopTests
         Member("amy")
         Member("ben", "&AffiliateOptions=Username&ReferralID=amy")
         Assert.Equal(site.Scalar("SELECT AffiliateID FROM Members WHERE Username='amy'"), site.Scalar("SELECT ReferralID FROM Members WHERE Username='ben'"))
-        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
         ' The list shows the members holding the keys to join the programme: Administrators until the admin gives them to Members.
         Assert.DoesNotContain(">amy<", admin.Get("cwadmin/admaffiliate.aspx"))
         admin.Submit(admin.Get("cwadmin/admsecurity.aspx"), "frmSecurity", New Dictionary(Of String, String) From {{"AffiliateJoin", "|4|"}})
@@ -216,7 +209,7 @@ Public Class ShopTests
 
     <Fact>
     Public Sub ADiscountCodeLowersTheCartTotalOnce()
-        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
         admin.Post("cwadmin/admdiscounts.aspx?DoAction=DiscountSave", "NewRec=Y&CatID=0&DiscountCode=OAK5&CompanyName=Oak&Quantity=5&PriceType=0&MarkOff=5&ExpireDate=2040-01-01&PortalID=0")
         Dim guest As New Browser(site)
         guest.Post("addcart.aspx", "ProductID=" & Product(admin, "Chestnut", "20", "0") & "&ModuleID=41&Quantity=1")
