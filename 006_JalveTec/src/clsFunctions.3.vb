@@ -168,13 +168,7 @@ Partial Public Class clsFunctions
         Dim objItems As IDictionary = Request_Items()
         If objItems IsNot Nothing AndAlso objItems.Contains(SetupItemKey) Then Return CStr(objItems(SetupItemKey))
 
-        Dim strXML As String = ""
-        Dim objData As DataSet = cDBO.ExecuteSQL(1, "SELECT ScriptText FROM Scripts WHERE ScriptType='SETUP' AND UserID='0'")
-        If objData IsNot Nothing AndAlso objData.Tables.Count > 0 AndAlso objData.Tables(0).Rows.Count > 0 Then
-            strXML = openNull(objData.Tables(0).Rows(0)("ScriptText"), False)
-        End If
-        If objData IsNot Nothing Then objData.Dispose()
-
+        Dim strXML As String = Load_Script("SETUP")
         If objItems IsNot Nothing Then objItems(SetupItemKey) = strXML
         Return strXML
     End Function

@@ -236,17 +236,13 @@ Partial Public Class clsFunctions
     ''' the SECURITY script; actions never saved take their value from Security_Default_XML.
     ''' </summary>
     Public Function Security(ByVal strKey As String) As String
-        Dim control As New clsDBOpen
-        Dim ds As DataSet
         Dim strXML As String = ""
         Dim ctx As HttpContext = HttpContext.Current
 
         If Not ctx Is Nothing AndAlso Not ctx.Items("clsFunctions.Security") Is Nothing Then
             strXML = CStr(ctx.Items("clsFunctions.Security"))
         Else
-            ds = control.ExecuteSQL(1, "SELECT ScriptText FROM Scripts WHERE ScriptType='SECURITY' AND UserID='0'")
-            If ds.Tables(0).Rows.Count > 0 Then strXML = openNull(ds.Tables(0).Rows(0).Item("ScriptText"), False)
-            ds.Dispose()
+            strXML = Load_Script("SECURITY")
             If Not ctx Is Nothing Then ctx.Items("clsFunctions.Security") = strXML
         End If
 
@@ -619,13 +615,7 @@ Partial Public Class clsFunctions
 
     ''' <summary>The POINTS script clsPoints saves (one Module block per module, Post = cost, Get = award).</summary>
     Private Function Points_XML() As String
-        Dim control As New clsDBOpen
-        Dim ds As DataSet
-
-        ds = control.ExecuteSQL(1, "SELECT ScriptText FROM Scripts WHERE ScriptType='POINTS' AND UserID='0'")
-        Points_XML = ""
-        If ds.Tables(0).Rows.Count > 0 Then Points_XML = openNull(ds.Tables(0).Rows(0).Item("ScriptText"), False)
-        ds.Dispose()
+        Return Load_Script("POINTS")
     End Function
 
     ''' <summary>The points value of a variable (e.g. "GetCreateAccount"), "0" when none is set.</summary>
