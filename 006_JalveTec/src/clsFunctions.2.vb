@@ -9,8 +9,7 @@ Partial Public Class clsFunctions
 #Region " Helpers"
 
     Private Function Html_Text(ByVal objValue As Object) As String
-        If objValue Is Nothing OrElse IsDBNull(objValue) Then Return ""
-        Return CStr(objValue)
+        Return openNull(objValue, False)
     End Function
 
     Private Function Html_Attr(ByVal strName As String, ByVal objValue As Object) As String
