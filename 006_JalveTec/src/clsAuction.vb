@@ -739,7 +739,6 @@ Public Class clsAuction
 
         If component.Session_User_Name = "" Then
             component.Redirect("login.aspx?ComeBackTo=" & clsEncoding.UrlEncode("auction.aspx?DoAction=Display&CatID=" & component.Request("CatID", True) & "&AdID=" & component.Request("AdID", True) & "&ListUnder=" & component.Request("ListUnder", True)))
-            Return ""
         End If
 
         component.Points_Check_Redirect(GetModuleID, "PostBidItem")
@@ -755,7 +754,6 @@ Public Class clsAuction
             control.ExecuteSQL(clsFunctions.enRecord.UpdateRec, "UPDATE AuctionAds SET MaxBid='" & component.FixWord(component.Request("MaxBid", True)) & "', CurrentBid='" & component.FixWord(CStr(strPoints)) & "', BidUserID='" & component.Session_User_ID & "', TotalBids='" & CStr(Val(component.openNull(rsInvoice.Tables(0).Rows(0).Item("TotalBids"))) + 1) & "' WHERE AdID='" & component.FixWord(component.Request("AdID", True)) & "' AND OldAd='0'")
             component.Redirect("auction.aspx?DoAction=Ordered&CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&ListUnder=" & clsEncoding.UrlEncode(component.Request("ListUnder", True)))
             rsInvoice.Dispose()
-            Return ""
         End If
 
         rsInvoice = control.ExecuteSQL(clsFunctions.enRecord.SelectRec, "SELECT * FROM AuctionAds WHERE AdID='" & component.FixWord(component.Request("AdID", True)) & "' AND OldAd='0'")

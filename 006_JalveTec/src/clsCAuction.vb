@@ -668,7 +668,7 @@ Public Class clsCAuction
         Dim objAuctionHTML As New StringBlock
         Dim strActivity As String = ""
 
-        If component.Session_User_Name = "" Then component.Redirect("login.aspx?ComeBackTo=" & clsEncoding.UrlEncode("cauction.aspx?DoAction=Display&CatID=" & component.Request("CatID") & "&AuctionID=" & component.Request("AuctionID") & "&ListUnder=" & component.Request("ListUnder"))) : Return ""
+        If component.Session_User_Name = "" Then component.Redirect("login.aspx?ComeBackTo=" & clsEncoding.UrlEncode("cauction.aspx?DoAction=Display&CatID=" & component.Request("CatID") & "&AuctionID=" & component.Request("AuctionID") & "&ListUnder=" & component.Request("ListUnder")))
         component.Points_Check_Redirect(GetModuleID, "PostBidItem")
 
         dstDataSet = New DataSet
@@ -693,7 +693,6 @@ Public Class clsCAuction
                 control.ExecuteSQL(0, "UPDATE CAuction SET CurrentBid='" & component.FixWord(component.Request("CurrentBid")) & "', TotalBids=TotalBids+1 WHERE AuctionID='" & component.FixWord(component.Request("AuctionID")) & "' AND OldAd='0'")
                 component.Redirect("cauction.aspx?DoAction=Ordered&CatID=" & clsEncoding.UrlEncode(component.Request("CatID")) & "&ListUnder=" & clsEncoding.UrlEncode(component.Request("ListUnder")))
                 dstDataSet.Dispose()
-                Return ""
             End If
         End If
 

@@ -30,7 +30,6 @@ Partial Public Class clsClassifieds
         '
         If component.Session_User_Name = "" Then
             component.Redirect("login.aspx?ComeBackTo=" & clsEncoding.UrlEncode("classifieds.aspx?DoAction=Display&CatID=" & component.Request("CatID", True) & "&AdID=" & component.Request("AdID", True) & "&ListUnder=" & component.Request("ListUnder", True)))
-            Return ""
         End If
         '
         'Check Users Points / Check Users Date Joined
@@ -44,7 +43,6 @@ Partial Public Class clsClassifieds
         '
         If Val(component.Request("Quantity", True)) > ItemsSold Or Val(component.Request("Quantity", True)) = 0 Then
             component.Redirect("classifieds.aspx?DoAction=Display&AdID=" & clsEncoding.UrlEncode(component.Request("AdID", True)) & "&CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&Error=Qty")
-            Return ""
         End If
         '
         rstRead.Dispose()

@@ -134,8 +134,6 @@ Public Class clsReferrer
 			End If
 		Next
 		dsReferrals.Dispose()
-		' Redirect does not end the request here: an address sent to before stops the sending.
-		If System.Web.HttpContext.Current.Response.RedirectLocation <> "" Then Return ""
 		If component.Request("FromEmailAddress") <> "" Then
 
 			'-------------------------------------------------------------
