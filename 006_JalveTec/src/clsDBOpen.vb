@@ -23,7 +23,7 @@ Public Class clsDBOpen
 
     End Sub
 
-    Public Function ExecuteSQL(ByVal mode As Integer, ByVal SQLStatement As String) As DataSet
+    Public Function ExecuteSQL(ByVal mode As Integer, ByVal SQLStatement As String, ByVal ParamArray objValues() As Object) As DataSet
 
         'mode = 0 Is used for insert and update records
         'mode = 1 Is used for getting records from database
@@ -33,6 +33,10 @@ Public Class clsDBOpen
             InitialConnection()
             myCommand = New SqlCommand(SQLStatement, myConnection)
             myCommand.CommandType = CommandType.Text
+            ' Values of new statements go in as parameters @p0, @p1, ...
+            For i As Integer = 0 To UBound(objValues)
+                myCommand.Parameters.AddWithValue("@p" & i, objValues(i))
+            Next
             myCommand.Connection.Open()
         Catch ExcptError As Exception
             HttpContext.Current.Response.Redirect("/dberror.html")
@@ -80,28 +84,6 @@ Public Class clsDBOpen
 
         End If
 
-    End Function
-
-    ''' <summary>
-    ''' ExecuteSQL for statements that take their values as parameters: objValues are @p0, @p1, ... in
-    ''' SQLStatement. Mode 0 changes records (returns Nothing), any other mode returns the records.
-    ''' </summary>
-    Public Function ExecuteSQL(ByVal mode As Integer, ByVal SQLStatement As String, ByVal ParamArray objValues() As Object) As DataSet
-        Using cn As New SqlConnection(ConfigurationManager.AppSettings("CONNECTION_STRING")), cmd As New SqlCommand(SQLStatement, cn)
-            For i As Integer = 0 To UBound(objValues)
-                cmd.Parameters.AddWithValue("@p" & i, objValues(i))
-            Next
-            cn.Open()
-            If mode = 0 Then
-                cmd.ExecuteNonQuery()
-                Return Nothing
-            End If
-            Dim ds As New DataSet
-            Using da As New SqlDataAdapter(cmd)
-                da.Fill(ds)
-            End Using
-            Return ds
-        End Using
     End Function
 
     Public Enum expSqlCommand
