@@ -113,6 +113,19 @@ Public Class AutoSubmitTests
     End Sub
 
     <Fact>
+    Public Sub ManualSubmit_AfterLoad_OffersFirstRow()
+        If InHost() Then Return
+        Put("directories.csv", "3" & vbCrLf & "Website,http://a.example.com/,5" & vbCrLf & "Blog,http://b.example.com/,2")
+        Dim f As New frmMain
+        Ctl(f, "lblProfileName").Text = "p3"
+        ' The grid has its window, as on the shown form, when the list is bound to it.
+        Assert.NotEqual(IntPtr.Zero, Ctl(f, "dgDirectories").Handle)
+        f.Load_Form_Options()
+        ' Manual Submit opens the browser on Next_Website(0).
+        Assert.Equal("http://a.example.com/", f.Next_Website(0))
+    End Sub
+
+    <Fact>
     Public Sub SelectPR_FlagsByPRAndType_NeverDoneOrPaidRows()
         If InHost() Then Return
         Dim f As frmMain = Loaded("p1")

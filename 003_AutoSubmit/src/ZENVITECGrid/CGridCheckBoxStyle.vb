@@ -52,5 +52,28 @@ Public Class CGridCheckBoxStyle
         Return Me.PropertyDescriptor.GetValue(source.List(rowNum))
     End Function
 
+    ''' <summary>
+    ''' Mono's DataGridBoolColumn stores TrueValue and FalseValue as a Boolean. The value is stored
+    ''' as it is, so a ticked box keeps "Y" or "N".
+    ''' </summary>
+    Protected Overrides Sub SetColumnValueAtRow(ByVal source As CurrencyManager, ByVal rowNum As Integer, ByVal value As Object)
+        Me.PropertyDescriptor.SetValue(source.List(rowNum), value)
+    End Sub
+
+    ' Mono's grid commits its current cell (row 0) when the list is bound, before the column has
+    ' edited it, and the column then stores the unchecked state there. Only an edited cell commits.
+    Private editing As Boolean
+
+    Protected Overrides Sub Edit(ByVal source As CurrencyManager, ByVal rowNum As Integer, ByVal bounds As Rectangle, ByVal [readOnly] As Boolean, ByVal displayText As String, ByVal cellIsVisible As Boolean)
+        editing = True
+        MyBase.Edit(source, rowNum, bounds, [readOnly], displayText, cellIsVisible)
+    End Sub
+
+    Protected Overrides Function Commit(ByVal dataSource As CurrencyManager, ByVal rowNum As Integer) As Boolean
+        If Not editing Then Return True
+        editing = False
+        Return MyBase.Commit(dataSource, rowNum)
+    End Function
+
 End Class
 End Namespace
