@@ -73,6 +73,68 @@ Public Class SiteRunTests
         Assert.Equal("1;|1|,|5|;|1|,|5|;||" & vbLf & "2;|1|;|1|;|1|" & vbLf, Sql("SELECT CatID, AccessKeys, WriteKeys, ManageKeys FROM Categories ORDER BY CatID"))
     End Sub
 
+    <Fact>
+    Public Sub AllAsp_UpgradesEachSiteWithWebConfigUnderInetPub_InReadmesLayout()
+        ' Two sites on their own databases and a folder without web.config, linked as README lays
+        ' them out in the working folder.
+        Using other As New SiteRunTests
+            Dim work = site & "-work"
+            Directory.CreateDirectory(Path.Combine(work, "C:/InetPub/bare"))
+            Link("C:/InetPub", work & "/C:\InetPub\")
+            For Each s In {site, other.site}
+                Dim n = work & "/C:/InetPub/" & Path.GetFileName(s)
+                Link(s, n)
+                Link(s & "/web.config", n & "\web.config")
+                Link(s & "/attachments/cache", n & "\attachments\cache\")
+            Next
+            Dim said As String = Nothing
+            Dim saved = Environment.CurrentDirectory
+            Environment.CurrentDirectory = work
+            Try
+                Assert.True(Threading.Tasks.Task.Run(Sub() said = PressStart("ALLASP")).Wait(60000), "ALLASP did not finish")
+            Finally
+                Environment.CurrentDirectory = saved
+                Process.Start("rm", "-rf " & work).WaitForExit()
+            End Try
+            Assert.Equal("Done", said)
+            For Each t In {Me, other}
+                Assert.False(Directory.Exists(Path.Combine(t.site, "attachments/cache")))
+                Assert.Equal("1;|1|,|5|;|1|,|5|;||" & vbLf & "2;|1|;|1|;|1|" & vbLf, t.Sql("SELECT CatID, AccessKeys, WriteKeys, ManageKeys FROM Categories ORDER BY CatID"))
+                Assert.Contains("<p>blue</p>", System.IO.File.ReadAllText(Path.Combine(t.site, "skins/template.master")))
+                Assert.Equal("blue menu", System.IO.File.ReadAllText(Path.Combine(t.site, "skins/menu1.html")))
+                Assert.Equal("default menu", System.IO.File.ReadAllText(Path.Combine(t.site, "portals/2/skins/menu1.html")))
+            Next
+        End Using
+    End Sub
+
+    Private Shared Sub Link(target As String, name As String)
+        ' Mono splits the arguments as a shell does: quoted so that "\" stays in the name.
+        Process.Start(New ProcessStartInfo("ln", "-s '" & target & "' '" & name & "'") With {.UseShellExecute = False}).WaitForExit()
+    End Sub
+
+    ' Types into the window and presses Start as a user does; returns what the message box said.
+    Private Shared Function PressStart(text As String) As String
+        Dim form As New frmMain
+        form.Show()
+        form.Controls("txtDirectory").Text = text
+        Dim said As String = Nothing
+        Dim answer As New Windows.Forms.Timer With {.Interval = 50}
+        AddHandler answer.Tick, Sub()
+                                    For Each f As Windows.Forms.Form In Windows.Forms.Application.OpenForms
+                                        If f.GetType().Name = "MessageBoxForm" AndAlso f.Visible Then
+                                            said = CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f))
+                                            f.DialogResult = Windows.Forms.DialogResult.OK
+                                            Exit For
+                                        End If
+                                    Next
+                                End Sub
+        answer.Start()
+        CType(form.Controls("btStart"), Windows.Forms.Button).PerformClick()
+        answer.Dispose()
+        form.Close()
+        Return said
+    End Function
+
     Private Sub Run(form As frmMain)
         Assert.True(Threading.Tasks.Task.Run(Sub() form.Load_Site_Info(site)).Wait(60000), "Load_Site_Info did not finish")
     End Sub
