@@ -568,6 +568,37 @@ Public Class clsAccount
 
    End Function
 
+   ' favorites.aspx: adds the page of the Favorites button, or the shop's product (WISHLIST:<ProductID>), to
+   ' the member's Favorites and shows them; a guest logs in first and comes back here.
+   Public Sub USR_Favorites_Add()
+
+      Dim strPageURL As String = component.Request("PageURL", True)
+      Dim strTitle As String
+      Dim rsData As DataSet
+
+      component.RequireLogin("2", False, "favorites.aspx?ModuleID=" & Val(component.Request("ModuleID", True)) & "&FavoritePageURL=" & strPageURL)
+
+      If Left(strPageURL, 9) = "WISHLIST:" Then
+         ' The shop adds "&ModuleID=" after the product ID; the wish list reads the ID alone.
+         strPageURL = Split(strPageURL, "&")(0)
+         rsData = control.ExecuteSQL(1, "SELECT ProductName FROM ShopProducts WHERE ProductID=@p0", Val(Mid(strPageURL, 10)))
+      Else
+         rsData = control.ExecuteSQL(1, "SELECT LinkText FROM ModulesNPages WHERE PageID=@p0", Val(component.Request("ModuleID", True)))
+      End If
+      strTitle = component.GetSiteName()
+      If rsData.Tables(0).Rows.Count > 0 Then strTitle = component.openNull(rsData.Tables(0).Rows(0).Item(0), False)
+      rsData.Dispose()
+
+      rsData = control.ExecuteSQL(1, "SELECT ID FROM Favorites WHERE UserID=@p0 AND PageURL=@p1", component.Session_User_ID, strPageURL)
+      If strPageURL <> "" And rsData.Tables(0).Rows.Count = 0 Then
+         control.ExecuteSQL(0, "INSERT INTO Favorites (PageTitle, UserID, PageURL, DatePosted, LastAccessed) VALUES(@p0, @p1, @p2, @p3, @p3)", strTitle, component.Session_User_ID, strPageURL, component.Format_Date(CStr(Now), 6, 0))
+      End If
+      rsData.Dispose()
+
+      component.Redirect("account.aspx?Show=" & IIf(Left(strPageURL, 9) = "WISHLIST:", "WishList", "Favorites"))
+
+   End Sub
+
 
    Public Function USR_Forums() As String
 

@@ -221,4 +221,29 @@ Public Class ShopTests
         Assert.Equal(4, CInt(site.Scalar("SELECT Quantity FROM DiscountSystem WHERE DiscountCode='OAK5'")))
     End Sub
 
+    <Fact>
+    Public Sub PageAndProductGoToTheMembersFavoritesAfterALogin()
+        Dim nuts As String = Product(site.LoggedIn("admin", "Secret1"), "Hazelnut", "9", "0")
+        Member("fern")
+        ' A guest presses the Favorites button over the FAQ, logs in and comes back to it.
+        Dim b As New Browser(site)
+        b.Get(WebUtility.HtmlDecode(Regex.Match(b.Get("faq.aspx"), "href=""(favorites\.aspx[^""]*)""").Groups(1).Value))
+        Assert.Contains("login.aspx?comebackto=", b.Location)
+        Dim html As String = b.Get(b.Location)
+        If b.Status = 302 Then html = b.Get(b.Location)
+        b.Submit(html, "frmLogin", New Dictionary(Of String, String) From {{"Username", "fern"}, {"Password", "Pass1"}})
+        b.Get(b.Location)
+        Assert.Equal("/account.aspx?Show=Favorites", b.Location)
+        ' The product page's wish list button, pressed twice, adds the product once.
+        Dim link As String = WebUtility.HtmlDecode(Regex.Match(b.Get("shopmall.aspx?DoAction=Display&ProductID=" & nuts), "href=""(favorites\.aspx[^""]*WISHLIST[^""]*)""").Groups(1).Value)
+        b.Get(link)
+        b.Get(link)
+        Assert.Equal("/account.aspx?Show=WishList", b.Location)
+        html = b.Get("account_ajax.aspx?DoAction=WishList")
+        Assert.Contains("Hazelnut", html)
+        Assert.Contains("$9.00", html)
+        Assert.Contains(">FAQ</a>", b.Get("account_ajax.aspx?DoAction=Favorites"))
+        Assert.Equal(2, CInt(site.Scalar("SELECT COUNT(*) FROM Favorites WHERE UserID=(SELECT UserID FROM Members WHERE Username='fern')")))
+    End Sub
+
 End Class
