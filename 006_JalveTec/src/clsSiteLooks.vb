@@ -146,6 +146,22 @@ Public Class clsSiteLooks
         Directory_File_Delete = tmpSource.HTMLsource
     End Function
 
+    ' download_file.aspx: sends the file Name (under the folder Path) from the folder the setting Dir names
+    ' (AttachmentDir, SkinsDir, PortalsDir); a name that leaves that folder is refused.
+    Public Sub Download_File()
+        Dim context As HttpContext = HttpContext.Current
+        Dim strFolder As String = System.IO.Path.GetFullPath(component.GetDirValue(component.Request("Dir", True), False))
+        Dim strFile As String = System.IO.Path.GetFullPath(strFolder & (component.Request("Path", True) & component.Request("Name", True)).Replace("\"c, System.IO.Path.DirectorySeparatorChar))
+
+        If Not strFile.StartsWith(strFolder, StringComparison.OrdinalIgnoreCase) Or Not System.IO.File.Exists(strFile) Then
+            context.Response.Write(component.Error_Show(102))
+            Exit Sub
+        End If
+        context.Response.ContentType = "application/octet-stream"
+        context.Response.AddHeader("content-disposition", "attachment;filename=" & System.IO.Path.GetFileName(strFile))
+        context.Response.WriteFile(strFile)
+    End Sub
+
     Public Function Directory_Folders() As String
         Dim tmpSource As New StringBlock
         Dim folder As Folder, parentName As String, iLoop As Integer

@@ -98,7 +98,11 @@ Public Class LearningTests
         Assert.Contains("DoAction=Homework", cid.Location)
         Dim hUser As String = Q("SELECT HUserID FROM ELearnHomeUsers")
 
-        Assert.Contains("cid", admin.Get("cwadmin/admelearning.aspx?DoAction=ModifyAssignment&CourseID=" & course & "&HomeID=" & home))
+        html = admin.Get("cwadmin/admelearning.aspx?DoAction=ModifyAssignment&CourseID=" & course & "&HomeID=" & home)
+        Assert.Contains("cid", html)
+        ' The admin downloads the member's file from its Download link; a name that leaves the folder is refused.
+        Assert.Equal("je suis", admin.Get(WebUtility.HtmlDecode(Regex.Match(html, "href=""(/cwadmin/download_file\.aspx[^""]*)""[^>]*>Download").Groups(1).Value)))
+        Assert.Contains("could not be found", admin.Get("cwadmin/download_file.aspx?Dir=AttachmentDir&Name=..%2fweb.config"))
         admin.Post("cwadmin/admelearning.aspx?DoAction=SaveGradeAssignment&PortalID=0", "UserID=x&HomeID=" & home & "&HUserID=" & hUser & "&CourseID=" & course & "&Grade=90&HomeNotes=Bien")
         html = cid.Get("elearning.aspx?DoAction=Homework")
         Assert.Contains("Bien", html)
