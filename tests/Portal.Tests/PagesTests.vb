@@ -126,4 +126,20 @@ Public Class PagesTests
         Assert.Equal(Regex.Match(direct, "<title>(.*?)</title>").Value, Regex.Match(html, "<title>(.*?)</title>").Value)
     End Sub
 
+    <Fact>
+    Public Sub ContactUsFromTheMenuMailsTheAdminAndAnswersTheVisitor()
+        Dim b As New Browser(site)
+        Assert.Contains("href=""contactus.aspx""", b.Get(""))
+        Dim html As String = b.Submit(b.Get("contactus.aspx"), "frmContact", New Dictionary(Of String, String) From {{"FullName", "Eve Walnut"}, {"EmailAddress", "eve@example.com"}, {"PhoneNumber", "555-0101"}, {"Comments", "Do you ship pecans?"}})
+        Assert.Contains("your message has been sent", html)
+        Dim mail As String = ""
+        For Each f As String In Directory.GetFiles(Path.Combine(site.WorkDir, "run", "mail"))
+            mail &= File.ReadAllText(f)
+        Next
+        ' To the admin (no contact address is set), and the reply the install's settings hold to the visitor.
+        Assert.Matches("To: admin@example.com\s+Subject: Contact Us: Eve Walnut", mail)
+        Assert.Contains("Do you ship pecans?", mail)
+        Assert.Matches("To: eve@example.com\s+Subject: Thank you for contacting us.", mail)
+    End Sub
+
 End Class
