@@ -15,6 +15,7 @@ Partial Public Class clsOodleClassifieds
         AdReader.DtdProcessing = DtdProcessing.Ignore
 
         AdDoc.Load(AdReader)
+        AdReader.Close()
 
         Dim nodesList As XmlNodeList
         nodesList = AdDoc.GetElementsByTagName("root")

@@ -113,9 +113,12 @@ Public Class ListingsTests
 
     <Fact>
     Public Sub OodlePageListsTheCategoryFeedFromItsStandIn()
-        Dim html As String = New Browser(site).Get("oodle.aspx")
-        Assert.Matches("id: sale\s*,\s*name: For Sale", html)
-        Assert.Matches("id: vehicle\s*,\s*name: Vehicles", html)
+        ' More views than the connections a host gets: each view hands its connection back.
+        For i As Integer = 1 To 4
+            Dim html As String = New Browser(site).Get("oodle.aspx")
+            Assert.Matches("id: sale\s*,\s*name: For Sale", html)
+            Assert.Matches("id: vehicle\s*,\s*name: Vehicles", html)
+        Next
     End Sub
 
     <Fact>
