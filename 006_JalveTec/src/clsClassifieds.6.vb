@@ -115,7 +115,7 @@ Partial Public Class clsClassifieds
         strUserID = ""
         '
         rstRead = New DataSet
-        rstRead = control.ExecuteSQL(1, "SELECT * FROM ClassifiedsAds WHERE AdID='" & component.FixWord(component.Request("AdID", True)) & "' AND SoldUserID='" & component.Session_User_ID() & "'")
+        rstRead = control.ExecuteSQL(1, "SELECT * FROM ClassifiedsAds WHERE LinkID='" & component.FixWord(component.Request("AdID", True)) & "' AND SoldUserID='" & component.Session_User_ID() & "'")
         If rstRead.Tables(0).Rows.Count > 0 Then
             rstRead2 = New DataSet
             strUserID = component.openNull(rstRead.Tables(0).Rows(0).Item("UserID"), False)

@@ -112,6 +112,22 @@ Public Class ListingsTests
     End Sub
 
     <Fact>
+    Public Sub BuyingPartOfAnAdKeepsItsSeller()
+        Category(44103, 44, "Clocks")
+        Allow("ClassifiedPost")
+        Dim sam As Browser = Member("sam"), tom As Browser = Member("tom")
+        Post(sam, "classifieds.aspx?DoAction=Modify&CatID=44103", "frmClassified", "Title", "Cuckoo clock", "ClassifiedDescription", "Three alike", "Price", "25", "Quantity", "3")
+        Dim adID As String = Id("SELECT AdID FROM ClassifiedsAds WHERE Title='Cuckoo clock' AND LinkID=AdID")
+
+        ' Two of the three: the thanks page names the seller and pays the seller through PayPal.
+        tom.Get("classifieds.aspx?DoAction=Proceed&AdID=" & adID & "&Quantity=2&GrandTotal=50&CatID=44103")
+        Dim html As String = tom.Get(tom.Location)
+        Assert.Contains("ToUsername=sam", html)
+        Assert.Matches("business=sam-pay@example\.com", html)
+        Assert.Equal(1, CInt(site.Scalar("SELECT COUNT(*) FROM ClassifiedsAds WHERE LinkID='" & adID & "' AND SoldOut='0'")))
+    End Sub
+
+    <Fact>
     Public Sub OodlePageListsTheCategoryFeedFromItsStandIn()
         ' More views than the connections a host gets: each view hands its connection back.
         For i As Integer = 1 To 4
