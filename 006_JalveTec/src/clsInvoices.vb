@@ -170,6 +170,7 @@ Public Class clsInvoices
         Dim CustomerArray As String
         Dim SQLRow As DataRow
         Dim SQLRow2 As DataRow
+        Dim dTax As Double = 0
 
 
         sUsername = ""
@@ -203,6 +204,7 @@ Public Class clsInvoices
             sReferralID = component.openNull(DsSQL.Tables(0).Rows(0).Item("MemberReferral"))
             If sReferralID = "" Or sReferralID = "0" Then sReferralID = ""
             iStatus = Val(component.openNull(DsSQL.Tables(0).Rows(0).Item("OrderStatus")))
+            dTax = component.Format_Double(component.openNull(DsSQL.Tables(0).Rows(0).Item("Tax")))
         End If
         DsSQL.Dispose()
 
@@ -302,7 +304,7 @@ Public Class clsInvoices
         For Each SQLRow In DsSQL.Tables(0).Rows
             CurrentHandling = 0
             CustomerArray = CustomerArray & "," & component.openNull(SQLRow.Item("InvoiceProductID"))
-            CurrentTotal = (Val(component.openNull(SQLRow.Item("UnitPrice"))) + Val(component.openNull(SQLRow.Item("RecurringPrice"))) + Val(component.openNull(SQLRow.Item("Handling")))) * Val(component.openNull(SQLRow.Item("Quantity")))
+            CurrentTotal = (Val(component.openNull(SQLRow.Item("UnitPrice"))) + Val(component.openNull(SQLRow.Item("RecurringPrice")))) * Val(component.openNull(SQLRow.Item("Quantity")))
             ' HIDDEN PRICE
             sContent.Send(component.insHidden("subprice" & component.openNull(SQLRow.Item("InvoiceProductID")), Val(component.openNull(SQLRow.Item("UnitPrice"))) + Val(component.openNull(SQLRow.Item("RecurringPrice")))))
 
@@ -322,7 +324,8 @@ Public Class clsInvoices
 
 
             If component.Format_Double(component.openNull(SQLRow.Item("Handling"))) > 0 Then
-                CurrentHandling = component.Format_Double(component.openNull(SQLRow.Item("Handling"))) * Val(component.openNull(SQLRow.Item("Quantity")))
+                CurrentHandling = component.Format_Double(component.openNull(SQLRow.Item("Handling")))
+                TotalHandling = TotalHandling + CurrentHandling
                 sContent.Send("<div style=""margin-left:40px""><i>" & component.LangText("Plus ~~" & component.Format_Currency(CurrentHandling) & "~~ Handling Fee", True) & "</i></div>")
             End If
             sContent.Send("</td>")
@@ -348,15 +351,17 @@ Public Class clsInvoices
         ' NEW PRODUCT ROW
         sContent.Send("<tr>")
         sContent.Send("<td colspan=""4""><div id=""NewProductList"" style=""width:500px""></div></td>")
+        If dTax > 0 Then sContent.Send("</tr><tr><td colspan=""3"" align=""right"">" & component.LangText("Tax", True) & "</td><td align=""center"">" & component.Format_Currency(dTax) & "</td>")
         sContent.Send("</tr><tr class=""FieldsetBoxTitle"">")
         sContent.Send("<td colspan=""3"" align=""right"">" & component.LangText("Grand Total:", True) & "</td>")
-        sContent.Send("<td align=""center"" id=""idGrandTotal"">" & component.Format_Currency(iTotal) & "</td>")
+        sContent.Send("<td align=""center"" id=""idGrandTotal"">" & component.Format_Currency(iTotal + dTax) & "</td>")
         sContent.Send("</tr>")
         sContent.Send("</table>")
 
         sContent.Send("<p align=""right"" style=""width:500px"">" & component.insHref("javascript:invAddProduct('" & component.intPortalID & "')", "Add Product") & "</p>")
 
         sContent.Send(component.insHidden("InvoiceProductID", CustomerArray))
+        sContent.Send(component.insHidden("InvoiceExtras", TotalHandling + dTax))
 
         sContent.Send(component.FieldsetButtons("javascript:Verify()"))
 
@@ -411,10 +416,10 @@ Public Class clsInvoices
         sContent.Send(component.Filter_Effect(GetModuleID))
 
         If sUserID <> "" Then
-            sql = "SELECT INV.InvoiceID,INV.OrderStatus,INV.OrderDate,M.UserID,M.UserName,M.FirstName,M.LastName FROM Invoices AS INV,Members AS M WHERE INV.UserID=M.UserID AND INV.UserID='" & component.FixWord(sUserID) & "' AND INV.PortalID='" & component.intPortalID & "'" & CheckboxFunctions & " ORDER BY INV.OrderDate DESC"
+            sql = "SELECT INV.InvoiceID,INV.OrderStatus,INV.OrderDate,INV.Tax,M.UserID,M.UserName,M.FirstName,M.LastName FROM Invoices AS INV,Members AS M WHERE INV.UserID=M.UserID AND INV.UserID='" & component.FixWord(sUserID) & "' AND INV.PortalID='" & component.intPortalID & "'" & CheckboxFunctions & " ORDER BY INV.OrderDate DESC"
             display = "Invoices for ~~" & component.UserIDRead(sUserID) & "~~"
         Else
-            sql = "SELECT INV.InvoiceID,INV.OrderStatus,INV.OrderDate,M.UserID,M.UserName,M.FirstName,M.LastName FROM Invoices AS INV,Members AS M WHERE INV.UserID=M.UserID AND INV.PortalID='" & component.intPortalID & "'" & CheckboxFunctions & " ORDER BY INV.OrderDate DESC"
+            sql = "SELECT INV.InvoiceID,INV.OrderStatus,INV.OrderDate,INV.Tax,M.UserID,M.UserName,M.FirstName,M.LastName FROM Invoices AS INV,Members AS M WHERE INV.UserID=M.UserID AND INV.PortalID='" & component.intPortalID & "'" & CheckboxFunctions & " ORDER BY INV.OrderDate DESC"
             display = "Invoices"
         End If
 
@@ -483,9 +488,9 @@ Public Class clsInvoices
             For iterator = start To ending
                 If DsSQL.Tables(0).Rows.Count = iterator Then Exit For
 
-                ordertotal = 0
+                ordertotal = component.Format_Double(component.openNull(DsSQL.Tables(0).Rows(iterator).Item("Tax")))
 
-                DsSQL2 = control.ExecuteSQL(1, "SELECT (SUM(cast(RecurringPrice as money) + cast(UnitPrice as money) + cast(Handling as money)) * Quantity) AS TotalPrice,IP.Quantity,IP.ProductID,IP.ModuleID FROM Invoices AS INV,Invoices_Products AS IP,Members AS M WHERE INV.InvoiceID=IP.InvoiceID AND INV.UserID=M.UserID AND IP.InvoiceID='" & component.FixWord(component.openNull(DsSQL.Tables(0).Rows(iterator).Item("InvoiceID"))) & "' GROUP BY IP.Quantity,IP.UnitPrice,IP.RecurringPrice,IP.ProductID,IP.ModuleID")
+                DsSQL2 = control.ExecuteSQL(1, "SELECT (SUM(cast(RecurringPrice as money) + cast(UnitPrice as money)) * Quantity + SUM(cast(Handling as money))) AS TotalPrice,IP.Quantity,IP.ProductID,IP.ModuleID FROM Invoices AS INV,Invoices_Products AS IP,Members AS M WHERE INV.InvoiceID=IP.InvoiceID AND INV.UserID=M.UserID AND IP.InvoiceID='" & component.FixWord(component.openNull(DsSQL.Tables(0).Rows(iterator).Item("InvoiceID"))) & "' GROUP BY IP.Quantity,IP.UnitPrice,IP.RecurringPrice,IP.ProductID,IP.ModuleID")
                 For Each vrow In DsSQL2.Tables(0).Rows
                     ordertotal = ordertotal + Val(component.openNull(vrow.Item("TotalPrice")))
                 Next

@@ -150,6 +150,8 @@ Public Class clsViewCart
 
             End If
             rstTax.Dispose()
+            ' The invoice keeps the tax the cart charges, for the invoice list and form.
+            control.ExecuteSQL(0, "UPDATE Invoices SET Tax=@p0 WHERE InvoiceID=@p1", Ttemp, GetInvoiceID)
 
             If dblTotal <> 0 Then dblTotal = dblTotal + Ttemp + dblTotalHandling
 
@@ -470,6 +472,7 @@ Public Class clsViewCart
 
             End If
             rsCalc.Dispose()
+            control.ExecuteSQL(0, "UPDATE Invoices SET Tax=@p0 WHERE InvoiceID=@p1", Ttemp, GetInvoiceID)
 
             If dblTotal <> 0 Then
                 dblTotal = dblTotal + Ttemp + dblTotalHandling

@@ -103,6 +103,23 @@ Public Class ShopTests
     End Sub
 
     <Fact>
+    Public Sub TheCartTheInvoiceListAndTheInvoiceFormChargeTheSame()
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
+        admin.Post("cwadmin/admshopcart.aspx?DoAction=TaxSave", "TaxID=&TaxName=Iowa+Tax&TaxPercent=10&State=Iowa")
+        Dim buyer As Browser = Member("ida", "&State=Iowa")
+        buyer.Post("addcart.aspx", "ProductID=" & Product(admin, "Cashew", "20", "0") & "&ModuleID=41&Quantity=1")
+        buyer.Post("addcart.aspx", "ProductID=" & Product(admin, "Almond", "12", "2") & "&ModuleID=41&Quantity=3")
+        ' 20 + 3 x 12, 2 handling on the almonds' line, 10% tax on 56
+        Assert.Contains("$63.60", buyer.Get("viewcart.aspx"))
+        Dim invoice As String = Cart("ida")
+        Assert.Matches(invoice & "</td>(.|\n)*?\$63\.60", admin.Get("cwadmin/adminvoices.aspx"))
+        Dim html As String = admin.Get("cwadmin/adminvoices.aspx?DoAction=ModifyInvoice&InvoiceID=" & invoice)
+        Assert.Contains("Plus $2.00 Handling Fee", html)
+        Assert.Contains("$5.60", html)
+        Assert.Contains("id=""idGrandTotal"">$63.60", html)
+    End Sub
+
+    <Fact>
     Public Sub AdminMarksAMembershipPaidAndTheMemberChangesClass()
         site.Scalar("INSERT INTO ShopProducts (ProductID,ModuleID,ModelNumber,ProductName,UnitPrice,RecurringPrice,RecurringCycle,Active,CatID,PortalID) VALUES (3801,38,'Plan-3','Class Name - Moderators',0,9.95,'1m',1,0,0)")
         Assert.Contains("Invalid request", New Browser(site).Get("memberships.aspx?DoAction=SelectPlan&UserID=nobody"))

@@ -675,7 +675,8 @@ CREATE TABLE [Invoices] (
 	[AffiliateID] [bigint] NULL DEFAULT 0,
 	[PaymentMethod] [varchar] (255) NULL DEFAULT '',
 	[RecurringID] [varchar] (100) NULL DEFAULT '',
-	[TransactionID] [varchar] (100) NULL DEFAULT ''
+	[TransactionID] [varchar] (100) NULL DEFAULT '',
+	[Tax] [money] NULL DEFAULT 0
 )
 [[GO]]
 CREATE TABLE [Invoices_Products] (

@@ -79,11 +79,11 @@ function invApplyProduct(productID, name, price, handling) {
 }
 var invAdded = 0;
 // A row's total is its unit price (hidden subprice<id>) times its quantity (Qty<id>); the grand total
-// adds the rows of the form's InvoiceProductID list and the products added since.
+// adds the rows of the form's InvoiceProductID list, their handling and tax (InvoiceExtras) and the products added since.
 function invCalculateTotal(id) {
     var f = function (n) { var e = document.getElementsByName(n)[0]; return e ? (parseFloat(e.value) || 0) : 0; };
     if (id != '' && document.getElementById('itemprice' + id)) document.getElementById('itemprice' + id).innerHTML = '$' + (f('subprice' + id) * f('Qty' + id)).toFixed(2);
-    var ids = document.getElementsByName('InvoiceProductID')[0].value.split(','), total = invAdded;
+    var ids = document.getElementsByName('InvoiceProductID')[0].value.split(','), total = invAdded + f('InvoiceExtras');
     for (var i = 0; i < ids.length; i++) if (ids[i] != '') total += f('subprice' + ids[i]) * f('Qty' + ids[i]);
     document.getElementById('idGrandTotal').innerHTML = '$' + total.toFixed(2);
 }
