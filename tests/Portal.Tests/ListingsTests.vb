@@ -164,10 +164,11 @@ Public Class ListingsTests
     Public Sub SecondAuctionModuleKeepsTheSellerAndTheAdminApproves()
         Category(62101, 62, "Antiques")
         Dim admin As Browser = Member("admin")
-        admin.Submit(admin.Get("cwadmin/admsetup.aspx?ModuleID=62"), "SetupForm", New Dictionary(Of String, String) From {{"CAuctionPostHours", "72"}})
         Dim hal As Browser = Member("hal"), kim As Browser = Member("kim")
         Post(hal, "cauction.aspx?DoAction=ModifyAd&CatID=62101", "frmAuction", "Title", "Oak chair", "AuctionDescription", "Victorian", "StartingBid", "100", "ReserveBid", "150", "BidIncrease", "10")
         Dim auctionID As String = Id("SELECT AuctionID FROM CAuction WHERE Title='Oak chair'")
+        ' The install's auction post hours keep it open.
+        Assert.True(CDate(site.Scalar("SELECT EndDate FROM CAuction WHERE AuctionID='" & auctionID & "'")) > Now.AddHours(1))
         Assert.Equal(Id("SELECT UserID FROM Members WHERE Username='hal'"), Id("SELECT UserID FROM CAuction WHERE AuctionID='" & auctionID & "'"))
         admin.Post("cwadmin/admcauction.aspx?PortalID=0", "DoAction=ApproveAuction&AuctionID=" & auctionID)
         Assert.Equal(1, CInt(site.Scalar("SELECT COUNT(*) FROM CAuction WHERE AuctionID='" & auctionID & "' AND Approved='1'")))

@@ -322,7 +322,7 @@ Partial Public Class _Default
         script.Append("<MODULE62>")
         script.Append("<CAuctionEnable></CAuctionEnable>")
         script.Append("<CAuctionNewest></CAuctionNewest>")
-        script.Append("<CAuctionPostHours></CAuctionPostHours>")
+        script.Append("<CAuctionPostHours>72</CAuctionPostHours>")
         script.Append("<CAuctionMinutesCountdown></CAuctionMinutesCountdown>")
         script.Append("<CAuctionSecondsBidded></CAuctionSecondsBidded>")
         script.Append("<CAuctionNumBids></CAuctionNumBids>")
