@@ -209,16 +209,20 @@ Public Class LearningTests
     <Fact>
     Public Sub GamesAreListedEditedAndPlayed()
         Dim admin As Browser = Member("admin")
-        admin.Post("cwadmin/admgames.aspx?DoAction=SaveGame&PortalID=0", "GameID=&GameName=Pong&Description=Paddles")
+        admin.Post("cwadmin/admgames.aspx?DoAction=SaveGame&PortalID=0", "GameID=&GameName=Paddle&Description=Paddles")
         admin.Post("cwadmin/admgames.aspx?DoAction=SaveGame&PortalID=0", "GameID=&GameName=Snake&Description=Apples")
-        Dim pong As String = Q("SELECT GameID FROM Games WHERE GameName='Pong'")
-        Assert.Contains("value=""Pong""", admin.Get("cwadmin/admgames.aspx?DoAction=EditGame&GameID=" & pong))
-        admin.Post("cwadmin/admgames.aspx?DoAction=SaveGame&PortalID=0", "GameID=" & pong & "&GameName=Pong+II&Description=Paddles")
+        Dim paddle As String = Q("SELECT GameID FROM Games WHERE GameName='Paddle'")
+        Assert.Contains("value=""Paddle""", admin.Get("cwadmin/admgames.aspx?DoAction=EditGame&GameID=" & paddle))
+        admin.Post("cwadmin/admgames.aspx?DoAction=SaveGame&PortalID=0", "GameID=" & paddle & "&GameName=Paddle+II&Description=Paddles")
         Dim guest As New Browser(site)
         Dim html As String = guest.Get("games.aspx")
-        Assert.Contains("Pong II", html)
+        Assert.Contains("Paddle II", html)
         Assert.Contains("Snake", html)
-        Assert.Contains("href=""games.aspx"">Go Back", guest.Get("games.aspx?GameID=" & pong))
+        ' The install's games play their Flash files; one the admin adds has no player of its own.
+        Assert.Contains("src=""/games/pong.swf""", guest.Get(Regex.Match(html, "href=""(games\.aspx\?GameID=\d+)"">Pong<").Groups(1).Value))
+        html = guest.Get("games.aspx?GameID=" & paddle)
+        Assert.Contains("href=""games.aspx"">Go Back", html)
+        Assert.DoesNotContain(".swf", html)
     End Sub
 
     <Fact>

@@ -161,3 +161,30 @@ INSERT INTO AccessClasses (ClassName, KeyIDs, LoggedDays, LoggedSwitchTo, InDays
 INSERT INTO AccessClasses (ClassName, KeyIDs, LoggedDays, LoggedSwitchTo, InDays, InSwitchTo, PrivateClass, PortalIDs, Description, SortGroup) VALUES('Moderators', '|1|,|3|,|4|', '0', '0', '0', '0', '0', '|0|', 'Members who moderate content', '1')
 [[GO]]
 INSERT INTO AccessClasses (ClassName, KeyIDs, LoggedDays, LoggedSwitchTo, InDays, InSwitchTo, PrivateClass, PortalIDs, Description, SortGroup) VALUES('Members', '|1|,|4|', '0', '0', '0', '0', '0', '|0|', 'Registered members', '1')
+[[GO]]
+-- Games: the ids clsGames.USR_Games_Play knows, each playing /games/<ImageFile name>.swf; the list's pictures are /images/games/<ImageFile>.
+INSERT INTO Games (GameID, GameName, Description, ImageFile) VALUES('6', 'Conejo', 'A Flash game.', 'conejo.gif')
+[[GO]]
+INSERT INTO Games (GameID, GameName, Description, ImageFile) VALUES('7', 'Dattack', 'A Flash game.', 'dattack.gif')
+[[GO]]
+INSERT INTO Games (GameID, GameName, Description, ImageFile) VALUES('8', 'Detroiter', 'A Flash game.', 'detroiter.gif')
+[[GO]]
+INSERT INTO Games (GameID, GameName, Description, ImageFile) VALUES('9', 'Jackpot', 'A Flash game.', 'jackpot.gif')
+[[GO]]
+INSERT INTO Games (GameID, GameName, Description, ImageFile) VALUES('10', 'Jewels', 'A Flash game.', 'jewels.gif')
+[[GO]]
+INSERT INTO Games (GameID, GameName, Description, ImageFile) VALUES('11', 'Memory', 'A Flash game.', 'memory.gif')
+[[GO]]
+INSERT INTO Games (GameID, GameName, Description, ImageFile) VALUES('12', 'Pacman', 'A Flash game.', 'pacman.gif')
+[[GO]]
+INSERT INTO Games (GameID, GameName, Description, ImageFile) VALUES('13', 'Slide Puzzle', 'A Flash game.', 'spuzzle.gif')
+[[GO]]
+INSERT INTO Games (GameID, GameName, Description, ImageFile) VALUES('14', 'Pong', 'A Flash game.', 'pong.gif')
+[[GO]]
+INSERT INTO Games (GameID, GameName, Description, ImageFile) VALUES('15', 'Cube', 'A Flash game.', 'rcube.gif')
+[[GO]]
+INSERT INTO Games (GameID, GameName, Description, ImageFile) VALUES('16', 'Tetris', 'A Flash game.', 'tetris.gif')
+[[GO]]
+INSERT INTO Games (GameID, GameName, Description, ImageFile) VALUES('17', 'Word Search', 'A Flash game.', 'wsearches.gif')
+[[GO]]
+INSERT INTO Games (GameID, GameName, Description, ImageFile) VALUES('18', 'Rally', 'A Flash game.', 'tdrally.gif')
