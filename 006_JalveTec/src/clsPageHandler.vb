@@ -224,7 +224,9 @@ Public Class clsPageHandler
         If InStr(strText, "[[Languages]]", CompareMethod.Text) > 0 Then strText = Replace(strText, "[[Languages]]", CLayout.REP_Languages(), , , CompareMethod.Text)
         If InStr(strText, "[[TitleBar]]", CompareMethod.Text) > 0 Then strText = Replace(strText, "[[TitleBar]]", CLayout.REP_Title_Bar(iModuleID, strTitle), , , CompareMethod.Text)
         If InStr(strText, "[[UserZipCode]]", CompareMethod.Text) > 0 Then strText = Replace(strText, "[[UserZipCode]]", CLayout.REP_User_Postal_Code(), , , CompareMethod.Text)
-        Return New clsReplace().Replace_Functions(strText, iModuleID, New clsFunctions().GetSiteDomain())
+        ' Replace_Functions takes module 7 for a member's own mini-site page, which shows none of the site's
+        ' boxes and menus; the user pages module's page of the site takes them as every other page does.
+        Return New clsReplace().Replace_Functions(strText, If(iModuleID = 7, 0, iModuleID), New clsFunctions().GetSiteDomain())
     End Function
 
     ''' <summary>An admin page: the admin styles and scripts around the module HTML; the admin home holds the tree beside the frame the tree's links open in.</summary>

@@ -300,7 +300,10 @@ Public Class MembersTests
         ' The page the member's site is visited through: it loads the page's text for this member and page.
         Assert.Contains("cModule.USR_Load_User_Page(""" & UserID("alice") & """, ""default"")", File.ReadAllText(Path.Combine(folder, "default.aspx")))
         Assert.Contains("USR_Load_User_Page(""" & UserID("alice") & """, ""About_Me"")", File.ReadAllText(Path.Combine(folder, "About_Me.aspx")))
-        Assert.Contains("Alice Site", New Browser(site).Get("userpages.aspx"))
+        ' The list of the members' sites is a page of the site, with the skin's boxes filled.
+        Dim list As String = New Browser(site).Get("userpages.aspx")
+        Assert.Contains("Alice Site", list)
+        Assert.DoesNotMatch("\[\[\w+\]\]", list)
 
         Dim page As String = CStr(site.Scalar("SELECT PageID FROM UPagesPages WHERE PageName='About_Me'"))
         alice.Post("userpages.aspx?DoAction=SavePage", "TemplateID=" & template & "&PageID=" & page & "&PageName=About_Me&PageTitle=About+Alice&PageText=Changed")
