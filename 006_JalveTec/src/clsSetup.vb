@@ -145,6 +145,8 @@ Public Class clsSetup
             strArray3 = Split(Settings_Array(component.openNull(objInfo("ModuleID"), False), "Question"), "||")
             
             For intCount = 0 To UBound(strArray)
+                ' A module without settings gives one empty name (Split of ""): no input for it.
+                If strArray2(intCount) = "" Then Continue For
                 intNumber = intNumber + 1
 
                 strString = ""
@@ -456,6 +458,8 @@ Public Class clsSetup
                     End If
                 End If
 
+                ' A module without settings gives one empty name (Split of ""), which holds no value.
+                If strVariable(i) = "" Then Continue For
                 If component.openBoolean(objAdmin("Activated")) Then
                     strDFault = strDFault & "<" & strVariable(i) & ">" & clsEncoding.HTMLEncode(HttpContext.Current.Request(strVariable(i))) & "</" & strVariable(i) & ">" & vbCrLf
                 Else

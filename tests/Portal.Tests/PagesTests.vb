@@ -83,9 +83,12 @@ Public Class PagesTests
 
         ' A module setting: the site name, which every page's title then carries.
         html = admin.Get("cwadmin/admsetup.aspx?ModuleID=992")
+        ' Modules without settings (Setup Activities) draw no nameless input, and the save keeps no nameless value.
+        Assert.DoesNotContain("name=""""", html)
         html = admin.Submit(html, "SetupForm", New Dictionary(Of String, String) From {{"WebSiteName", "Walnut Portal"}})
         Assert.True(302 = admin.Status, html)
         Assert.Contains("<WebSiteName>Walnut Portal</WebSiteName>", CStr(site.Scalar("SELECT ScriptText FROM Scripts WHERE ScriptType='SETUP'")))
+        Assert.DoesNotContain("<>", CStr(site.Scalar("SELECT ScriptText FROM Scripts WHERE ScriptType='SETUP'")))
         Assert.Contains("Walnut Portal</title>", New Browser(site).Get(""))
 
         ' A security role: FAQ administration given to key 4 (members) as well. (The session names carry
