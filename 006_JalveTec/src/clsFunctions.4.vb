@@ -511,11 +511,13 @@ Partial Public Class clsFunctions
     ''' <summary>
     ''' Records the files upload.aspx saved for a module's record: one Uploads row per name of
     ''' strFileName (the posted FileName when not given), in folder key strDir, of pType (1 when not
-    ''' given; later names of a list 0), by strUserID (the member), with strFileContents.
+    ''' given; later names of a list 0), by strUserID (the member), with strFileContents (else the
+    ''' file itself, as getupload.aspx serves it).
     ''' </summary>
     Public Sub Upload_Save_Record(ByVal lngModuleID As Long, ByVal strUniqueID As String, Optional ByVal strDir As String = "ImageDir", Optional ByVal strPType As String = "", Optional ByVal strFileName As String = "", Optional ByVal strUserID As String = "", Optional ByVal strFileContents As String = "")
         Dim control As New clsDBOpen
         Dim intIndex As Integer = 0
+        Dim strUploadID As String
 
         If strFileName = "" Then strFileName = Request("FileName", True)
         If Trim(strFileName) = "" Then Exit Sub
@@ -526,11 +528,20 @@ Partial Public Class clsFunctions
         For Each strName As String In Split(strFileName, ",")
             strName = Trim(strName)
             If strName <> "" Then
+                strUploadID = GetIdentity()
                 control.ExecuteSQL(0, "INSERT INTO Uploads (UploadID,UniqueID,UserID,ModuleID,FileContents,FileName,FileSize,DatePosted,ContentType,isTemp,pType,pDir,Approved,TotalRates,UserRates,PortalID) VALUES ('" & _
-                    GetIdentity() & "','" & FixWord(strUniqueID) & "','" & FixWord(strUserID) & "','" & lngModuleID & "','" & FixWord(strFileContents) & "','" & FixWord(strName) & "','" & Upload_File_Size(strDir, strName) & "','" & Format(Now, "yyyy-MM-dd HH:mm:ss") & "','','0','" & FixWord(IIf(intIndex = 0, strPType, "0")) & "','" & FixWord(strDir) & "','1','0','0','" & intPortalID & "')")
+                    strUploadID & "','" & FixWord(strUniqueID) & "','" & FixWord(strUserID) & "','" & lngModuleID & "','" & FixWord(strFileContents) & "','" & FixWord(strName) & "','" & Upload_File_Size(strDir, strName) & "','" & Format(Now, "yyyy-MM-dd HH:mm:ss") & "','','0','" & FixWord(IIf(intIndex = 0, strPType, "0")) & "','" & FixWord(strDir) & "','1','0','0','" & intPortalID & "')")
+                If strFileContents = "" Then Upload_Store_Contents(strUploadID, strDir, strName)
                 intIndex = intIndex + 1
             End If
         Next
+    End Sub
+
+    ''' <summary>Keeps the file of an upload row in the row too, with its type: getupload.aspx serves it from there.</summary>
+    Public Sub Upload_Store_Contents(ByVal strUploadID As String, ByVal strDir As String, ByVal strFileName As String)
+        Dim strPath As String = GetDirValue(strDir, False) & strFileName
+        If Not File.Exists(strPath) Then Exit Sub
+        Call New clsDBOpen().ExecuteSQL(0, "UPDATE Uploads SET FileContents=@p0,ContentType=@p1 WHERE UploadID=@p2", Convert.ToBase64String(File.ReadAllBytes(strPath)), MimeMapping.GetMimeMapping(strFileName), strUploadID)
     End Sub
 
     Private Function Upload_File_Size(ByVal strDir As String, ByVal strFileName As String) As Long

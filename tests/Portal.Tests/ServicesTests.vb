@@ -122,10 +122,16 @@ Public Class ServicesTests
 
     <Fact>
     Public Sub StoredUploadsAreServedAndLibraryUploadsResized()
-        site.Scalar("INSERT INTO Uploads (UploadID,UniqueID,UserID,ModuleID,FileContents,FileName,FileSize,ContentType,isTemp,pType,pDir,Approved) VALUES (24001,24001,'',2,'" & Convert.ToBase64String(Picture) & "','green.png'," & Picture.Length & ",'image/png',0,1,'',1)")
+        ' A picture saved through the pictures form downloads as it was sent.
+        Dim ann As Browser = Member("getann")
+        Dim html As String = Upload("upload.aspx?DoAction=SaveImage", "UploadDirectory=ImageDir&PageName=uploadimages.aspx&ModuleID=28&UniqueID=", "FileName", "green.png", "image/png", Picture)
+        Dim name As String = Regex.Match(html, "name=""FileName"" value=""([^""]+)""").Groups(1).Value
+        ann.Post("uploadimages.aspx?DoAction=SaveImage", "UploadDirectory=ImageDir&PageName=uploadimages.aspx&ModuleID=28&UniqueID=&FileName=" & name)
+        Dim uploadID As String = Regex.Match(ann.Get("uploadimages.aspx?ModuleID=28&UniqueID="), "UploadID=(\d+)").Groups(1).Value
         Using client As New WebClient()
-            Assert.Equal(Picture, client.DownloadData("http://127.0.0.1:" & site.SitePort & "/getupload.aspx?UploadID=24001&Download=Yes"))
-            Assert.Equal("filename=green.png", client.ResponseHeaders("content-disposition"))
+            Assert.Equal(Picture, client.DownloadData("http://127.0.0.1:" & site.SitePort & "/getupload.aspx?UploadID=" & uploadID & "&Download=Yes"))
+            Assert.Equal("filename=" & name, client.ResponseHeaders("content-disposition"))
+            Assert.Equal("image/png", client.ResponseHeaders("Content-Type"))
             Assert.Empty(client.DownloadData("http://127.0.0.1:" & site.SitePort & "/getupload.aspx?UploadID=24999"))
         End Using
 
