@@ -112,10 +112,29 @@ Public Class ListingsTests
     End Sub
 
     <Fact>
+    Public Sub BuyingPartOfAnAdKeepsItsSeller()
+        Category(44103, 44, "Clocks")
+        Allow("ClassifiedPost")
+        Dim sam As Browser = Member("sam"), tom As Browser = Member("tom")
+        Post(sam, "classifieds.aspx?DoAction=Modify&CatID=44103", "frmClassified", "Title", "Cuckoo clock", "ClassifiedDescription", "Three alike", "Price", "25", "Quantity", "3")
+        Dim adID As String = Id("SELECT AdID FROM ClassifiedsAds WHERE Title='Cuckoo clock' AND LinkID=AdID")
+
+        ' Two of the three: the thanks page names the seller and pays the seller through PayPal.
+        tom.Get("classifieds.aspx?DoAction=Proceed&AdID=" & adID & "&Quantity=2&GrandTotal=50&CatID=44103")
+        Dim html As String = tom.Get(tom.Location)
+        Assert.Contains("ToUsername=sam", html)
+        Assert.Matches("business=sam-pay@example\.com", html)
+        Assert.Equal(1, CInt(site.Scalar("SELECT COUNT(*) FROM ClassifiedsAds WHERE LinkID='" & adID & "' AND SoldOut='0'")))
+    End Sub
+
+    <Fact>
     Public Sub OodlePageListsTheCategoryFeedFromItsStandIn()
-        Dim html As String = New Browser(site).Get("oodle.aspx")
-        Assert.Matches("id: sale\s*,\s*name: For Sale", html)
-        Assert.Matches("id: vehicle\s*,\s*name: Vehicles", html)
+        ' More views than the connections a host gets: each view hands its connection back.
+        For i As Integer = 1 To 4
+            Dim html As String = New Browser(site).Get("oodle.aspx")
+            Assert.Matches("id: sale\s*,\s*name: For Sale", html)
+            Assert.Matches("id: vehicle\s*,\s*name: Vehicles", html)
+        Next
     End Sub
 
     <Fact>
@@ -145,10 +164,11 @@ Public Class ListingsTests
     Public Sub SecondAuctionModuleKeepsTheSellerAndTheAdminApproves()
         Category(62101, 62, "Antiques")
         Dim admin As Browser = Member("admin")
-        admin.Submit(admin.Get("cwadmin/admsetup.aspx?ModuleID=62"), "SetupForm", New Dictionary(Of String, String) From {{"CAuctionPostHours", "72"}})
         Dim hal As Browser = Member("hal"), kim As Browser = Member("kim")
         Post(hal, "cauction.aspx?DoAction=ModifyAd&CatID=62101", "frmAuction", "Title", "Oak chair", "AuctionDescription", "Victorian", "StartingBid", "100", "ReserveBid", "150", "BidIncrease", "10")
         Dim auctionID As String = Id("SELECT AuctionID FROM CAuction WHERE Title='Oak chair'")
+        ' The install's auction post hours keep it open.
+        Assert.True(CDate(site.Scalar("SELECT EndDate FROM CAuction WHERE AuctionID='" & auctionID & "'")) > Now.AddHours(1))
         Assert.Equal(Id("SELECT UserID FROM Members WHERE Username='hal'"), Id("SELECT UserID FROM CAuction WHERE AuctionID='" & auctionID & "'"))
         admin.Post("cwadmin/admcauction.aspx?PortalID=0", "DoAction=ApproveAuction&AuctionID=" & auctionID)
         Assert.Equal(1, CInt(site.Scalar("SELECT COUNT(*) FROM CAuction WHERE AuctionID='" & auctionID & "' AND Approved='1'")))
