@@ -56,6 +56,9 @@ Public Class clsPageHandler
         Loop
         If Redirected(context) OrElse objMethod.ReturnType Is GetType(Void) OrElse strRow(6) = "none" Then Exit Sub
         strHTML &= CStr(objResult)
+        If strRow(6) = "page" Then strHTML = Page_Links(strPage, context.Request) & strHTML
+        ' A module's admin page opens with the module's top menu (clsTemplate), unless it is asked for without (TopMenu=False).
+        If strRow(6) = "page" AndAlso lngModuleID > 0 AndAlso strPage.StartsWith("cwadmin/", StringComparison.OrdinalIgnoreCase) AndAlso context.Request("TopMenu") <> "False" Then strHTML = New clsTemplate().Menu_Admin_Top_Menu(lngModuleID) & strHTML
 
         Select Case strRow(6)
             Case "bare"
@@ -97,7 +100,8 @@ Public Class clsPageHandler
                 For Each strLine As String In IO.File.ReadAllLines(strFile)
                     If strLine = "" OrElse strLine.StartsWith("#") Then Continue For
                     Dim strFields() As String = strLine.Split(ControlChars.Tab)
-                    ReDim Preserve strFields(7)
+                    ReDim Preserve strFields(8)
+                    If strFields(8) Is Nothing Then strFields(8) = ""
                     If Not PageRows.ContainsKey(strFields(0)) Then PageRows(strFields(0)) = New List(Of String())
                     PageRows(strFields(0)).Add(strFields)
                 Next
@@ -119,6 +123,39 @@ Public Class clsPageHandler
             If bFits Then Return strRow
         Next
         Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' The page's own links, above the module's content: one for each row of the page with a label (column link),
+    ''' in the rows' order. The link asks for the row's DoAction and carries the request's values of the other names
+    ''' of its condition (a row whose names the request lacks gives no link), ModuleID and PortalID.
+    ''' </summary>
+    Public Shared Function Page_Links(ByVal strPage As String, ByVal objRequest As HttpRequest) As String
+        Dim component As New clsFunctions
+        Dim strLinks As New List(Of String)
+        Dim objRows As List(Of String()) = Nothing
+        SyncLock PageRows
+            If Not PageRows.TryGetValue(strPage, objRows) Then Return ""
+        End SyncLock
+
+        For Each strRow() As String In objRows
+            If strRow(8) = "" Then Continue For
+            Dim strQuery As String = ""
+            For Each strCondition As String In Split(strRow(1), "&")
+                If strCondition.StartsWith("DoAction=") Then
+                    strQuery &= "&" & strCondition
+                ElseIf strCondition <> "" Then
+                    If objRequest(strCondition) = "" Then strQuery = Nothing : Exit For
+                    strQuery &= "&" & strCondition & "=" & HttpUtility.UrlEncode(objRequest(strCondition))
+                End If
+            Next
+            If strQuery Is Nothing Then Continue For
+            If objRequest("ModuleID") <> "" Then strQuery &= "&ModuleID=" & Val(objRequest("ModuleID"))
+            If objRequest("PortalID") <> "" Then strQuery &= "&PortalID=" & component.intPortalID
+            strLinks.Add(component.insHref(IO.Path.GetFileName(strPage) & IIf(strQuery <> "", "?" & Mid(strQuery, 2), ""), strRow(8), "", True))
+        Next
+        If strLinks.Count = 0 Then Return ""
+        Return "<p class=""PageLinks"">[ " & String.Join(" | ", strLinks) & " ]</p>"
     End Function
 
     ''' <summary>Creates the row's class and calls its member with the row's arguments (True/False, numbers, "text", @Name = Request(Name)).</summary>

@@ -243,7 +243,7 @@ Public Class clsTemplate
 
     ''' <summary>
     ''' The admin module's top menu on its admin pages: the module's own admin page
-    ''' (ModulesNPages.AdminPageName), its web page, settings and security; zones for the ad
+    ''' (ModulesNPages.AdminPageName), its web page, settings, security and custom fields; zones for the ad
     ''' server and the content rotator.
     ''' </summary>
     Public Function Menu_Admin_Top_Menu(ByVal lModuleID As Long, Optional ByVal sTitle As String = "") As String
@@ -268,6 +268,7 @@ Public Class clsTemplate
         arrNames.Add("Web Page") : arrLinks.Add("/cwadmin/admwpages.aspx?DoAction=EditPage&" & sQuery)
         arrNames.Add("Settings") : arrLinks.Add("/cwadmin/admsetup.aspx?DoAction=Main&" & sQuery)
         arrNames.Add("Security") : arrLinks.Add("/cwadmin/admsecurity.aspx?DoAction=Main&" & sQuery)
+        arrNames.Add("Custom Fields") : arrLinks.Add("/cwadmin/admcustomfields.aspx?DoAction=CustomFields&" & sQuery)
 
         S.Send("<div class=""AdminTopMenu"">")
         If sTitle <> "" Then S.Send(component.drawHeading(HttpUtility.HtmlEncode(sTitle), False))
