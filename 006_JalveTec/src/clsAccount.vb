@@ -150,7 +150,8 @@ Public Class clsAccount
                      strHTML.Send("</script>")
 
                   Case Else
-                     Select Case component.Setup(1, "PPDefaultPage")
+                     ' A tab of the account menu (Show=<section>) opens its section; otherwise the default page.
+                     Select Case IIf(component.Request("Show", True) <> "", component.Request("Show", True), component.Setup(1, "PPDefaultPage"))
                         Case "PageText"
                            strHTML.Send("<script type=""text/javascript"" language=""JavaScript"">ajaxLoadPage('account_ajax.aspx?DoAction=MainPage','ajaxPersonal');</script>")
 

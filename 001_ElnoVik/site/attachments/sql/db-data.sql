@@ -76,11 +76,11 @@ INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, 
 [[GO]]
 INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('39', '39', 'Affiliate', 'Affiliate', '', '', '0', '1', '1', '37', '', '', '', '', '', '', '0')
 [[GO]]
-INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('40', '40', 'Hot or Not', 'Hot or Not', 'hotornot.aspx', '', '1', '1', '1', '38', '', '', '', '', '', '', '0')
+INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('40', '40', 'Hot or Not', 'Hot or Not', 'hotornot.aspx', '/cwadmin/admhotornot.aspx', '1', '1', '1', '38', '', '', '', '', '', '', '0')
 [[GO]]
 INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('41', '41', 'Shopping Mall', 'Shopping Mall', 'shopmall.aspx', '/cwadmin/admshopmall.aspx', '1', '1', '1', '39', '', '', '', '', '', '', '0')
 [[GO]]
-INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('42', '42', 'Chat Rooms', 'Chat Rooms', '', '/cwadmin/admchatrooms.aspx', '0', '1', '1', '40', '', '', '', '', '', '', '0')
+INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('42', '42', 'Chat Rooms', 'Chat Rooms', 'teleconference.aspx', '/cwadmin/admchatrooms.aspx', '1', '1', '1', '40', '', '', '', '', '', '', '0')
 [[GO]]
 INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('43', '43', 'Refer Friends', 'Refer Friends', 'referrer.aspx', '', '1', '1', '1', '41', '', '', '', '', '', '', '0')
 [[GO]]
@@ -112,11 +112,11 @@ INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, 
 [[GO]]
 INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('57', '57', 'Horoscopes', 'Horoscopes', '', '', '0', '1', '1', '55', '', '', '', '', '', '', '0')
 [[GO]]
-INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('58', '58', 'PCR', 'PCR', '', '', '0', '1', '1', '56', '', '', '', '', '', '', '0')
+INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('58', '58', 'PCR', 'PCR', '', '/cwadmin/admpcr.aspx', '0', '1', '1', '56', '', '', '', '', '', '', '0')
 [[GO]]
 INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('59', '59', 'SugarCRM', 'SugarCRM', '', '/cwadmin/admsugarcrm.aspx', '0', '1', '1', '57', '', '', '', '', '', '', '0')
 [[GO]]
-INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('60', '60', 'Portals', 'Portals', 'portals.aspx', '', '1', '1', '1', '58', '', '', '', '', '', '', '0')
+INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('60', '60', 'Portals', 'Portals', 'portals.aspx', '/cwadmin/admportals.aspx', '1', '1', '1', '58', '', '', '', '', '', '', '0')
 [[GO]]
 INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('61', '61', 'Blogs', 'Blogs', 'blogs.aspx', '/cwadmin/admblogs.aspx', '1', '1', '1', '59', '', '', '', '', '', '', '0')
 [[GO]]
@@ -143,6 +143,23 @@ INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, 
 INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('997', '0', 'Member Classes', 'Member Classes', '', '', '0', '1', '1', '70', '', '', '', '', '', '', '0')
 [[GO]]
 INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('998', '0', 'Activities', 'Activities', '', '', '0', '1', '1', '71', '', '', '', '', '', '', '0')
+[[GO]]
+-- My Account's tabs: the account menu (MenuID 8) as links (PageID 201) to the account page's sections.
+INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('0', '201', 'Favorites', 'Favorites', 'account.aspx?Show=Favorites', '', '8', '1', '1', '1', '', '', '', '', '', '', '0')
+[[GO]]
+INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('0', '201', 'Wish List', 'Wish List', 'account.aspx?Show=WishList', '', '8', '1', '1', '2', '', '', '', '', '', '', '0')
+[[GO]]
+INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('0', '201', 'Friends', 'Friends', 'account.aspx?Show=Friends', '', '8', '1', '1', '3', '', '', '', '', '', '', '0')
+[[GO]]
+INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('0', '201', 'Orders', 'Orders', 'account.aspx?Show=Orders', '', '8', '1', '1', '4', '', '', '', '', '', '', '0')
+[[GO]]
+INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('0', '201', 'Messenger', 'Messenger', 'account.aspx?Show=Messenger', '', '8', '1', '1', '5', '', '', '', '', '', '', '0')
+[[GO]]
+INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('0', '201', 'Blogs', 'Blogs', 'account.aspx?Show=Blogs', '', '8', '1', '1', '6', '', '', '', '', '', '', '0')
+[[GO]]
+INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('0', '201', 'Forums', 'Forums', 'account.aspx?Show=Forums', '', '8', '1', '1', '7', '', '', '', '', '', '', '0')
+[[GO]]
+INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('0', '201', 'Affiliate', 'Affiliate', 'account.aspx?Show=Affiliate', '', '8', '1', '1', '8', '', '', '', '', '', '', '0')
 [[GO]]
 -- Access keys 1-4 and classes 1-4 take their ids in this order. Key 2 is the administrator key;
 -- the installer's admin is class 2 with keys |1|,|2|,|3|,|4|; new members start in class 4 (StartupClass).
