@@ -384,6 +384,8 @@ Public Class clsSiteLooks
         End If
         strPrefTemp = FileSystemObject.GetFolder(component.GetDirValue("SkinsDir", False) & "Predefined\", "", "")
 
+        tmpSource.Send(component.Verify_Form("frmTemplate", "Template", "Template", "String", "START", "", "", "VerifyTemplate"))
+        tmpSource.Send(component.Verify_Form("frmTemplate", "", "", "", "END", "", "", "VerifyTemplate"))
         tmpSource.Send("<br/><b>" & component.LangText("Change Template", True) & "</b><br/>")
         tmpSource.Send("<p>" & component.LangText("By selecting a template from the dropdown below will overwrite your existing template for your selected portal. Please be sure to backup your existing template before proceeding.", True) & "</p>")
         tmpSource.Send(component.startForm("/cwadmin/admlooks.aspx", "frmTemplate", "post", False, "ajaxpublicframe", ""))
