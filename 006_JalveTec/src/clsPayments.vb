@@ -121,6 +121,11 @@ Public Class clsPayments
         Next
         DsSQL.Dispose()
 
+        'vTiger: "Automatically add invoices to new orders."
+        If (component.Setup(53, "vTigerEnable") = "Enable") And (component.Setup(53, "vTigerAdmin") <> "") And (component.Setup(53, "vTigerPass") <> "") And (component.Setup(53, "vTigerInvoices") = "Yes") Then
+            Call New clsVTiger().PUB_CRM_Invoice_Add(sInvoiceID)
+        End If
+
         'SEND EMAIL
         If sEmailAddress <> "" Then
             Message = "<link rel=""stylesheet"" type=""text/css"" href=""" & component.GetMasterDomain(False) & "/skins/public/styles/admin.css""/>"
