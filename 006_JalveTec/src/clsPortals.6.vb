@@ -113,6 +113,7 @@ Partial Public Class clsPortals
 		SBPortal.Send(component.InsButton("Save", "javascript:document.frmPayment.submit()", "", "", "", "", "") & "</td>")
 		SBPortal.Send("</tr>")
 		SBPortal.Send("</table>")
+		SBPortal.Send(component.endForm())
 		ADM_Portals_Payment = SBPortal.HTMLsource
 	End Function
 End Class
