@@ -102,6 +102,23 @@ Public Class CommunityTests
     End Sub
 
     <Fact>
+    Public Sub ArticlesPostedFromTheCategoryPageAndApprovedFromTheAdminList()
+        Category(35102, 35, "Groves")
+        Dim carla As Browser = LoggedIn("carla")
+        ' The member reaches the article form by the category page's own link.
+        Dim html As String = carla.Follow(carla.Get("articles.aspx?CatID=35102"), "Post an Article")
+        carla.Submit(html, "frmArticleModify", New Dictionary(Of String, String) From {{"CatID", "35102"}, {"Headline", "Grafting pecans"}, {"Summary", "In spring"}, {"Full_Article", "<p>Whip and tongue</p>"}})
+        Dim article As String = Str("SELECT ArticleID FROM Articles WHERE Headline='Grafting pecans'")
+        ' The admin list's dropdown (un)approves the ticked articles.
+        Dim admin As Browser = LoggedIn("admin")
+        admin.Submit(admin.Get("cwadmin/admarticles.aspx?PortalID=0"), "frmArticles", New Dictionary(Of String, String) From {{"DoAction", "UnapproveArticles"}, {"ArticleID", article}})
+        Assert.Equal("0", Str("SELECT Status FROM Articles WHERE ArticleID=" & article))
+        html = admin.Submit(admin.Get("cwadmin/admarticles.aspx?PortalID=0"), "frmArticles", New Dictionary(Of String, String) From {{"DoAction", "ApproveArticles"}, {"ArticleID", article}})
+        Assert.Equal("1", Str("SELECT Status FROM Articles WHERE ArticleID=" & article))
+        Assert.Contains("Grafting pecans", html)
+    End Sub
+
+    <Fact>
     Public Sub BlogsWrittenOnceTheAdminGrantsTheKey()
         Dim alice As Browser = LoggedIn("bella"), bob As Browser = LoggedIn("bruno")
         Assert.Contains("Access denied", alice.Get("blogs.aspx?DoAction=ModifyBlog"))

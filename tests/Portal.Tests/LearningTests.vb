@@ -120,7 +120,7 @@ Public Class LearningTests
         Assert.Contains("Access denied", Member("dora").Get("events.aspx?DoAction=ModifyEvent"))
         admin.Post("events.aspx?DoAction=SaveEvent", "EventID=&NewRec=Y&TypeID=" & workshop & "&EventDate=" & sToday & "&BegTime=9&BegTime=00&BegTime=AM&EndTime=5&EndTime=00&EndTime=PM&Recurring=0&RecurringCycle=D&Duration=0&Subject=Code+Camp&Notes=Bring+a+laptop&Shared=1")
         admin.Post("cwadmin/admevents.aspx?DoAction=SaveEvent&PortalID=0", "EventID=&NewRec=Y&TypeID=" & workshop & "&EventDate=" & sToday & "&BegTime=7&BegTime=00&BegTime=PM&EndTime=9&EndTime=00&EndTime=PM&Recurring=1&RecurringCycle=W&Duration=2&Subject=Quiz+Night&Notes=Weekly&Shared=1")
-        Assert.Equal("3", Q("SELECT COUNT(*) FROM EventCalendar"))
+        Assert.Equal("3", Q("SELECT COUNT(*) FROM EventCalendar WHERE Subject IN ('Code Camp','Quiz Night')"))
         Dim guest As New Browser(site)
         Dim html As String = guest.Get("events.aspx?Month=" & Date.Today.Month & "&Year=" & Date.Today.Year)
         Assert.Contains("Code Camp", html)
@@ -131,6 +131,22 @@ Public Class LearningTests
         Assert.Contains("Quiz Night", guest.Post("events.aspx?DoAction=Search", "Keywords=quiz"))
         Assert.Contains("could not be found", guest.Get("events.aspx?DoAction=ViewEvent&EventID=42"))
         Assert.Contains("Code Camp", admin.Get("cwadmin/admevents.aspx"))
+    End Sub
+
+    <Fact>
+    Public Sub EventsAdminPageLinksToItsTypesAndForms()
+        Dim admin As Browser = Member("admin")
+        ' The admin tree's Events entry; the page's own links lead to the type form, the lists and the event form.
+        Dim html As String = admin.Follow(admin.Get("cwadmin/admevents.aspx?PortalID=0"), "Add Event Type")
+        admin.Submit(html, "frmTypes", New Dictionary(Of String, String) From {{"TypeName", "Harvest Fair"}})
+        html = admin.Follow(admin.Get("cwadmin/admevents.aspx?PortalID=0"), "Manage Event Types")
+        Assert.Contains("Harvest Fair", html)
+        html = admin.Follow(html, "Post an Event")
+        Dim type As String = Q("SELECT TypeID FROM EventTypes WHERE TypeName='Harvest Fair'")
+        Assert.Contains("<option value=""" & type & """>Harvest Fair</option>", html)
+        admin.Submit(html, "frmEvent", New Dictionary(Of String, String) From {{"TypeID", type}, {"EventDate", sToday}, {"BegTime", "10,00,AM"}, {"EndTime", "4,00,PM"}, {"Subject", "Apple Day"}, {"Notes", "Cider"}})
+        Assert.Equal(type, Q("SELECT TypeID FROM EventCalendar WHERE Subject='Apple Day'"))
+        Assert.Contains("Apple Day", admin.Follow(html, "Manage Events"))
     End Sub
 
     <Fact>

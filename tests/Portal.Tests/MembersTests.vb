@@ -41,9 +41,9 @@ Public Class MembersTests
     End Function
 
     ''' <summary>Signs a member up and follows the confirmation link of the e-mail.</summary>
-    Private Sub SignUp(ByVal user As String)
+    Private Sub SignUp(ByVal user As String, Optional ByVal fields As String = "")
         Dim guest As New Browser(site)
-        guest.Post("signup.aspx?DoAction=SaveSignup", "Username=" & user & "&Password=Pass1&PasswordRe=Pass1&EmailAddress=" & user & "@example.com&FirstName=" & user & "&LastName=Test")
+        guest.Post("signup.aspx?DoAction=SaveSignup", "Username=" & user & "&Password=Pass1&PasswordRe=Pass1&EmailAddress=" & user & "@example.com&FirstName=" & user & "&LastName=Test" & fields)
         For Each mail As String In Mails()
             Dim link As Match = Regex.Match(mail, "login\.aspx\?Activate=Yes&UserID=" & UserID(user))
             If link.Success Then guest.Get(link.Value)
@@ -283,6 +283,45 @@ Public Class MembersTests
         Dim guest As New Browser(site)
         guest.Post("postcards.aspx?DoAction=SendCard", fields)
         Assert.Contains("login.aspx", guest.Location)
+    End Sub
+
+    <Fact>
+    Public Sub AdminOpensAPostcardFromTheList()
+        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        Dim html As String = WebUtility.HtmlDecode(admin.Get("cwadmin/admpostcards.aspx?PortalID=0"))
+        ' Each row of the list opens its card.
+        Dim row As Match = Regex.Match(html, "/cwadmin/admpostcards\.aspx\?DoAction=ViewPostcard&CardID=(\d+)[^']*")
+        Assert.True(row.Success, html)
+        Dim picture As String = CStr(site.Scalar("SELECT FileName FROM Uploads WHERE ModuleID=51 AND UniqueID='" & row.Groups(1).Value & "'"))
+        html = admin.Get(row.Value)
+        Assert.Contains(picture, html)
+        Assert.Contains("Go Back", html)
+    End Sub
+
+    <Fact>
+    Public Sub MyAccountTabsOpenTheirSectionsAndTheAffiliateDownline()
+        ' Members who sign up by an affiliate's name join his downline once the admin lets members join.
+        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        admin.Submit(admin.Get("cwadmin/admsecurity.aspx?ModuleID=994"), "frmSecurity", New Dictionary(Of String, String) From {{"AffiliateJoin", "|2|,|4|"}})
+        SignUp("gus")
+        SignUp("hal", "&AffiliateOptions=Username&ReferralID=gus")
+        SignUp("ida", "&AffiliateOptions=Username&ReferralID=hal")
+        Dim gus As Browser = LoggedIn("gus")
+        Dim menu As String = Regex.Match(gus.Get("account.aspx"), "<div class=""AccountMenu"">.*?</div>", RegexOptions.Singleline).Value
+        For Each tab As String() In {({"Favorites", "any favorites"}), ({"Wish List", "wish list"}), ({"Friends", "any friends"}), ({"Orders", "any orders"}), ({"Messenger", "My Messenger"}), ({"Blogs", "My Blogs"}), ({"Forums", "My Forums"})}
+            ' The tab's account page loads the section's fragment.
+            Dim section As Match = Regex.Match(gus.Follow(menu, tab(0)), "ajaxLoadPage\('(account_ajax\.aspx\?DoAction=\w+)'")
+            Assert.Contains(tab(1), gus.Get(section.Groups(1).Value))
+        Next
+        ' The affiliate tab opens the first level of the downline; its script asks for each level.
+        Dim tree As String = gus.Follow(menu, "Affiliate")
+        Dim level As Match = Regex.Match(tree, "expandATree\(\\'1\\',\\'(\d+)\\'\)")
+        Assert.Contains("ajaxLoadPage('account_ajax.aspx?DoAction=AffiliateTreeDD&Offset='+nextOffset+'&AffiliateID='+strReferral", tree)
+        Dim html As String = WebUtility.HtmlDecode(gus.Get("account_ajax.aspx?DoAction=AffiliateTreeDD&Offset=1&AffiliateID=" & level.Groups(1).Value))
+        Assert.Contains(">hal<", html)
+        Assert.DoesNotContain(">ida<", html)
+        level = Regex.Match(html, "expandATree\('2','(\d+)'\)")
+        Assert.Contains(">ida<", gus.Get("account_ajax.aspx?DoAction=AffiliateTreeDD&Offset=2&AffiliateID=" & level.Groups(1).Value))
     End Sub
 
     <Fact>

@@ -136,6 +136,13 @@ Public Class Browser
         Return Post(New Uri(New Uri(Url), action).ToString(), String.Join("&", body))
     End Function
 
+    ''' <summary>Clicks the link of a page with the given text (the address is relative to the page it came from).</summary>
+    Public Function Follow(ByVal html As String, ByVal text As String) As String
+        Dim link As Match = Regex.Match(html, "<a href=""([^""]*)""[^>]*>" & Regex.Escape(text) & "</a>")
+        Assert.True(link.Success, "no link " & text & " in " & html)
+        Return [Get](New Uri(New Uri(Url), WebUtility.HtmlDecode(link.Groups(1).Value)).ToString())
+    End Function
+
     Private Function Send(ByVal method As String, ByVal page As String, ByVal body As String) As String
         Dim url As String = If(page.StartsWith("http"), page, "http://127.0.0.1:" & mySite.SitePort & "/" & page.TrimStart("/"c))
         Me.Url = url
