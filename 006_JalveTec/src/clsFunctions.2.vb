@@ -148,7 +148,7 @@ Partial Public Class clsFunctions
 
         If strField = "" Then strField = "DoAction"
         sb.Send("<table class=""FilterTable"" width=""100%"" border=""0"" cellspacing=""0"" cellpadding=""2""><tr>")
-        sb.Send("<td align=""left"">" & IIf(bFilter, InsButton("Filter", "javascript:try{showFilter();}catch(e){}"), "&nbsp;") & "</td>")
+        sb.Send("<td align=""left"">" & IIf(bFilter, InsButton("Filter", "javascript:try{openFilter();}catch(e){}"), "&nbsp;") & "</td>")
         sb.Send("<td align=""right"">" & LangText("With selected:", True) & " <select name=""" & strField & """ id=""" & strField & """ class=""Dropdown"">")
         sb.Send(Html_Option("", LangText("Choose One...", True), True))
         For i = 0 To arrTexts.Count - 1
