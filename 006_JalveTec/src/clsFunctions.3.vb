@@ -530,7 +530,7 @@ Partial Public Class clsFunctions
             If objData IsNot Nothing AndAlso objData.Tables(0).Rows.Count > 0 Then strName = openNull(objData.Tables(0).Rows(0)("LinkText"), False)
         End If
         If strName = "" Then
-            objData = cDBO.ExecuteSQL(1, "SELECT LinkText FROM ModulesNPages WHERE ModuleID='" & Val(lngModuleID) & "' ORDER BY ID")
+            objData = cDBO.ExecuteSQL(1, "SELECT LinkText FROM ModulesNPages WHERE ModuleID > 0 AND ModuleID='" & Val(lngModuleID) & "' ORDER BY ID")
             If objData IsNot Nothing AndAlso objData.Tables(0).Rows.Count > 0 Then strName = openNull(objData.Tables(0).Rows(0)("LinkText"), False)
         End If
         Return strName
