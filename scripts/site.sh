@@ -10,7 +10,8 @@
 # DB_USER (sa), DB_PASS (sa), SITE_DIR (./site), RUN_DIR (./.run). Logs and pids are in RUN_DIR; the
 # stand-in's databases in RUN_DIR/sqlserver/; the mail the site sends (SMTP stand-in, on a free port
 # web.config names as MailServerIP) in RUN_DIR/mail/. Outside web addresses (the Oodle feed) and payment gateways
-# reach their stand-ins through stubs/gateways/, the site's http_proxy.
+# reach their stand-ins through stubs/gateways/, the site's http_proxy. A stand-in or server that ends or
+# is not listening in time, or whose port another process holds, stops the script, which prints its log.
 # The web parts add their folders to SITE_PARTS and their projects to PROJECTS.
 set -euo pipefail
 cd "$(dirname "$0")/.."
@@ -44,13 +45,41 @@ stop() {
     sleep 1
 }
 
-wait_port() {   # wait_port PORT NAME
+fail() {   # fail NAME MESSAGE: stops what start left running and the script, with NAME's log
+    echo "$2" >&2
+    cat "$RUN/$1.log" >&2 2>/dev/null || true
+    stop
+    exit 1
+}
+
+alive() {   # alive NAME: the process start wrote to RUN_DIR/NAME.pid runs (or has written no pid yet)
+    [ ! -f "$RUN/$1.pid" ] || kill -0 "$(cat "$RUN/$1.pid")" 2>/dev/null
+}
+
+port_free() {   # port_free PORT NAME: stops when another process already listens where NAME should
+    if (exec 3<>"/dev/tcp/127.0.0.1/$1") 2>/dev/null; then echo "127.0.0.1:$1 for $2 is taken by another process" >&2; stop; exit 1; fi
+}
+
+wait_port() {   # wait_port PORT NAME: until NAME listens on PORT; stops with its log when it ends or is late
     for _ in $(seq 1 60); do
+        alive "$2" || fail "$2" "$2 ended before it listened on 127.0.0.1:$1 (log $RUN/$2.log):"
         if (exec 3<>"/dev/tcp/127.0.0.1/$1") 2>/dev/null; then return 0; fi
         sleep 0.5
     done
-    echo "$2 did not start on 127.0.0.1:$1 (see $RUN/$2.log)" >&2
-    exit 1
+    fail "$2" "$2 did not start on 127.0.0.1:$1 (log $RUN/$2.log):"
+}
+
+standin() {   # standin NAME COMMAND...: starts a stand-in and waits for its "READY <port>" line (READY_PORT)
+    : >"$RUN/$1.log"
+    "${@:2}" >"$RUN/$1.log" 2>&1 &
+    echo $! >"$RUN/$1.pid"
+    for _ in $(seq 1 150); do
+        READY_PORT=$(sed -n 's/^READY //p' "$RUN/$1.log")
+        [ -n "$READY_PORT" ] && return 0
+        alive "$1" || fail "$1" "the $1 stand-in ended before it was ready (log $RUN/$1.log):"
+        sleep 0.2
+    done
+    fail "$1" "the $1 stand-in was not ready in time (log $RUN/$1.log):"
 }
 
 case "${1:-start}" in
@@ -69,10 +98,8 @@ for p in "${PROJECTS[@]}"; do cp "$(dirname "$p")"/bin/Debug/*.dll "$SITE/bin/";
 for d in "${SITE_PARTS[@]}"; do cp -r "$d"/. "$SITE/"; done
 
 # SMTP stand-in: the mail the site sends is kept as files in RUN_DIR/mail/.
-python3 stubs/smtp/server.py --port 0 --dir "$RUN/mail" >"$RUN/smtp.log" 2>&1 &
-echo $! >"$RUN/smtp.pid"
-for _ in $(seq 1 60); do grep -q READY "$RUN/smtp.log" && break; sleep 0.2; done
-MAIL_PORT=$(sed -n 's/^READY //p' "$RUN/smtp.log")
+standin smtp python3 stubs/smtp/server.py --port 0 --dir "$RUN/mail"
+MAIL_PORT=$READY_PORT
 
 CONN="DATABASE=$DB_NAME;SERVER=127.0.0.1,$SQL_PORT;user id=$DB_USER;PASSWORD=$DB_PASS;"
 [ "${1:-start}" = install ] && CONN_LINE="" || CONN_LINE="<add key=\"CONNECTION_STRING\" value=\"$CONN\" />"
@@ -104,25 +131,21 @@ cat >"$SITE/web.config" <<EOF
 EOF
 
 # SQL Server stand-in.
-python3 stubs/sqlserver/server.py --port "$SQL_PORT" --dir "$RUN/sqlserver" >"$RUN/sqlserver.log" 2>&1 &
-echo $! >"$RUN/sqlserver.pid"
-wait_port "$SQL_PORT" sqlserver
+port_free "$SQL_PORT" sqlserver
+standin sqlserver python3 stubs/sqlserver/server.py --port "$SQL_PORT" --dir "$RUN/sqlserver"
 
 # Oodle category feed stand-in (the feed is an outside service), reached through the proxy below.
-python3 stubs/oodle/server.py --port 0 >"$RUN/oodle.log" 2>&1 &
-echo $! >"$RUN/oodle.pid"
-for _ in $(seq 1 60); do grep -q READY "$RUN/oodle.log" && break; sleep 0.2; done
-OODLE_PORT=$(sed -n 's/^READY //p' "$RUN/oodle.log")
+standin oodle python3 stubs/oodle/server.py --port 0
+OODLE_PORT=$READY_PORT
 
 # Payment gateway stand-in, the portal's HTTP proxy: no call leaves the machine (stubs/gateways; its port
 # is the READY line of RUN_DIR/gateways.log); the hosts of the other outside services are handed on to
 # their stand-ins.
-python3 stubs/gateways/server.py --port 0 --route developer.oodle.com="$OODLE_PORT" >"$RUN/gateways.log" 2>&1 &
-echo $! >"$RUN/gateways.pid"
-for _ in $(seq 1 60); do grep -q READY "$RUN/gateways.log" && break; sleep 0.2; done
-PROXY=http://127.0.0.1:$(sed -n 's/^READY //p' "$RUN/gateways.log")
+standin gateways python3 stubs/gateways/server.py --port 0 --route developer.oodle.com="$OODLE_PORT"
+PROXY=http://127.0.0.1:$READY_PORT
 
 # ASP.NET through fastcgi.
+port_free "$FCGI_PORT" fastcgi
 http_proxy=$PROXY https_proxy=$PROXY no_proxy=127.0.0.1,localhost MONO_IOMAP=all fastcgi-mono-server4 /applications=/:"$SITE" /socket=tcp:127.0.0.1:"$FCGI_PORT" \
     /printlog=False >"$RUN/fastcgi.log" 2>&1 &
 echo $! >"$RUN/fastcgi.pid"
@@ -158,6 +181,7 @@ http {
     }
 }
 EOF
+port_free "$SITE_PORT" nginx
 nginx -c "$RUN/nginx.conf"
 wait_port "$SITE_PORT" nginx
 echo "site: http://127.0.0.1:$SITE_PORT/install.aspx  (SQL Server stand-in on 127.0.0.1:$SQL_PORT, database $DB_NAME)"

@@ -114,6 +114,24 @@ Public Class PagesTests
     End Sub
 
     <Fact>
+    Public Sub SiteScriptStopsWithTheLogOfAStandInThatDidNotStart()
+        ' A port the SQL Server stand-in cannot take: the script stops with its log and leaves nothing running.
+        Dim run As String = Path.Combine(site.WorkDir, "run-failed")
+        Dim info As New ProcessStartInfo("bash", "scripts/site.sh start") With {.WorkingDirectory = site.Root, .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
+        info.EnvironmentVariables("SQL_PORT") = "99999"
+        info.EnvironmentVariables("SITE_DIR") = Path.Combine(site.WorkDir, "site-failed")
+        info.EnvironmentVariables("RUN_DIR") = run
+        Using p As Process = Process.Start(info)
+            Dim output As String = p.StandardOutput.ReadToEnd() & p.StandardError.ReadToEnd()
+            p.WaitForExit()
+            Assert.NotEqual(0, p.ExitCode)
+            Assert.Contains("the sqlserver stand-in ended before it was ready", output)
+            Assert.Contains("port must be 0-65535", output)
+        End Using
+        Assert.False(File.Exists(Path.Combine(run, "smtp.pid")))
+    End Sub
+
+    <Fact>
     Public Sub FriendlyUrlReachesItsModulePage()
         site.Scalar("INSERT INTO Categories (CatID,ListUnder,CategoryName,CatType) VALUES(7001,0,'Garden Tips','9')")
         site.Scalar("INSERT INTO ISAPI (ISAPIURL,PortalID,ModuleID,UniqueID,ViewPage) VALUES('garden-tips',0,9,7001,0)")
