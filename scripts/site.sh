@@ -140,13 +140,23 @@ OODLE_PORT=$READY_PORT
 
 # Payment gateway stand-in, the portal's HTTP proxy: no call leaves the machine (stubs/gateways; its port
 # is the READY line of RUN_DIR/gateways.log); the hosts of the other outside services are handed on to
-# their stand-ins.
-standin gateways python3 stubs/gateways/server.py --port 0 --route developer.oodle.com="$OODLE_PORT"
+# their stand-ins. It ends the https tunnels to Authorize.Net itself, with a certificate made here that
+# only the site's process trusts (its Mono certificate store is under RUN_DIR/config).
+if [ ! -f "$RUN/gateways/cert.pem" ]; then
+    mkdir -p "$RUN/gateways"
+    openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=Authorize.Net stand-in" \
+        -addext "subjectAltName=DNS:secure.authorize.net,DNS:api.authorize.net" \
+        -keyout "$RUN/gateways/key.pem" -out "$RUN/gateways/cert.pem" >"$RUN/gateways/cert.log" 2>&1 &&
+    XDG_CONFIG_HOME=$RUN/config cert-sync --user "$RUN/gateways/cert.pem" >>"$RUN/gateways/cert.log" 2>&1 ||
+        { rm -f "$RUN/gateways/cert.pem"; fail gateways/cert "the gateway stand-in's certificate was not made:"; }
+fi
+standin gateways python3 stubs/gateways/server.py --port 0 --route developer.oodle.com="$OODLE_PORT" \
+    --cert "$RUN/gateways/cert.pem" --key "$RUN/gateways/key.pem"
 PROXY=http://127.0.0.1:$READY_PORT
 
 # ASP.NET through fastcgi.
 port_free "$FCGI_PORT" fastcgi
-http_proxy=$PROXY https_proxy=$PROXY no_proxy=127.0.0.1,localhost MONO_IOMAP=all fastcgi-mono-server4 /applications=/:"$SITE" /socket=tcp:127.0.0.1:"$FCGI_PORT" \
+http_proxy=$PROXY https_proxy=$PROXY no_proxy=127.0.0.1,localhost XDG_CONFIG_HOME=$RUN/config MONO_IOMAP=all fastcgi-mono-server4 /applications=/:"$SITE" /socket=tcp:127.0.0.1:"$FCGI_PORT" \
     /printlog=False >"$RUN/fastcgi.log" 2>&1 &
 echo $! >"$RUN/fastcgi.pid"
 wait_port "$FCGI_PORT" fastcgi

@@ -5,14 +5,16 @@ The site reaches it as its HTTP proxy (http_proxy/https_proxy, set by scripts/si
 portal's process): no request leaves this machine. Authorize.Net (AIM transact.dll and the ARB XML
 API) is answered here, the other outside services by stubs/services/services.py, and a host given with
 --route HOST=PORT is handed on to the stand-in on that 127.0.0.1 port (the request as a proxy gets it);
-every other host and every tunnel (CONNECT, which an https address asks
-for) is refused, which the portal's code takes as a failed, unpaid charge. A charge is declined,
-unless a test's own call has asked for approvals first:
+every other host is refused. The tunnel (CONNECT) an https address asks for is ended here for the
+Authorize.Net hosts, with the certificate given by --cert and --key (scripts/site.sh makes it and has
+only the site's process trust it), so their requests are answered like the others; every other tunnel,
+and every tunnel without --cert, is refused. A charge is declined, unless a test's own call has asked for
+approvals first:
 
     GET http://127.0.0.1:<port>/approve?count=N     the next N charges are approved
     GET http://127.0.0.1:<port>/log                 the requests seen, one a line
 
-    python3 stubs/gateways/server.py [--port 0] [--route HOST=PORT ...]
+    python3 stubs/gateways/server.py [--port 0] [--route HOST=PORT ...] [--cert CERT.pem --key KEY.pem]
                                                     prints "READY <port>" once it listens
 Python 3 standard library only.
 """
@@ -20,6 +22,7 @@ import argparse
 import http.client
 import http.server
 import os
+import ssl
 import sys
 import threading
 import urllib.parse
@@ -31,10 +34,12 @@ import services  # noqa: E402
 LOCK = threading.Lock()
 STATE = {'approve': 0, 'log': []}
 ROUTES = {}
+TLS = {'context': None}
 
 
 class Handler(http.server.BaseHTTPRequestHandler):
     protocol_version = 'HTTP/1.0'
+    host = ''  # the host of the tunnel the requests come through, which their paths lack
 
     def answer(self, code, body, ctype='text/plain'):
         data = body.encode('utf-8')
@@ -47,7 +52,15 @@ class Handler(http.server.BaseHTTPRequestHandler):
     def do_CONNECT(self):
         with LOCK:
             STATE['log'].append('CONNECT ' + self.path)
-        self.answer(403, 'tunnels are refused by the gateway stand-in')
+        host = self.path.rsplit(':', 1)[0].lower()
+        if TLS['context'] is None or not host.endswith('authorize.net'):
+            return self.answer(403, 'tunnels are refused by the gateway stand-in')
+        self.send_response(200, 'Connection established')
+        self.end_headers()
+        tunnel = TLS['context'].wrap_socket(self.connection, server_side=True)
+        Tunnel(tunnel, self.client_address, self.server, host)
+        tunnel.close()
+        self.close_connection = True
 
     def do_GET(self):
         self.handle_request(b'')
@@ -57,10 +70,10 @@ class Handler(http.server.BaseHTTPRequestHandler):
         self.handle_request(self.rfile.read(length))
 
     def handle_request(self, body):
-        url = urllib.parse.urlsplit(self.path)
+        url = urllib.parse.urlsplit('https://' + self.host + self.path if self.host else self.path)
         host = (url.hostname or '').lower()
         with LOCK:
-            STATE['log'].append(self.command + ' ' + self.path)
+            STATE['log'].append(self.command + ' ' + urllib.parse.urlunsplit(url))
         if host in ('', '127.0.0.1', 'localhost'):
             if url.path == '/approve':
                 count = int(urllib.parse.parse_qs(url.query).get('count', ['1'])[0])
@@ -119,11 +132,24 @@ class Handler(http.server.BaseHTTPRequestHandler):
         pass
 
 
+class Tunnel(Handler):
+    """The requests inside a tunnel the stand-in ends itself."""
+
+    def __init__(self, connection, address, server, host):
+        self.host = host
+        super().__init__(connection, address, server)
+
+
 def main():
     parser = argparse.ArgumentParser()
     parser.add_argument('--port', type=int, default=0)
     parser.add_argument('--route', action='append', default=[], help='HOST=PORT: hand HOST on to 127.0.0.1:PORT')
+    parser.add_argument('--cert', help='certificate (PEM) for the Authorize.Net tunnels')
+    parser.add_argument('--key', help='its private key (PEM)')
     args = parser.parse_args()
+    if args.cert:
+        TLS['context'] = ssl.create_default_context(ssl.Purpose.CLIENT_AUTH)
+        TLS['context'].load_cert_chain(args.cert, args.key)
     for route in args.route:
         host, port = route.split('=')
         ROUTES[host.lower()] = int(port)

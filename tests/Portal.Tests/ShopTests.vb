@@ -95,11 +95,18 @@ Public Class ShopTests
         Assert.Contains("name=""SetupPrice"" value=""44""", html)
         Dim card As String = "InvoiceID=" & invoice & "&CustomerID=" & customer & "&SetupPrice=44&x_first_name=Hank&x_last_name=S&x_address=1+Main&x_city=Akron&State=Ohio&x_zip=44301&Country=US&x_card_num=4111111111111111&x_card_code=123"
         Assert.Contains("x_card_num", buyer.Post("authorizenet.aspx", "InvoiceID=" & invoice & "&CustomerID=" & customer & "&SetupPrice=44"))
-        Assert.Contains("There has been an error processing your credit card.", buyer.Post("authorizenet.aspx", "DoAction=Process&x_exp_date=12/2030&" & card))
+        Assert.Contains("This transaction has been declined.", buyer.Post("authorizenet.aspx", "DoAction=Process&x_exp_date=12/2030&" & card))
         Assert.Contains("DECLINED", buyer.Post("eselectplus.aspx", "DoAction=Process&exp_month=12&exp_year=30&" & card))
         Assert.Contains("There has been an error loading the payment form.", buyer.Post("eselectplus.aspx", "CustomerID=" & customer))
         Assert.Equal(0, CInt(site.Scalar("SELECT OrderStatus FROM Invoices WHERE InvoiceID=" & invoice)))
         Assert.Contains("order number " & invoice, buyer.Get("viewcart_ajax.aspx?DoAction=PayCheck&InvoiceID=" & invoice))
+        ' A charge the Authorize.Net stand-in approves (this test's own call) pays the invoice.
+        Using client As New WebClient()
+            client.Proxy = Nothing
+            client.DownloadString("http://127.0.0.1:" & File.ReadAllText(Path.Combine(site.WorkDir, "run", "gateways.log")).Replace("READY", "").Trim() & "/approve?count=1")
+        End Using
+        Assert.Contains("Your credit card has been successfully processed", buyer.Post("authorizenet.aspx", "DoAction=Process&x_exp_date=12/2030&" & card))
+        Assert.Equal(1, CInt(site.Scalar("SELECT OrderStatus FROM Invoices WHERE InvoiceID=" & invoice)))
     End Sub
 
     <Fact>
