@@ -181,6 +181,10 @@ http {
         root $SITE;
         index default.aspx install.aspx;
         location ~* (^/bin/|web\.config$) { deny all; }
+        # A folder's page is its default.aspx, on disk or not: a portal's friendly "/name/" reaches the
+        # rewrite module that way.
+        location / { try_files \$uri @folder; }
+        location @folder { rewrite ^(.*?)/?\$ \$1/default.aspx last; }
         location ~* \.(aspx|ashx|asmx|axd)$ {
             fastcgi_pass 127.0.0.1:$FCGI_PORT;
             include /etc/nginx/fastcgi_params;

@@ -395,7 +395,7 @@ End Class
 
 ''' <summary>A browser's file upload: a multipart form of text fields and one file field (an empty file name sends none).</summary>
 Partial Public Class Browser
-    Public Function PostFile(ByVal page As String, ByVal fields As String, ByVal fileField As String, ByVal fileName As String, ByVal content As String) As String
+    Public Function PostFile(ByVal page As String, ByVal fields As String, ByVal fileField As String, ByVal fileName As String, ByVal content As String, Optional ByVal contentType As String = "text/plain") As String
         Dim boundary As String = "----b" & Guid.NewGuid().ToString("N")
         Dim body As New Text.StringBuilder()
         For Each pair As String In fields.Split("&"c)
@@ -403,7 +403,7 @@ Partial Public Class Browser
             Dim parts() As String = pair.Split({"="c}, 2)
             body.Append("--" & boundary & vbCrLf & "Content-Disposition: form-data; name=""" & Uri.UnescapeDataString(parts(0)) & """" & vbCrLf & vbCrLf & Uri.UnescapeDataString(parts(1).Replace("+", " ")) & vbCrLf)
         Next
-        body.Append("--" & boundary & vbCrLf & "Content-Disposition: form-data; name=""" & fileField & """; filename=""" & fileName & """" & vbCrLf & "Content-Type: text/plain" & vbCrLf & vbCrLf & content & vbCrLf & "--" & boundary & "--" & vbCrLf)
+        body.Append("--" & boundary & vbCrLf & "Content-Disposition: form-data; name=""" & fileField & """; filename=""" & fileName & """" & vbCrLf & "Content-Type: " & contentType & vbCrLf & vbCrLf & content & vbCrLf & "--" & boundary & "--" & vbCrLf)
         Dim request As HttpWebRequest = CType(WebRequest.Create("http://127.0.0.1:" & mySite.SitePort & "/" & page), HttpWebRequest)
         request.Method = "POST"
         request.AllowAutoRedirect = False

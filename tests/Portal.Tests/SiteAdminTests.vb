@@ -210,7 +210,7 @@ Public Class SiteAdminTests
         Dim b As Browser = Admin()
         Dim form As String = b.Get("cwadmin/admportals.aspx?DoAction=ModifyPortal")
         For Each title As String In {"Walnut Growers", "Pecan Club"}
-            Dim upload As String = b.Submit(form, "frmPortal", New Dictionary(Of String, String) From {{"PortalTitle", title}, {"Description", "Growers"}, {"ISAPIURL", ""}})
+            Dim upload As String = b.Submit(form, "frmPortal", New Dictionary(Of String, String) From {{"PortalTitle", title}, {"Description", "Growers"}, {"ISAPIURL", LCase(title.Split(" "c)(0))}})
             b.Submit(upload, "frmUpload", New Dictionary(Of String, String))
         Next
         ' The licence allows one portal: the second is not made.
@@ -220,6 +220,15 @@ Public Class SiteAdminTests
         Assert.Equal(CStr(id), File.ReadAllText(Path.Combine(folder, "_portalid.cfg")).Trim())
         Assert.True(File.Exists(Path.Combine(folder, "skins", "template.master")))
         Assert.Contains("Walnut Growers", New Browser(site).Get("portals.aspx"))
+        ' Its edit form shows the friendly URL and the logo uploaded there; the portal list links the friendly URL, which opens.
+        b.Submit(b.PostFile("cwadmin/upload.aspx?DoAction=SaveLogo&PortalID=" & id, "UploadDirectory=ImageDir&PageName=/cwadmin/admportals.aspx&ModuleID=60&PortalID=" & id, "FileName", "walnut.gif", "GIF89a", "image/gif"), "frmUpload", New Dictionary(Of String, String))
+        form = b.Get("cwadmin/admportals.aspx?DoAction=ModifyPortal&PortalID=" & id)
+        Assert.Matches("name=""ISAPIURL""[^>]*value=""walnut""", form)
+        Assert.Matches("<img src=""/images/[^""]+"" alt=""Website Logo""", form)
+        Assert.Contains("href=""/walnut/""", New Browser(site).Get("portals.aspx"))
+        Dim visitor As New Browser(site)
+        Assert.Contains("idModuleContent", visitor.Get("walnut/"))
+        Assert.Equal(200, visitor.Status)
         ' Two pages of its own, one disabled; setup and payment settings.
         For Each page As String In {"Harvest", "Pruning"}
             b.Submit(b.Get("cwadmin/admportals.aspx?DoAction=ModifyWPage&MenuID=1&PortalID=" & id), "frmWebPages", New Dictionary(Of String, String) From {{"LinkText", page}, {"txtContent", page & " tips"}})

@@ -1042,8 +1042,7 @@ CREATE TABLE [PortalPages] (
 	[PageTitle] [varchar] (255) NULL DEFAULT '',
 	[PortalIDs] [varchar] (2000) NULL DEFAULT '',
 	[TargetWindow] [varchar] (255) NULL DEFAULT '',
-	[Visits] [int] NULL DEFAULT 0,
-	[ISAPIURL] [varchar] (255) NULL DEFAULT ''
+	[Visits] [int] NULL DEFAULT 0
 )
 [[GO]]
 CREATE TABLE [Portals] (
@@ -1057,8 +1056,6 @@ CREATE TABLE [Portals] (
 	[ListUnder] [bigint] NULL DEFAULT 0,
 	[LoginKeys] [varchar] (2000) NULL DEFAULT '',
 	[ManageKeys] [varchar] (2000) NULL DEFAULT '',
-	[ISAPIURL] [varchar] (255) NULL DEFAULT '',
-	[SiteLogo] [varchar] (255) NULL DEFAULT '',
 	[UserID] [varchar] (50) NULL DEFAULT ''
 )
 [[GO]]
