@@ -134,7 +134,7 @@ Partial Public Class clsElearning
 
         If component.Request("DoAction", True) = "SaveQuestion" Then
             component.UpdateRecord("ExamID,QuestionType,QuestionNo,QuestionHeader,QuestionFooter,Answer1,Answer2,Answer3,Answer4,Answer5,RightAnswer", "ELearnExamQuestions", "QuestionID", component.Request("QuestionID", True), , "QuestionID|$$|" & GetIdentity())
-            component.Redirect("/cwadmin/admelearning.aspx?DoAction=ModifyExam&CourseID=" & clsEncoding.UrlEncode(component.Request("CourceID", True)) & "&ExamID=" & clsEncoding.UrlEncode(component.Request("ExamID", True)) & "&PortalID=" & component.intPortalID)
+            component.Redirect("/cwadmin/admelearning.aspx?DoAction=ModifyExam&CourseID=" & clsEncoding.UrlEncode(component.Request("CourseID", True)) & "&ExamID=" & clsEncoding.UrlEncode(component.Request("ExamID", True)) & "&PortalID=" & component.intPortalID)
         End If
         Dim myData As New DataSet
         myData = control.ExecuteSQL(1, "SELECT * FROM ELearnExamQuestions WHERE QuestionID='" & component.FixWord(component.Request("QuestionID", True)) & "'")
@@ -183,6 +183,7 @@ Partial Public Class clsElearning
         myBlock.Send(component.startForm("/cwadmin/admelearning.aspx?DoAction=SaveQuestion&PortalID=" & component.intPortalID, "frmQuestion", "post"))
         myBlock.Send(component.insHidden("QuestionID", component.Request("QuestionID", True)))
         myBlock.Send(component.insHidden("ExamID", component.Request("ExamID", True)))
+        myBlock.Send(component.insHidden("CourseID", component.Request("CourseID", True)))
         myBlock.Send("<table align=""center"" class=""Table"">")
         myBlock.Send("<tr class=""TableTitle"">")
         myBlock.Send("<td colspan=""2"" align=""center""><b>" & component.LangText(strModify) & "</b></td>")

@@ -46,7 +46,9 @@ Public Class LearningTests
         Assert.Contains("Advanced VB", admin.Get("cwadmin/admelearning.aspx?DoAction=ManageCourses"))
         admin.Post("cwadmin/admelearning.aspx?DoAction=SaveExam", "ExamID=&CourseID=" & free & "&ExamName=Midterm&StartDate=" & sToday & "&EndDate=" & Date.Today.AddDays(7).ToString("MM\/dd\/yyyy") & "&Description=mid")
         Dim exam As String = Q("SELECT ExamID FROM ELearnExams")
-        admin.Post("cwadmin/admelearning.aspx?DoAction=SaveQuestion&PortalID=0", "QuestionID=&ExamID=" & exam & "&QuestionType=MC&QuestionNo=1&QuestionHeader=2%2B2&Answer1=3&Answer2=4&RightAnswer=4")
+        ' The question form of the exam's "Add Question" link sends the admin back to the exam of its course.
+        admin.Submit(admin.Get("cwadmin/admelearning.aspx?DoAction=ModifyQuestion&ExamID=" & exam & "&CourseID=" & free & "&PortalID=0"), "frmQuestion", New Dictionary(Of String, String) From {{"QuestionType", "MC"}, {"QuestionNo", "1"}, {"QuestionHeader", "2+2"}, {"Answer1", "3"}, {"Answer2", "4"}, {"RightAnswer", "4"}})
+        Assert.Contains("DoAction=ModifyExam&CourseID=" & free & "&ExamID=" & exam, admin.Location)
         admin.Post("cwadmin/admelearning.aspx?DoAction=SaveQuestion&PortalID=0", "QuestionID=&ExamID=" & exam & "&QuestionType=FB&QuestionNo=2&QuestionHeader=Capital+of+France&RightAnswer=Paris")
         Dim q1 As String = Q("SELECT QuestionID FROM ELearnExamQuestions WHERE QuestionNo=1"), q2 As String = Q("SELECT QuestionID FROM ELearnExamQuestions WHERE QuestionNo=2")
 
