@@ -209,7 +209,7 @@ Public Class clsPageHandler
         S.Send("<div style=""position:absolute;display:none;"" id=""ajaxpublicalert""></div>")
         S.Send(Skin_Part(strSkinDir & strSkin & "\layout\header.html", iModuleID, arrHeader(0)))
         S.Send("<span id=""idModuleMenu"">" & CLayout.Menu_User_Top_Menu(iModuleID) & "</span>")
-        S.Send("<span id=""idPageContent"">" & CLayout.REP_Page_Text(iModuleID) & "</span>")
+        S.Send("<span id=""idPageContent"">" & If(iModuleID = 0, "", CLayout.REP_Page_Text(iModuleID)) & "</span>")   ' a site page (module 0) writes its own text
         S.Send("<span id=""idModuleContent"">" & strModuleHTML & "</span>")
         S.Send(Skin_Part(strSkinDir & strSkin & "\layout\footer.html", iModuleID, arrHeader(0)))
         S.Send("</body>")

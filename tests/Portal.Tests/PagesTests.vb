@@ -101,11 +101,13 @@ Public Class PagesTests
 
     <Fact>
     Public Sub CmsPageAndErrorPageRender()
-        site.Scalar("INSERT INTO ModulesNPages (ID,ModuleID,PageID,LinkText,PageTitle,UserPageName,MenuID,Activated,Enable,Weight,AccessKeys,EditKeys,PageText,Visits) VALUES(900,0,200,'About','About','viewpage.aspx',0,1,1,1,'','|2|','<p>About the walnut growers</p>',0)")
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
+        admin.Submit(admin.Get("cwadmin/admwpages.aspx?DoAction=AddPage&PortalID=0"), "frmWebPages", New Dictionary(Of String, String) From {{"PageTitle", "About"}, {"LinkText", "About"}, {"txtContent", "<p>About the walnut growers</p>"}})
         Dim b As New Browser(site)
-        Dim html As String = b.Get("viewpage.aspx?ID=900")
+        Dim html As String = b.Get("viewpage.aspx?ID=" & CStr(site.Scalar("SELECT ID FROM ModulesNPages WHERE LinkText='About'")))
         Assert.Equal(200, b.Status)
-        Assert.Contains("<p>About the walnut growers</p>", html)
+        ' The page's text once: the site page writes it, the layout adds it no more.
+        Assert.Single(Regex.Matches(html, "<p>About the walnut growers</p>"))
         Assert.Contains("<span id=""idModuleContent"">", html)
 
         html = b.Get("error.aspx?ErrorID=491912")
