@@ -40,16 +40,15 @@ Public Class clsSugarCRM
 		Message = Message & "</soap:Body>" & vbNewLine
 		Message = Message & "</soap:Envelope>" & vbNewLine
 		
-		' soap.php is appended directly, so the URL setting must end with a slash: ".../crm/"
-		' gives ".../crm/soap.php".
-		X.open("POST", SugarCRMURL & "soap.php", False)
-		X.setRequestHeader("Content-Type", "text/xml; charset=utf-8")
-		X.setRequestHeader("SOAPAction", SugarCRMURL & "soap.php/create_session")
-		X.send(Message.ToString)
-		
 		' All three settings must be filled in before the browser is sent on; otherwise the
 		' administrator goes to the settings page.
 		If SugarCRMURL <> "" And SugarCRMAdmin <> "" And SugarCRMPass <> "" Then
+			' soap.php is appended directly, so the URL setting must end with a slash: ".../crm/"
+			' gives ".../crm/soap.php".
+			X.open("POST", SugarCRMURL & "soap.php", False)
+			X.setRequestHeader("Content-Type", "text/xml; charset=utf-8")
+			X.setRequestHeader("SOAPAction", SugarCRMURL & "soap.php/create_session")
+			X.send(Message.ToString)
 			output.Send("<p align=""center""><b>" & component.LangText("Loading SugarCRM, please wait...", True) & "</b></p>")
 			' Waits 3000 ms (3 seconds) so the loading message shows before the browser moves to
 			' the CRM address.

@@ -139,6 +139,15 @@ Public Class ServicesTests
     Public Sub AdminExportsMembersToTheCRMsAndPCRecruiter()
         Dim admin As Browser = site.LoggedIn("admin", "Secret1")
         Call Member("crmann") : Call Member("crmbob")
+        ' On a new install each CRM page sends the admin to its settings, until all three are saved there.
+        For Each crm As String() In {New String() {"admsugarcrm", "SugarCRM", "Loading SugarCRM"}, New String() {"admvtiger", "vTiger", "Loading vTiger CRM"}}
+            For Each password As String In {"", "pw"}
+                admin.Get("cwadmin/" & crm(0) & ".aspx")
+                Assert.Contains(crm(0) & ".aspx?DoAction=Settings&ModuleID=", admin.Location)
+                admin.Submit(admin.Get(admin.Location), "SetupForm", New Dictionary(Of String, String) From {{crm(1) & "URL", "http://crm.example/" & crm(1) & "/"}, {crm(1) & "Pass", password}})
+            Next
+            Assert.Contains(crm(2), admin.Get("cwadmin/" & crm(0) & ".aspx"))
+        Next
         Settings(admin, New Dictionary(Of String, String) From {
             {"SugarCRMEnable", "Enable"}, {"SugarCRMURL", "http://crm.example/sugar/"}, {"SugarCRMPass", "crmpass"},
             {"vTigerEnable", "Enable"}, {"vTigerURL", "vtiger.example/crm/"}, {"vTigerPass", "vtpass"},
