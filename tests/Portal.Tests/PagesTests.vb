@@ -116,21 +116,27 @@ Public Class PagesTests
     End Sub
 
     <Fact>
-    Public Sub SiteScriptStopsWithTheLogOfAStandInThatDidNotStart()
-        ' A port the SQL Server stand-in cannot take: the script stops with its log and leaves nothing running.
+    Public Sub SiteScriptStopsWhenAStandInCannotStartAndLeavesTheRunningSiteAlone()
+        ' A second site on the SQL port this site's stand-in holds, then on a port no stand-in can take: each
+        ' time the script stops with the reason (the stand-in's log), leaves nothing running, and this
+        ' site's admin stays logged in.
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
         Dim run As String = Path.Combine(site.WorkDir, "run-failed")
-        Dim info As New ProcessStartInfo("bash", "scripts/site.sh start") With {.WorkingDirectory = site.Root, .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
-        info.EnvironmentVariables("SQL_PORT") = "99999"
-        info.EnvironmentVariables("SITE_DIR") = Path.Combine(site.WorkDir, "site-failed")
-        info.EnvironmentVariables("RUN_DIR") = run
-        Using p As Process = Process.Start(info)
-            Dim output As String = p.StandardOutput.ReadToEnd() & p.StandardError.ReadToEnd()
-            p.WaitForExit()
-            Assert.NotEqual(0, p.ExitCode)
-            Assert.Contains("the sqlserver stand-in ended before it was ready", output)
-            Assert.Contains("port must be 0-65535", output)
-        End Using
-        Assert.False(File.Exists(Path.Combine(run, "smtp.pid")))
+        For Each attempt As String() In {New String() {CStr(site.SqlPort), "is taken by another process"}, New String() {"99999", "port must be 0-65535"}}
+            Dim info As New ProcessStartInfo("bash", "scripts/site.sh start") With {.WorkingDirectory = site.Root, .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
+            info.EnvironmentVariables("SQL_PORT") = attempt(0)
+            info.EnvironmentVariables("SITE_DIR") = Path.Combine(site.WorkDir, "site-failed")
+            info.EnvironmentVariables("RUN_DIR") = run
+            Using p As Process = Process.Start(info)
+                Dim output As String = p.StandardOutput.ReadToEnd() & p.StandardError.ReadToEnd()
+                p.WaitForExit()
+                Assert.NotEqual(0, p.ExitCode)
+                Assert.Contains(attempt(1), output)
+            End Using
+            Assert.False(File.Exists(Path.Combine(run, "smtp.pid")))
+        Next
+        admin.Get("cwadmin/default.aspx")
+        Assert.Equal(200, admin.Status)
     End Sub
 
     <Fact>
