@@ -46,7 +46,9 @@ Public Class LearningTests
         Assert.Contains("Advanced VB", admin.Get("cwadmin/admelearning.aspx?DoAction=ManageCourses"))
         admin.Post("cwadmin/admelearning.aspx?DoAction=SaveExam", "ExamID=&CourseID=" & free & "&ExamName=Midterm&StartDate=" & sToday & "&EndDate=" & Date.Today.AddDays(7).ToString("MM\/dd\/yyyy") & "&Description=mid")
         Dim exam As String = Q("SELECT ExamID FROM ELearnExams")
-        admin.Post("cwadmin/admelearning.aspx?DoAction=SaveQuestion&PortalID=0", "QuestionID=&ExamID=" & exam & "&QuestionType=MC&QuestionNo=1&QuestionHeader=2%2B2&Answer1=3&Answer2=4&RightAnswer=4")
+        ' The question form of the exam's "Add Question" link sends the admin back to the exam of its course.
+        admin.Submit(admin.Get("cwadmin/admelearning.aspx?DoAction=ModifyQuestion&ExamID=" & exam & "&CourseID=" & free & "&PortalID=0"), "frmQuestion", New Dictionary(Of String, String) From {{"QuestionType", "MC"}, {"QuestionNo", "1"}, {"QuestionHeader", "2+2"}, {"Answer1", "3"}, {"Answer2", "4"}, {"RightAnswer", "4"}})
+        Assert.Contains("DoAction=ModifyExam&CourseID=" & free & "&ExamID=" & exam, admin.Location)
         admin.Post("cwadmin/admelearning.aspx?DoAction=SaveQuestion&PortalID=0", "QuestionID=&ExamID=" & exam & "&QuestionType=FB&QuestionNo=2&QuestionHeader=Capital+of+France&RightAnswer=Paris")
         Dim q1 As String = Q("SELECT QuestionID FROM ELearnExamQuestions WHERE QuestionNo=1"), q2 As String = Q("SELECT QuestionID FROM ELearnExamQuestions WHERE QuestionNo=2")
 
@@ -419,7 +421,7 @@ End Class
 
 ''' <summary>A browser's file upload: a multipart form of text fields and one file field (an empty file name sends none).</summary>
 Partial Public Class Browser
-    Public Function PostFile(ByVal page As String, ByVal fields As String, ByVal fileField As String, ByVal fileName As String, ByVal content As String) As String
+    Public Function PostFile(ByVal page As String, ByVal fields As String, ByVal fileField As String, ByVal fileName As String, ByVal content As String, Optional ByVal contentType As String = "text/plain") As String
         Dim boundary As String = "----b" & Guid.NewGuid().ToString("N")
         Dim body As New Text.StringBuilder()
         For Each pair As String In fields.Split("&"c)
@@ -427,7 +429,7 @@ Partial Public Class Browser
             Dim parts() As String = pair.Split({"="c}, 2)
             body.Append("--" & boundary & vbCrLf & "Content-Disposition: form-data; name=""" & Uri.UnescapeDataString(parts(0)) & """" & vbCrLf & vbCrLf & Uri.UnescapeDataString(parts(1).Replace("+", " ")) & vbCrLf)
         Next
-        body.Append("--" & boundary & vbCrLf & "Content-Disposition: form-data; name=""" & fileField & """; filename=""" & fileName & """" & vbCrLf & "Content-Type: text/plain" & vbCrLf & vbCrLf & content & vbCrLf & "--" & boundary & "--" & vbCrLf)
+        body.Append("--" & boundary & vbCrLf & "Content-Disposition: form-data; name=""" & fileField & """; filename=""" & fileName & """" & vbCrLf & "Content-Type: " & contentType & vbCrLf & vbCrLf & content & vbCrLf & "--" & boundary & "--" & vbCrLf)
         Dim request As HttpWebRequest = CType(WebRequest.Create("http://127.0.0.1:" & mySite.SitePort & "/" & page), HttpWebRequest)
         request.Method = "POST"
         request.AllowAutoRedirect = False

@@ -104,16 +104,42 @@ Public Class PagesTests
 
     <Fact>
     Public Sub CmsPageAndErrorPageRender()
-        site.Scalar("INSERT INTO ModulesNPages (ID,ModuleID,PageID,LinkText,PageTitle,UserPageName,MenuID,Activated,Enable,Weight,AccessKeys,EditKeys,PageText,Visits) VALUES(900,0,200,'About','About','viewpage.aspx',0,1,1,1,'','|2|','<p>About the walnut growers</p>',0)")
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
+        admin.Submit(admin.Get("cwadmin/admwpages.aspx?DoAction=AddPage&PortalID=0"), "frmWebPages", New Dictionary(Of String, String) From {{"PageTitle", "About"}, {"LinkText", "About"}, {"txtContent", "<p>About the walnut growers</p>"}})
         Dim b As New Browser(site)
-        Dim html As String = b.Get("viewpage.aspx?ID=900")
+        Dim html As String = b.Get("viewpage.aspx?ID=" & CStr(site.Scalar("SELECT ID FROM ModulesNPages WHERE LinkText='About'")))
         Assert.Equal(200, b.Status)
-        Assert.Contains("<p>About the walnut growers</p>", html)
+        ' The page's text once: the site page writes it, the layout adds it no more.
+        Assert.Single(Regex.Matches(html, "<p>About the walnut growers</p>"))
         Assert.Contains("<span id=""idModuleContent"">", html)
 
         html = b.Get("error.aspx?ErrorID=491912")
         Assert.Equal(200, b.Status)
         Assert.Contains("Feature is disabled", html)
+    End Sub
+
+    <Fact>
+    Public Sub SiteScriptStopsWhenAStandInCannotStartAndLeavesTheRunningSiteAlone()
+        ' A second site on the SQL port this site's stand-in holds, then on a port no stand-in can take: each
+        ' time the script stops with the reason (the stand-in's log), leaves nothing running, and this
+        ' site's admin stays logged in.
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
+        Dim run As String = Path.Combine(site.WorkDir, "run-failed")
+        For Each attempt As String() In {New String() {CStr(site.SqlPort), "is taken by another process"}, New String() {"99999", "port must be 0-65535"}}
+            Dim info As New ProcessStartInfo("bash", "scripts/site.sh start") With {.WorkingDirectory = site.Root, .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
+            info.EnvironmentVariables("SQL_PORT") = attempt(0)
+            info.EnvironmentVariables("SITE_DIR") = Path.Combine(site.WorkDir, "site-failed")
+            info.EnvironmentVariables("RUN_DIR") = run
+            Using p As Process = Process.Start(info)
+                Dim output As String = p.StandardOutput.ReadToEnd() & p.StandardError.ReadToEnd()
+                p.WaitForExit()
+                Assert.NotEqual(0, p.ExitCode)
+                Assert.Contains(attempt(1), output)
+            End Using
+            Assert.False(File.Exists(Path.Combine(run, "smtp.pid")))
+        Next
+        admin.Get("cwadmin/default.aspx")
+        Assert.Equal(200, admin.Status)
     End Sub
 
     <Fact>
