@@ -55,6 +55,18 @@ Public Class PagesTests
     End Sub
 
     <Fact>
+    Public Sub LoginPageFindsTheCookieItSet()
+        ' The page sets a cookie and comes back to see it: a browser that returns it gets no warning.
+        Dim b As New Browser(site)
+        b.Get("login.aspx")
+        Assert.Contains("cookieCheck=true", b.Location)
+        Dim html As String = b.Get(b.Location)
+        Assert.Contains("name=""frmLogin""", html)
+        Assert.DoesNotContain("cookie functionality is turned off", html)
+        Assert.Contains("cookie functionality is turned off", New Browser(site).Get("login.aspx?cookieCheck=true"))
+    End Sub
+
+    <Fact>
     Public Sub WrongPasswordIsRefused()
         Dim b As New Browser(site)
         b.Post("login.aspx?DoAction=Validate", "Username=admin&Password=wrong")

@@ -143,6 +143,7 @@ Public Class Browser
         request.Method = method
         request.AllowAutoRedirect = False
         request.CookieContainer = myCookies
+        request.UserAgent = "Mozilla/5.0 (X11; Linux x86_64) AppleWebKit/537.36 (KHTML, like Gecko) Chrome/120.0 Safari/537.36"
         request.Timeout = 300000
         If body IsNot Nothing Then
             request.ContentType = "application/x-www-form-urlencoded"
