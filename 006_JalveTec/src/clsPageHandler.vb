@@ -60,6 +60,9 @@ Public Class clsPageHandler
         Select Case strRow(6)
             Case "bare"
                 context.Response.Write(strHTML)
+            Case "check"
+                ' The page's script posts only when the check answers "200 Success"; otherwise it shows the answer.
+                context.Response.Write(If(strHTML = "", "200 Success", Replace(strHTML, vbNewLine, "<br/>")))
             Case "adminhome"
                 context.Response.Write(Admin_Layout(strHTML, True))
             Case Else

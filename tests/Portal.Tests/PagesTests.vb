@@ -55,6 +55,22 @@ Public Class PagesTests
     End Sub
 
     <Fact>
+    Public Sub SignupFormAsksTheServerBeforeItPosts()
+        ' The form's script posts its fields to VerifyUser and sends the form only on "200 Success".
+        Dim guest As New Browser(site)
+        Dim html As String = guest.Get("signup.aspx")
+        Dim check As String = "account_ajax.aspx?DoAction=VerifyUser"
+        Assert.Contains("doPostBack('" & check & "'", html)
+        Assert.Equal("200 Success", guest.Post(check, "Password=Pass1&PasswordRe=Pass1&rndNumber=&Username=olive&EmailAddress=olive@example.com&AffiliateOptions=&ReferralID="))
+        guest.Submit(html, "frmAccount", New Dictionary(Of String, String) From {{"Username", "olive"}, {"Password", "Pass1"}, {"PasswordRe", "Pass1"}, {"EmailAddress", "olive@example.com"}, {"FirstName", "Olive"}, {"LastName", "Tree"}})
+        Assert.Equal(1, CInt(site.Scalar("SELECT COUNT(*) FROM Members WHERE Username='olive'")))
+        ' Otherwise the script shows what the check found.
+        Dim answer As String = New Browser(site).Post(check, "Password=Pass1&PasswordRe=Other1&rndNumber=&Username=olive&EmailAddress=olive2@example.com&AffiliateOptions=&ReferralID=")
+        Assert.Contains("already exist in our system.<br/>The confirm password does not match", answer)
+        Assert.DoesNotContain("200 Success", answer)
+    End Sub
+
+    <Fact>
     Public Sub LoginPageFindsTheCookieItSet()
         ' The page sets a cookie and comes back to see it: a browser that returns it gets no warning.
         Dim b As New Browser(site)
