@@ -400,7 +400,8 @@ Partial Public Class clsFunctions
     ''' Client-side form check. "START" opens the script and the function strFunctionName (with
     ''' atext, the list of problems); each field adds its check; "END" shows the problems or, when
     ''' there are none, submits the form (or returns true with bReturnValue). A select list
-    ''' (strSelectName) is gathered into the field by strGatherFunction instead of being checked.
+    ''' (strSelectName) is gathered into the field by strGatherFunction instead of being checked,
+    ''' where the form has both (a form whose list is the field itself posts it as it is).
     ''' Types: String, Integer, Email, Date, Domain, Url, Image, Checkbox, WYSIWYG (editor number
     ''' strEditor). bOptional checks a field's form only when it is filled; bAlertBox shows the
     ''' problems in Verify_Alert_Box rather than alert().
@@ -424,7 +425,7 @@ Partial Public Class clsFunctions
         If strField <> "" Then
             strValue = "document." & strFormName & "." & strField
             If strSelectName <> "" And strGatherFunction <> "" Then
-                sb.Send(strValue & ".value = " & strGatherFunction & "(document." & strFormName & "." & strSelectName & ");")
+                sb.Send("if (document." & strFormName & " && " & strValue & " && document." & strFormName & "." & strSelectName & ") " & strValue & ".value = " & strGatherFunction & "(document." & strFormName & "." & strSelectName & ");")
             Else
                 Select Case UCase(strType)
                     Case "INTEGER"

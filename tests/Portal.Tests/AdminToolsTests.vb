@@ -194,6 +194,19 @@ Public Class AdminToolsTests
     End Sub
 
     <Fact>
+    Public Sub CategorySavedFromItsFormKeepsItsModule()
+        Dim b As Browser = Admin()
+        Dim html As String = b.Submit(b.Get("cwadmin/admcategory.aspx?ModuleID=9&Show=AddCategory&PortalID=0"), "frmModifyCategory", New Dictionary(Of String, String) From {{"CategoryName", "Pruning"}})
+        ' The upload page hands the form on (its script submits it).
+        b.Submit(html, "frmUpload", New Dictionary(Of String, String))
+        Assert.Equal(9, CInt(site.Scalar("SELECT ModuleID FROM CategoriesModules WHERE CatID=(SELECT CatID FROM Categories WHERE CategoryName='Pruning')")))
+        Assert.Contains("Pruning", New Browser(site).Get("faq.aspx"))
+        Dim guest As New Browser(site)
+        Assert.StartsWith("FAQ", Regex.Match(guest.Get("pruning_9.aspx"), "<title>(.*?)</title>").Groups(1).Value)
+        Assert.Equal(200, guest.Status)
+    End Sub
+
+    <Fact>
     Public Sub CustomFieldsWithOptionsAndSections()
         Dim b As Browser = Admin()
         Assert.Contains("Add Custom Field", b.Get("cwadmin/admcustomfields.aspx?DoAction=EditField&ModuleID=63&PortalID=0"))

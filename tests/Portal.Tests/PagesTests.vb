@@ -142,6 +142,16 @@ Public Class PagesTests
     End Sub
 
     <Fact>
+    Public Sub AdminAddsAWebPageFromItsForm()
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
+        Dim html As String = admin.Get("cwadmin/admwpages.aspx?DoAction=AddPage&PortalID=0")
+        admin.Submit(html, "frmWebPages", New Dictionary(Of String, String) From {{"LinkText", "Orchard Notes"}, {"PageTitle", "Orchard Notes"}, {"txtContent", "<p>Prune in winter</p>"}})
+        Dim id As Object = site.Scalar("SELECT ID FROM ModulesNPages WHERE LinkText='Orchard Notes' AND PageID=200")
+        Assert.NotNull(id)
+        Assert.Contains("<p>Prune in winter</p>", New Browser(site).Get("viewpage.aspx?ID=" & CStr(id)))
+    End Sub
+
+    <Fact>
     Public Sub FriendlyUrlReachesItsModulePage()
         site.Scalar("INSERT INTO Categories (CatID,ListUnder,CategoryName,CatType) VALUES(7001,0,'Garden Tips','9')")
         site.Scalar("INSERT INTO ISAPI (ISAPIURL,PortalID,ModuleID,UniqueID,ViewPage) VALUES('garden-tips',0,9,7001,0)")

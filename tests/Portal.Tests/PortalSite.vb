@@ -125,6 +125,18 @@ Public Class Browser
         For Each m As Match In Regex.Matches(form, "<textarea[^>]*name=""([^""]*)""[^>]*>(.*?)</textarea>", RegexOptions.Singleline Or RegexOptions.IgnoreCase)
             fields(m.Groups(1).Value) = WebUtility.HtmlDecode(m.Groups(2).Value)
         Next
+        ' The page script's GatherIDs lines for this form, as the browser runs them before posting: the field takes
+        ' the list's keys ('' for a list the form lacks); a line that first asks for both is skipped without them,
+        ' one that sets a field the form lacks stops the script, so nothing is posted.
+        Dim names As New List(Of String)
+        For Each m As Match In Regex.Matches(form, "name=""([^""]*)""")
+            names.Add(m.Groups(1).Value)
+        Next
+        For Each m As Match In Regex.Matches(html, "(if \(document\." & formName & " && [^)]*\) )?document\." & formName & "\.(\w+)\.value = GatherIDs\(document\." & formName & "\.(\w+)\);")
+            If m.Groups(1).Success AndAlso Not (names.Contains(m.Groups(2).Value) AndAlso names.Contains(m.Groups(3).Value)) Then Continue For
+            If Not names.Contains(m.Groups(2).Value) Then Throw New InvalidOperationException("TypeError: the script of " & formName & " sets " & m.Groups(2).Value & ", which the form lacks")
+            fields(m.Groups(2).Value) = If(names.Contains(m.Groups(3).Value) AndAlso fields.ContainsKey(m.Groups(3).Value), fields(m.Groups(3).Value), "")
+        Next
         For Each change In changes
             fields(change.Key) = change.Value
         Next
