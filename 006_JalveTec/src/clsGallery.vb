@@ -23,7 +23,7 @@ Public Class clsGallery
         strTB.Send(component.Verify_Form("frmGallery", "Caption", "Caption", "String", "", "", "", "Verify", False, "1", False, True))
         strTB.Send(component.Verify_Form("frmGallery", "FileName", "Image File", "Image", "END", "", "", "Verify", False, "1", False, True))
 
-        strTB.Send(component.startFieldset("upload.aspx?DoAction=SavePost", "Upload a Photo", "Gallery", True, False, "", True, ""))
+        strTB.Send(component.startFieldset("upload.aspx?DoAction=SavePost", "Upload a Photo", "Gallery", True, True, "", True, ""))
         strTB.Send(component.insHidden("CatID", component.Request("CatID", True), ""))
         strTB.Send(component.insHidden("UploadDirectory", "ImageDir", ""))
         strTB.Send(component.insHidden("PageName", "gallery.aspx", ""))

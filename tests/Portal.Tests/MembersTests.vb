@@ -217,6 +217,14 @@ Public Class MembersTests
     End Sub
 
     <Fact>
+    Public Sub GalleryUploadFormSendsItsFile()
+        ' A form sends the file of its file field only as multipart/form-data.
+        Dim form As String = Regex.Match(LoggedIn("alice").Get("gallery.aspx?DoAction=Post&CatID=52001"), "<form[^>]*name=""frmGallery""[^>]*>").Value
+        Assert.Contains("action=""upload.aspx?DoAction=SavePost""", form)
+        Assert.Contains("enctype=""multipart/form-data""", form)
+    End Sub
+
+    <Fact>
     Public Sub GalleryPhotosArePostedRatedAndApproved()
         Dim alice As Browser = LoggedIn("alice"), bob As Browser = LoggedIn("bob")
         Assert.Contains("upload.aspx?DoAction=SavePost", alice.Get("gallery.aspx?DoAction=Post&CatID=52001"))
