@@ -397,7 +397,7 @@ Partial Public Class clsFunctions
 #Region "Form checks"
 
     ''' <summary>
-    ''' Client-side form check. "START" opens the script and the function strFunctionName (with
+    ''' Client-side form check. "START" (or a call naming the form alone) opens the script and the function strFunctionName (with
     ''' atext, the list of problems); each field adds its check; "END" shows the problems or, when
     ''' there are none, submits the form (or returns true with bReturnValue). A select list
     ''' (strSelectName) is gathered into the field by strGatherFunction instead of being checked,
@@ -416,7 +416,7 @@ Partial Public Class clsFunctions
 
         If strFunctionName = "" Then strFunctionName = "Verify"
 
-        If UCase(strPosition) = "START" Then
+        If UCase(strPosition) = "START" Or (strField = "" And strPosition = "") Then
             sb.Send("<script type=""text/javascript"" language=""JavaScript"">")
             sb.Send("function " & strFunctionName & "(){")
             sb.Send("var atext = '';")
