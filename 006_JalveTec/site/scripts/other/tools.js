@@ -87,3 +87,46 @@ function invCalculateTotal(id) {
     for (var i = 0; i < ids.length; i++) if (ids[i] != '') total += f('subprice' + ids[i]) * f('Qty' + ids[i]);
     document.getElementById('idGrandTotal').innerHTML = '$' + total.toFixed(2);
 }
+// Runs handler on the element's event, as the pages' scripts ask: Event.observe(window, 'load', function () { ... }).
+Event.observe = function (element, name, handler) {
+    element.addEventListener(name, handler, false);
+};
+// Date fields: Calendar.setup({dateField, triggerElement, dateFormat}) shows a month when the trigger (the field
+// or its calendar image) is clicked; the day picked is written into the field in dateFormat (%d, %m, %Y).
+var Calendar = {
+    setup: function (options) {
+        var trigger = document.getElementById(options.triggerElement);
+        if (trigger) trigger.onclick = function () { Calendar.show(document.getElementById(options.dateField), options.dateFormat, new Date()); };
+    },
+    show: function (field, format, month) {
+        var box = document.getElementById('calendarBox'), html = [], first = new Date(month.getFullYear(), month.getMonth(), 1);
+        if (!box) {
+            box = document.createElement('div');
+            box.id = 'calendarBox';
+            box.style.cssText = 'position:absolute;background:#fff;border:1px solid #888;padding:4px;z-index:9999';
+            document.body.appendChild(box);
+        }
+        var r = field.getBoundingClientRect();
+        box.style.left = (r.left + window.pageXOffset) + 'px';
+        box.style.top = (r.bottom + window.pageYOffset) + 'px';
+        box.style.display = '';
+        box.innerHTML = '<a href="#" data-m="-1">&lt;</a> ' + (first.getMonth() + 1) + '/' + first.getFullYear() + ' <a href="#" data-m="1">&gt;</a><br/>';
+        for (var i = 0; i < first.getDay(); i++) html.push('<span style="display:inline-block;width:22px"></span>');
+        for (var d = 1; d <= new Date(first.getFullYear(), first.getMonth() + 1, 0).getDate(); d++)
+            html.push('<a href="#" data-d="' + d + '" style="display:inline-block;width:22px;text-align:right">' + d + '</a>' + ((first.getDay() + d) % 7 == 0 ? '<br/>' : ''));
+        box.innerHTML += html.join('');
+        box.onclick = function (e) {
+            var t = e.target, pad = function (n) { return (n < 10 ? '0' : '') + n; };
+            if (t.getAttribute('data-m')) Calendar.show(field, format, new Date(first.getFullYear(), first.getMonth() + Number(t.getAttribute('data-m')), 1));
+            if (t.getAttribute('data-d')) {
+                field.value = format.replace('%d', pad(Number(t.getAttribute('data-d')))).replace('%m', pad(first.getMonth() + 1)).replace('%Y', first.getFullYear());
+                box.style.display = 'none';
+            }
+            return false;
+        };
+    }
+};
+// The calendar image of a date custom field.
+function displayDatePicker(name, field) {
+    Calendar.show(field, '%m/%d/%Y', new Date());
+}
