@@ -453,7 +453,7 @@ Partial Public Class clsFunctions
                 If UCase(strType) = "CHECKBOX" Then
                     strTest = "!" & strValue & ".checked"
                 ElseIf strTest = "" Then
-                    strTest = strValue & ".value.replace(/^\s+|\s+$/g, '') == ''"
+                    strTest = "fieldValue(" & strValue & ").replace(/^\s+|\s+$/g, '') == ''"
                 ElseIf bOptional Then
                     strTest = strValue & ".value != '' && " & strTest
                 Else

@@ -130,3 +130,13 @@ var Calendar = {
 function displayDatePicker(name, field) {
     Calendar.show(field, '%m/%d/%Y', new Date());
 }
+// What a required field posts (the form checks ask it): its value; for fields sharing one name, such as an event's
+// hour, minute and AM/PM lists, their values joined with "," as the server reads them.
+function fieldValue(field) {
+    if (field && !field.tagName && field.length && field[0].type != 'radio') {
+        var values = [];
+        for (var i = 0; i < field.length; i++) values.push(field[i].value);
+        return values.join(',');
+    }
+    return field.value;
+}
