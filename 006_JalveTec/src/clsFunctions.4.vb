@@ -412,12 +412,11 @@ Partial Public Class clsFunctions
         Dim strSelected As String = openNull(objSelCatID, False)
         Dim strSelectID As String
 
-        If strFormName = "" Then strFormName = "frmModify"
         If strPopulateID = "" Then strPopulateID = "CatID"
         strSelectID = "catSelect" & strPopulateID & openNull(objAppendName, False)
 
         sb.Send(makeLabel(IIf(intFromCat = 1, "List Under", "Category"), Not CBool(bOptional)))
-        sb.Send("<select id=""" & strSelectID & """ class=""Dropdown"" onchange=""document['" & strFormName & "']['" & strPopulateID & "'].value=this.value;"">")
+        sb.Send("<select id=""" & strSelectID & """ class=""Dropdown"" onchange=""this.form['" & strPopulateID & "'].value=this.value;"">")
         If intFromCat = 1 Then
             sb.Send("<option value=""0"">" & LangText("Top Level", True) & "</option>")
         Else
