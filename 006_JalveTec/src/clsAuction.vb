@@ -379,7 +379,7 @@ Public Class clsAuction
             StringBlock.Send(component.startForm("auction.aspx?DoAction=Search", "SearchForm", "post", False))
             StringBlock.Send("<p align=""center"">" & component.LangText("Search", True) & " " & _
                 component.insTextbox("Keywords", "150", "200", component.Request("Keywords", True)) & " ")
-            StringBlock.Send(component.InsButton("Go", "javascript:document.SearchForum.submit()", "", "") & "</p>")
+            StringBlock.Send(component.InsButton("Go", "javascript:document.SearchForm.submit()", "", "") & "</p>")
             StringBlock.Send(component.Custom_Fields_Search_Form(GetModuleID))
             StringBlock.Send(component.endForm())
         End If

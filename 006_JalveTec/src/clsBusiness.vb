@@ -1102,7 +1102,7 @@ Public Class clsBusiness
 
         RS.Dispose()
 
-        sb.Send(component.Verify_Form("frmBusiness", "CatID", "Category", "String", "START", "", "", "Verify", False))
+        sb.Send(component.Verify_Form("frmBusiness", "CatID1", "Category", "String", "START", "", "", "Verify", False))
         sb.Send(component.Verify_Form("frmBusiness", "BusinessName", "Business Name", "String"))
         sb.Send(component.Verify_Form_Custom("frmBusiness", GetModuleID))
         sb.Send(component.Verify_Form("frmBusiness", "FullDescription", "Full Description", "WYSIWYG", "END"))

@@ -121,7 +121,7 @@ Public Class clsContentRotator
         ' marked "END" closes it, so they must stay in this order.
         results.Send(component.Verify_Form("frmContentRotator", "SelPageIDs", "", "", "START", "SelPages", "GatherIDs", "Verify", False, "1", False, True))
         results.Send(component.Verify_Form("frmContentRotator", "PortalIDs", "", "", "", "SelPortals", "GatherIDs", "Verify", False, "1", False, True))
-        results.Send(component.Verify_Form("frmContentRotator", "HTMLCode", "Content", "WYSIWYG", "END", "", "", "Verify", False, "1", False, True))
+        results.Send(component.Verify_Form("frmContentRotator", "HTMLContent", "Content", "WYSIWYG", "END", "", "", "Verify", False, "1", False, True))
         results.Send(component.startFieldset("/cwadmin/admcrotator.aspx?DoAction=SaveCR&PortalID=" & component.intPortalID, strFormTitle, "ContentRotator", True, False, "", True, ""))
         ' This echoes the requested ContentID, which is empty when adding, so ADM_CR_Save then
         ' creates a new id.

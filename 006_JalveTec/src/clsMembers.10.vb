@@ -252,7 +252,7 @@ Partial Public Class clsMembers
         If rsSQL.Tables(0).Rows.Count > 0 Then currentNotes = component.openNull(rsSQL.Tables(0).Rows(0)("UserNotes"), False)
         rsSQL.Dispose()
 
-        S.Send(component.Verify_Form("frmNotes", "Notes", "Notes", "String", "START", "", "", "Verify", False, "1", False, True))
+        S.Send(component.Verify_Form("frmNotes", "UserNotes", "Notes", "String", "START", "", "", "Verify", False, "1", False, True))
         S.Send(component.Verify_Form("frmNotes", "", "", "", "END", "", "", "Verify", False, "1", False, True))
 
         S.Send(component.startFieldset("" & IIf(component.intPortalID = 0, "admmembers", "admportals") & ".aspx?DoAction=SaveNote", "Add Note", "Notes", True, False, "", True, ""))

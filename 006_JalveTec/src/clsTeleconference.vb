@@ -37,7 +37,7 @@ Public Class clsTeleconference
         If dsRecords.Tables(0).Rows.Count = 0 Then
             strHTML.Send("<p class=""errorMsg"">" & component.LangText("No chat rooms have been added.", True) & "</p>")
         Else
-            strHTML.Send(component.startForm("/cwadmin/admchatrooms.aspx?PortalID=" & component.intPortalID, "AuctionList", "post", False))
+            strHTML.Send(component.startForm("/cwadmin/admchatrooms.aspx?PortalID=" & component.intPortalID, "ChatRooms", "post", False))
             strHTML.Send(component.insHidden("Page", component.Request("Page", True)))
 
             arrFilterList.Add("Delete Rooms")
