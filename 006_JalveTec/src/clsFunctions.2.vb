@@ -351,6 +351,10 @@ Partial Public Class clsFunctions
 
     ''' <summary>A button: a link styled by class "button", with the skin's icon strIcon from the images' buttons folder.</summary>
     Public Function InsButton(ByVal strLabel As String, ByVal strLink As String, Optional ByVal strIcon As String = "", Optional ByVal strClick As String = "", Optional ByVal strTarget As String = "", Optional ByVal strStyle As String = "", Optional ByVal strID As String = "") As String
+        ' The browser reads a script link as an address: it decodes its %xx before the script runs (the cart's Checkout
+        ' lost its ComeBackTo after the first %26), and a last statement giving a string replaces the page (the
+        ' Checkout ends in ...style.display='none'). %25 and void(0) keep the script as written.
+        If LCase(strLink).StartsWith("javascript:") Then strLink = Replace(strLink, "%", "%25") & IIf(strLink.TrimEnd().EndsWith(")"), "", ";void(0)")
         Return "<a href=""" & HttpUtility.HtmlAttributeEncode(IIf(strLink <> "", strLink, "#")) & """ class=""button""" & Html_Attr("onclick", strClick) & Html_Attr("target", strTarget) & _
             Html_Attr("style", strStyle) & Html_Attr("id", strID) & "><span>" & IIf(strIcon <> "", "<img src=""" & GetDirValue("ImageDir", True) & "buttons/" & strIcon & """ alt="""" border=""0"" align=""absmiddle""/> ", "") & _
             LangText(strLabel, True) & "</span></a>"

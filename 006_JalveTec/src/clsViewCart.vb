@@ -82,7 +82,7 @@ Public Class clsViewCart
             NumberCount = 0
 
             'Table Title Bar
-            sTemp.Send(component.startTable2(GetModuleID, "Table", "100%", "center", "", "", "idTable", "Cart"))
+            sTemp.Send(component.startTable2(GetModuleID, "Table", "100%", "center", "", "", "tblCart", "Cart"))
             sTemp.Send(component.drawTitleBar("Your Shopping Cart - Order Number ~~" & GetInvoiceID & "~~", "4", "", True, "", True))
             sTemp.Send(component.startRow(0, "", ""))
             sTemp.Send(component.drawColumn(1, 0, "Item Name", True, "", 0, "", "", "", "", True, "", "", ""))
@@ -375,7 +375,7 @@ Public Class clsViewCart
             sTemp.Send(component.insHidden("PaymentMethod", "", ""))
 
             'Table Title Bar
-            sTemp.Send(component.startTable2(GetModuleID, "Table", "100%", "center", "", "", "idTable", "Cart"))
+            sTemp.Send(component.startTable2(GetModuleID, "Table", "100%", "center", "", "", "tblCart", "Cart"))
             sTemp.Send(component.drawTitleBar("Your Shopping Cart - Order Number ~~" & GetInvoiceID & "~~", "4", "", True, "", True))
             sTemp.Send(component.startRow(0, "", ""))
             sTemp.Send(component.drawColumn(1, 0, "Item Name", True, "", 0, "", "", "", "", True, "", "", ""))
