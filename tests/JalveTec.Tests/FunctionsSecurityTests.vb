@@ -103,7 +103,7 @@ Public Class FunctionsSecurityTests
         Assert.Contains("Guests", html)
         Dim script = html.Substring(html.IndexOf("function Verify(){"))
         script = script.Substring(0, script.IndexOf("</script>"))
-        Assert.Contains("if (document.frmKey.KeyName.value.replace(/^\s+|\s+$/g, '') == ''){", script)
+        Assert.Contains("if (fieldValue(document.frmKey.KeyName).replace(/^\s+|\s+$/g, '') == ''){", script)
         Assert.Contains("atext = atext + unescape('Key Name: Required field.<br/>');", script)
         Assert.Contains("document.frmKey.submit();", script)
     End Sub
