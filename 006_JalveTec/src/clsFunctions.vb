@@ -397,10 +397,11 @@ Partial Public Class clsFunctions
 #Region "Form checks"
 
     ''' <summary>
-    ''' Client-side form check. "START" opens the script and the function strFunctionName (with
+    ''' Client-side form check. "START" (or a call naming the form alone) opens the script and the function strFunctionName (with
     ''' atext, the list of problems); each field adds its check; "END" shows the problems or, when
     ''' there are none, submits the form (or returns true with bReturnValue). A select list
-    ''' (strSelectName) is gathered into the field by strGatherFunction instead of being checked.
+    ''' (strSelectName) is gathered into the field by strGatherFunction instead of being checked,
+    ''' where the form has both (a form whose list is the field itself posts it as it is).
     ''' Types: String, Integer, Email, Date, Domain, Url, Image, Checkbox, WYSIWYG (editor number
     ''' strEditor). bOptional checks a field's form only when it is filled; bAlertBox shows the
     ''' problems in Verify_Alert_Box rather than alert().
@@ -415,7 +416,7 @@ Partial Public Class clsFunctions
 
         If strFunctionName = "" Then strFunctionName = "Verify"
 
-        If UCase(strPosition) = "START" Then
+        If UCase(strPosition) = "START" Or (strField = "" And strPosition = "") Then
             sb.Send("<script type=""text/javascript"" language=""JavaScript"">")
             sb.Send("function " & strFunctionName & "(){")
             sb.Send("var atext = '';")
@@ -424,7 +425,7 @@ Partial Public Class clsFunctions
         If strField <> "" Then
             strValue = "document." & strFormName & "." & strField
             If strSelectName <> "" And strGatherFunction <> "" Then
-                sb.Send(strValue & ".value = " & strGatherFunction & "(document." & strFormName & "." & strSelectName & ");")
+                sb.Send("if (document." & strFormName & " && " & strValue & " && document." & strFormName & "." & strSelectName & ") " & strValue & ".value = " & strGatherFunction & "(document." & strFormName & "." & strSelectName & ");")
             Else
                 Select Case UCase(strType)
                     Case "INTEGER"
@@ -452,7 +453,7 @@ Partial Public Class clsFunctions
                 If UCase(strType) = "CHECKBOX" Then
                     strTest = "!" & strValue & ".checked"
                 ElseIf strTest = "" Then
-                    strTest = strValue & ".value.replace(/^\s+|\s+$/g, '') == ''"
+                    strTest = "fieldValue(" & strValue & ").replace(/^\s+|\s+$/g, '') == ''"
                 ElseIf bOptional Then
                     strTest = strValue & ".value != '' && " & strTest
                 Else
