@@ -172,13 +172,18 @@ Public Class PagesTests
 
     <Fact>
     Public Sub FriendlyUrlReachesItsModulePage()
-        site.Scalar("INSERT INTO Categories (CatID,ListUnder,CategoryName,CatType) VALUES(7001,0,'Garden Tips','9')")
-        site.Scalar("INSERT INTO ISAPI (ISAPIURL,PortalID,ModuleID,UniqueID,ViewPage) VALUES('garden-tips',0,9,7001,0)")
+        ' A FAQ category's URL Rewrite, typed in its form, shows in the form again and outlives the next save.
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
+        admin.Submit(admin.Submit(admin.Get("cwadmin/admcategory.aspx?ModuleID=9&Show=AddCategory&PortalID=0"), "frmModifyCategory", New Dictionary(Of String, String) From {{"CategoryName", "Garden Tips"}, {"ISAPIURL", "tips"}}), "frmUpload", New Dictionary(Of String, String))
+        Dim id As String = CStr(site.Scalar("SELECT CatID FROM Categories WHERE CategoryName='Garden Tips'"))
+        Dim form As String = admin.Get("cwadmin/admcategory.aspx?DoAction=CategoryModify&CatID=" & id & "&ModuleID=9&PortalID=0")
+        Assert.Matches("name=""ISAPIURL""[^>]*value=""tips""", form)
+        admin.Submit(admin.Submit(form, "frmModifyCategory", New Dictionary(Of String, String)), "frmUpload", New Dictionary(Of String, String))
         Dim b As New Browser(site)
-        Dim html As String = b.Get("garden-tips_9.aspx")
+        Dim html As String = b.Get("tips_9.aspx")
         Assert.Equal(200, b.Status)
         ' The FAQ category page, under the friendly address the browser keeps.
-        Dim direct As String = New Browser(site).Get("faq.aspx?CatID=7001&ListUnder=0")
+        Dim direct As String = New Browser(site).Get("faq.aspx?CatID=" & id & "&ListUnder=0")
         Assert.StartsWith("FAQ", Regex.Match(html, "<title>(.*?)</title>").Groups(1).Value)
         Assert.Equal(Regex.Match(direct, "<title>(.*?)</title>").Value, Regex.Match(html, "<title>(.*?)</title>").Value)
     End Sub

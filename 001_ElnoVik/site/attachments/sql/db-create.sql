@@ -231,7 +231,6 @@ CREATE TABLE [Categories] (
 	[Keywords] [text] NULL DEFAULT '',
 	[SEODescription] [text] NULL DEFAULT '',
 	[SEOPageTitle] [varchar] (255) NULL DEFAULT '',
-	[ISAPIURL] [varchar] (255) NULL DEFAULT '',
 	[ShowList] [bit] NULL DEFAULT 0
 )
 [[GO]]
