@@ -27,6 +27,7 @@ Public Class clsInvoices
         Dim TotalHandling As Double
         Dim CurrentHandling As Double
         Dim Payments As New clsPayments
+        Dim dTax As Double = 0
 
         FormArray = Nothing
         FormArray2 = Nothing
@@ -52,7 +53,8 @@ Public Class clsInvoices
                 Call Payments.PUB_Mark_Order_Paid(component.Request("InvoiceID", True), component.Request("InvoiceID", True), "Manual", component.openNull(DsSQL2.Tables(0).Rows(0).Item("EmailAddress")))
             End If
 
-            DsSQL = control.ExecuteSQL(1, "SELECT InvoiceID FROM Invoices WHERE InvoiceID='" & component.FixWord(component.Request("InvoiceID", True)) & "'")
+            DsSQL = control.ExecuteSQL(1, "SELECT InvoiceID,Tax FROM Invoices WHERE InvoiceID='" & component.FixWord(component.Request("InvoiceID", True)) & "'")
+            If DsSQL.Tables(0).Rows.Count > 0 Then dTax = component.Format_Double(component.openNull(DsSQL.Tables(0).Rows(0).Item("Tax")))
             If DsSQL.Tables(0).Rows.Count = 0 Then
                 ' Insert Invoice ID
                 control.ExecuteSQL(0, "INSERT INTO Invoices (InvoiceID,UserID,OrderDate,DatePaid,OrderStatus,TransactionID,PaymentMethod,AffiliateID,DiscountCode,isRecurring,RecurringID,inCart,PortalID) VALUES ('" & component.FixWord(component.Request("InvoiceID", True)) & "','" & component.FixWord(component.Request("UserID", True)) & "','" & component.FixWord(component.Request("OrderDate", True)) & "','','" & Val(component.Request("OrderStatus", True)) & "','','','" & component.FixWord(ReferralID) & "','','0','" & GetIdentity() & "','" & IIf(Val(component.Request("OrderStatus", True)) = 0, "1", "0") & "','" & component.intPortalID & "')")
@@ -79,7 +81,7 @@ Public Class clsInvoices
                         ordertotal = ordertotal + Val((Val(component.openNull(DsSQL.Tables(0).Rows(0).Item("UnitPrice"))) + Val(component.openNull(DsSQL.Tables(0).Rows(0).Item("RecurringPrice")))) * Val(component.openNull(DsSQL.Tables(0).Rows(0).Item("Quantity"))))
                         Message = Message & "<tr><td>" & component.openNull(DsSQL.Tables(0).Rows(0).Item("ProductName"))
                         If component.Format_Double(component.openNull(DsSQL.Tables(0).Rows(0).Item("Handling"))) > 0 Then
-                            TotalHandling = component.Format_Double(component.openNull(DsSQL.Tables(0).Rows(0).Item("Handling"))) * Val(component.openNull(DsSQL.Tables(0).Rows(0).Item("Quantity")))
+                            TotalHandling = component.Format_Double(component.openNull(DsSQL.Tables(0).Rows(0).Item("Handling")))
                             Message = Message & "<br/>&nbsp;&nbsp;&nbsp;&nbsp;" & component.LangText("Plus ~~" & component.Format_Currency(TotalHandling) & "~~ Handling Fee", True)
                             ordertotal = ordertotal + TotalHandling
                         End If
@@ -124,7 +126,8 @@ Public Class clsInvoices
         End If
         DsSQL2.Dispose()
 
-        Message = Message & "<tr class=""FieldsetBoxTitle""><td colspan=""3"" align=""right"">" & component.LangText("Grand Total:", True) & "</td><td align=""center"">" & component.Format_Currency(ordertotal) & "</td></tr>"
+        If dTax > 0 Then Message = Message & "<tr><td colspan=""3"" align=""right"">" & component.LangText("Tax", True) & "</td><td align=""center"">" & component.Format_Currency(dTax) & "</td></tr>"
+        Message = Message & "<tr class=""FieldsetBoxTitle""><td colspan=""3"" align=""right"">" & component.LangText("Grand Total:", True) & "</td><td align=""center"">" & component.Format_Currency(ordertotal + dTax) & "</td></tr>"
         Message = Message & "</table><br/>"
         Message = Message & component.LangText("Thank you,", True) & "<br/>"
         Message = Message & component.Setup(992, "WebsiteName") & " Sales"

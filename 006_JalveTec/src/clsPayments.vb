@@ -169,11 +169,18 @@ Public Class clsPayments
         DsSQL = control.ExecuteSQL(1, "SELECT ProductName,UnitPrice,RecurringPrice,Quantity,Handling FROM Invoices_Products WHERE InvoiceID='" & component.FixWord(sInvoiceID) & "'")
         For Each SQLRow In DsSQL.Tables(0).Rows
             dPrice = component.Format_Double(SQLRow.Item("UnitPrice")) + component.Format_Double(SQLRow.Item("RecurringPrice"))
-            dTotal = dTotal + dPrice * Val(component.openNull(SQLRow.Item("Quantity"))) + component.Format_Double(SQLRow.Item("Handling")) * Val(component.openNull(SQLRow.Item("Quantity")))
+            dTotal = dTotal + dPrice * Val(component.openNull(SQLRow.Item("Quantity"))) + component.Format_Double(SQLRow.Item("Handling"))
             sContent.Send("<tr><td>" & component.openNull(SQLRow.Item("ProductName")))
-            If component.Format_Double(SQLRow.Item("Handling")) > 0 Then sContent.Send("<br/>&nbsp;&nbsp;&nbsp;&nbsp;" & component.LangText("Plus ~~" & component.Format_Currency(component.Format_Double(SQLRow.Item("Handling")) * Val(component.openNull(SQLRow.Item("Quantity")))) & "~~ Handling Fee", True))
+            If component.Format_Double(SQLRow.Item("Handling")) > 0 Then sContent.Send("<br/>&nbsp;&nbsp;&nbsp;&nbsp;" & component.LangText("Plus ~~" & component.Format_Currency(component.Format_Double(SQLRow.Item("Handling"))) & "~~ Handling Fee", True))
             sContent.Send("</td><td>" & component.Format_Currency(dPrice) & "</td><td>" & component.openNull(SQLRow.Item("Quantity")) & "</td><td>" & component.Format_Currency(dPrice * Val(component.openNull(SQLRow.Item("Quantity")))) & "</td></tr>")
         Next
+        DsSQL.Dispose()
+        ' The tax the cart charged, kept on the invoice.
+        DsSQL = control.ExecuteSQL(1, "SELECT Tax FROM Invoices WHERE InvoiceID=@p0", sInvoiceID)
+        If DsSQL.Tables(0).Rows.Count > 0 AndAlso component.Format_Double(DsSQL.Tables(0).Rows(0).Item("Tax")) > 0 Then
+            dTotal = dTotal + component.Format_Double(DsSQL.Tables(0).Rows(0).Item("Tax"))
+            sContent.Send("<tr><td colspan=""3"" align=""right"">" & component.LangText("Tax", True) & "</td><td>" & component.Format_Currency(component.Format_Double(DsSQL.Tables(0).Rows(0).Item("Tax"))) & "</td></tr>")
+        End If
         DsSQL.Dispose()
         sContent.Send("<tr class=""FieldsetBoxTitle""><td colspan=""3"" align=""right"">" & component.LangText("Grand Total:", True) & "</td><td align=""center"">" & component.Format_Currency(dTotal) & "</td></tr>")
         sContent.Send("</table><br/>")

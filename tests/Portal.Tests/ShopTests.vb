@@ -124,6 +124,15 @@ Public Class ShopTests
         Assert.Contains("Plus $2.00 Handling Fee", html)
         Assert.Contains("$5.60", html)
         Assert.Contains("id=""idGrandTotal"">$63.60", html)
+        ' Marked paid from the form with its e-mail: both invoice mails the buyer gets say the same.
+        admin.Submit(html, "frmProduct", New Dictionary(Of String, String) From {{"OrderStatus", "1"}, {"SendEmail", "1"}})
+        Dim mails As New List(Of String)
+        For Each f As String In Directory.GetFiles(Path.Combine(site.WorkDir, "run", "mail"))
+            If File.ReadAllText(f).Contains("To: ida@example.com") AndAlso File.ReadAllText(f).Contains("Subject: Your Invoice") Then mails.Add(File.ReadAllText(f))
+        Next
+        Assert.Equal(2, mails.Count)
+        Assert.All(mails, Sub(m) Assert.Contains("Plus $2.00 Handling Fee", m))
+        Assert.All(mails, Sub(m) Assert.Contains("Grand Total:</td><td align=""center"">$63.60", m))
     End Sub
 
     <Fact>
