@@ -87,7 +87,9 @@ Partial Public Class clsPortals
                     PortalID = component.openNull(rsCheck.Tables(0).Rows(0).Item("PortalID"), False)
                     control.ExecuteSQL(0, "INSERT INTO PageStats (StatDate, PageViews, UniqueViews, PortalID) VALUES ('" & component.Format_Date(Today.Date, 1, 0) & "', '1', '1', '" & PortalID & "')")
                     If component.Request("FileName", True) <> "" Then
-                        control.ExecuteSQL(0, "INSERT INTO Uploads (UploadID,UniqueID,UserID,ModuleID,FileName,FileSize,FileContents,DatePosted,ContentType,isTemp) VALUES('" & GetIdentity() & "','" & PortalID & "','" & component.FixWord(sUserID) & "','" & GetModuleID & "','" & component.FixWord(component.Request("FileName", True)) & "','0','','" & component.Format_Date(Now(), 6, 0) & "','','0')")
+                        Dim strLogoID As String = GetIdentity()
+                        control.ExecuteSQL(0, "INSERT INTO Uploads (UploadID,UniqueID,UserID,ModuleID,FileName,FileSize,FileContents,DatePosted,ContentType,isTemp,PortalID) VALUES('" & strLogoID & "','" & PortalID & "','" & component.FixWord(sUserID) & "','" & GetModuleID & "','" & component.FixWord(component.Request("FileName", True)) & "','0','','" & component.Format_Date(Now(), 6, 0) & "','','0','" & PortalID & "')")
+                        component.Upload_Store_Contents(strLogoID, "ImageDir", component.Request("FileName", True))
                     End If
                     If (Not fsFolder.FolderExists(component.GetDirValue("PortalsDir", False) & PortalID)) Then
                         fsFolder.CreateFolder((component.GetDirValue("PortalsDir", False) & PortalID))

@@ -47,9 +47,10 @@ Partial Public Class clsPortals
 			' single-value SiteLogo subquery below stays valid.
 			component.Upload_Delete_File("UniqueID", component.intPortalID, GetModuleID)
 
-			' This records only the file name, with size 0 and empty contents; the upload page
-			' stores the file itself.
-			control.ExecuteSQL(0, "INSERT INTO Uploads (UploadID,UniqueID,UserID,ModuleID,FileName,FileSize,FileContents,DatePosted,ContentType,isTemp) VALUES('" & GetIdentity() & "','" & component.intPortalID & "','" & component.Session_User_ID() & "','" & GetModuleID & "','" & component.FixWord(component.Request("FileName", True)) & "','0','','" & component.Format_Date(Now, enDateFormat.YMD, 0) & "','','0')")
+			' The upload page stored the file; the row keeps it too (getupload.aspx), under the portal's id.
+			Dim strLogoID As String = GetIdentity()
+			control.ExecuteSQL(0, "INSERT INTO Uploads (UploadID,UniqueID,UserID,ModuleID,FileName,FileSize,FileContents,DatePosted,ContentType,isTemp,PortalID) VALUES('" & strLogoID & "','" & component.intPortalID & "','" & component.Session_User_ID() & "','" & GetModuleID & "','" & component.FixWord(component.Request("FileName", True)) & "','0','','" & component.Format_Date(Now, enDateFormat.YMD, 0) & "','','0','" & component.intPortalID & "')")
+			component.Upload_Store_Contents(strLogoID, "ImageDir", component.Request("FileName", True))
 		End If
 
 		'delete the site logo

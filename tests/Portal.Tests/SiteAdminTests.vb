@@ -225,6 +225,7 @@ Public Class SiteAdminTests
         form = b.Get("cwadmin/admportals.aspx?DoAction=ModifyPortal&PortalID=" & id)
         Assert.Matches("name=""ISAPIURL""[^>]*value=""walnut""", form)
         Assert.Matches("<img src=""/images/[^""]+"" alt=""Website Logo""", form)
+        Assert.Equal("GIF89a", New Browser(site).Get("getupload.aspx?Download=Yes&UploadID=" & CStr(site.Scalar("SELECT UploadID FROM Uploads WHERE ModuleID=60 AND UniqueID=" & id))))
         Assert.Contains("href=""/walnut/""", New Browser(site).Get("portals.aspx"))
         Dim visitor As New Browser(site)
         Assert.Contains("idModuleContent", visitor.Get("walnut/"))
@@ -242,9 +243,10 @@ Public Class SiteAdminTests
         Assert.Contains("<COMPANYNAME>Nut Co</COMPANYNAME>", CStr(site.Scalar("SELECT ScriptText FROM PortalScripts WHERE ScriptType='SETTINGS' AND PortalID=" & id)))
         b.Post("cwadmin/admportals.aspx?DoAction=SavePayment&PortalID=" & id, "PayPal=pay@example.com")
         Assert.Contains("<PayPal>pay@example.com</PayPal>", CStr(site.Scalar("SELECT ScriptText FROM PortalScripts WHERE ScriptType='PayGateways' AND PortalID=" & id)))
-        ' Deleted with its folder.
+        ' Deleted with its folder and its logo.
         Assert.Contains("No portals have been added.", b.Post("cwadmin/admportals.aspx", "DoAction=DeletePortal&PortalID=" & id))
         Assert.False(Directory.Exists(folder))
+        Assert.Equal(0, CInt(site.Scalar("SELECT COUNT(*) FROM Uploads WHERE ModuleID=60")))
     End Sub
 
 End Class
