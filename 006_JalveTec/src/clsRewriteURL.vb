@@ -225,6 +225,8 @@ Public Class clsRewriteURL
 		' The path is rewritten on the server only, so the browser keeps the friendly address.
 		' Nothing happens when no row matched.
 		If strRedirect <> "" Then HttpContext.Current.RewritePath(strRedirect)
+		' The portal read above came from the friendly path; the rewritten one names it.
+		If strRedirect <> "" Then HttpContext.Current.Items.Remove("clsFunctions.intPortalID")
 	End Sub
 
 End Class

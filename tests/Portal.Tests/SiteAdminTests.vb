@@ -228,7 +228,8 @@ Public Class SiteAdminTests
         Assert.Equal("GIF89a", New Browser(site).Get("getupload.aspx?Download=Yes&UploadID=" & CStr(site.Scalar("SELECT UploadID FROM Uploads WHERE ModuleID=60 AND UniqueID=" & id))))
         Assert.Contains("href=""/walnut/""", New Browser(site).Get("portals.aspx"))
         Dim visitor As New Browser(site)
-        Assert.Contains("idModuleContent", visitor.Get("walnut/"))
+        ' It opens the portal's own home, with the portal's logo.
+        Assert.Contains("<img src=""" & Regex.Match(form, "<img src=""(/images/[^""]+)"" alt=""Website Logo""").Groups(1).Value & """", visitor.Get("walnut/"))
         Assert.Equal(200, visitor.Status)
         ' Two pages of its own, one disabled; setup and payment settings.
         For Each page As String In {"Harvest", "Pruning"}
