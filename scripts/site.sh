@@ -92,7 +92,8 @@ mkdir -p "$RUN/sqlserver" "$RUN/nginx-tmp" "$RUN/mail"
 
 # Build and lay out the site root.
 for p in "${PROJECTS[@]}"; do dotnet build "$p" -nologo -v q -c Debug >"$RUN/build.log" 2>&1 || { cat "$RUN/build.log"; exit 1; }; done
-rm -rf "$SITE"
+# start keeps what the site wrote under its root (uploads, portal and member folders); install begins empty.
+[ "${1:-start}" = install ] && rm -rf "$SITE"
 mkdir -p "$SITE/bin" "$SITE/attachments/sql"
 for p in "${PROJECTS[@]}"; do cp "$(dirname "$p")"/bin/Debug/*.dll "$SITE/bin/"; done
 for d in "${SITE_PARTS[@]}"; do cp -r "$d"/. "$SITE/"; done

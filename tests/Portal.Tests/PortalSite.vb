@@ -34,6 +34,8 @@ Public Class PortalSite
             p.WaitForExit()
             If p.ExitCode <> 0 Then Throw New Exception("site.sh " & mode & " failed: " & output)
         End Using
+        ' The stand-in started again: connections to the one before are gone.
+        SqlConnection.ClearAllPools()
     End Sub
 
     ''' <summary>A browser logged in through the login page, which sends the member on to My Account.</summary>

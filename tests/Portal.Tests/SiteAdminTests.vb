@@ -231,6 +231,12 @@ Public Class SiteAdminTests
         ' It opens the portal's own home, with the portal's logo.
         Assert.Contains("<img src=""" & Regex.Match(form, "<img src=""(/images/[^""]+)"" alt=""Website Logo""").Groups(1).Value & """", visitor.Get("walnut/"))
         Assert.Equal(200, visitor.Status)
+        ' A restart keeps the portal's folder and logo file.
+        site.Site("start")
+        visitor.Get(Regex.Match(form, "<img src=""/(images/[^""]+)"" alt=""Website Logo""").Groups(1).Value)
+        Assert.Equal(200, visitor.Status)
+        Assert.True(File.Exists(Path.Combine(folder, "_portalid.cfg")))
+        b = Admin()
         ' Two pages of its own, one disabled; setup and payment settings.
         For Each page As String In {"Harvest", "Pruning"}
             b.Submit(b.Get("cwadmin/admportals.aspx?DoAction=ModifyWPage&MenuID=1&PortalID=" & id), "frmWebPages", New Dictionary(Of String, String) From {{"LinkText", page}, {"txtContent", page & " tips"}})
