@@ -150,7 +150,10 @@ Public Class ServicesTests
             For Each password As String In {"", "pw"}
                 admin.Get("cwadmin/" & crm(0) & ".aspx")
                 Assert.Contains(crm(0) & ".aspx?DoAction=Settings&ModuleID=", admin.Location)
-                admin.Submit(admin.Get(admin.Location), "SetupForm", New Dictionary(Of String, String) From {{crm(1) & "URL", "http://crm.example/" & crm(1) & "/"}, {crm(1) & "Pass", password}})
+                Dim form As String = admin.Get(admin.Location)
+                ' One top menu: the settings page writes its module's own.
+                Assert.Equal(1, Regex.Matches(form, ">Custom Fields<").Count)
+                admin.Submit(form, "SetupForm", New Dictionary(Of String, String) From {{crm(1) & "URL", "http://crm.example/" & crm(1) & "/"}, {crm(1) & "Pass", password}})
             Next
             Assert.Contains(crm(2), admin.Get("cwadmin/" & crm(0) & ".aspx"))
         Next
