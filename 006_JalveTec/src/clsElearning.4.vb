@@ -107,7 +107,7 @@ Partial Public Class clsElearning
                                "','" & component.FixWord(component.Request("HomeID", True)) & "', '" & component.Session_User_ID & _
                                "', '0', getDate())")
             'Save new file uploaded
-            component.Upload_Save_Record(GetModuleID, strNewID, "ELearning", "", component.Request("FileName", True), component.Session_User_ID)
+            component.Upload_Save_Record(GetModuleID, strNewID, "AttachmentDir", "", component.Request("FileName", True), component.Session_User_ID)
             component.Redirect("elearning.aspx?DoAction=Homework")
         End If
 

@@ -105,6 +105,7 @@ Public Class LearningTests
         ' The admin downloads the member's file from its Download link; a name that leaves the folder is refused.
         Assert.Equal("je suis", admin.Get(WebUtility.HtmlDecode(Regex.Match(html, "href=""(/cwadmin/download_file\.aspx[^""]*)""[^>]*>Download").Groups(1).Value)))
         Assert.Contains("could not be found", admin.Get("cwadmin/download_file.aspx?Dir=AttachmentDir&Name=..%2fweb.config"))
+        Assert.Equal("je suis", admin.Get("getupload.aspx?Download=Yes&UploadID=" & Q("SELECT UploadID FROM Uploads WHERE UniqueID=" & hUser)))
         admin.Post("cwadmin/admelearning.aspx?DoAction=SaveGradeAssignment&PortalID=0", "UserID=x&HomeID=" & home & "&HUserID=" & hUser & "&CourseID=" & course & "&Grade=90&HomeNotes=Bien")
         html = cid.Get("elearning.aspx?DoAction=Homework")
         Assert.Contains("Bien", html)
