@@ -183,9 +183,11 @@ http {
         index default.aspx install.aspx;
         location ~* (^/bin/|web\.config$) { deny all; }
         # A folder's page is its default.aspx, on disk or not: a portal's friendly "/name/" reaches the
-        # rewrite module that way.
+        # rewrite module that way. A missing file (a picture the skin names) is nginx's own 404, not one
+        # more request of the visitor's session for Mono, which under such bursts now and then gives a
+        # request a new session and so logs the visitor out.
         location / { try_files \$uri @folder; }
-        location @folder { rewrite ^(.*?)/?\$ \$1/default.aspx last; }
+        location @folder { rewrite ^([^.]*?)/?\$ \$1/default.aspx last; return 404; }
         location ~* \.(aspx|ashx|asmx|axd)$ {
             fastcgi_pass 127.0.0.1:$FCGI_PORT;
             include /etc/nginx/fastcgi_params;

@@ -20,6 +20,9 @@ Public Class PagesTests
         Assert.DoesNotContain("[[SiteMenu1]]", html)
         Assert.DoesNotContain("[[AccountMenu]]", html)
         Assert.Contains("/skins/default/styles/layout.css", html)
+        ' A picture the skin names and the site lacks is nginx's own 404, not one more request of the session for Mono.
+        Assert.Contains("/images/buttons/home.png", html)
+        Assert.Contains("<center>nginx", New Browser(site).Get("images/buttons/home.png"))
     End Sub
 
     <Fact>
