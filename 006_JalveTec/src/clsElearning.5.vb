@@ -156,7 +156,7 @@ Partial Public Class clsElearning
         galCBValues = New ArrayList
 
         '-- Get the filtering WHERE clause
-        strFilterWhere = component.Filter_Where_Clause(GetModuleID, True, "")
+        strFilterWhere = component.Filter_Where_Clause(GetModuleID, False, "Mod.")
 
         '-- Draw the filters
         strOutput.Send(component.Filter_Effect(GetModuleID))

@@ -37,7 +37,7 @@ Public Class clsFilters
 			If filterfields(iCount) = "fPortalIDs" Then
 				' Multi-select lists are gathered by GatherIDs into one value for the parent's
 				' hidden field.
-				sb.Send("parent.document.frmApplyFilter.fPortalIDs.value = GatherIDs(document.frmFilter.SelPortals);")
+				sb.Send("parent.document.frmApplyFilter.fPortalIDs.value = GatherIDs(document.frmFilter.PortalIDs);")
 			ElseIf filterfields(iCount) = "fPageIDs" Then
 				sb.Send("parent.document.frmApplyFilter.fPageIDs.value = GatherIDs(document.frmFilter.SelPages);")
 			ElseIf filterfields(iCount) = "fCatID" Then
@@ -65,7 +65,7 @@ Public Class clsFilters
 		sb.Send("<tr class=""TableTitle"">")
 		sb.Send("<td>" & component.LangText(strTitle) & "</td>")
 		' Closing empties the parent's filterDropdown element, which holds this whole panel.
-		sb.Send("<td align=""right""><img align=""absmiddle"" style=""cursor:Pointer"" src=""" & component.GetDirValue("ImageDir") & "admin/close.gif"" onclick=""parent.document.getElementById('filterDropdown').innerHTML=''""></td>")
+		sb.Send("<td align=""right""><img align=""absmiddle"" style=""cursor:Pointer"" src=""" & component.GetDirValue("ImageDir", True) & "admin/close.gif"" onclick=""parent.document.getElementById('filterDropdown').innerHTML=''""></td>")
 		sb.Send("</tr>")
 		sb.Send("</table>")
            sb.Send("<br/>")

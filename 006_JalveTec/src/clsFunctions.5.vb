@@ -214,11 +214,25 @@ Partial Public Class clsFunctions
         Select Case lngModuleID
             Case 998 : Return "fActType,fDateRange,fUserID,fIPAddress"
             Case 64 : Return "fOrderStatus,fOrderDate,fUserID,fPortalIDs"
-            Case 29, 33, 63, 38 : Return "fUserID,fFirstName,fLastName,fEmailAddress,fCity,fPostalCode"
+            Case 29, 33, 38 : Return "fUserID,fFirstName,fLastName,fEmailAddress,fCity,fPostalCode"
             Case 1, 2 : Return "fPortalIDs,fDateRange"
-            Case 24, 990 : Return "fPortalIDs"
-            Case 22 : Return "fCompanyName,fPayPal,fWebsiteURL"
+            Case 24 : Return "fNewsletName,fPortalIDs"
+            Case 990 : Return "fListName,fDateRange,fUserID"
+            Case 39 : Return "fUserID,fPayPal,fWebsiteURL"
             Case 41 : Return "fCatID,fProductName,fPortalIDs"
+            ' The others give the columns their list's table has of the categorised set below.
+            Case 5, 12, 65 : Return "fCatID,fDateRange,fUserID,fPortalIDs"
+            Case 9 : Return "fCatID,fDateRange,fPortalIDs"
+            Case 13 : Return "fAvailable,fDateRange,fPortalIDs"
+            Case 14 : Return "fDateRange,fUserID,fPortalIDs"
+            Case 23 : Return "fDateRange,fPortalIDs"
+            Case 35 : Return "fCatID,fUserID,fPortalIDs"
+            Case 62 : Return "fCatID,fApproved,fUserID,fPortalIDs"
+            Case 37 : Return "fCatID,fPortalIDs"
+            Case 46 : Return "fApproved,fUserID,fPortalIDs"
+            Case 49 : Return "fApproved,fDateRange,fPortalIDs"
+            Case 61 : Return "fBlogName,fDateRange,fUserID,fPortalIDs"
+            Case 63 : Return "fApproved,fDateRange,fUserID,fPortalIDs"
             Case Else
                 ' Modules with categorised, approved records posted by members.
                 Return "fCatID,fApproved,fDateRange,fUserID,fPortalIDs"
@@ -233,6 +247,9 @@ Partial Public Class clsFunctions
             Case 64 : Return "/cwadmin/adminvoices.aspx?DoAction=Invoices"
             Case 990 : Return "/cwadmin/admgrouplist.aspx?ModuleID=990"
             Case 24 : Return "/cwadmin/admnewsletters.aspx?ModuleID=24"
+            Case 2 : Return "/cwadmin/admadvertising.aspx?DoAction=ManageAds"
+            Case 37 : Return "/cwadmin/admelearning.aspx?DoAction=ManageCourses"
+            Case 39 : Return "/cwadmin/admaffiliate.aspx?ModuleID=39"
         End Select
         Dim objData As DataSet = cDBO.ExecuteSQL(1, "SELECT AdminPageName FROM ModulesNPages WHERE ModuleID='" & Val(lngModuleID) & "' AND AdminPageName <> ''")
         If objData IsNot Nothing AndAlso objData.Tables(0).Rows.Count > 0 Then strPage = openNull(objData.Tables(0).Rows(0)("AdminPageName"), False)
@@ -263,13 +280,20 @@ Partial Public Class clsFunctions
             Dim strCondition As String
             Select Case objField.Key
                 Case "fPortalIDs", "fActType", "fPageIDs"
-                    ' GatherIDs lists as |a|b|.
+                    ' GatherIDs lists as |a|,|b|.
                     Dim strList As String = ""
-                    For Each strID As String In Split(strValue.Trim("|"c), "|")
+                    Dim strLike As String = ""
+                    For Each strID As String In Split(Replace(strValue, ",", "|").Trim("|"c), "|")
                         If strID <> "" Then strList &= IIf(strList = "", "", ",") & "'" & FixWord(strID) & "'"
+                        If strID <> "" Then strLike &= IIf(strLike = "", "", " OR ") & strPrefix & "PortalIDs LIKE '%|" & FixWord(strID) & "|%'"
                     Next
                     If strList = "" Then Continue For
-                    strCondition = IIf(objField.Key = "fPortalIDs", strPrefix & "PortalID", IIf(objField.Key = "fPageIDs", strPrefix & "PageID", strColumn)) & " IN (" & strList & ")"
+                    If objField.Key = "fPortalIDs" AndAlso (lngModuleID = 1 Or lngModuleID = 2 Or lngModuleID = 24) Then
+                        ' The content rotator, the ads and the newsletters keep their portals as a |a|b| list.
+                        strCondition = "(" & strLike & ")"
+                    Else
+                        strCondition = IIf(objField.Key = "fPortalIDs", strPrefix & "PortalID", IIf(objField.Key = "fPageIDs", strPrefix & "PageID", strColumn)) & " IN (" & strList & ")"
+                    End If
                 Case "fDateRange", "fOrderDate"
                     Dim strDates() As String = Split(strValue & "||", "||")
                     Dim strDateColumn As String = IIf(objField.Key = "fOrderDate", strPrefix & "OrderDate", strPrefix & "DatePosted")

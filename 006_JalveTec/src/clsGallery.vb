@@ -397,7 +397,7 @@ Public Class clsGallery
         strControlName = New ArrayList
         strControlValue = New ArrayList
 
-        strWhereClause = component.Filter_Where_Clause(GetModuleID, False, "")
+        strWhereClause = component.Filter_Where_Clause(GetModuleID, False, "Mod.")
 
         TB.Send(component.Filter_Effect(GetModuleID))
 
@@ -410,7 +410,7 @@ Public Class clsGallery
         maxStamp = ds.Tables(0).Rows.Count
         ds.Dispose()
 
-        strWhereClause = component.Filter_Where_Clause(GetModuleID, False, "")
+        strWhereClause = component.Filter_Where_Clause(GetModuleID, False, "Mod.")
         ds = control.ExecuteSQL(1, "SELECT Mod.*," & component.Upload_SQL_Select("Mod.PhotoID", GetModuleID, "1", "FileName", "") & " FROM GalleryPhotos AS Mod,Categories AS CAT" & component.Category_SQL_Manage_Select(strWhereClause) & " ORDER BY Mod.DatePosted DESC")
         If ds.Tables(0).Rows.Count = 0 Then
             TB.Send("<p class=""errorMsg"">" & component.LangText("No photos have been uploaded.", True) & "</p>")

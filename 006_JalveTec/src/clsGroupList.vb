@@ -25,7 +25,7 @@ Public Class clsGroupList
            Dim arrCustomFuncType As New ArrayList
 
            'Create Where statement
-           strWhereClause = component.Filter_Where_Clause(GetModuleID)
+           strWhereClause = component.Filter_Where_Clause(GetModuleID, True)
 
            'Begin page
            myView.Send(component.Filter_Effect(GetModuleID))

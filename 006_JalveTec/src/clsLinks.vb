@@ -70,7 +70,7 @@ Public Class clsLinks
         Dim arrCommands As New ArrayList
         Dim arrValues As New ArrayList
 
-        strWhere = component.Filter_Where_Clause(GetModuleID, False)
+        strWhere = component.Filter_Where_Clause(GetModuleID, False, "Mod.")
 
         db.Send(component.Filter_Effect(GetModuleID))
 

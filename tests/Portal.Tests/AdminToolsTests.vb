@@ -171,6 +171,22 @@ Public Class AdminToolsTests
     End Sub
 
     <Fact>
+    Public Sub AdminListsAnswerEachFieldTheirFilterOffers()
+        Dim b As Browser = Admin()
+        ' The lists with a Filter button; the panel (filter.aspx) names the fields and the list it posts them to.
+        For Each id As Integer In {1, 2, 5, 9, 10, 12, 13, 14, 19, 20, 23, 24, 31, 35, 37, 39, 41, 44, 46, 49, 52, 61, 62, 63, 64, 65, 990, 998}
+            Dim panel As String = b.Get("cwadmin/filter.aspx?ModuleID=" & id & "&PortalID=0")
+            Dim list As String = Regex.Match(panel, "frmApplyFilter\.action='([^']*)'").Groups(1).Value
+            For Each field As Match In Regex.Matches(panel, "parent\.document\.frmApplyFilter\.(\w+)\.value")
+                Dim name As String = field.Groups(1).Value
+                Dim value As String = If(name = "fPortalIDs" OrElse name = "fActType", "|0|", If(name = "fDateRange" OrElse name = "fOrderDate", "1/1/2020||1/1/2030", "1"))
+                Dim html As String = b.Post(list, name & "=" & Uri.EscapeDataString(value))
+                Assert.True(b.Status = 200 AndAlso html.Contains("A filter is applied to this list."), "module " & id & " filtered by " & name & ": " & b.Status)
+            Next
+        Next
+    End Sub
+
+    <Fact>
     Public Sub CategoriesAreAddedMassUpdatedAndDeleted()
         Dim b As Browser = Admin()
         Dim form As String = b.Get("cwadmin/admcategory.aspx?ModuleID=9&Show=AddCategory&PortalID=0")
