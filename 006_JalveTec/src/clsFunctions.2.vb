@@ -208,8 +208,9 @@ Partial Public Class clsFunctions
             IIf(Html_Bool(objRequired, False), "<span class=""requiredIcon"">*</span>", "") & strText & "</label>" & IIf(Html_Bool(objBreak, False), "<br/>", "")
     End Function
 
+    ''' <summary>A hidden field; its id is strID or, as the text boxes', its name (the pages' scripts find it by that).</summary>
     Public Function insHidden(ByVal objName As Object, Optional ByVal objValue As Object = Nothing, Optional ByVal strID As String = "") As String
-        Return "<input type=""hidden"" name=""" & Html_Text(objName) & """ value=""" & HttpUtility.HtmlAttributeEncode(Html_Text(objValue)) & """" & Html_Attr("id", strID) & "/>"
+        Return "<input type=""hidden"" name=""" & Html_Text(objName) & """ value=""" & HttpUtility.HtmlAttributeEncode(Html_Text(objValue)) & """" & Html_Attr("id", IIf(strID <> "", strID, Html_Text(objName))) & "/>"
     End Function
 
     Public Function insTextbox(ByVal objName As Object, ByVal objWidth As Object, ByVal objMaxLength As Object, Optional ByVal objValue As Object = Nothing, Optional ByVal strClass As String = "", Optional ByVal strChange As String = "", Optional ByVal strStyle As String = "", Optional ByVal strKeyUp As String = "", Optional ByVal strAttributes As String = "", Optional ByVal strID As String = "") As String

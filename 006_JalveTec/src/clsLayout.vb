@@ -758,6 +758,8 @@ Public Class clsLayout
                 header = "/cwadmin/admarticles.aspx?DoAction=SaveCustomModify&ModuleID=" & iModuleID & "&PortalID=" & component.intPortalID
         End Select
         result.Send(component.startForm(header, "frmCustomize", "post"))
+        ' The box dropKeys opens the access key list in.
+        result.Send("<div id=""filterDropdown"" style=""position:absolute""></div>")
         result.Send(component.startTable(iModuleID))
         result.Send(component.drawTitleBar("Customize Layout", "5"))
         result.Send(component.startRow)

@@ -63,7 +63,7 @@ Public Class FunctionsHtmlTests
     <Fact>
     Public Sub InputsEncodeValuesAndMarkTheirChoice()
         Dim component = Site("account.aspx")
-        Assert.Equal("<input type=""hidden"" name=""ComeBackTo"" value=""a.aspx?x=1&amp;y=&quot;2&quot;""/>", component.insHidden("ComeBackTo", "a.aspx?x=1&y=""2"""))
+        Assert.Equal("<input type=""hidden"" name=""ComeBackTo"" value=""a.aspx?x=1&amp;y=&quot;2&quot;"" id=""ComeBackTo""/>", component.insHidden("ComeBackTo", "a.aspx?x=1&y=""2"""))
         Assert.Contains(">&lt;/textarea&gt;&lt;b&gt;</textarea>", component.insTextarea("Description", "250", "70", "</textarea><b>"))
         Assert.Contains(" checked=""checked""/>", component.insCheckbox("Shared", "1", "checked"))
         Assert.Contains(" checked=""checked"" onclick=""x()""/>", component.insCheckbox("Shared", "1", " checked=""checked""", "", " onclick=""x()"""))

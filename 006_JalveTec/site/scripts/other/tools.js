@@ -126,6 +126,8 @@ var Calendar = {
         };
     }
 };
+// How far below the top of the window a picker box (the layout's access keys) drops, in pixels.
+function dropoffset() { return 100; }
 // The calendar image of a date custom field.
 function displayDatePicker(name, field) {
     Calendar.show(field, '%m/%d/%Y', new Date());
