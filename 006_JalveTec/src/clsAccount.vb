@@ -26,7 +26,7 @@ Public Class clsAccount
 
       component.RequireLogin("2", False, "account.aspx", False)
 
-      strHTML.Send("<script src=""/scripts/other/country.js"" type=""text/javascript"" language=""JavaScript""></script>")
+      strHTML.Send(component.CountryJavaScript())
 
       strHTML.Send(component.Verify_Form("frmAccount", "", "", "", "START", "", "", "Verify", False, "1", False, True))
 
@@ -1605,7 +1605,7 @@ Public Class clsAccount
       strCustom = ""
       intRow = 0
 
-      strHTML.Send("<script src=""/scripts/other/country.js"" type=""text/javascript"" language=""JavaScript""></script>")
+      strHTML.Send(component.CountryJavaScript())
 
       rsRef = control.ExecuteSQL(1, "SELECT * FROM Members WHERE UserID='" & component.Session_User_ID & "'")
 

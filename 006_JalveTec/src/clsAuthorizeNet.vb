@@ -59,7 +59,7 @@ Public Class clsAuthorizeNet
         Dim strCountry As String = ""
 
         '- Load script
-        sbPageSource.Send("<script src=""/scripts/other/country.js"" type=""text/javascript"" language=""JavaScript""></script>")
+        sbPageSource.Send(component.CountryJavaScript())
 
         '- Verify functions
         sbPageSource.Send(component.Verify_Form("frmPayment", "x_first_name", "First Name", "String", "START", , , "Verify", False, "1", False))

@@ -1106,7 +1106,7 @@ Public Class clsBusiness
         sb.Send(component.Verify_Form("frmBusiness", "BusinessName", "Business Name", "String"))
         sb.Send(component.Verify_Form_Custom("frmBusiness", GetModuleID))
         sb.Send(component.Verify_Form("frmBusiness", "FullDescription", "Full Description", "WYSIWYG", "END"))
-        sb.Send("<script src=""/scripts/other/country.js"" type=""text/javascript"" language=""JavaScript""></script>")
+        sb.Send(component.CountryJavaScript())
 
         If fromAdmin Then
             sb.Send(component.startFieldset("/cwadmin/admbusiness.aspx?DoAction=SaveBusiness", strAction, "Business"))

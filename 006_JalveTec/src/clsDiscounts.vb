@@ -574,7 +574,7 @@ Public Class clsDiscounts
         ModuleData.Dispose()
 
         'Country select script
-        StringBlock.Send("<script src=""/scripts/other/country.js"" type=""text/javascript"" language=""JavaScript""></script>")
+        StringBlock.Send(component.CountryJavaScript())
 
         'Insert the verify script
         StringBlock.Send(component.Verify_Form("frmDiscounts", "CatID", "Category", "String", "START", "", "", "Verify", False, "1", False, True))

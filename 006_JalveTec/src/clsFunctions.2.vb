@@ -303,6 +303,12 @@ Partial Public Class clsFunctions
         Return objComponent.insStateList(Html_Text(objSelected), Html_Text(objCountry), strWidth)
     End Function
 
+    ''' <summary>The StateBox script and its region lists (the installer's) that the country lists' onchange calls.</summary>
+    Public Function CountryJavaScript() As String
+        Dim objComponent As New Global.ElnoVik.JalveTec.clsComponent
+        Return objComponent.CountryJavaScript()
+    End Function
+
     Public Function insCountryList(ByVal objSelected As Object, ByVal strForm As String, ByVal strWidth As String, Optional ByVal strField As String = "Country") As String
         Dim objComponent As New Global.ElnoVik.JalveTec.clsComponent
         Return objComponent.insCountryList(Html_Text(objSelected), strForm, strWidth, strField)

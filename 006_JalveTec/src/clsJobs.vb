@@ -840,7 +840,7 @@ Public Class clsJobs
         End if
         objDataSet.Dispose()
 
-        objStringBlock.Send("<script src=""/scripts/other/country.js"" type=""text/javascript"" language=""JavaScript""></script>")
+        objStringBlock.Send(component.CountryJavaScript())
 
         'Javascript verify form
         objStringBlock.Send(component.Verify_Form("frmCompany","CompanyName","Company Name","String","START"))

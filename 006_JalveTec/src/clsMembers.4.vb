@@ -134,7 +134,7 @@ Partial Public Class clsMembers
 
         End If
 
-        sb.Send("<script src=""/scripts/other/country.js"" type=""text/javascript"" language=""JavaScript""></script>")
+        sb.Send(component.CountryJavaScript())
         sb.Send(PUB_Signup_Verify_Form(""))
 
         If component.CheckPriSite() Then

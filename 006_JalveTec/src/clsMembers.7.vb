@@ -9,7 +9,7 @@ Partial Public Class clsMembers
         Dim HTML As New StringBlock, rsData As New DataSet, rsNewsletters As New DataSet, rsNLU As DataSet, strSQL As String, SQL As String = "", strData() As String = Nothing, _
             row As DataRow, rowN As DataRow, rowIN As DataRow, rowNL As DataRow, fldType As String = "", fldNextID As String = "", intC As Integer = 0, strReturn As String
 
-        HTML.Send("<script src=""/scripts/other/country.js"" type=""text/javascript"" language=""JavaScript""></script>")
+        HTML.Send(component.CountryJavaScript())
         
 		HTML.Send("<script type=""text/javascript"" language=""JavaScript"">")
 

@@ -129,7 +129,7 @@ Partial Public Class clsRealEstate
         SB.Send(component.Verify_Form("frmProperty", "FeatureInterior", "Interior Features", "WYSIWYG", "", "", "", "Verify", False, "2", False, True))
         SB.Send(component.Verify_Form("frmProperty", "FeatureExterior", "Exterior Features", "WYSIWYG", "END", "", "", "Verify", False, "3", False, True))
 
-        SB.Send("<script src=""/scripts/other/country.js"" type=""text/javascript"" language=""JavaScript""></script>")
+        SB.Send(component.CountryJavaScript())
 
         If fromAdmin Then
             SB.Send(component.startFieldset("/cwadmin/admrealestate.aspx?DoAction=SaveProperty", strActionTitle, "Property", True, False, "", True, ""))

@@ -461,7 +461,7 @@ Public Class clsReports
 		Dim myData As DataSet
 		Dim myDataROW As DataRow
 
-		sb.Send("<script src=""/scripts/other/country.js"" type=""text/javascript"" language=""JavaScript""></script>")
+		sb.Send(component.CountryJavaScript())
 		sb.Send(component.startForm("/cwadmin/admreports.aspx?PortalID=" & component.intPortalID, "frmReports", "post", False, "_blank", ""))
 		sb.Send(component.insHidden("DoAction", "Print", ""))
 		sb.Send(component.insHidden("TopMenu", "False", ""))

@@ -110,7 +110,7 @@ Public Class clsSetup
         S.Send("}")
         S.Send("</script>")
 
-        S.Send("<script src=""/scripts/other/country.js"" type=""text/javascript"" language=""JavaScript""></script>")
+        S.Send(component.CountryJavaScript())
 
         objSQLData = control.ExecuteSQL(1, "SELECT ModuleID,LinkText,Enable FROM ModulesNPages WHERE Activated='1' AND ModuleID <> '0' AND ModuleID <> '996' AND ModuleID <> '34' ORDER BY LinkText")
 

@@ -381,7 +381,7 @@ Public Class clsVouchers
         End If
         drVoucher.Dispose()
 
-        StringBlock.Send("<script src=""/scripts/other/country.js"" type=""text/javascript"" language=""JavaScript""></script>")
+        StringBlock.Send(component.CountryJavaScript())
 
         'VERIFY FIELDS
         StringBlock.Send(component.Verify_Form("frmVouchers", "CatID", "Category", "String", "START", "", "", "Verify", False))

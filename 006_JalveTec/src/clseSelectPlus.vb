@@ -47,7 +47,7 @@ Public Class clseSelectPlus
         Dim strState As String = ""
 
 
-        strBuilder.Send("<script src=""/scripts/other/country.js"" type=""text/javascript"" language=""JavaScript""></script>")
+        strBuilder.Send(component.CountryJavaScript())
         strBuilder.Send(component.Verify_Form("frmPayment", "x_first_name", "First Name", "String", "START", "", "", cVerify, False, "1"))
         strBuilder.Send(component.Verify_Form("frmPayment", "x_last_name", "Last Name", "String", "", "", "", cVerify, False, "1"))
         strBuilder.Send(component.Verify_Form("frmPayment", "x_address", "Street Address", "String", "", "", "", cVerify, False, "1"))
