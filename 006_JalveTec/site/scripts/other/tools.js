@@ -142,3 +142,13 @@ function fieldValue(field) {
     }
     return field.value;
 }
+// The map of a listing's address (business, real estate and voucher pages): the outside map service cannot be had
+// here, so this stand-in shows the address as a link to a map search.
+function GoogleMap(divID, address) {
+    var div = document.getElementById(divID), a = document.createElement('a');
+    if (!div) return;
+    a.href = 'https://maps.google.com/maps?q=' + encodeURIComponent(address);
+    a.target = '_blank';
+    a.appendChild(document.createTextNode(address));
+    div.appendChild(a);
+}
