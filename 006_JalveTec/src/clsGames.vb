@@ -143,7 +143,7 @@ Public Class clsGames
             If strDisplayImages = "Yes" Then
                 ' The image path is ImageDir, then "games/", then ImageFile. For example,
                 ' "/images/" with "pong.gif" gives "/images/games/pong.gif".
-                sb.Send(component.drawColumn(1, intCount, component.insHref(strLink, component.insImage(component.GetDirValue("ImageDir") & "games/" & component.openNull(i.Item("ImageFile")), component.openNull(i.Item("GameName")))), False))
+                sb.Send(component.drawColumn(1, intCount, component.insHref(strLink, component.insImage(component.GetDirValue("ImageDir", True) & "games/" & component.openNull(i.Item("ImageFile")), component.openNull(i.Item("GameName")))), False))
             End If
             ' This column stays numbered 2 even when the image column is not drawn.
             sb.Send(component.drawColumn(2, intCount, component.insHref(strLink, component.openNull(i.Item("GameName"))), False))
