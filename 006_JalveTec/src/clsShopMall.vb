@@ -741,6 +741,8 @@ Public Class clsShopMall
             Else
                 sCustomOptions = sCustomOptions & "0|%|"
             End If
+            ' ADM_Product_Custom_Save reads the field's order next, before its options.
+            sCustomOptions = sCustomOptions & component.openNull(objRow("Weight")) & "|%|"
 
             objData2 = New DataSet
             objData2 = control.ExecuteSQL(1, "SELECT * FROM CustomFieldOptions WHERE FieldID='" & component.openNull(objRow("FieldID"), True) & "'")

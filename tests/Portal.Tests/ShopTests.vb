@@ -270,4 +270,18 @@ Public Class ShopTests
         Assert.Equal(2, CInt(site.Scalar("SELECT COUNT(*) FROM Favorites WHERE UserID=(SELECT UserID FROM Members WHERE Username='fern')")))
     End Sub
 
+    <Fact>
+    Public Sub ProductCustomFieldKeepsItsOptionsWhenTheFormIsSavedAgain()
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
+        Dim id As String = Product(admin, "Walnut", "5", "0")
+        ' What the Custom Fields tab's Save Field leaves in the form: the field, then its options.
+        Dim field As String = "771|%|Size|%|DropdownS|%|1|%|1|%|OPTIONID:772|%|Small|!|1|!|0|!|0|!||%|OPTIONID:773|%|Large|!|2|!|1.5|!|0|!||%||$$|"
+        admin.Submit(admin.Get("cwadmin/admshopmall.aspx?DoAction=ModifyProduct&ProductID=" & id & "&PortalID=0"), "frmProduct", New Dictionary(Of String, String) From {{"CustomFieldOptions", field}})
+        Assert.Contains("value=""Size""", admin.Get("cwadmin/admshopmall.aspx?DoAction=CustomField&TopMenu=False&FieldID=771"))
+        ' Saved again as it comes, the form hands each option back under its own id.
+        admin.Submit(admin.Get("cwadmin/admshopmall.aspx?DoAction=ModifyProduct&ProductID=" & id & "&PortalID=0"), "frmProduct", New Dictionary(Of String, String))
+        Assert.Equal("Large", CStr(site.Scalar("SELECT OptionName FROM CustomFieldOptions WHERE OptionID=773")))
+        Assert.Equal(1.5, CDbl(site.Scalar("SELECT Price FROM CustomFieldOptions WHERE OptionID=773")))
+    End Sub
+
 End Class

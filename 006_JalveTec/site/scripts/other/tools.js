@@ -152,3 +152,110 @@ function GoogleMap(divID, address) {
     a.appendChild(document.createTextNode(address));
     div.appendChild(a);
 }
+// The admin product form (clsShopMall.ADM_Product_Modify): each tab shows its box; Shipping Option shows the weight or
+// the download fields; Related Items keeps the products picked (applyProduct, run in the picker's frame) in AssocID.
+function clickTab(id) {
+    var tabs = ['smMain', 'smShipping', 'smAffiliate', 'smCustom', 'smRelated', 'smAdvanced'];
+    for (var i = 0; i < tabs.length; i++) {
+        var box = document.getElementById(tabs[i]);
+        if (box) box.style.display = tabs[i] == id ? '' : 'none';
+    }
+}
+function changeShipping() {
+    var v = document.getElementsByName('ShipOption')[0].value;
+    document.getElementById('showShipping').style.display = v == 'shipping' ? '' : 'none';
+    document.getElementById('showUpload').style.display = v == 'electronic' ? '' : 'none';
+}
+function addProduct() { invPicker('/cwadmin/admshopmall.aspx?DoAction=SelectProduct&TopMenu=False'); }
+function applyProduct(productID, name, price) {
+    var d = parent.document, ids = d.getElementsByName('AssocID')[0];
+    if ((',' + ids.value + ',').indexOf(',' + productID + ',') < 0) {
+        ids.value += (ids.value == '' ? '' : ',') + productID;
+        d.getElementById('AssProductList').innerHTML += '<div id="Product' + productID + '">' + name + ' - $' + parseFloat(price).toFixed(2) +
+            ' : <a href="#" onclick="deleteProduct(\'Product' + productID + '\');return false;">Delete</a></div>';
+    }
+    d.getElementById('filterDropdown').innerHTML = '';
+}
+function deleteProduct(id) {
+    var row = document.getElementById(id), ids = document.getElementsByName('AssocID')[0];
+    if (row) row.parentNode.removeChild(row);
+    ids.value = (',' + ids.value + ',').replace(',' + id.substr(7) + ',', ',').replace(/^,|,$/g, '');
+}
+// The product's Custom Fields: the form's CustomFieldOptions lists each field as ADM_Product_Custom_Save reads it
+// (FieldID|%|FieldName|%|AnswerType|%|Required|%|Weight|%|, then OPTIONID:id|%|name|!|weight|!|price|!|recurring|!||%|
+// for each option, |$$| after the field); CustomFieldDelete and CustomFieldOptionDelete collect ",id" of those deleted.
+// Add Field and Edit open the field's box (admshopmall.aspx?DoAction=CustomField); its Save Field (applyField, run in
+// the box's frame) writes the field back to the form.
+function addCustomField(productID) { invPicker('/cwadmin/admshopmall.aspx?DoAction=CustomField&TopMenu=False&ProductID=' + encodeURIComponent(productID)); }
+function editField(fieldID) { invPicker('/cwadmin/admshopmall.aspx?DoAction=CustomField&TopMenu=False&FieldID=' + encodeURIComponent(fieldID)); }
+function cfFields(list) {
+    var all = list.value.split('|$$|'), fields = [];
+    for (var i = 0; i < all.length; i++) if (all[i] != '') fields.push(all[i]);
+    return fields;
+}
+function deleteField(id) {
+    var row = document.getElementById(id), list = document.frmProduct.CustomFieldOptions, fields = cfFields(list), kept = [];
+    if (row) row.parentNode.removeChild(row);
+    for (var i = 0; i < fields.length; i++) if (fields[i].split('|%|')[0] != id.substr(5)) kept.push(fields[i] + '|$$|');
+    list.value = kept.join('');
+    document.frmProduct.CustomFieldDelete.value += ',' + id.substr(5);
+}
+// In the box: the field's options, read at first from the form's list, and the options deleted.
+var cfOptions = null, cfDeleted = '';
+function cfLoad() {
+    if (cfOptions) return;
+    var f = document.frmCustom, fields = cfFields(parent.document.frmProduct.CustomFieldOptions);
+    cfOptions = [];
+    for (var i = 0; i < fields.length; i++) {
+        var p = fields[i].split('|%|');
+        if (p[0] != f.FieldID.value) continue;
+        f.FieldName.value = p[1]; f.AnswerType.value = p[2]; f.Required.value = p[3]; f.FieldWeight.value = p[4];
+        for (var j = 5; j + 1 < p.length; j += 2) {
+            var o = p[j + 1].split('|!|');
+            cfOptions.push({ id: p[j].replace('OPTIONID:', ''), name: o[0], weight: o[1], price: o[2], recurring: o[3] });
+        }
+    }
+}
+function cfShowOptions() {
+    var html = '';
+    for (var i = 0; i < cfOptions.length; i++)
+        html += '<div id="Option' + cfOptions[i].id + '">' + cfOptions[i].name + ' <a href="#" onclick="deleteOption(\'' + cfOptions[i].id + '\');return false;">Delete</a></div>';
+    document.getElementById('optionList').innerHTML = html;
+}
+function changeAnsType() {
+    cfLoad();
+    document.getElementById('showOptions').style.display = /^(DropdownM|DropdownS|Radio|Checkbox)$/.test(document.frmCustom.AnswerType.value) ? '' : 'none';
+    if (cfOptions.length) cfShowOptions();
+}
+function optionAdd() {
+    var f = document.frmCustom;
+    cfLoad();
+    if (f.OptionName.value == '') return;
+    cfOptions.push({ id: f.OptionID.value, name: f.OptionName.value, weight: f.Weight.value, price: f.Price.value, recurring: f.RecurringPrice.value });
+    f.OptionID.value = String(Number(f.OptionID.value) + 1);
+    f.OptionName.value = '';
+    cfShowOptions();
+}
+function deleteOption(id) {
+    cfLoad();
+    for (var i = cfOptions.length - 1; i >= 0; i--) if (cfOptions[i].id == id) cfOptions.splice(i, 1);
+    cfDeleted += ',' + id;
+    cfShowOptions();
+}
+function applyField(fieldID) {
+    var f = document.frmCustom, d = parent.document, list = d.frmProduct.CustomFieldOptions, fields = cfFields(list), kept = [];
+    cfLoad();
+    if (f.FieldName.value == '') { document.getElementById('idError').style.display = ''; return; }
+    var field = [fieldID, f.FieldName.value, f.AnswerType.value, f.Required.value, f.FieldWeight.value, ''].join('|%|');
+    if (document.getElementById('showOptions').style.display == '')
+        for (var i = 0; i < cfOptions.length; i++)
+            field += 'OPTIONID:' + cfOptions[i].id + '|%|' + [cfOptions[i].name, cfOptions[i].weight, cfOptions[i].price, cfOptions[i].recurring, ''].join('|!|') + '|%|';
+    for (var i = 0; i < fields.length; i++) if (fields[i].split('|%|')[0] != fieldID) kept.push(fields[i] + '|$$|');
+    list.value = kept.join('') + field + '|$$|';
+    d.frmProduct.CustomFieldOptionDelete.value += cfDeleted;
+    var row = d.getElementById('Field' + fieldID);
+    if (!row) { row = d.createElement('div'); row.id = 'Field' + fieldID; d.getElementById('CustomFieldList').appendChild(row); }
+    row.innerHTML = f.FieldName.value + ' : ' + f.AnswerType.value + ' : <a href="#" onclick="editField(\'' + fieldID + '\');return false;">Edit</a> | ' +
+        '<a href="#" onclick="deleteField(\'Field' + fieldID + '\');return false;">Delete</a>';
+    d.getElementById('filterDropdown').innerHTML = '';
+}
