@@ -308,7 +308,7 @@ Public Class clsAffiliate
         sBackToMain.Send(component.Verify_Form("frmUpload", "FileName", "Select Image", "String", "START", "", "", "Verify", False, "1"))
         sBackToMain.Send(component.Verify_Form("frmUpload", "PortalIDs", "", "", "END", "SelPortals", "GatherIDs", "Verify", False, "1"))
         '/*Start Form Display*/
-        sBackToMain.Send(component.startFieldset("/cwadmin/upload.aspx?DoAction=SaveImage&PortalID=" & component.intPortalID, "Upload Picture", "Upload"))
+        sBackToMain.Send(component.startFieldset("/cwadmin/upload.aspx?DoAction=SaveImage&PortalID=" & component.intPortalID, "Upload Picture", "Upload", True, True))
         sBackToMain.Send(component.insHidden("UploadDirectory", "ImageDir"))
         sBackToMain.Send(component.insHidden("PageName", "/cwadmin/admaffiliate.aspx"))
         sBackToMain.Send(component.insHidden("ModuleID", GetModuleID))

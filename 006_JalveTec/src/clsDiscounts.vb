@@ -598,7 +598,7 @@ Public Class clsDiscounts
             If ActionText = "Edit Discount" Then
                 StringBlock.Send(component.startFieldset("/cwadmin/admdiscounts.aspx?DoAction=DiscountSave", ActionText, "Discounts", True))
             Else
-                StringBlock.Send(component.startFieldset("upload.aspx?DoAction=DiscountSave", ActionText, "Discounts", True))
+                StringBlock.Send(component.startFieldset("upload.aspx?DoAction=DiscountSave", ActionText, "Discounts", True, True))
                 StringBlock.Send(component.insHidden("UploadDirectory", "ImageDir"))
                 StringBlock.Send(component.insHidden("PageName", "/cwadmin/admdiscounts.aspx"))
                 StringBlock.Send(component.insHidden("ModuleID", GetModuleID))
@@ -607,7 +607,7 @@ Public Class clsDiscounts
             If ActionText = "Edit Discount" Then
                 StringBlock.Send(component.startFieldset("discounts.aspx?DoAction=DiscountSave", ActionText, "Discounts", True))
             Else
-                StringBlock.Send(component.startFieldset("upload.aspx?DoAction=DiscountSave", ActionText, "Discounts", True))
+                StringBlock.Send(component.startFieldset("upload.aspx?DoAction=DiscountSave", ActionText, "Discounts", True, True))
                 StringBlock.Send(component.insHidden("UploadDirectory", "ImageDir"))
                 StringBlock.Send(component.insHidden("PageName", "discounts.aspx"))
                 StringBlock.Send(component.insHidden("ModuleID", GetModuleID))

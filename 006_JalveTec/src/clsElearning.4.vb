@@ -114,7 +114,7 @@ Partial Public Class clsElearning
         'upload form
         objStringBlock.Send(component.Verify_Form("frmHomework", "FileName", "File Upload", "String", "START"))
         objStringBlock.Send(component.Verify_Form("frmHomework", "", "", "", "END"))
-        objStringBlock.Send(component.startFieldset("upload.aspx?DoAction=SaveHomework", "Submit Homework", "Homework"))
+        objStringBlock.Send(component.startFieldset("upload.aspx?DoAction=SaveHomework", "Submit Homework", "Homework", True, True))
         objStringBlock.Send(component.insHidden("UploadDirectory", "AttachmentDir"))
         objStringBlock.Send(component.insHidden("PageName", "elearning.aspx"))
         objStringBlock.Send(component.insHidden("ModuleID", GetModuleID))

@@ -69,7 +69,7 @@ Partial Public Class clsElearning
             If myForm = "Edit Assignment" Then
                 SB.Send(component.startFieldset("/cwadmin/admelearning.aspx?DoAction=SaveAssignment&PortalID=" & component.intPortalID, component.LangText(myForm, True), "Assignment", True, False, "", True, ""))
             Else
-                SB.Send(component.startFieldset("/cwadmin/upload.aspx?DoAction=SaveAssignment&PortalID=" & component.intPortalID, component.LangText(myForm, True), "Assignment", True, False, "", True, ""))
+                SB.Send(component.startFieldset("/cwadmin/upload.aspx?DoAction=SaveAssignment&PortalID=" & component.intPortalID, component.LangText(myForm, True), "Assignment", True, True, "", True, ""))
                 SB.Send(component.insHidden("UploadDirectory", "AttachmentDir", ""))
                 SB.Send(component.insHidden("PageName", "/cwadmin/admelearning.aspx", ""))
                 SB.Send(component.insHidden("FileType", "All", ""))

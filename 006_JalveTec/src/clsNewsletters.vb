@@ -81,7 +81,7 @@ Public Class clsNewsletters
 			db.Dispose()
 		End If
 		'Start the upload field options
-		items.Send(component.startFieldset("/cwadmin/upload.aspx?DoAction=SendNewsletter&PortalID=" & component.intPortalID, "Send Newsletter", "Newsletter", True, False, "", True, ""))
+		items.Send(component.startFieldset("/cwadmin/upload.aspx?DoAction=SendNewsletter&PortalID=" & component.intPortalID, "Send Newsletter", "Newsletter", True, True, "", True, ""))
 		items.Send(component.insHidden("UploadDirectory", "AttachmentDir", ""))
 		items.Send(component.insHidden("PageName", "/cwadmin/admnewsletters.aspx", ""))
 		items.Send(component.insHidden("ModuleID", GetModuleID, ""))

@@ -210,7 +210,7 @@ Public Class clsProfiles
             objStrBlk.Send(component.startFieldset("/cwadmin/admprofiles.aspx?DoAction=SaveProfile&PortalID=" & component.intPortalID, strTitle, "Profile", True))
         Else
             If component.Setup(10, "LibraryAudioPro") <> "No" Then
-                objStrBlk.Send(component.startFieldset("upload.aspx?DoAction=SaveProfile", strTitle, "Profile", True))
+                objStrBlk.Send(component.startFieldset("upload.aspx?DoAction=SaveProfile", strTitle, "Profile", True, True))
                 objStrBlk.Send(component.insHidden("UploadDirectory", "ImageDir"))
                 objStrBlk.Send(component.insHidden("FileType", "Audio"))
                 objStrBlk.Send(component.insHidden("PageName", "profiles.aspx"))

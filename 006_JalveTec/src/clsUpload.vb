@@ -80,7 +80,7 @@ Public Class clsUpload
                         sb.Send(component.LangText("File is not a valid image file (Only gif, png and jpeg files are allowed)", True) & "<br/>" & _
                                 component.LangText("Content Type:", True) & " " & oFile.ContentType & "<br/>")
                         bError = True
-                    ElseIf (LCase(oFile.ContentType) <> "audio/mp3" Or sFileExt <> ".mp3") And component.Request("FileType", True) = "Audio" Then
+                    ElseIf ((LCase(oFile.ContentType) <> "audio/mp3" And LCase(oFile.ContentType) <> "audio/mpeg") Or sFileExt <> ".mp3") And component.Request("FileType", True) = "Audio" Then
                         sb.Send(component.LangText("File is not a valid audio file (Only MP3 files are allowed)", True) & "<br/>" & _
                                 component.LangText("Content Type:", True) & " " & oFile.ContentType & "<br/>")
                         bError = True

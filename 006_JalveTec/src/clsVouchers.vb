@@ -441,7 +441,7 @@ Public Class clsVouchers
             If strHeading = "Edit Voucher" Then
                 StringBlock.Send(component.startFieldset("/cwadmin/admvouchers.aspx?DoAction=VoucherSave", strHeading, "Vouchers", True))
             Else
-                StringBlock.Send(component.startFieldset("upload.aspx?DoAction=VoucherSave", strHeading, "Vouchers", True))
+                StringBlock.Send(component.startFieldset("upload.aspx?DoAction=VoucherSave", strHeading, "Vouchers", True, True))
                 StringBlock.Send(component.insHidden("UploadDirectory", "ImageDir", ""))
                 StringBlock.Send(component.insHidden("PageName", "/cwadmin/admvouchers.aspx", ""))
                 StringBlock.Send(component.insHidden("ModuleID", GetModuleID, ""))
@@ -451,7 +451,7 @@ Public Class clsVouchers
             If strHeading = "Edit Voucher" Then
                 StringBlock.Send(component.startFieldset("vouchers.aspx?DoAction=VoucherSave", strHeading, "Vouchers", True))
             Else
-                StringBlock.Send(component.startFieldset("upload.aspx?DoAction=VoucherSave", strHeading, "Vouchers", True))
+                StringBlock.Send(component.startFieldset("upload.aspx?DoAction=VoucherSave", strHeading, "Vouchers", True, True))
                 StringBlock.Send(component.insHidden("UploadDirectory", "ImageDir", ""))
                 StringBlock.Send(component.insHidden("PageName", "vouchers.aspx", ""))
                 StringBlock.Send(component.insHidden("ModuleID", GetModuleID, ""))

@@ -187,6 +187,18 @@ Public Class AdminToolsTests
     End Sub
 
     <Fact>
+    Public Sub FormsWithAFileFieldPostItAsMultipart()
+        Dim b As Browser = Admin()
+        For Each page As String In {"admaffiliate.aspx?DoAction=ModifyImage", "admdiscounts.aspx?DoAction=ModifyDiscount", "admvouchers.aspx?DoAction=ModifyVoucher", "admnewsletters.aspx?DoAction=ChangeTemplate"}
+            Dim forms = Regex.Matches(b.Get("cwadmin/" & page & "&PortalID=0"), "<form[^>]*>(?:(?!</form>).)*type=""file""", RegexOptions.Singleline)
+            Assert.True(forms.Count > 0, page)
+            For Each form As Match In forms
+                Assert.Contains("enctype=""multipart/form-data""", Regex.Match(form.Value, "<form[^>]*>").Value)
+            Next
+        Next
+    End Sub
+
+    <Fact>
     Public Sub CategoriesAreAddedMassUpdatedAndDeleted()
         Dim b As Browser = Admin()
         Dim form As String = b.Get("cwadmin/admcategory.aspx?ModuleID=9&Show=AddCategory&PortalID=0")
