@@ -300,8 +300,17 @@ Public Class clsViewCart
         sTemp.Send(clsMembers.PUB_Signup_Verify_Form("Membership"))
 
         sTemp.Send("<script type=""text/javascript"" language=""JavaScript"">")
+        ' A member's Your Information (frmAddress) is checked by VerifyAddress and saved before the payment goes.
+        sTemp.Send("function saveAddress()")
+        sTemp.Send("{")
+        sTemp.Send("if (!document.frmAddress) return true;")
+        sTemp.Send("if (!VerifyAddress()) return false;")
+        sTemp.Send("doPostBack(document.frmAddress.action,document.frmAddress,'EmailAddress,StreetAddress,City,State,ZipCode,Country');")
+        sTemp.Send("return true;")
+        sTemp.Send("}")
         sTemp.Send("function doSaveSignup()")
         sTemp.Send("{")
+        sTemp.Send("if (!saveAddress()) return;")
         sTemp.Send("document.getElementById('Step3').className='CartStepsOn';")
         sTemp.Send("document.getElementById('updateinfo').innerHTML=unescape('" & clsEncoding.EscQuotes(IIf(Trim(component.Setup(GetModuleID, "OrderFinalText")) <> "", component.Setup(GetModuleID, "OrderFinalText"), component.LangText("Loading payment form, please wait...", True))) & "');")
         sTemp.Send("document[document.frmUpdate.PaymentMethod.value].submit();")
@@ -309,6 +318,7 @@ Public Class clsViewCart
 
         sTemp.Send("function PayByCheck()")
         sTemp.Send("{")
+        sTemp.Send("if (!saveAddress()) return;")
         sTemp.Send("document.getElementById('Step3').className='CartStepsOn';")
         sTemp.Send("ajaxLoadPage('viewcart_ajax.aspx?DoAction=PayCheck&InvoiceID=" & clsEncoding.UrlEncode(GetInvoiceID) & "','updateinfo');")
         sTemp.Send("}")
