@@ -216,6 +216,8 @@ Public Class clsHotOrNot
             TABLE.Send("</tr>")
             TABLE.Send("</table>")
 
+            ' The Report Listing button, as the business listing shows it; the script below gives it the photo's address.
+            TABLE.Send("<p align=""center"">" & component.InsButton("Report Listing", "reportlist.aspx", "", "", "", "", "HotNotReport") & "</p>")
             TABLE.Send("<script type=""text/javascript"">")
             TABLE.Send("document.getElementById('HotNotReport').href='reportlist.aspx?URL=" & clsEncoding.UrlEncode("/hotornot.aspx?DoAction=ViewPicture&UploadID=" & strUploadID) & "&UniqueID=" & clsEncoding.UrlEncode(strUploadID) & "&ModuleID=" & GetModuleID & "';")
             TABLE.Send("</script>")
