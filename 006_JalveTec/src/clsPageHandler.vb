@@ -117,8 +117,8 @@ Public Class clsPageHandler
             Dim bFits As Boolean = True
             For Each strCondition As String In Split(strRow(1), "&")
                 If strCondition = "" Then Continue For
-                If strCondition.StartsWith("DoAction=") Then
-                    If Not String.Equals(objRequest("DoAction"), strCondition.Substring(9), StringComparison.OrdinalIgnoreCase) Then bFits = False
+                If strCondition.Contains("=") Then
+                    If Not String.Equals(objRequest(Split(strCondition, "=")(0)), Split(strCondition, "=")(1), StringComparison.OrdinalIgnoreCase) Then bFits = False
                 ElseIf objRequest(strCondition) = "" Then
                     bFits = False
                 End If
@@ -130,7 +130,7 @@ Public Class clsPageHandler
 
     ''' <summary>
     ''' The page's own links, above the module's content: one for each row of the page with a label (column link),
-    ''' in the rows' order. The link asks for the row's DoAction and carries the request's values of the other names
+    ''' in the rows' order. The link asks for the row's DoAction (or other Name=value) and carries the request's values of the other names
     ''' of its condition (a row whose names the request lacks gives no link), ModuleID and PortalID.
     ''' </summary>
     Public Shared Function Page_Links(ByVal strPage As String, ByVal objRequest As HttpRequest) As String
@@ -145,7 +145,7 @@ Public Class clsPageHandler
             If strRow(8) = "" Then Continue For
             Dim strQuery As String = ""
             For Each strCondition As String In Split(strRow(1), "&")
-                If strCondition.StartsWith("DoAction=") Then
+                If strCondition.Contains("=") Then
                     strQuery &= "&" & strCondition
                 ElseIf strCondition <> "" Then
                     If objRequest(strCondition) = "" Then strQuery = Nothing : Exit For

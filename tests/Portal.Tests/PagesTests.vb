@@ -147,6 +147,26 @@ Public Class PagesTests
     End Sub
 
     <Fact>
+    Public Sub WindowsAndFramesAPageOpensShowNoPageLinks()
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
+        Dim html As String = admin.Get("cwadmin/admarticles.aspx?PortalID=0")
+        Assert.Contains("class=""PageLinks""", html)
+        ' Customize Layout's "Add Access Key" opens the access keys in a frame: the keys alone, each one assigned by script.
+        html = admin.Follow(html, "Customize Layout")
+        Dim frame As Match = Regex.Match(html, "src=""(/cwadmin/admarticles\.aspx\?DoAction=SelectKeys&Offset=)'\+iOffset\+'(&TopMenu=False)""")
+        Assert.True(frame.Success, html)
+        html = admin.Get(frame.Groups(1).Value & "1" & frame.Groups(2).Value)
+        Assert.Contains("function assignKey(", html)
+        Assert.Contains(">Members</td>", html)
+        Assert.DoesNotContain("PageLinks", html)
+        Assert.DoesNotContain("AdminTopMenu", html)
+        ' The invoice form's product picker (tools.js) likewise.
+        html = admin.Get("cwadmin/admshopmall.aspx?DoAction=SelectProduct&Populate=Invoice&TopMenu=False&PortalID=0")
+        Assert.Contains("name=""frmSearch""", html)
+        Assert.DoesNotContain("PageLinks", html)
+    End Sub
+
+    <Fact>
     Public Sub SiteScriptStopsWhenAStandInCannotStartAndLeavesTheRunningSiteAlone()
         ' A second site on the SQL port this site's stand-in holds, then on a port no stand-in can take: each
         ' time the script stops with the reason (the stand-in's log), leaves nothing running, and this
