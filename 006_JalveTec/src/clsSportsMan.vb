@@ -436,7 +436,7 @@ Public Class clsSportsMan
                     HTML.Send(component.endTable)
                     HTML.Send(component.endForm)
 
-                    HTML.Send(component.PageList(RS, RecPerAPage, CurrentPage, "/cwadmin/admsports.aspx?DoAction=ManageGame&PortalID=" & component.intPortalID & "&", ""))
+                    HTML.Send(component.PageList(RS, RecPerAPage, CurrentPage, "/cwadmin/admsports.aspx?DoAction=ManagePlayer&PortalID=" & component.intPortalID & "&", ""))
                 End If
                 FoundBoards.Dispose()
             Next

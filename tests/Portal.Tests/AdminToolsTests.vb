@@ -196,7 +196,7 @@ Public Class AdminToolsTests
     <Fact>
     Public Sub CategorySavedFromItsFormKeepsItsModule()
         Dim b As Browser = Admin()
-        Dim html As String = b.Submit(b.Get("cwadmin/admcategory.aspx?ModuleID=9&Show=AddCategory&PortalID=0"), "frmModifyCategory", New Dictionary(Of String, String) From {{"CategoryName", "Pruning"}})
+        Dim html As String = b.Submit(b.Follow(b.Get("cwadmin/admcategory.aspx?ModuleID=9&PortalID=0"), "Add Category"), "frmModifyCategory", New Dictionary(Of String, String) From {{"CategoryName", "Pruning"}})
         ' The upload page hands the form on (its script submits it).
         b.Submit(html, "frmUpload", New Dictionary(Of String, String))
         Assert.Equal(9, CInt(site.Scalar("SELECT ModuleID FROM CategoriesModules WHERE CatID=(SELECT CatID FROM Categories WHERE CategoryName='Pruning')")))

@@ -70,7 +70,7 @@ Public Class LearningTests
         Assert.True(CBool(site.Scalar("SELECT Active FROM ELearnStudents WHERE StudentID=" & student)))
 
         ' The exam: its list, its questions, one try only, the grade.
-        Assert.Contains("ExamID=" & exam, ann.Get("elearning.aspx?DoAction=TakeExam"))
+        Assert.Contains("ExamID=" & exam, ann.Follow(ann.Get("elearning.aspx"), "Exams"))
         Assert.Contains("Capital of France", ann.Get("elearning.aspx?DoAction=TakeExam&ExamID=" & exam))
         ann.Post("elearning.aspx?DoAction=SaveExam", "ExamID=" & exam & "&" & q1 & "=4&" & q2 & "=paris")
         Assert.Contains("ExamSuccessfull", ann.Location)
@@ -92,7 +92,7 @@ Public Class LearningTests
 
         Dim cid As Browser = Member("cid")
         cid.Post("elearning.aspx?DoAction=SaveCourse", "CatID=37201&CourseID=" & course)
-        html = cid.Get("elearning.aspx?DoAction=Homework")
+        html = cid.Follow(cid.Get("elearning.aspx"), "Homework")
         Dim file As String = Regex.Match(html, "href=""/attachments/([^""]+)""[^>]*>Download").Groups(1).Value
         Assert.Equal("etre avoir", New Browser(site).Get("attachments/" & file))
         html = cid.PostFile("upload.aspx?DoAction=SaveHomework", "UploadDirectory=AttachmentDir&PageName=elearning.aspx&ModuleID=37&FileType=All&CourseID=" & course & "&HomeID=" & home, "FileName", "answer.txt", "je suis")
@@ -192,7 +192,7 @@ Public Class LearningTests
         admin.Post("cwadmin/admsports.aspx?DoAction=SaveSport&PortalID=0", "SportID=&SportName=Hockey&TeamYear=2030&MenSport=0")
         Dim soccer As String = Q("SELECT SportID FROM Sports WHERE SportName='Soccer'")
         Assert.Contains("Hockey", admin.Get("cwadmin/admsports.aspx?DoAction=ManageSport"))
-        Assert.Contains("name=""Opponent""", admin.Get("cwadmin/admsports.aspx?DoAction=ModifyGame"))
+        Assert.Contains("name=""Opponent""", admin.Follow(admin.Get("cwadmin/admsports.aspx?PortalID=0"), "Add Game"))
         For Each game As String In {"Opponent=Tigers&HomeScore=3&OpponentScore=1&PlayDate=" & Date.Today.AddDays(-7).ToString("MM\/dd\/yyyy"), "Opponent=Lions&HomeScore=0&OpponentScore=0&PlayDate=" & Date.Today.AddDays(2).ToString("MM\/dd\/yyyy")}
             admin.Post("cwadmin/admsports.aspx?DoAction=SaveGame&PortalID=0", "GameID=&SportID=" & soccer & "&Highlights=Great+save&PlayTime=7pm&Location=Home&" & game)
         Next
@@ -202,6 +202,7 @@ Public Class LearningTests
         html = admin.PostFile("cwadmin/upload.aspx?DoAction=SaveCoach&PortalID=0", "UploadDirectory=ImageDir&PageName=/cwadmin/admsports.aspx&UploadVar=COACH&ModuleID=45&CoachID=&Page=&SportID=" & soccer & "&FullName=Bill+Shank&CoachTitle=Head+Coach&Bios=Veteran", "FileName", "", "")
         admin.Submit(html, "frmUpload", New Dictionary(Of String, String))
         Assert.Contains("Bill Shank", admin.Get("cwadmin/admsports.aspx"))
+        Assert.Contains("Messi", admin.Follow(admin.Get("cwadmin/admsports.aspx?PortalID=0"), "Manage Players"))
 
         Dim guest As New Browser(site)
         Assert.Contains("Lions", guest.Get("sportsman.aspx"))

@@ -338,7 +338,9 @@ Public Class MembersTests
         admin.Post("cwadmin/admuserpages.aspx?DoAction=SaveTemplate&PortalID=0", "TemplateID=&TemplateName=Plain&HTMLCode=%3Cb%3Esite%3C%2Fb%3E&Sel1=%7C1%7C")
         Dim template As String = CStr(site.Scalar("SELECT TemplateID FROM UPagesTemplates WHERE TemplateName='Plain'"))
         Dim alice As Browser = LoggedIn("alice"), bob As Browser = LoggedIn("bob")
-        Dim html As String = alice.Submit(alice.Post("userpages.aspx?DoAction=SaveSite", "SiteName=Alice+Site&Description=My+site&Guestbook=1"), "frmCreateSite", New Dictionary(Of String, String))
+        ' The user pages' own link opens the site form; its save hands the site on to the first page's form.
+        Dim html As String = alice.Follow(alice.Get("userpages.aspx"), "Create Your Site")
+        html = alice.Submit(alice.Submit(html, "frmCreateSite", New Dictionary(Of String, String) From {{"SiteName", "Alice Site"}, {"Description", "My site"}, {"Guestbook", "1"}}), "frmCreateSite", New Dictionary(Of String, String))
         Assert.Contains("userpages.aspx?DoAction=SavePage", html)
         alice.Post("userpages.aspx?DoAction=SavePage", "SiteName=Alice+Site&Description=My+site&Guestbook=1&TemplateID=" & template & "&PageID=&PageName=default&PageTitle=Welcome&PageText=Hello")
         Assert.Contains("DoAction=PageSaved", alice.Location)

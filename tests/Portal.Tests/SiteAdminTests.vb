@@ -208,7 +208,7 @@ Public Class SiteAdminTests
     <Fact>
     Public Sub PortalIsCreatedSetUpAndGivenPagesWithinTheLicence()
         Dim b As Browser = Admin()
-        Dim form As String = b.Get("cwadmin/admportals.aspx?DoAction=ModifyPortal")
+        Dim form As String = b.Follow(b.Get("cwadmin/admportals.aspx?PortalID=0"), "Add Portal")
         For Each title As String In {"Walnut Growers", "Pecan Club"}
             Dim upload As String = b.Submit(form, "frmPortal", New Dictionary(Of String, String) From {{"PortalTitle", title}, {"Description", "Growers"}, {"ISAPIURL", LCase(title.Split(" "c)(0))}})
             b.Submit(upload, "frmUpload", New Dictionary(Of String, String))
