@@ -12,7 +12,7 @@ INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, 
 [[GO]]
 INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('5', '5', 'Discounts', 'Discounts', 'discounts.aspx', '/cwadmin/admdiscounts.aspx', '1', '1', '1', '5', '', '', '', '', '', '', '0')
 [[GO]]
-INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('6', '6', 'Reseller Pricing', 'Reseller Pricing', '', '/cwadmin/admvar.aspx', '0', '1', '1', '6', '', '', '', '', '', '', '0')
+INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('6', '6', 'Reseller Pricing', 'Reseller Pricing', 'var.aspx', '/cwadmin/admvar.aspx', '1', '1', '1', '6', '', '', '', '', '', '', '0')
 [[GO]]
 INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('7', '7', 'User Pages', 'User Pages', 'userpages.aspx', '/cwadmin/admuserpages.aspx', '1', '1', '1', '7', '', '', '', '', '', '', '0')
 [[GO]]
@@ -56,7 +56,7 @@ INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, 
 [[GO]]
 INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('29', '29', 'Signup', 'Signup', 'signup.aspx', '', '1', '1', '1', '27', '', '', '', '', '', '', '0')
 [[GO]]
-INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('30', '30', 'Site Map', 'Site Map', '', '', '0', '1', '1', '28', '', '', '', '', '', '', '0')
+INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('30', '30', 'Site Map', 'Site Map', 'sitemap.aspx', '', '1', '1', '1', '28', '', '', '', '', '', '', '0')
 [[GO]]
 INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('31', '31', 'Auctions', 'Auctions', 'auction.aspx', '/cwadmin/admauction.aspx', '1', '1', '1', '29', '', '', '', '', '', '', '0')
 [[GO]]
@@ -110,9 +110,9 @@ INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, 
 [[GO]]
 INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('56', '56', 'International News', 'International News', '', '', '0', '1', '1', '54', '', '', '', '', '', '', '0')
 [[GO]]
-INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('57', '57', 'Horoscopes', 'Horoscopes', '', '', '0', '1', '1', '55', '', '', '', '', '', '', '0')
+INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('57', '57', 'Horoscopes', 'Horoscopes', 'horoscopes.aspx', '', '1', '1', '1', '55', '', '', '', '', '', '', '0')
 [[GO]]
-INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('58', '58', 'PCR', 'PCR', '', '/cwadmin/admpcr.aspx', '0', '1', '1', '56', '', '', '', '', '', '', '0')
+INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('58', '58', 'PCR', 'PCR', 'pcr.aspx', '/cwadmin/admpcr.aspx', '1', '1', '1', '56', '', '', '', '', '', '', '0')
 [[GO]]
 INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('59', '59', 'SugarCRM', 'SugarCRM', '', '/cwadmin/admsugarcrm.aspx', '0', '1', '1', '57', '', '', '', '', '', '', '0')
 [[GO]]
@@ -160,6 +160,12 @@ INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, 
 INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('0', '201', 'Forums', 'Forums', 'account.aspx?Show=Forums', '', '8', '1', '1', '7', '', '', '', '', '', '', '0')
 [[GO]]
 INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('0', '201', 'Affiliate', 'Affiliate', 'account.aspx?Show=Affiliate', '', '8', '1', '1', '8', '', '', '', '', '', '', '0')
+[[GO]]
+INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('0', '201', 'Memberships', 'Memberships', 'account.aspx?Show=Memberships', '', '8', '1', '1', '9', '', '', '', '', '', '', '0')
+[[GO]]
+INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('0', '201', 'Ad Stats', 'Ad Stats', 'account.aspx?Show=AdStats', '', '8', '1', '1', '10', '', '', '', '', '', '', '0')
+[[GO]]
+INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('0', '201', 'Profile', 'Profile', 'account.aspx?Show=Profile', '', '8', '1', '1', '11', '', '', '', '', '', '', '0')
 [[GO]]
 -- Access keys 1-4 and classes 1-4 take their ids in this order. Key 2 is the administrator key;
 -- the installer's admin is class 2 with keys |1|,|2|,|3|,|4|; new members start in class 4 (StartupClass).
