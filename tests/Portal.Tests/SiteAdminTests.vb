@@ -242,6 +242,9 @@ Public Class SiteAdminTests
         Assert.Contains("<COMPANYNAME>Nut Co</COMPANYNAME>", CStr(site.Scalar("SELECT ScriptText FROM PortalScripts WHERE ScriptType='SETTINGS' AND PortalID=" & id)))
         b.Post("cwadmin/admportals.aspx?DoAction=SavePayment&PortalID=" & id, "PayPal=pay@example.com")
         Assert.Contains("<PayPal>pay@example.com</PayPal>", CStr(site.Scalar("SELECT ScriptText FROM PortalScripts WHERE ScriptType='PayGateways' AND PortalID=" & id)))
+        ' The portal's own admin tree lists the members through admportals.
+        html = b.Get(Regex.Match(b.Get("cwadmin/default.aspx?PortalID=" & id), "/cwadmin/admportals\.aspx\?DoAction=Members&amp;PortalID=\d+").Value.Replace("&amp;", "&"))
+        Assert.Contains("name=""SearchFor""", html)
         ' Deleted with its folder.
         Assert.Contains("No portals have been added.", b.Post("cwadmin/admportals.aspx", "DoAction=DeletePortal&PortalID=" & id))
         Assert.False(Directory.Exists(folder))
