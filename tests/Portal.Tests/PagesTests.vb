@@ -164,6 +164,10 @@ Public Class PagesTests
         html = admin.Get("cwadmin/admshopmall.aspx?DoAction=SelectProduct&Populate=Invoice&TopMenu=False&PortalID=0")
         Assert.Contains("name=""frmSearch""", html)
         Assert.DoesNotContain("PageLinks", html)
+        ' An admin form's Select Pictures box opens uploadimages.aspx beside the admin page.
+        html = admin.Follow(admin.Get("cwadmin/admauction.aspx?PortalID=0"), "Post an Ad")
+        html = admin.Get("cwadmin/" & Regex.Match(html, "src=\\'(uploadimages\.aspx\?[^\\]*)\\'").Groups(1).Value)
+        Assert.Contains("name=""frmUploadImage""", html)
     End Sub
 
     <Fact>
