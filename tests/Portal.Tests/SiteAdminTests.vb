@@ -43,7 +43,8 @@ Public Class SiteAdminTests
     <Fact>
     Public Sub ModuleStatsShowTheBoxesTheAdminChose()
         Dim b As Browser = Admin()
-        Dim html As String = b.Get("cwadmin/admmodulestats.aspx")
+        ' The tree's Module Stats page links the form that picks its boxes.
+        Dim html As String = b.Follow(b.Get("cwadmin/admmodulestats.aspx?DoAction=ModuleStats&PortalID=0"), "Customize")
         Assert.Contains("value=""[[advertising]]""", html)
         Assert.Contains("assign(&#39;[[members]]&#39;)", b.Get("cwadmin/admmodulestats.aspx?DoAction=Dropdown&TopMenu=False&Field=Field3"))
         ' An unknown box name draws nothing.
@@ -107,11 +108,13 @@ Public Class SiteAdminTests
     <Fact>
     Public Sub ReportsRunTheSqlTheAdminSaved()
         Dim b As Browser = Admin()
-        Dim form As String = b.Get("cwadmin/admreports.aspx?DoAction=Modify")
+        ' The tree's Custom Reports page links the report form and the list of saved reports.
+        Dim form As String = b.Follow(b.Get("cwadmin/admreports.aspx?PortalID=0"), "Add Report")
         Dim canned As String = WebUtility.HtmlDecode(Regex.Match(form, "<option value=""([^""]*)"">List All Members").Groups(1).Value)
         b.Submit(form, "frmReports", New Dictionary(Of String, String) From {{"ReportTitle", "All members"}, {"SqlStatement", canned}, {"Head1", "User"}, {"Body1", "Username"}, {"Body2", "AccessKeys"}})
         Dim html As String = b.Submit(form, "frmReports", New Dictionary(Of String, String) From {{"ReportTitle", "Letters"}, {"SqlStatement", "SELECT Username,EmailAddress FROM Members WHERE Username='admin'"}, {"Head1", "Name"}, {"Body1", "Username"}, {"Body2", "EmailAddress"}})
         Assert.Contains("Letters", html)
+        Assert.Contains("All members", b.Follow(b.Get("cwadmin/admreports.aspx?PortalID=0"), "Manage Reports"))
         Dim members As String = CStr(site.Scalar("SELECT ID FROM Scripts WHERE Description='All members'"))
         html = b.Post("cwadmin/admreports.aspx", "DoAction=Print&ScriptID=" & members)
         Assert.StartsWith("<table width=""640""><tr><td valign=""top"">User</td>", html)
