@@ -426,13 +426,16 @@ Public Class MembersTests
     <Fact>
     Public Sub AdminMailsNotesAndExportsAMember()
         Dim admin As Browser = LoggedIn("admin", "Secret1")
-        Dim form As String = admin.Get("cwadmin/admmembers.aspx?DoAction=EmailUser&UserID=" & UserID("bob"))
+        ' The member's edit form (the list's row) links the mail form, the notes and the vCard.
+        Dim member As String = admin.Get("cwadmin/admmembers.aspx?DoAction=ModifyMember&UserID=" & UserID("bob") & "&PortalID=0")
+        Dim form As String = admin.Follow(member, "Email User")
         Assert.Contains("Email has been sent successfully", admin.Submit(form, "frmContact", New Dictionary(Of String, String) From {{"Subject", "Account check"}, {"EmailBody", "Hello Bob"}}))
         Assert.Contains(Mails(), Function(m) m.Contains("To: bob@example.com") AndAlso m.Contains("Subject: Account check"))
         admin.Post("cwadmin/admmembers.aspx?DoAction=SaveNote", "UserID=" & UserID("bob") & "&UserNotes=Called+him")
         Assert.Contains("Called him", admin.Post("cwadmin/admmembers.aspx?DoAction=SaveNote", "UserID=" & UserID("bob") & "&UserNotes=Wrote+back"))
         Assert.Matches("(?s)Wrote back.*Called him", CStr(site.Scalar("SELECT UserNotes FROM Members WHERE Username='bob'")))
-        Assert.Contains("EMAIL;INTERNET:bob@example.com", admin.Get("cwadmin/admmembers.aspx?DoAction=ExportVCard&UserID=" & UserID("bob")))
+        Assert.Contains("Called him", admin.Follow(member, "Notes"))
+        Assert.Contains("EMAIL;INTERNET:bob@example.com", admin.Follow(member, "Export vCard"))
     End Sub
 
     <Fact>
