@@ -338,7 +338,9 @@ Public Class MembersTests
         admin.Post("cwadmin/admuserpages.aspx?DoAction=SaveTemplate&PortalID=0", "TemplateID=&TemplateName=Plain&HTMLCode=%3Cb%3Esite%3C%2Fb%3E&Sel1=%7C1%7C")
         Dim template As String = CStr(site.Scalar("SELECT TemplateID FROM UPagesTemplates WHERE TemplateName='Plain'"))
         Dim alice As Browser = LoggedIn("alice"), bob As Browser = LoggedIn("bob")
-        Dim html As String = alice.Submit(alice.Post("userpages.aspx?DoAction=SaveSite", "SiteName=Alice+Site&Description=My+site&Guestbook=1"), "frmCreateSite", New Dictionary(Of String, String))
+        ' The user pages' own link opens the site form; its save hands the site on to the first page's form.
+        Dim html As String = alice.Follow(alice.Get("userpages.aspx"), "Create Your Site")
+        html = alice.Submit(alice.Submit(html, "frmCreateSite", New Dictionary(Of String, String) From {{"SiteName", "Alice Site"}, {"Description", "My site"}, {"Guestbook", "1"}}), "frmCreateSite", New Dictionary(Of String, String))
         Assert.Contains("userpages.aspx?DoAction=SavePage", html)
         alice.Post("userpages.aspx?DoAction=SavePage", "SiteName=Alice+Site&Description=My+site&Guestbook=1&TemplateID=" & template & "&PageID=&PageName=default&PageTitle=Welcome&PageText=Hello")
         Assert.Contains("DoAction=PageSaved", alice.Location)
@@ -424,13 +426,16 @@ Public Class MembersTests
     <Fact>
     Public Sub AdminMailsNotesAndExportsAMember()
         Dim admin As Browser = LoggedIn("admin", "Secret1")
-        Dim form As String = admin.Get("cwadmin/admmembers.aspx?DoAction=EmailUser&UserID=" & UserID("bob"))
+        ' The member's edit form (the list's row) links the mail form, the notes and the vCard.
+        Dim member As String = admin.Get("cwadmin/admmembers.aspx?DoAction=ModifyMember&UserID=" & UserID("bob") & "&PortalID=0")
+        Dim form As String = admin.Follow(member, "Email User")
         Assert.Contains("Email has been sent successfully", admin.Submit(form, "frmContact", New Dictionary(Of String, String) From {{"Subject", "Account check"}, {"EmailBody", "Hello Bob"}}))
         Assert.Contains(Mails(), Function(m) m.Contains("To: bob@example.com") AndAlso m.Contains("Subject: Account check"))
         admin.Post("cwadmin/admmembers.aspx?DoAction=SaveNote", "UserID=" & UserID("bob") & "&UserNotes=Called+him")
         Assert.Contains("Called him", admin.Post("cwadmin/admmembers.aspx?DoAction=SaveNote", "UserID=" & UserID("bob") & "&UserNotes=Wrote+back"))
         Assert.Matches("(?s)Wrote back.*Called him", CStr(site.Scalar("SELECT UserNotes FROM Members WHERE Username='bob'")))
-        Assert.Contains("EMAIL;INTERNET:bob@example.com", admin.Get("cwadmin/admmembers.aspx?DoAction=ExportVCard&UserID=" & UserID("bob")))
+        Assert.Contains("Called him", admin.Follow(member, "Notes"))
+        Assert.Contains("EMAIL;INTERNET:bob@example.com", admin.Follow(member, "Export vCard"))
     End Sub
 
     <Fact>
