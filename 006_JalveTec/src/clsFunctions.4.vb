@@ -69,7 +69,7 @@ Partial Public Class clsFunctions
                 strOrder = "BG.DatePosted DESC"
             Case enTable.Business
                 strAlias = "BL"
-                strColumns = "BL.BusinessID,BL.BusinessName,BL.Description,BL.CatID,BL.DatePosted,BL.Visits,BL.UserID,CAT.ListUnder,CAT.AccessKeys,CAT.AccessHide"
+                strColumns = "BL.BusinessID,BL.BusinessName,BL.Description,BL.CatID,BL.DatePosted,BL.Visits,BL.UserID,BL.SiteURL,BL.Address,BL.City,BL.State,BL.ZipCode,BL.PhoneNumber,BL.FaxNumber,BL.ContactEmail,CAT.ListUnder,CAT.AccessKeys,CAT.AccessHide," & Pricing_Select_Tables_SQL("BL.BusinessID", 20) & "," & Upload_SQL_Select("BL.BusinessID", 20, "1", "FileName")
                 strFrom = "BusinessListings AS BL,Categories AS CAT"
                 strWhere = "BL.CatID=CAT.CatID AND BL.Approved='1' AND BL.LinkID=BL.BusinessID AND BL.PortalID=" & strPortal
                 strOrder = "BL.DatePosted DESC"

@@ -234,6 +234,8 @@ Public Class ListingsTests
         Assert.Contains("Luigi Pizza", html)
         Assert.Contains("Springfield", html)
         Assert.Contains("Average Visit Rating", html)
+        ' The directory's main page lists the newest listings.
+        Assert.Contains("Luigi Pizza", New Browser(site).Get("businesses.aspx"))
         Assert.Contains("could not be found", New Browser(site).Get("businesses.aspx?DoAction=Display&CatID=20101&BusinessID=1"))
         Assert.Contains("Luigi Pizza", ivy.Get("businesses.aspx?DoAction=Manage"))
     End Sub
