@@ -119,6 +119,7 @@ Public Class clsWeather
                 objStringBlock.Send(Replace(Replace(objXTR.Value, "(provided by The Weather Channel)", ""), "Full Forecast at Yahoo! Weather", "") & "<br/>")
             End If
         Loop
+        objXTR.Close()
 
         objStringBlock.Send("</p>")
 
