@@ -120,7 +120,11 @@ Public Class PagesTests
         Assert.True(302 = admin.Status, html)
         Assert.Contains("<WebSiteName>Walnut Portal</WebSiteName>", CStr(site.Scalar("SELECT ScriptText FROM Scripts WHERE ScriptType='SETUP'")))
         Assert.DoesNotContain("<>", CStr(site.Scalar("SELECT ScriptText FROM Scripts WHERE ScriptType='SETUP'")))
-        Assert.Contains("Walnut Portal</title>", New Browser(site).Get(""))
+        html = New Browser(site).Get("")
+        Assert.Contains("Walnut Portal</title>", html)
+        ' The other settings, saved as the form showed them, keep every module of the install in the menu.
+        Assert.Contains("href=""cauction.aspx""", html)
+        Assert.Contains("href=""click2call.aspx""", html)
 
         ' A security role: FAQ administration given to key 4 (members) as well. (The session names carry
         ' the site name, so the new name asks for a new login.)
