@@ -199,7 +199,10 @@ Public Class clsUpload
                 Case "jpeg", "jpg"
                     OutStream.Save(sDir & "thumb_" & sImage, Imaging.ImageFormat.Jpeg)
                 Case "gif"
-                    OutStream.Save(sDir & "thumb_" & sImage, Imaging.ImageFormat.Gif)
+                    ' Through a stream: given a file name, Mono's GIF encoder creates it readable by its owner alone.
+                    Using objFile As New FileStream(sDir & "thumb_" & sImage, FileMode.Create)
+                        OutStream.Save(objFile, Imaging.ImageFormat.Gif)
+                    End Using
                 Case "png"
                     OutStream.Save(sDir & "thumb_" & sImage, Imaging.ImageFormat.Png)
                 Case "bmp"
@@ -225,7 +228,9 @@ Public Class clsUpload
                 Case "jpeg", "jpg"
                     OutStream.Save(sDir & "large_" & sImage, Imaging.ImageFormat.Jpeg)
                 Case "gif"
-                    OutStream.Save(sDir & "large_" & sImage, Imaging.ImageFormat.Gif)
+                    Using objFile As New FileStream(sDir & "large_" & sImage, FileMode.Create)
+                        OutStream.Save(objFile, Imaging.ImageFormat.Gif)
+                    End Using
                 Case "png"
                     OutStream.Save(sDir & "large_" & sImage, Imaging.ImageFormat.Png)
                 Case "bmp"
@@ -252,7 +257,9 @@ Public Class clsUpload
                 Case "jpeg", "jpg"
                     OutStream.Save(sDir & "slarge_" & sImage, Imaging.ImageFormat.Jpeg)
                 Case "gif"
-                    OutStream.Save(sDir & "slarge_" & sImage, Imaging.ImageFormat.Gif)
+                    Using objFile As New FileStream(sDir & "slarge_" & sImage, FileMode.Create)
+                        OutStream.Save(objFile, Imaging.ImageFormat.Gif)
+                    End Using
                 Case "png"
                     OutStream.Save(sDir & "slarge_" & sImage, Imaging.ImageFormat.Png)
                 Case "bmp"

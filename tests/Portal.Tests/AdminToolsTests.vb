@@ -272,6 +272,18 @@ Public Class AdminToolsTests
         Assert.True(File.Exists(Path.Combine(site.WorkDir, "site", "web.config")))
     End Sub
 
+    <Fact>
+    Public Sub PictureOfAListingIsServedInItsResizedSizes()
+        ' What a listing form's Select Pictures box posts: the picture and its resized copies, for nginx to serve.
+        Upload("upload.aspx?DoAction=SaveImage", New Dictionary(Of String, String) From {{"UploadDirectory", "ImageDir"}, {"PageName", "uploadimages.aspx"}, {"ModuleID", "20"}, {"UniqueID", "20901"}}, "pixel.gif")
+        Dim name As String = Path.GetFileName(Directory.GetFiles(Path.Combine(site.WorkDir, "site", "images"), "thumb_*l.gif").Single()).Substring(6)
+        For Each size As String In {"", "thumb_", "large_", "slarge_"}
+            Dim guest As New Browser(site)
+            guest.Get("images/" & size & name)
+            Assert.True(200 = guest.Status, size & name & ": " & guest.Status)
+        Next
+    End Sub
+
     ''' <summary>Posts a form with a small GIF as FileName (multipart), logged in as the admin.</summary>
     Private Sub Upload(ByVal page As String, ByVal fields As Dictionary(Of String, String), ByVal fileName As String)
         Dim cookies As New CookieContainer()
