@@ -116,6 +116,9 @@ Public Class CommunityTests
         html = admin.Submit(admin.Get("cwadmin/admarticles.aspx?PortalID=0"), "frmArticles", New Dictionary(Of String, String) From {{"DoAction", "ApproveArticles"}, {"ArticleID", article}})
         Assert.Equal("1", Str("SELECT Status FROM Articles WHERE ArticleID=" & article))
         Assert.Contains("Grafting pecans", html)
+        ' The form's Related Articles picker (scripts/other/articles.js) opens for a member who may post.
+        admin.Submit(admin.Get("cwadmin/admsecurity.aspx?ModuleID=994"), "frmSecurity", New Dictionary(Of String, String) From {{"ArticlesPost", "|2|,|4|"}})
+        Assert.Contains("applyArticle(\u0027" & article & "\u0027", carla.Get("cwadmin/admarticles.aspx?DoAction=SelectArticle&TopMenu=False"))
     End Sub
 
     <Fact>
