@@ -92,11 +92,12 @@ mkdir -p "$RUN/sqlserver" "$RUN/nginx-tmp" "$RUN/mail"
 
 # Build and lay out the site root.
 for p in "${PROJECTS[@]}"; do dotnet build "$p" -nologo -v q -c Debug >"$RUN/build.log" 2>&1 || { cat "$RUN/build.log"; exit 1; }; done
-# start keeps what the site wrote under its root (uploads, portal and member folders); install begins empty.
+# start keeps what the site wrote under its root (uploads, portal and member folders, layouts saved by Customize
+# Layout: a file newer than its source stays); install begins empty.
 [ "${1:-start}" = install ] && rm -rf "$SITE"
 mkdir -p "$SITE/bin" "$SITE/attachments/sql"
 for p in "${PROJECTS[@]}"; do cp "$(dirname "$p")"/bin/Debug/*.dll "$SITE/bin/"; done
-for d in "${SITE_PARTS[@]}"; do cp -r "$d"/. "$SITE/"; done
+for d in "${SITE_PARTS[@]}"; do cp -ru "$d"/. "$SITE/"; done
 
 # SMTP stand-in: the mail the site sends is kept as files in RUN_DIR/mail/.
 standin smtp python3 stubs/smtp/server.py --port 0 --dir "$RUN/mail"
