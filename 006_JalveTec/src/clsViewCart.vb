@@ -179,6 +179,7 @@ Public Class clsViewCart
         End If
 
         rst.Dispose()
+        sTemp.Send(component.CountryJavaScript())
         sTemp.Send(component.startFieldset("viewcart_ajax.aspx?DoAction=SaveAddress&ContinueURL=" & clsEncoding.UrlEncode(component.Request("ContinueURL", True)), "Your Information", "Address", True, False, "ajaxpublicframe", True, ""))
         sTemp.Send(component.makeLabel("Email Address", False, True, False, False, "", "", ""))
         sTemp.Send(component.insTextbox("EmailAddress", "200", "100", component.GetUserInformation("EmailAddress", ""), "Textbox", "", "", "", "", "") & "<br/>")

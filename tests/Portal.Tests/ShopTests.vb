@@ -83,6 +83,7 @@ Public Class ShopTests
         buyer.Post("viewcart_ajax.aspx?DoAction=SaveAddress", "EmailAddress=hank@example.com&StreetAddress=1+Main&City=Akron&State=Ohio&ZipCode=44301&Country=United+States")
         Assert.Equal("Akron", CStr(site.Scalar("SELECT City FROM Members WHERE Username='hank'")))
         html = buyer.Get("viewcart_ajax.aspx?DoAction=UpdateAddress")
+        Assert.Contains("function StateBox(", html)
         Assert.Contains("Ohio Tax", html)
         Assert.Contains("$44.00", html)
         Assert.Contains("Pay by Check / Money Order", html)
