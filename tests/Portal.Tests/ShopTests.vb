@@ -278,6 +278,13 @@ Public Class ShopTests
         Assert.Contains("$9.00", html)
         Assert.Contains(">FAQ</a>", b.Get("account_ajax.aspx?DoAction=Favorites"))
         Assert.Equal(2, CInt(site.Scalar("SELECT COUNT(*) FROM Favorites WHERE UserID=(SELECT UserID FROM Members WHERE Username='fern')")))
+        ' The favorite's Rename form saves its title; the wish list's Delete removes the product.
+        html = b.Get("account_ajax.aspx?DoAction=Favorites")
+        Dim fav As String = Regex.Match(html, "name=""frm(\d+)""").Groups(1).Value
+        b.Submit(html, "frm" & fav, New Dictionary(Of String, String) From {{"ptext" & fav, "Questions"}})
+        Assert.Equal("Questions", CStr(site.Scalar("SELECT PageTitle FROM Favorites WHERE ID=" & fav)))
+        b.Get(Regex.Match(WebUtility.HtmlDecode(b.Get("account_ajax.aspx?DoAction=WishList")), "account_ajax\.aspx\?DoAction=DeleteWishList&ID=\d+").Value)
+        Assert.Equal(1, CInt(site.Scalar("SELECT COUNT(*) FROM Favorites WHERE UserID=(SELECT UserID FROM Members WHERE Username='fern')")))
     End Sub
 
     <Fact>
