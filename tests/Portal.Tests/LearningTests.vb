@@ -306,7 +306,7 @@ Public Class LearningTests
         Dim jo As Browser = Member("jo")
         Dim html As String = jo.Get("library.aspx?DoAction=ModifyFile&CatID=10101")
         ' Next >> opens the uploader's box: its script hides the form's buttons by these ids first.
-        Assert.Contains("id=""Next_&gt;&gt;""", html)
+        Assert.Contains("id=""Next_>>""", html)
         Assert.Contains("id=""&lt;&lt;_Back""", html)
         Dim fileID As String = Regex.Match(html, "name=""FileID"" value=""(\d+)""").Groups(1).Value
         Dim upload As String = Regex.Match(html, "name=""FileName"" value=""([^""]+)""").Groups(1).Value
