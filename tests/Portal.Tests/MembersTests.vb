@@ -388,7 +388,9 @@ Public Class MembersTests
         Dim waiting As String = alice.Get("account_ajax.aspx?DoAction=Friends")
         Assert.Contains("Waiting Approval", waiting)
         Assert.Contains("DoAction=ApproveFriend&amp;UserID=" & UserID("bob"), waiting)
-        alice.Get("account.aspx?DoAction=ApproveFriend&UserID=" & UserID("bob"))
+        ' Click to Approve (getPublicFrame of ajax.js) runs the answer in the page: the script alone, which reloads the list.
+        Assert.Contains("function getPublicFrame(", alice.Get("scripts/other/ajax.js"))
+        Assert.StartsWith("<script", alice.Get("account.aspx?DoAction=ApproveFriend&UserID=" & UserID("bob")).TrimStart())
         Assert.Contains("userinfo.aspx?UserID=" & UserID("alice"), bob.Get("account_ajax.aspx?DoAction=Friends"))
         Assert.Contains("userinfo.aspx?UserID=" & UserID("bob"), alice.Get("account_ajax.aspx?DoAction=Friends"))
         Assert.DoesNotContain("Waiting Approval", alice.Get("account_ajax.aspx?DoAction=Friends"))

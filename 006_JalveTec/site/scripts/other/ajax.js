@@ -33,3 +33,10 @@ function doPostBack(url, form, fields) {
     }
     return ajaxRequest('POST', url, parts.join('&'));
 }
+// Sends a request whose answer is only script (the friend list's Click to Approve) and runs it in the page.
+function getPublicFrame(url) {
+    var d = document.createElement('div');
+    d.innerHTML = ajaxRequest('GET', url, null);
+    var s = d.getElementsByTagName('script');
+    for (var i = 0; i < s.length; i++) (0, eval)(s[i].text);
+}
