@@ -128,7 +128,10 @@ Public Class MembersTests
         Assert.Contains("successfully saved", alice.Post("profiles.aspx?DoAction=SaveProfile", "EnableComment=1&HotOrNot=1&AboutMe=I+like+tea"))
         bob.Post("profiles.aspx?DoAction=SaveProfile", "EnableComment=1&HotOrNot=1&AboutMe=Bob+likes+coffee")
         Dim guest As New Browser(site)
-        Assert.Contains("I like tea", guest.Get("profiles.aspx?DoAction=ViewProfile&UserID=" & UserID("alice")))
+        Dim view As String = guest.Get("profiles.aspx?DoAction=ViewProfile&UserID=" & UserID("alice"))
+        Assert.Contains("I like tea", view)
+        ' Its Add to Friends and Send Message name the member (a Profiles.Username column no code writes hid the name).
+        Assert.Contains("Compose&amp;ToUsername=alice", view)
         Assert.Contains("could not be found", guest.Get("profiles.aspx?DoAction=ViewProfile&UserID=nobody"))
         Assert.Contains("ViewProfile&amp;UserID=" & UserID("bob"), guest.Get("profiles.aspx?DoAction=Search&Keywords=bob&Standard=Yes"))
         Assert.Contains("no matching record", guest.Get("profiles.aspx?DoAction=Search&Keywords=zed&Standard=Yes"))

@@ -1102,8 +1102,7 @@ CREATE TABLE [Profiles] (
 	[EnableComment] [int] NULL DEFAULT 0,
 	[HotOrNot] [int] NULL DEFAULT 0,
 	[Counter] [int] NULL DEFAULT 0,
-	[ProfileType] [varchar] (255) NULL DEFAULT '',
-	[Username] [varchar] (255) NULL DEFAULT ''
+	[ProfileType] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [Ratings] (
