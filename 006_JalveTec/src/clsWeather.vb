@@ -119,6 +119,8 @@ Public Class clsWeather
                 objStringBlock.Send(Replace(Replace(objXTR.Value, "(provided by The Weather Channel)", ""), "Full Forecast at Yahoo! Weather", "") & "<br/>")
             End If
         Loop
+        ' Closed, the feed's connection goes back to the pool (two open ones held every later outside call).
+        objXTR.Close()
 
         objStringBlock.Send("</p>")
 

@@ -72,6 +72,8 @@ Public Class ServicesTests
         Dim html As String = guest.Get("weather.aspx?ZipCode=90210")
         Assert.Contains("Current Conditions", html)
         Assert.Contains("Forecast for 90210", html)
+        ' A third forecast: the two before gave their connections back.
+        Assert.Contains("Forecast for 60601", guest.Get("weather.aspx?ZipCode=60601"))
         Assert.DoesNotContain("Current Conditions", guest.Get("weather.aspx"))
         html = guest.Get("horoscopes.aspx")
         Assert.Contains("Aries Daily Horoscope", html)
