@@ -361,6 +361,8 @@ Partial Public Class clsFunctions
         ' The browser reads a script link as an address: it decodes its %xx before the script runs (the cart's Checkout
         ' lost its ComeBackTo after the first %26), and a last statement giving a string replaces the page (the
         ' Checkout ends in ...style.display='none'). %25 and void(0) keep the script as written.
+        ' A script link may end as an onclick does (Order Now, Change): "return false;" outside a function stops the script.
+        If LCase(strLink).StartsWith("javascript:") AndAlso strLink.TrimEnd().EndsWith("return false;") Then strLink = strLink.TrimEnd().Substring(0, strLink.TrimEnd().Length - 13)
         If LCase(strLink).StartsWith("javascript:") Then strLink = Replace(strLink, "%", "%25") & IIf(strLink.TrimEnd().EndsWith(")"), "", ";void(0)")
         Return "<a href=""" & HttpUtility.HtmlAttributeEncode(IIf(strLink <> "", strLink, "#")) & """ class=""button""" & Html_Attr("onclick", strClick) & Html_Attr("target", strTarget) & _
             Html_Attr("style", strStyle) & Html_Attr("id", strID) & "><span>" & IIf(strIcon <> "", "<img src=""" & GetDirValue("ImageDir", True) & "buttons/" & strIcon & """ alt="""" border=""0"" align=""absmiddle""/> ", "") & _

@@ -176,7 +176,10 @@ Public Class ShopTests
         Dim admin As Browser = site.LoggedIn("admin", "Secret1")
         admin.Post("cwadmin/admadvertising.aspx?DoAction=SavePrice&PortalID=0", "PriceID=&PlanName=Side+Banner&PlanPrice=25&RecurringCycle=1m&Description=Right+column&MaxClicks=100&MaxExposures=1000")
         Dim plan As String = CStr(site.Scalar("SELECT ProductID FROM ShopProducts WHERE ProductName='Side Banner'"))
-        Assert.Contains("Side Banner", New Browser(site).Get("advertising.aspx"))
+        Dim plans As String = New Browser(site).Get("advertising.aspx")
+        Assert.Contains("Side Banner", plans)
+        ' Order Now's script link loads the order form; a "return false;" left at its end stopped the whole script.
+        Assert.Contains("PlanID=" & plan & "&#39;,&#39;ajaxBody&#39;);;void(0)""", plans)
 
         Dim buyer As Browser = Member("ted")
         Assert.Contains("WebsiteURL", buyer.Get("advertising_ajax.aspx?PlanID=" & plan))
