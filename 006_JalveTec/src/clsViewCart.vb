@@ -179,7 +179,6 @@ Public Class clsViewCart
         End If
 
         rst.Dispose()
-        sTemp.Send(component.CountryJavaScript())
         sTemp.Send(component.startFieldset("viewcart_ajax.aspx?DoAction=SaveAddress&ContinueURL=" & clsEncoding.UrlEncode(component.Request("ContinueURL", True)), "Your Information", "Address", True, False, "ajaxpublicframe", True, ""))
         sTemp.Send(component.makeLabel("Email Address", False, True, False, False, "", "", ""))
         sTemp.Send(component.insTextbox("EmailAddress", "200", "100", component.GetUserInformation("EmailAddress", ""), "Textbox", "", "", "", "", "") & "<br/>")
@@ -299,6 +298,7 @@ Public Class clsViewCart
         sTemp.Send(component.Verify_Form("frmAddress", "ZipCode", "Postal Code", "String", "", "", "", "Verify", False, "1", False, True))
         sTemp.Send(component.Verify_Form("frmAddress", "Country", "Country", "String", "END", "", "", "Verify", False, "1", True, True))
         sTemp.Send(clsMembers.PUB_Signup_Verify_Form("Membership"))
+        sTemp.Send(component.CountryJavaScript())
 
         sTemp.Send("<script type=""text/javascript"" language=""JavaScript"">")
         ' A member's Your Information (frmAddress) is checked by VerifyAddress and saved before the payment goes.

@@ -83,7 +83,6 @@ Public Class ShopTests
         buyer.Post("viewcart_ajax.aspx?DoAction=SaveAddress", "EmailAddress=hank@example.com&StreetAddress=1+Main&City=Akron&State=Ohio&ZipCode=44301&Country=United+States")
         Assert.Equal("Akron", CStr(site.Scalar("SELECT City FROM Members WHERE Username='hank'")))
         html = buyer.Get("viewcart_ajax.aspx?DoAction=UpdateAddress")
-        Assert.Contains("function StateBox(", html)
         Assert.Contains("Ohio Tax", html)
         Assert.Contains("$44.00", html)
         Assert.Contains("Pay by Check / Money Order", html)
@@ -91,6 +90,8 @@ Public Class ShopTests
 
         ' The pay forms carry the invoice and the amount; both card gateways decline and the invoice stays unpaid.
         html = buyer.Get("viewcart.aspx")
+        ' The page the address and membership forms load into has the region lists their Country list's StateBox fills State from.
+        Assert.Contains("function StateBox(", html)
         Dim invoice As String = Cart("hank")
         Dim customer As String = Regex.Match(html, "name=""CustomerID"" value=""(\d+)""").Groups(1).Value
         Assert.Contains("name=""SetupPrice"" value=""44""", html)

@@ -15,8 +15,7 @@ function ajaxLoadPage(url, divID) {
             if (el) {
                 el.innerHTML = x.responseText;
                 var s = el.getElementsByTagName('script');
-                // Run as a page's own script runs, at the top level, so its functions (StateBox, Verify) are the page's.
-                for (var i = 0; i < s.length; i++) (0, eval)(s[i].text);
+                for (var i = 0; i < s.length; i++) eval(s[i].text);
             }
         }
     };
