@@ -90,6 +90,8 @@ Public Class ShopTests
 
         ' The pay forms carry the invoice and the amount; both card gateways decline and the invoice stays unpaid.
         html = buyer.Get("viewcart.aspx")
+        ' The page the address and membership forms load into has the region lists their Country list's StateBox fills State from.
+        Assert.Contains("function StateBox(", html)
         Dim invoice As String = Cart("hank")
         Dim customer As String = Regex.Match(html, "name=""CustomerID"" value=""(\d+)""").Groups(1).Value
         Assert.Contains("name=""SetupPrice"" value=""44""", html)
@@ -175,7 +177,10 @@ Public Class ShopTests
         Dim admin As Browser = site.LoggedIn("admin", "Secret1")
         admin.Post("cwadmin/admadvertising.aspx?DoAction=SavePrice&PortalID=0", "PriceID=&PlanName=Side+Banner&PlanPrice=25&RecurringCycle=1m&Description=Right+column&MaxClicks=100&MaxExposures=1000")
         Dim plan As String = CStr(site.Scalar("SELECT ProductID FROM ShopProducts WHERE ProductName='Side Banner'"))
-        Assert.Contains("Side Banner", New Browser(site).Get("advertising.aspx"))
+        Dim plans As String = New Browser(site).Get("advertising.aspx")
+        Assert.Contains("Side Banner", plans)
+        ' Order Now's script link loads the order form; a "return false;" left at its end stopped the whole script.
+        Assert.Contains("PlanID=" & plan & "&#39;,&#39;ajaxBody&#39;);;void(0)""", plans)
 
         Dim buyer As Browser = Member("ted")
         Assert.Contains("WebsiteURL", buyer.Get("advertising_ajax.aspx?PlanID=" & plan))
@@ -277,6 +282,13 @@ Public Class ShopTests
         Assert.Contains("$9.00", html)
         Assert.Contains(">FAQ</a>", b.Get("account_ajax.aspx?DoAction=Favorites"))
         Assert.Equal(2, CInt(site.Scalar("SELECT COUNT(*) FROM Favorites WHERE UserID=(SELECT UserID FROM Members WHERE Username='fern')")))
+        ' The favorite's Rename form saves its title; the wish list's Delete removes the product.
+        html = b.Get("account_ajax.aspx?DoAction=Favorites")
+        Dim fav As String = Regex.Match(html, "name=""frm(\d+)""").Groups(1).Value
+        b.Submit(html, "frm" & fav, New Dictionary(Of String, String) From {{"ptext" & fav, "Questions"}})
+        Assert.Equal("Questions", CStr(site.Scalar("SELECT PageTitle FROM Favorites WHERE ID=" & fav)))
+        b.Get(Regex.Match(WebUtility.HtmlDecode(b.Get("account_ajax.aspx?DoAction=WishList")), "account_ajax\.aspx\?DoAction=DeleteWishList&ID=\d+").Value)
+        Assert.Equal(1, CInt(site.Scalar("SELECT COUNT(*) FROM Favorites WHERE UserID=(SELECT UserID FROM Members WHERE Username='fern')")))
     End Sub
 
     <Fact>
