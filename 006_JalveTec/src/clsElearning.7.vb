@@ -18,7 +18,7 @@ Partial Public Class clsElearning
 
 
         If component.Request("DoAction", True) = "SaveStudent" Then
-            component.UpdateRecord("CourseID,UserID,DateEnrolled,Active,UserNotes", "ELearnStudents", "StudentID", component.Request("StudentID", True))
+            component.UpdateRecord("CourseID,DateEnrolled,Active,UserNotes", "ELearnStudents", "StudentID", component.Request("StudentID", True), "UserID|$$|" & component.GetUserID(component.Request("Username", True)), "StudentID|$$|" & GetIdentity())
         End If
 
         Dim myData As New DataSet

@@ -68,6 +68,11 @@ Public Class LearningTests
         Assert.False(CBool(site.Scalar("SELECT Active FROM ELearnStudents WHERE StudentID=" & student)))
         admin.Get("cwadmin/admelearning.aspx?DoAction=ApproveStudent&Active=Yes&StudentID=" & student & "&CourseID=" & paid)
         Assert.True(CBool(site.Scalar("SELECT Active FROM ELearnStudents WHERE StudentID=" & student)))
+        ' The course's Add Student form names the member by Username; each student added gets an id of its own (ann's registration is the third).
+        For Each user As String In {"ann", "bob"}
+            admin.Submit(admin.Follow(admin.Get("cwadmin/admelearning.aspx?DoAction=ModifyCourse&CourseID=" & free & "&PortalID=0"), "Add Student"), "frmStudent", New Dictionary(Of String, String) From {{"Username", user}, {"DateEnrolled", sToday}})
+        Next
+        Assert.Equal("3", Q("SELECT COUNT(DISTINCT StudentID) FROM ELearnStudents WHERE CourseID=" & free & " AND UserID IN (SELECT UserID FROM Members WHERE Username IN ('ann','bob'))"))
 
         ' The exam: its list, its questions, one try only, the grade.
         Assert.Contains("ExamID=" & exam, ann.Follow(ann.Get("elearning.aspx"), "Exams"))
