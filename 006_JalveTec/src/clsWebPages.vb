@@ -273,6 +273,7 @@ Public Class clsWebPages
         IP.Send("<script type=""text/javascript"" language=""JavaScript"">")
         IP.Send("function Verify()")
         IP.Send("{")
+        IP.Send("var atext = '';")
         If component.Request("CatID") <> "" And component.Request("ModuleID") <> "" Then
             IP.Send(component.Verify_Form("frmWebPages", "txtContent", "Page Text", "WYSIWYG", , , , "Verify"))
         Else

@@ -156,7 +156,10 @@ Public Class SiteAdminTests
     Public Sub WebPagesAndMenuLinksAreAddedEditedAndDeleted()
         Dim b As Browser = Admin()
         For Each name As String In {"About Us", "Orchard"}
-            b.Submit(b.Get("cwadmin/admwpages.aspx?DoAction=AddPage&MenuID=1&PortalID=0"), "frmWebPages", New Dictionary(Of String, String) From {{"LinkText", name}, {"ISAPIURL", If(name = "Orchard", "", "about-walnuts")}, {"txtContent", "<p>" & name & " text</p>"}})
+            Dim form As String = b.Get("cwadmin/admwpages.aspx?DoAction=AddPage&MenuID=1&PortalID=0")
+            ' The form's script declares the list of problems its checks add to (an empty Page Text stopped it).
+            Assert.Matches("function Verify\(\)\s*\{\s*var atext = '';", form)
+            b.Submit(form, "frmWebPages", New Dictionary(Of String, String) From {{"LinkText", name}, {"ISAPIURL", If(name = "Orchard", "", "about-walnuts")}, {"txtContent", "<p>" & name & " text</p>"}})
             Assert.Equal(302, b.Status)
         Next
         Assert.Contains("<p>About Us text</p>", New Browser(site).Get("about-walnuts.aspx"))
