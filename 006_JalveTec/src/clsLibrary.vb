@@ -1024,10 +1024,10 @@ Public Class clsLibrary
         strStringBuilder.Send("</div>")
 
         strStringBuilder.Send("<div class=""fieldsetButton"">")
-        strStringBuilder.Send(component.InsButton("<< Back", "javascript:history.back(1)") & " ")
+        strStringBuilder.Send(component.InsButton("<< Back", "javascript:history.back(1)", , , , , "<<_Back") & " ")
 
         If blnModify = False Then
-            strStringBuilder.Send(component.InsButton("Next >>", "javascript:if(Verify() == true){getFlashString()}"))
+            strStringBuilder.Send(component.InsButton("Next >>", "javascript:if(Verify() == true){getFlashString()}", , , , , "Next_>>"))
         Else
             strStringBuilder.Send(component.InsButton("Save", "javascript:if(Verify() == true){document.frmLibrary.submit()}"))
         End If

@@ -310,6 +310,11 @@ Public Class LearningTests
         Category(10101, 10, "Manuals", "Document")
         Dim jo As Browser = Member("jo")
         Dim html As String = jo.Get("library.aspx?DoAction=ModifyFile&CatID=10101")
+        ' Next >> hides the buttons by the ids its script names, then opens the upload box.
+        For Each id As String In {"<<_Back", "Next_>>"}
+            Assert.Contains("getElementById('" & id & "')", html)
+            Assert.Contains("id=""" & id.Replace("<", "&lt;") & """", html)
+        Next
         Dim fileID As String = Regex.Match(html, "name=""FileID"" value=""(\d+)""").Groups(1).Value
         Dim upload As String = Regex.Match(html, "name=""FileName"" value=""([^""]+)""").Groups(1).Value
         jo.PostFile("library_upload.aspx?FileName=" & upload & "&FileType=Text", "", "Filedata", "guide.txt", "Read me first")
