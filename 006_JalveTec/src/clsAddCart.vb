@@ -26,7 +26,7 @@ Public Class clsAddCart
         sExcludeAffiliate = ""
 
         If component.Session_User_ID() <> "" Then
-            dsData = control.ExecuteSQL(1, "SELECT InvoiceID FROM Invoices WHERE UserID='" & component.Session_User_ID() & "' AND inCart='1' AND OrderStatus='0'")
+            dsData = control.ExecuteSQL(1, "SELECT InvoiceID FROM Invoices WHERE UserID='" & component.Session_User_ID() & "' AND inCart='1' AND OrderStatus='0' ORDER BY OrderDate DESC")
             If dsData.Tables(0).Rows.Count > 0 Then
                 HttpContext.Current.Session("InvoiceID") = component.openNull(dsData.Tables(0).Rows(0).Item("InvoiceID"), False)
                 InvoiceID = component.openNull(dsData.Tables(0).Rows(0).Item("InvoiceID"), False)

@@ -683,7 +683,7 @@ Public Class clsTemplate
         Dim dTotal As Double
 
         If component.Session_User_ID() <> "" Then
-            ds = control.ExecuteSQL(1, "SELECT InvoiceID FROM Invoices WHERE UserID='" & component.FixWord(component.Session_User_ID()) & "' AND inCart='1' AND OrderStatus='0'")
+            ds = control.ExecuteSQL(1, "SELECT InvoiceID FROM Invoices WHERE UserID='" & component.FixWord(component.Session_User_ID()) & "' AND inCart='1' AND OrderStatus='0' ORDER BY OrderDate DESC")
             If ds.Tables(0).Rows.Count > 0 Then sInvoiceID = component.openNull(ds.Tables(0).Rows(0)("InvoiceID"), False)
             ds.Dispose()
         End If

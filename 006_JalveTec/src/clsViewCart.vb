@@ -12,7 +12,7 @@ Public Class clsViewCart
 
         If Not component.Session_User_Name() = "" Then
             Dim rsCheck As New System.Data.DataSet
-            rsCheck = control.ExecuteSQL(1, "SELECT InvoiceID FROM Invoices WHERE UserID='" & component.Session_User_ID() & "' AND inCart='1' AND OrderStatus='0'")
+            rsCheck = control.ExecuteSQL(1, "SELECT InvoiceID FROM Invoices WHERE UserID='" & component.Session_User_ID() & "' AND inCart='1' AND OrderStatus='0' ORDER BY OrderDate DESC")
             If rsCheck.Tables(0).Rows.Count > 0 Then
                 HttpContext.Current.Session("InvoiceID") = component.openNull(rsCheck.Tables(0).Rows(0)("InvoiceID"), False)
                 GetInvoiceID = component.openNull(rsCheck.Tables(0).Rows(0)("InvoiceID"), False)

@@ -260,6 +260,21 @@ Public Class ShopTests
     End Sub
 
     <Fact>
+    Public Sub TheGuestsCartIsTheOneCheckedOutAfterTheLogin()
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
+        Member("gwen").Post("addcart.aspx", "ProductID=" & Product(admin, "Hickory", "8", "0") & "&ModuleID=41&Quantity=1")
+        ' A guest fills a cart a second after the member's older one, then logs in at checkout as that member.
+        Threading.Thread.Sleep(1000)
+        Dim guest As New Browser(site)
+        guest.Post("addcart.aspx", "ProductID=" & Product(admin, "Filbert", "4", "0") & "&ModuleID=41&Quantity=1")
+        Dim html As String = guest.Get(WebUtility.HtmlDecode(Regex.Match(guest.Get("viewcart.aspx"), "login_ajax\.aspx\?ComeBackTo=[^&']*").Value))
+        guest.Submit(html, "frmLogin", New Dictionary(Of String, String) From {{"Username", "gwen"}, {"Password", "Pass1"}})
+        html = guest.Get(guest.Location)
+        Assert.Contains("Filbert", html)
+        Assert.DoesNotContain("Hickory", html)
+    End Sub
+
+    <Fact>
     Public Sub PageAndProductGoToTheMembersFavoritesAfterALogin()
         Dim nuts As String = Product(site.LoggedIn("admin", "Secret1"), "Hazelnut", "9", "0")
         Member("fern")
