@@ -162,7 +162,7 @@ Public Class clsPolls
             sSend.Send("<tr class=""TableBody1"">")
             sSend.Send("<td colspan=""2""><b>" & component.LangText("List this poll in the following selected Portals") & "</b></td>")
             sSend.Send("</tr><tr>")
-            sSend.Send("<td colspan=""2"">" & component.GetPortalList(sPAction, "frmPolls") & "</td>")
+            sSend.Send("<td colspan=""2"">" & component.GetPortalList(sPAction, "frmPolls", True) & "</td>")
             sSend.Send("</tr>")
         Else
             sSend.Send(component.insHidden("PortalID", "|0|"))

@@ -211,7 +211,10 @@ Public Class CommunityTests
     <Fact>
     Public Sub PollsTakeOneVoteEach()
         Dim admin As Browser = LoggedIn("admin")
-        admin.Post("cwadmin/admpolls.aspx?DoAction=SavePoll", "PortalID=0&PollID=&Question=Best+nut%3F&PortalIDs=|0|&StartDate=01/01/2020&EndDate=01/01/2099&Option1=Walnut&Option2=Pecan")
+        Dim form As String = admin.Follow(admin.Get("cwadmin/admpolls.aspx?PortalID=0"), "Add Poll")
+        ' The form's portal list offers the master portal, chosen for a poll added there.
+        Assert.Contains("<option value=""|0|"" selected=""selected"">Master Portal</option>", form)
+        admin.Submit(form, "frmPolls", New Dictionary(Of String, String) From {{"Question", "Best nut?"}, {"StartDate", "01/01/2020"}, {"EndDate", "01/01/2099"}, {"Option1", "Walnut"}, {"Option2", "Pecan"}})
         Dim poll As String = Str("SELECT PollID FROM PNQQuestions WHERE Question='Best nut?'")
         Dim walnut As String = Str("SELECT OptionID FROM PNQOptions WHERE PollOption='Walnut' AND PollID=" & poll)
         Assert.Contains("Best nut?", New Browser(site).Get("polls.aspx"))
