@@ -223,6 +223,8 @@ Public Class PagesTests
     Public Sub ContactUsFromTheMenuMailsTheAdminAndAnswersTheVisitor()
         Dim b As New Browser(site)
         Assert.Contains("href=""contactus.aspx""", b.Get(""))
+        ' No e-mail address to answer: refused, nothing sent.
+        Assert.Contains("Please enter a valid email address.", b.Submit(b.Get("contactus.aspx"), "frmContact", New Dictionary(Of String, String) From {{"FullName", "No Mail"}, {"EmailAddress", ""}, {"Comments", "Hello"}}))
         Dim html As String = b.Submit(b.Get("contactus.aspx"), "frmContact", New Dictionary(Of String, String) From {{"FullName", "Eve Walnut"}, {"EmailAddress", "eve@example.com"}, {"PhoneNumber", "555-0101"}, {"Comments", "Do you ship pecans?"}})
         Assert.Contains("your message has been sent", html)
         Dim mail As String = ""
@@ -232,6 +234,7 @@ Public Class PagesTests
         ' To the admin (no contact address is set), and the reply the install's settings hold to the visitor.
         Assert.Matches("To: admin@example.com\s+Subject: Contact Us: Eve Walnut", mail)
         Assert.Contains("Do you ship pecans?", mail)
+        Assert.DoesNotContain("Contact Us: No Mail", mail)
         Assert.Matches("To: eve@example.com\s+Subject: Thank you for contacting us.", mail)
     End Sub
 
