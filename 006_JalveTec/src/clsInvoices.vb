@@ -123,6 +123,9 @@ Public Class clsInvoices
                     DsSQL.Dispose()
                 End If
             Next
+
+            ' A new invoice has no row when it is marked above: saved as paid, it is marked once it and its products are stored.
+            If Val(component.Request("OrderStatus", True)) = 1 Then Call Payments.PUB_Mark_Order_Paid(component.Request("InvoiceID", True), component.Request("InvoiceID", True), "Manual", component.openNull(DsSQL2.Tables(0).Rows(0).Item("EmailAddress")))
         End If
         DsSQL2.Dispose()
 

@@ -57,8 +57,9 @@ Public Class clsPayments
         Dim q As Integer
         Dim Message As String
 
-        ' An invoice already paid (or shipped, ...) keeps what it gave: nothing is given or mailed twice.
-        DsSQL = control.ExecuteSQL(1, "SELECT UserID FROM Invoices WHERE InvoiceID='" & component.FixWord(sInvoiceID) & "' AND OrderStatus='0'")
+        ' An invoice already paid (or shipped, ...) keeps what it gave: nothing is given or mailed twice. One
+        ' stored as paid by the admin's invoice form before it was ever marked has no DatePaid yet.
+        DsSQL = control.ExecuteSQL(1, "SELECT UserID FROM Invoices WHERE InvoiceID='" & component.FixWord(sInvoiceID) & "' AND (OrderStatus='0' OR DatePaid IS NULL OR DatePaid='')")
         If DsSQL.Tables(0).Rows.Count = 0 Then
             DsSQL.Dispose()
             Exit Sub

@@ -320,4 +320,24 @@ Public Class ShopTests
         Assert.Equal(1.5, CDbl(site.Scalar("SELECT Price FROM CustomFieldOptions WHERE OptionID=773")))
     End Sub
 
+    <Fact>
+    Public Sub ANewInvoiceTheAdminSavesPaidIsAddedToVTiger()
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
+        Dim setup As String = admin.Get("cwadmin/admsetup.aspx?ModuleID=53")
+        admin.Submit(setup, "SetupForm", New Dictionary(Of String, String) From {{"vTigerURL", "http://invoices.example/vtiger/"}, {"vTigerPass", "vtpass"}, {"vTigerInvoices", "Yes"}})
+        Try
+            ' Add Invoice, Add User (the picker fills UserID), Paid, Save.
+            Dim form As String = admin.Follow(admin.Get("cwadmin/adminvoices.aspx"), "Add Invoice")
+            Dim invoice As String = Regex.Match(form, "name=""InvoiceID"" value=""(\d+)""").Groups(1).Value
+            admin.Submit(form, "frmProduct", New Dictionary(Of String, String) From {{"UserID", CStr(site.Scalar("SELECT UserID FROM Members WHERE Username='admin'"))}, {"OrderStatus", "1"}})
+            Assert.Equal(1, CInt(site.Scalar("SELECT OrderStatus FROM Invoices WHERE InvoiceID=" & invoice)))
+            Using client As New WebClient()
+                client.Proxy = Nothing
+                Assert.Contains("POST http://invoices.example/vtiger/vtigerservice.php", client.DownloadString("http://127.0.0.1:" & File.ReadAllText(Path.Combine(site.WorkDir, "run", "gateways.log")).Replace("READY", "").Trim() & "/log"))
+            End Using
+        Finally
+            admin.Submit(setup, "SetupForm", New Dictionary(Of String, String))
+        End Try
+    End Sub
+
 End Class
