@@ -206,8 +206,12 @@ Public Class LearningTests
         Assert.Contains("Messi", admin.Follow(admin.Get("cwadmin/admsports.aspx?PortalID=0"), "Manage Players"))
 
         Dim guest As New Browser(site)
-        Assert.Contains("Lions", guest.Get("sportsman.aspx"))
-        html = guest.Get("sportsman.aspx?DoAction=Sports&SportID=" & soccer)
+        html = guest.Get("sportsman.aspx")
+        Assert.Contains("Lions", html)
+        ' The sport list heads the pages; choosing a sport opens its page.
+        Assert.Contains("onchange=""document.location='sportsman.aspx?DoAction=Sports&sportid='+this.value""", html)
+        Assert.Contains("<option value=""" & soccer & """>-- Men's Soccer</option>", html)
+        html = guest.Get("sportsman.aspx?DoAction=Sports&sportid=" & soccer)
         Assert.Contains("Messi", html)
         Assert.Contains("Tigers", html)
         Assert.Contains("Pele #10", guest.Get("sportsman.aspx?DoAction=Players&SportID=" & soccer))
