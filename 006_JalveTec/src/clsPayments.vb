@@ -164,6 +164,7 @@ Public Class clsPayments
         Dim SQLRow As DataRow
         Dim dPrice As Double
         Dim dTotal As Double = 0
+        Dim dTax As Double = 0
 
         sContent.Send("<table class=""FieldsetBox"" width=""500"" align=""center"" border=""0"" cellpadding=""0"" cellspacing=""0"">")
         sContent.Send("<tr class=""FieldsetBoxTitle""><td width=""290"">" & component.LangText("Product Name", True) & "</td><td width=""80"">" & component.LangText("Unit Price", True) & "</td><td width=""50"">" & component.LangText("Qty", True) & "</td><td width=""80"">" & component.LangText("Total Price", True) & "</td></tr>")
@@ -178,11 +179,12 @@ Public Class clsPayments
         DsSQL.Dispose()
         ' The tax the cart charged, kept on the invoice.
         DsSQL = control.ExecuteSQL(1, "SELECT Tax FROM Invoices WHERE InvoiceID=@p0", sInvoiceID)
-        If DsSQL.Tables(0).Rows.Count > 0 AndAlso component.Format_Double(DsSQL.Tables(0).Rows(0).Item("Tax")) > 0 Then
-            dTotal = dTotal + component.Format_Double(DsSQL.Tables(0).Rows(0).Item("Tax"))
-            sContent.Send("<tr><td colspan=""3"" align=""right"">" & component.LangText("Tax", True) & "</td><td>" & component.Format_Currency(component.Format_Double(DsSQL.Tables(0).Rows(0).Item("Tax"))) & "</td></tr>")
-        End If
+        If DsSQL.Tables(0).Rows.Count > 0 Then dTax = component.Format_Double(DsSQL.Tables(0).Rows(0).Item("Tax"))
         DsSQL.Dispose()
+        If dTax > 0 Then
+            dTotal = dTotal + dTax
+            sContent.Send("<tr><td colspan=""3"" align=""right"">" & component.LangText("Tax", True) & "</td><td>" & component.Format_Currency(dTax) & "</td></tr>")
+        End If
         sContent.Send("<tr class=""FieldsetBoxTitle""><td colspan=""3"" align=""right"">" & component.LangText("Grand Total:", True) & "</td><td align=""center"">" & component.Format_Currency(dTotal) & "</td></tr>")
         sContent.Send("</table><br/>")
 
