@@ -241,6 +241,25 @@ Public Class ListingsTests
     End Sub
 
     <Fact>
+    Public Sub AVisitorReportsAListingToTheAdmin()
+        Category(20101, 20, "Restaurants")
+        Allow("BusinessPost", "BusinessMyListings")
+        Dim visitor As New Browser(site)
+        Dim listing As String = visitor.Get(Post(Member("kim"), "businesses.aspx?DoAction=ModifyBusiness&CatID=20101", "frmBusiness", "BusinessName", "Closed Cafe", "Description", "Gone", "City", "Springfield"))
+        Dim html As String = visitor.Get(WebUtility.HtmlDecode(Regex.Match(listing, "href=""(reportlist\.aspx[^""]*)""").Groups(1).Value))
+        Assert.Contains("Reason: Required field.", visitor.Submit(html, "frmReport", New Dictionary(Of String, String) From {{"EmailAddress", "eve@example.com"}}))
+        Assert.Contains("your report has been sent", visitor.Submit(html, "frmReport", New Dictionary(Of String, String) From {{"EmailAddress", "eve@example.com"}, {"Reason", "It closed in March."}}))
+        Dim mail As String = ""
+        For Each f As String In Directory.GetFiles(Path.Combine(site.WorkDir, "run", "mail"))
+            mail &= File.ReadAllText(f)
+        Next
+        ' To the admin: the listing's address, module and id with the reason; the refused one sent nothing.
+        Dim businessID As String = Id("SELECT BusinessID FROM BusinessListings WHERE BusinessName='Closed Cafe'")
+        Assert.Matches("To: admin@example.com\s+Subject: Report Listing: http://127\.0\.0\.1:\d+/businesses\.aspx\?DoAction=Display&CatID=20101&ListUnder=&BusinessID=" & businessID & "&Posted=Y\s(.|\n)*Business Directory \(20\)<br/>ID " & businessID & "(.|\n)*It closed in March\.", mail)
+        Assert.Equal(1, Regex.Matches(mail, "Reply-To: eve@example.com").Count)
+    End Sub
+
+    <Fact>
     Public Sub MemberPostsAPropertyThatSearchFinds()
         Allow("RStatePost")
         Dim jon As Browser = Member("jon")
