@@ -232,6 +232,19 @@ Public Class ShopTests
     End Sub
 
     <Fact>
+    Public Sub ResellerPricingLinksItsProductListsAndPurchaseForm()
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
+        admin.Post("cwadmin/admvar.aspx?DoAction=SaveSupport&PortalID=0", "ProductID=&ProductName=Elm+Support&UnitPrice=30&PortalID=0")
+        admin.Post("cwadmin/admvar.aspx?DoAction=SaveEnterprise&PortalID=0", "ProductID=&ProductName=Elm+Source&UnitPrice=500&ProductDescription=All+of+it&PortalID=0")
+        Dim guest As New Browser(site)
+        Dim main As String = guest.Get("var.aspx")
+        Assert.Contains("Elm Support", guest.Follow(main, "Support"))
+        Assert.Contains("Elm Source", guest.Follow(main, "Enterprise"))
+        Assert.Contains("href=""var.aspx?DoAction=Packages""", main)
+        Assert.Contains("name=""frmCreditCard""", guest.Follow(main, "Purchase"))
+    End Sub
+
+    <Fact>
     Public Sub TheAffiliateListShowsMembersOnceTheyHoldTheJoinKeys()
         Member("amy")
         Member("ben", "&AffiliateOptions=Username&ReferralID=amy")
