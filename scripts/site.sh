@@ -26,6 +26,7 @@ DB_USER=${DB_USER:-sa}
 DB_PASS=${DB_PASS:-sa}
 PROJECTS=(001_ElnoVik/src/ElnoVik.vbproj 006_JalveTec/src/JalveTec.vbproj)
 SITE_PARTS=(001_ElnoVik/site 006_JalveTec/site)
+TOOLS=(003_AutoSubmit/src/AutoSubmit.vbproj 004_SiteMapGen/src/SiteMapGen.csproj)
 
 stop_pid() {   # stop_pid NAME: ends the process whose id start wrote to .run/NAME.pid
     local f=$RUN/$1.pid
@@ -90,14 +91,19 @@ esac
 stop
 mkdir -p "$RUN/sqlserver" "$RUN/nginx-tmp" "$RUN/mail"
 
-# Build and lay out the site root.
-for p in "${PROJECTS[@]}"; do dotnet build "$p" -nologo -v q -c Debug >"$RUN/build.log" 2>&1 || { cat "$RUN/build.log"; exit 1; }; done
+# Build the web projects and the desktop tools (one build of the solution, whose target for a project is its path
+# without the extension) and lay out the site root.
+TARGETS=$(printf '%s;' "${PROJECTS[@]%.*}" "${TOOLS[@]%.*}")
+dotnet build Enterprise.sln -nologo -v q -c Debug "-t:${TARGETS//\//\\}" >"$RUN/build.log" 2>&1 || { cat "$RUN/build.log"; exit 1; }
 # start keeps what the site wrote under its root (uploads, portal and member folders, layouts saved by Customize
 # Layout: a file newer than its source stays); install begins empty.
 [ "${1:-start}" = install ] && rm -rf "$SITE"
 mkdir -p "$SITE/bin" "$SITE/attachments/sql"
 for p in "${PROJECTS[@]}"; do cp "$(dirname "$p")"/bin/Debug/*.dll "$SITE/bin/"; done
 for d in "${SITE_PARTS[@]}"; do cp -ru "$d"/. "$SITE/"; done
+# The desktop tools the admin's Search Optimization page offers: each program and the files it reads beside it.
+(cd 003_AutoSubmit/src/bin/Debug && python3 -m zipfile -c "$SITE/cwadmin/autosubmit.zip" AutoSubmit.exe AutoSubmit.exe.config directories.csv pricing.csv)
+(cd 004_SiteMapGen/src/bin/Debug && python3 -m zipfile -c "$SITE/cwadmin/sitemap.zip" SiteMapGen.exe SiteMapGen.exe.config Scripting.dll filter.cfg)
 
 # SMTP stand-in: the mail the site sends is kept as files in RUN_DIR/mail/.
 standin smtp python3 stubs/smtp/server.py --port 0 --dir "$RUN/mail"

@@ -361,4 +361,17 @@ Public Class AdminToolsTests
         Assert.Contains("No approval chains have been added.", b.Get("cwadmin/admapproval.aspx?DoAction=Waiting&PortalID=0"))
     End Sub
 
+    <Fact>
+    Public Sub SearchOptimizationDownloadsTheDesktopTools()
+        Dim b As Browser = Admin()
+        Dim page As String = b.Get("cwadmin/admsearch.aspx?PortalID=0")
+        For Each tool In New Dictionary(Of String, String) From {{"Download Sitemap Generator", "SiteMapGen.exe"}, {"Download AutoSubmit", "AutoSubmit.exe"}}
+            b.Follow(page, tool.Key)
+            Assert.Equal(200, b.Status)
+            Using zip As New Compression.ZipArchive(New MemoryStream(New WebClient().DownloadData(b.Url)))
+                Assert.Contains(zip.Entries, Function(e) e.FullName = tool.Value)
+            End Using
+        Next
+    End Sub
+
 End Class
