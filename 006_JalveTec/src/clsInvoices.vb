@@ -54,7 +54,7 @@ Public Class clsInvoices
             End If
 
             DsSQL = control.ExecuteSQL(1, "SELECT InvoiceID,Tax FROM Invoices WHERE InvoiceID='" & component.FixWord(component.Request("InvoiceID", True)) & "'")
-            If DsSQL.Tables(0).Rows.Count > 0 Then dTax = component.Format_Double(component.openNull(DsSQL.Tables(0).Rows(0).Item("Tax")))
+            If DsSQL.Tables(0).Rows.Count > 0 Then dTax = Val(component.openNull(DsSQL.Tables(0).Rows(0).Item("Tax")))
             If DsSQL.Tables(0).Rows.Count = 0 Then
                 ' Insert Invoice ID
                 control.ExecuteSQL(0, "INSERT INTO Invoices (InvoiceID,UserID,OrderDate,DatePaid,OrderStatus,TransactionID,PaymentMethod,AffiliateID,DiscountCode,isRecurring,RecurringID,inCart,PortalID) VALUES ('" & component.FixWord(component.Request("InvoiceID", True)) & "','" & component.FixWord(component.Request("UserID", True)) & "','" & component.FixWord(component.Request("OrderDate", True)) & "','','" & Val(component.Request("OrderStatus", True)) & "','','','" & component.FixWord(ReferralID) & "','','0','" & GetIdentity() & "','" & IIf(Val(component.Request("OrderStatus", True)) = 0, "1", "0") & "','" & component.intPortalID & "')")
@@ -210,7 +210,7 @@ Public Class clsInvoices
             sReferralID = component.openNull(DsSQL.Tables(0).Rows(0).Item("MemberReferral"))
             If sReferralID = "" Or sReferralID = "0" Then sReferralID = ""
             iStatus = Val(component.openNull(DsSQL.Tables(0).Rows(0).Item("OrderStatus")))
-            dTax = component.Format_Double(component.openNull(DsSQL.Tables(0).Rows(0).Item("Tax")))
+            dTax = Val(component.openNull(DsSQL.Tables(0).Rows(0).Item("Tax")))
         End If
         DsSQL.Dispose()
 
@@ -494,7 +494,7 @@ Public Class clsInvoices
             For iterator = start To ending
                 If DsSQL.Tables(0).Rows.Count = iterator Then Exit For
 
-                ordertotal = component.Format_Double(component.openNull(DsSQL.Tables(0).Rows(iterator).Item("Tax")))
+                ordertotal = Val(component.openNull(DsSQL.Tables(0).Rows(iterator).Item("Tax")))
 
                 DsSQL2 = control.ExecuteSQL(1, "SELECT (SUM(cast(RecurringPrice as money) + cast(UnitPrice as money)) * Quantity + SUM(cast(Handling as money))) AS TotalPrice,IP.Quantity,IP.ProductID,IP.ModuleID FROM Invoices AS INV,Invoices_Products AS IP,Members AS M WHERE INV.InvoiceID=IP.InvoiceID AND INV.UserID=M.UserID AND IP.InvoiceID='" & component.FixWord(component.openNull(DsSQL.Tables(0).Rows(iterator).Item("InvoiceID"))) & "' GROUP BY IP.Quantity,IP.UnitPrice,IP.RecurringPrice,IP.ProductID,IP.ModuleID")
                 For Each vrow In DsSQL2.Tables(0).Rows

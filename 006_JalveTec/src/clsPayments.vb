@@ -179,7 +179,7 @@ Public Class clsPayments
         DsSQL.Dispose()
         ' The tax the cart charged, kept on the invoice.
         DsSQL = control.ExecuteSQL(1, "SELECT Tax FROM Invoices WHERE InvoiceID=@p0", sInvoiceID)
-        If DsSQL.Tables(0).Rows.Count > 0 Then dTax = component.Format_Double(DsSQL.Tables(0).Rows(0).Item("Tax"))
+        If DsSQL.Tables(0).Rows.Count > 0 Then dTax = Val(component.openNull(DsSQL.Tables(0).Rows(0).Item("Tax")))
         DsSQL.Dispose()
         If dTax > 0 Then
             dTotal = dTotal + dTax

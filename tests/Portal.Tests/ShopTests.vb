@@ -114,18 +114,18 @@ Public Class ShopTests
     <Fact>
     Public Sub TheCartTheInvoiceListAndTheInvoiceFormChargeTheSame()
         Dim admin As Browser = site.LoggedIn("admin", "Secret1")
-        admin.Post("cwadmin/admshopcart.aspx?DoAction=TaxSave", "TaxID=&TaxName=Iowa+Tax&TaxPercent=10&State=Iowa")
+        admin.Post("cwadmin/admshopcart.aspx?DoAction=TaxSave", "TaxID=&TaxName=Iowa+Tax&TaxPercent=6&State=Iowa")
         Dim buyer As Browser = Member("ida", "&State=Iowa")
-        buyer.Post("addcart.aspx", "ProductID=" & Product(admin, "Cashew", "20", "0") & "&ModuleID=41&Quantity=1")
+        buyer.Post("addcart.aspx", "ProductID=" & Product(admin, "Cashew", "19.75", "0") & "&ModuleID=41&Quantity=1")
         buyer.Post("addcart.aspx", "ProductID=" & Product(admin, "Almond", "12", "2") & "&ModuleID=41&Quantity=3")
-        ' 20 + 3 x 12, 2 handling on the almonds' line, 10% tax on 56
-        Assert.Contains("$63.60", buyer.Get("viewcart.aspx"))
+        ' 19.75 + 3 x 12, 2 handling on the almonds' line, 6% tax on 55.75 (3.345, shown $3.34): the total rounds once
+        Assert.Contains("$61.10", buyer.Get("viewcart.aspx"))
         Dim invoice As String = Cart("ida")
-        Assert.Matches(invoice & "</td>(.|\n)*?\$63\.60", admin.Get("cwadmin/adminvoices.aspx"))
+        Assert.Matches(invoice & "</td>(.|\n)*?\$61\.10", admin.Get("cwadmin/adminvoices.aspx"))
         Dim html As String = admin.Get("cwadmin/adminvoices.aspx?DoAction=ModifyInvoice&InvoiceID=" & invoice)
         Assert.Contains("Plus $2.00 Handling Fee", html)
-        Assert.Contains("$5.60", html)
-        Assert.Contains("id=""idGrandTotal"">$63.60", html)
+        Assert.Contains("$3.34", html)
+        Assert.Contains("id=""idGrandTotal"">$61.10", html)
         ' Marked paid from the form with its e-mail: both invoice mails the buyer gets say the same.
         admin.Submit(html, "frmProduct", New Dictionary(Of String, String) From {{"OrderStatus", "1"}, {"SendEmail", "1"}})
         Dim mails As New List(Of String)
@@ -134,7 +134,7 @@ Public Class ShopTests
         Next
         Assert.Equal(2, mails.Count)
         Assert.All(mails, Sub(m) Assert.Contains("Plus $2.00 Handling Fee", m))
-        Assert.All(mails, Sub(m) Assert.Contains("Grand Total:</td><td align=""center"">$63.60", m))
+        Assert.All(mails, Sub(m) Assert.Contains("Grand Total:</td><td align=""center"">$61.10", m))
     End Sub
 
     <Fact>
