@@ -122,9 +122,11 @@ Public Class PagesTests
         Assert.DoesNotContain("<>", CStr(site.Scalar("SELECT ScriptText FROM Scripts WHERE ScriptType='SETUP'")))
         html = New Browser(site).Get("")
         Assert.Contains("Walnut Portal</title>", html)
-        ' The other settings, saved as the form showed them, keep every module of the install in the menu.
+        ' The other settings, saved as the form showed them, keep every module of the install in the menu,
+        ' and Reseller Pricing, which the install leaves disabled, out of it.
         Assert.Contains("href=""cauction.aspx""", html)
         Assert.Contains("href=""click2call.aspx""", html)
+        Assert.DoesNotContain("href=""var.aspx""", html)
 
         ' A security role: FAQ administration given to key 4 (members) as well. (The session names carry
         ' the site name, so the new name asks for a new login.)

@@ -12,7 +12,7 @@ INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, 
 [[GO]]
 INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('5', '5', 'Discounts', 'Discounts', 'discounts.aspx', '/cwadmin/admdiscounts.aspx', '1', '1', '1', '5', '', '', '', '', '', '', '0')
 [[GO]]
-INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('6', '6', 'Reseller Pricing', 'Reseller Pricing', 'var.aspx', '/cwadmin/admvar.aspx', '1', '1', '1', '6', '', '', '', '', '', '', '0')
+INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('6', '6', 'Reseller Pricing', 'Reseller Pricing', 'var.aspx', '/cwadmin/admvar.aspx', '1', '1', '0', '6', '', '', '', '', '', '', '0')
 [[GO]]
 INSERT INTO ModulesNPages (ModuleID, PageID, LinkText, PageTitle, UserPageName, AdminPageName, MenuID, Activated, Enable, Weight, AccessKeys, EditKeys, Description, Keywords, PageText, TargetWindow, Visits) VALUES('7', '7', 'User Pages', 'User Pages', 'userpages.aspx', '/cwadmin/admuserpages.aspx', '1', '1', '1', '7', '', '', '', '', '', '', '0')
 [[GO]]
