@@ -416,7 +416,11 @@ Public Class LearningTests
         html = visitor.Get(WebUtility.HtmlDecode(Regex.Match(html, "livesupport.aspx\?DoAction=SaveUser[^""]*").Value))
         Dim chat As String = Regex.Match(html, "ChatID=(\d+)").Groups(1).Value
         Assert.Contains("Waiting for an operator", visitor.Get("livesupport.aspx?DoAction=Messages&ChatID=" & chat))
-        Assert.Contains("Nia", admin.Get("cwadmin/admlivesupport.aspx?DoAction=ShowRequests"))
+        ' The request list, a frame of the online page, loads the script with the OpenWindow its Chat Now calls.
+        html = WebUtility.HtmlDecode(admin.Get("cwadmin/admlivesupport.aspx?DoAction=ShowRequests"))
+        Assert.Contains("Nia", html)
+        Assert.Contains("/scripts/other/popup.js", html)
+        Assert.Contains("OpenWindow('/cwadmin/livesupport.aspx?DoAction=OpenChat&ChatID=" & chat & "'", html)
         admin.Get("cwadmin/livesupport.aspx?DoAction=OpenChat&ChatID=" & chat)
         admin.Post("cwadmin/admlivesupport.aspx?DoAction=SendMessage", "ChatID=" & chat & "&txtSend=How+can+I+help")
         visitor.Post("livesupport.aspx?DoAction=SendMessage", "ChatID=" & chat & "&txtSend=It+jams")
