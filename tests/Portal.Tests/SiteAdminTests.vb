@@ -66,8 +66,8 @@ Public Class SiteAdminTests
         Assert.Contains("Walnut Weekly", b.Get("cwadmin/admnewsletters.aspx"))
         SignUp("hana", "hana@example.com", "&" & id & "=1")
         SignUp("ivo", "ivo@example.com", "&" & id & "=1")
-        ' The send form goes through the upload page, which hands its fields on to the send.
-        Dim form As String = b.Get("cwadmin/admnewsletters.aspx?DoAction=ChangeTemplate&PortalID=0")
+        ' The newsletters admin links the send form, which goes through the upload page, which hands its fields on to the send.
+        Dim form As String = b.Follow(b.Get("cwadmin/admnewsletters.aspx?PortalID=0"), "Send Newsletter")
         Dim upload As String = b.Submit(form, "frmNewsletter", New Dictionary(Of String, String) From {{"LetterID", "LTR:" & id}, {"SendPortal", "All"}, {"Subject", "Spring planting"}, {"NewsletBody", "Dear [[FirstName]], plant walnuts now."}})
         Dim html As String = b.Submit(upload, "frmUpload", New Dictionary(Of String, String))
         Assert.Contains("2 newsletters sent successful", html)
@@ -77,9 +77,9 @@ Public Class SiteAdminTests
         Next
         Assert.Equal(2, mails.Count)
         Assert.Contains(mails, Function(m) m.Contains("<ivo@example.com>") AndAlso m.Contains("Dear ivo,"))
-        ' The letter's page lists its members and what was sent; a wrong id shows no letter.
+        ' The letter's page lists its members by name and what was sent; a wrong id shows no letter.
         html = b.Get("cwadmin/admnewsletters.aspx?LetterID=" & id & "&DoAction=NewsletterModify")
-        Assert.Contains("hana@example.com", html)
+        Assert.Contains(">hana</td>", html)
         Dim sent As String = CStr(site.Scalar("SELECT SentID FROM NewslettersSent WHERE LetterID='" & id & "'"))
         Assert.Contains("SentID=" & sent, html)
         Assert.Contains("Spring planting", b.Get("cwadmin/admnewsletters.aspx?SentID=" & sent & "&DoAction=ViewLetter"))

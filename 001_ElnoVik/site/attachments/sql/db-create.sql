@@ -979,8 +979,7 @@ CREATE TABLE [NewslettersUsers] (
 	[LetterID] [bigint] NULL DEFAULT 0,
 	[UserID] [varchar] (50) NULL DEFAULT '',
 	[NUserID] [bigint] NULL DEFAULT 0,
-	[NewsLetID] [bigint] NULL DEFAULT 0,
-	[Username] [varchar] (255) NULL DEFAULT ''
+	[NewsLetID] [bigint] NULL DEFAULT 0
 )
 [[GO]]
 CREATE TABLE [OnlineUsers] (
