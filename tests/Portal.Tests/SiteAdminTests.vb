@@ -66,9 +66,10 @@ Public Class SiteAdminTests
         Assert.Contains("Walnut Weekly", b.Get("cwadmin/admnewsletters.aspx"))
         SignUp("hana", "hana@example.com", "&" & id & "=1")
         SignUp("ivo", "ivo@example.com", "&" & id & "=1")
-        ' The newsletters admin links the send form, which goes through the upload page, which hands its fields on to the send.
+        ' The newsletters admin links the send form, which goes through the upload page, which hands its fields on to the
+        ' send, to the portal the form offers first (the site's own; the letter's members are the site's).
         Dim form As String = b.Follow(b.Get("cwadmin/admnewsletters.aspx?PortalID=0"), "Send Newsletter")
-        Dim upload As String = b.Submit(form, "frmNewsletter", New Dictionary(Of String, String) From {{"LetterID", "LTR:" & id}, {"SendPortal", "All"}, {"Subject", "Spring planting"}, {"NewsletBody", "Dear [[FirstName]], plant walnuts now."}})
+        Dim upload As String = b.Submit(form, "frmNewsletter", New Dictionary(Of String, String) From {{"LetterID", "LTR:" & id}, {"Subject", "Spring planting"}, {"NewsletBody", "Dear [[FirstName]], plant walnuts now."}})
         Dim html As String = b.Submit(upload, "frmUpload", New Dictionary(Of String, String))
         Assert.Contains("2 newsletters sent successful", html)
         Dim mails As New List(Of String)

@@ -979,7 +979,8 @@ CREATE TABLE [NewslettersUsers] (
 	[LetterID] [bigint] NULL DEFAULT 0,
 	[UserID] [varchar] (50) NULL DEFAULT '',
 	[NUserID] [bigint] NULL DEFAULT 0,
-	[NewsLetID] [bigint] NULL DEFAULT 0
+	[NewsLetID] [bigint] NULL DEFAULT 0,
+	[PortalID] [bigint] NULL DEFAULT 0
 )
 [[GO]]
 CREATE TABLE [OnlineUsers] (
