@@ -550,18 +550,19 @@ Partial Public Class clsFunctions
     End Function
 
     ''' <summary>
-    ''' Attaches the pictures uploadimages.aspx saved before the record existed (their UniqueID is
-    ''' still their own UploadID) to the record strUniqueID, and marks them saved. Without a record
+    ''' Attaches the pictures uploadimages.aspx saved before the record was saved (their UniqueID is
+    ''' still their own UploadID, or already the record's id the new-record form handed it) to the
+    ''' record strUniqueID, and marks them saved. Without a record
     ''' id (member pictures) they are only marked saved. objUserID limits it to one member's uploads:
     ''' left out it is the member's own, "" any member's (an administrator saving).
     ''' </summary>
     Public Sub Upload_Save_Temp(ByVal lngModuleID As Long, ByVal strUniqueID As String, Optional ByVal objUserID As Object = Nothing)
         Dim control As New clsDBOpen
         Dim strUserID As String = IIf(objUserID Is Nothing, Session_User_ID(), openNull(objUserID, False))
-        Dim strWhere As String = " WHERE ModuleID='" & lngModuleID & "' AND UploadID=UniqueID" & IIf(strUserID <> "", " AND UserID='" & FixWord(strUserID) & "'", "")
+        Dim strWhere As String = " WHERE ModuleID='" & lngModuleID & "' AND (UploadID=UniqueID" & IIf(strUniqueID <> "", " OR UniqueID=@p0", "") & ")" & IIf(strUserID <> "", " AND UserID='" & FixWord(strUserID) & "'", "")
 
         If strUniqueID <> "" Then
-            control.ExecuteSQL(0, "UPDATE Uploads SET UniqueID='" & FixWord(strUniqueID) & "',isTemp='0'" & strWhere)
+            control.ExecuteSQL(0, "UPDATE Uploads SET UniqueID=@p0,isTemp='0'" & strWhere, strUniqueID)
         Else
             control.ExecuteSQL(0, "UPDATE Uploads SET isTemp='0'" & strWhere)
         End If

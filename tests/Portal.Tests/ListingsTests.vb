@@ -128,6 +128,26 @@ Public Class ListingsTests
     End Sub
 
     <Fact>
+    Public Sub PicturesChosenForANewAdShowOnItsPage()
+        Category(44104, 44, "Kites")
+        Allow("ClassifiedPost")
+        Dim una As Browser = Member("una")
+        Dim form As String = una.Get("classifieds.aspx?DoAction=Modify&CatID=44104")
+        Dim adID As String = Regex.Match(form, "name=""AdID"" value=""(\d+)""").Groups(1).Value
+        ' The form's Select Pictures box uploads under the new ad's id before the ad is saved.
+        Dim names As New List(Of String)
+        For Each name As String In {"front.gif", "back.gif"}
+            Dim html As String = una.PostFile("upload.aspx?DoAction=SaveImage", "UploadDirectory=ImageDir&PageName=uploadimages.aspx&ModuleID=44&UniqueID=" & adID, "FileName", name, "GIF89a", "image/gif")
+            names.Add(Regex.Match(html, "name=""FileName"" value=""([^""]+)""").Groups(1).Value)
+            una.Submit(html, "frmUpload", New Dictionary(Of String, String))
+        Next
+        una.Submit(form, "frmClassified", New Dictionary(Of String, String) From {{"Title", "Box kite"}, {"ClassifiedDescription", "Flies well"}, {"Price", "30"}})
+        Dim page As String = New Browser(site).Get("classifieds.aspx?DoAction=Display&AdID=" & adID & "&CatID=44104")
+        Assert.Contains(names(0), page)
+        Assert.Contains(names(1), page)
+    End Sub
+
+    <Fact>
     Public Sub OodlePageListsTheCategoryFeedFromItsStandIn()
         ' More views than the connections a host gets: each view hands its connection back.
         For i As Integer = 1 To 4
