@@ -647,9 +647,9 @@ Partial Public Class clsFunctions
         End Get
     End Property
 
-    ''' <summary>A select column "(...) AS ISAPIURL" giving a record's friendly name; with bPortal only the current portal's.</summary>
-    Public Function ISAPI_SQL_Select(ByVal strIDColumn As String, Optional ByVal lngModuleID As Long = 0, Optional ByVal bPortal As Boolean = False) As String
-        Return "(SELECT TOP 1 ISAPIURL FROM ISAPI WHERE ISAPI.UniqueID=" & strIDColumn & " AND ISAPI.ModuleID='" & lngModuleID & "'" & IIf(bPortal, " AND ISAPI.PortalID='" & Val(intPortalID) & "'", "") & ") AS ISAPIURL"
+    ''' <summary>A select column "(...) AS ISAPIURL" giving a record's friendly name; with bPortal only the current portal's; intViewPage 1 a portal page's (module 60).</summary>
+    Public Function ISAPI_SQL_Select(ByVal strIDColumn As String, Optional ByVal lngModuleID As Long = 0, Optional ByVal bPortal As Boolean = False, Optional ByVal intViewPage As Integer = 0) As String
+        Return "(SELECT TOP 1 ISAPIURL FROM ISAPI WHERE ISAPI.UniqueID=" & strIDColumn & " AND ISAPI.ModuleID='" & lngModuleID & "' AND ISAPI.ViewPage='" & intViewPage & "'" & IIf(bPortal, " AND ISAPI.PortalID='" & Val(intPortalID) & "'", "") & ") AS ISAPIURL"
     End Function
 
     ''' <summary>
@@ -683,12 +683,13 @@ Partial Public Class clsFunctions
         Dim strName As String = Trim(System.Text.RegularExpressions.Regex.Replace(LCase(RemoveHTML(strTitle)), "[^a-z0-9]+", "-").Trim("-"c))
         If strName = "" Then strName = ReplaceSpecial(openNull(objUniqueID, False))
 
-        ISAPI_Delete_Record(lngModuleID, openNull(objUniqueID, False))
-        cDBO.ExecuteSQL(0, "INSERT INTO ISAPI (UniqueID,ISAPIURL,ModuleID,PortalID,ViewPage) VALUES('" & strID & "','" & FixWord(strName) & "','" & lngModuleID & "','" & lngPortalID & "','" & intViewPage & "')")
+        ISAPI_Delete_Record(lngModuleID, openNull(objUniqueID, False), intViewPage)
+        cDBO.ExecuteSQL(0, "INSERT INTO ISAPI (UniqueID,ISAPIURL,ModuleID,PortalID,ViewPage) VALUES('" & strID & "','" & FixWord(strName) & "','" & lngModuleID & "','" & IIf(intViewPage = 1, intPortalID, lngPortalID) & "','" & intViewPage & "')")
     End Sub
 
-    Public Sub ISAPI_Delete_Record(ByVal lngModuleID As Long, ByVal strUniqueID As String)
-        cDBO.ExecuteSQL(0, "DELETE FROM ISAPI WHERE ModuleID='" & lngModuleID & "' AND UniqueID='" & FixWord(strUniqueID) & "'")
+    ''' <summary>Deletes the friendly name of a record (module 60: a portal, intViewPage 1: a portal page).</summary>
+    Public Sub ISAPI_Delete_Record(ByVal lngModuleID As Long, ByVal strUniqueID As String, Optional ByVal intViewPage As Integer = 0)
+        cDBO.ExecuteSQL(0, "DELETE FROM ISAPI WHERE ModuleID='" & lngModuleID & "' AND UniqueID='" & FixWord(strUniqueID) & "' AND ViewPage=@p0", intViewPage)
     End Sub
 
     '------------------------------------------------------------

@@ -35,7 +35,7 @@ Partial Public Class clsPortals
                     component.UpdateRecord("PortalID,MenuID,Enable,LinkText,Description,Keywords,PageTitle,PortalIDs", "PortalPages", "PortalID,ID", component.intPortalID & "," & component.Request("ID", True), "PageID|%|Activated|%|Weight|%|UserPageName|%|PageText|$$|200|%|1|%|0|%|viewpage.aspx|%|" & component.Request("txtContent", True))
 
                     Dim myPageDS As New DataSet
-                    myPageDS = control.ExecuteSQL(1, "SELECT ID FROM PortalPages WHERE PortalID='" & component.intPortalID & "' AND Activated='1'")
+                    myPageDS = control.ExecuteSQL(1, "SELECT ID FROM PortalPages WHERE PortalID='" & component.intPortalID & "' AND Activated='1' ORDER BY ID DESC")
                     If myPageDS.Tables(0).Rows.Count > 0 Then
                         component.ISAPI_Save_Record(GetModuleID, component.openNull(myPageDS.Tables(0).Rows(0).Item("ID")), 1)
                     End If
@@ -49,7 +49,7 @@ Partial Public Class clsPortals
                 component.Redirect("/cwadmin/admportals.aspx?DoAction=WPages&MenuID=" & clsEncoding.UrlEncode(component.Request("MenuID", True)) & "&PortalID=" & component.intPortalID)
         End Select
 
-        tmpSql = "SELECT PP.*," & component.ISAPI_SQL_Select("PP.ID", GetModuleID) & " FROM PortalPages AS PP WHERE PP.PortalID='" & component.intPortalID & "' AND PP.ID='" & component.FixWord(component.Request("ID", True)) & "' AND PP.Activated='1'"
+        tmpSql = "SELECT PP.*," & component.ISAPI_SQL_Select("PP.ID", GetModuleID, False, 1) & " FROM PortalPages AS PP WHERE PP.PortalID='" & component.intPortalID & "' AND PP.ID='" & component.FixWord(component.Request("ID", True)) & "' AND PP.Activated='1'"
         myTmpDS = control.ExecuteSQL(1, tmpSql)
         If myTmpDS.Tables(0).Rows.Count = 0 Then
             blnEnabled = True

@@ -209,7 +209,7 @@ Public Class clsRewriteURL
 			' "/shop-town/faq.aspx", with portal 7 stored under module 60 as "shop-town", becomes
 			' "/portals/7/faq.aspx".
 			If Val(cFunctions.openNull(row("PortalID"))) > 0 And strRedirect = "" Then
-				dsURL2 = cDBO.ExecuteSQL(1, "SELECT TOP 1 ISAPIURL FROM ISAPI WHERE UniqueID='" & Val(cFunctions.openNull(row("PortalID"))) & "' AND ModuleID='60'")
+				dsURL2 = cDBO.ExecuteSQL(1, "SELECT TOP 1 ISAPIURL FROM ISAPI WHERE UniqueID='" & Val(cFunctions.openNull(row("PortalID"))) & "' AND ModuleID='60' AND ViewPage='0'")
 				If dsURL2.Tables(0).Rows.Count > 0 Then
 					If cFunctions.openNull(dsURL2.Tables(0).Rows(0).Item("ISAPIURL")) <> "" Then
 						If InStr(currentURL, "/" & LCase(cFunctions.openNull(dsURL2.Tables(0).Rows(0).Item("ISAPIURL"))) & "/", CompareMethod.Text) > 0 Then

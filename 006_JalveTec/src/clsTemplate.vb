@@ -175,7 +175,7 @@ Public Class clsTemplate
 
         If component.intPortalID > 0 Then
             sTitle = component.PortalSetup("SiteMenu" & iMenuID)
-            ds = control.ExecuteSQL(1, "SELECT PP.ID,PP.PageID,PP.LinkText,PP.UserPageName,PP.TargetWindow,'' AS AccessKeys,0 AS ModuleID," & component.ISAPI_SQL_Select("PP.ID", 60, True) & " FROM PortalPages AS PP WHERE PP.MenuID='" & iMenuID & "' AND PP.Enable='1' AND PP.Activated='1' AND PP.UserPageName <> '' AND (PP.PortalID='" & component.intPortalID & "' OR PP.PortalIDs LIKE '%|" & component.intPortalID & "|%' OR PP.PortalIDs LIKE '%|-1|%') ORDER BY PP.Weight, PP.LinkText")
+            ds = control.ExecuteSQL(1, "SELECT PP.ID,PP.PageID,PP.LinkText,PP.UserPageName,PP.TargetWindow,'' AS AccessKeys,0 AS ModuleID," & component.ISAPI_SQL_Select("PP.ID", 60, True, 1) & " FROM PortalPages AS PP WHERE PP.MenuID='" & iMenuID & "' AND PP.Enable='1' AND PP.Activated='1' AND PP.UserPageName <> '' AND (PP.PortalID='" & component.intPortalID & "' OR PP.PortalIDs LIKE '%|" & component.intPortalID & "|%' OR PP.PortalIDs LIKE '%|-1|%') ORDER BY PP.Weight, PP.LinkText")
         Else
             sTitle = component.Setup(993, "Menu" & iMenuID & "Text")
             ds = control.ExecuteSQL(1, "SELECT MP.ID,MP.PageID,MP.LinkText,MP.UserPageName,MP.TargetWindow,MP.AccessKeys,MP.ModuleID," & component.ISAPI_SQL_Select("MP.ID", 0) & " FROM ModulesNPages AS MP WHERE MP.MenuID='" & iMenuID & "' AND MP.Enable=1 AND MP.Activated=1 AND MP.UserPageName <> '' ORDER BY MP.Weight, MP.LinkText")

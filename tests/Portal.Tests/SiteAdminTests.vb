@@ -247,6 +247,11 @@ Public Class SiteAdminTests
         For Each page As String In {"Harvest", "Pruning"}
             b.Submit(b.Get("cwadmin/admportals.aspx?DoAction=ModifyWPage&MenuID=1&PortalID=" & id), "frmWebPages", New Dictionary(Of String, String) From {{"LinkText", page}, {"txtContent", page & " tips"}})
         Next
+        ' Saving them keeps the portal's friendly URL, and each opens at its own under it.
+        Assert.Matches("name=""ISAPIURL""[^>]*value=""walnut""", b.Get("cwadmin/admportals.aspx?DoAction=ModifyPortal&PortalID=" & id))
+        Assert.Contains("href=""/walnut/pruning.aspx""", New Browser(site).Get("walnut/"))
+        Assert.Contains("Harvest tips", New Browser(site).Get("walnut/harvest.aspx"))
+        Assert.Contains("Pruning tips", New Browser(site).Get("walnut/pruning.aspx"))
         Dim pruning As String = CStr(site.Scalar("SELECT ID FROM PortalPages WHERE LinkText='Pruning'"))
         Dim html As String = b.Get("cwadmin/admportals.aspx?DoAction=WPagesEnable&PageID=" & pruning & "&Enabled=0&MenuID=1&PortalID=" & id)
         Assert.Contains("Harvest", html)
