@@ -244,9 +244,9 @@ Public Class SiteAdminTests
         Assert.Equal(200, visitor.Status)
         Assert.True(File.Exists(Path.Combine(folder, "_portalid.cfg")))
         b = Admin()
-        ' Two pages of its own, one disabled; setup and payment settings.
+        ' Two pages of its own, made from its Web Pages list, one disabled; setup and payment settings.
         For Each page As String In {"Harvest", "Pruning"}
-            b.Submit(b.Get("cwadmin/admportals.aspx?DoAction=ModifyWPage&MenuID=1&PortalID=" & id), "frmWebPages", New Dictionary(Of String, String) From {{"LinkText", page}, {"txtContent", page & " tips"}})
+            b.Submit(b.Follow(b.Get("cwadmin/admportals.aspx?DoAction=WPages&PortalID=" & id), "Create Web Page"), "frmWebPages", New Dictionary(Of String, String) From {{"LinkText", page}, {"MenuID", "1"}, {"txtContent", page & " tips"}})
         Next
         ' Saving them keeps the portal's friendly URL, and each opens at its own under it.
         Assert.Matches("name=""ISAPIURL""[^>]*value=""walnut""", b.Get("cwadmin/admportals.aspx?DoAction=ModifyPortal&PortalID=" & id))
