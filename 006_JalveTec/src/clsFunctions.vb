@@ -34,8 +34,7 @@ Partial Public Class clsFunctions
 
     ''' <summary>
     ''' The portal this request belongs to: the PortalID the admin pages pass along, else the id in
-    ''' the _portalid.cfg of the portal folder the page is in (clsPortals writes it), else the portal
-    ''' whose friendly URL is the path's first folder (/name/...), else 0 (main site).
+    ''' the _portalid.cfg of the portal folder the page is in (clsPortals writes it), else 0 (main site).
     ''' </summary>
     Public ReadOnly Property intPortalID As Integer
         Get
@@ -55,10 +54,6 @@ Partial Public Class clsFunctions
                 Catch ex As Exception
                     intID = 0
                 End Try
-                If intID = 0 AndAlso ctx.Request.Path.IndexOf("/"c, 1) > 0 Then
-                    Dim objData As DataSet = cDBO.ExecuteSQL(1, "SELECT UniqueID FROM ISAPI WHERE ModuleID='60' AND ViewPage='0' AND ISAPIURL=@p0", ctx.Request.Path.Split("/"c)(1))
-                    If objData IsNot Nothing AndAlso objData.Tables(0).Rows.Count > 0 Then intID = CInt(Val(openNull(objData.Tables(0).Rows(0)(0), False)))
-                End If
             End If
 
             ctx.Items("clsFunctions.intPortalID") = intID

@@ -25,6 +25,13 @@ Public Class clsRewriteURL
 		' This exits only when the path both lacks ".aspx" and does not start with "/".
 		If Right(currentURL, 5) <> ".aspx" And Left(currentURL, 1) <> "/" Then Exit Sub
 
+		' A path under a portal's friendly folder ("/shop-town/faq.aspx") belongs to that portal.
+		If lngPortalID = 0 And InStr(2, currentURL, "/") > 0 Then
+			dsURL = cDBO.ExecuteSQL(1, "SELECT UniqueID FROM ISAPI WHERE ModuleID='60' AND ViewPage='0' AND ISAPIURL=@p0", Split(currentURL, "/")(1))
+			If dsURL.Tables(0).Rows.Count > 0 Then lngPortalID = Val(cFunctions.openNull(dsURL.Tables(0).Rows(0).Item("UniqueID")))
+			dsURL.Dispose()
+		End If
+
 		' With no portal chosen, the request host picks the portal. A match gives "/portals/3"
 		' followed by the original path.
 		If lngPortalID = 0 Then
