@@ -737,7 +737,7 @@ Public Class clsAccount
          For Each rsRow In rsOrders.Tables(0).Rows
             intCounter = intCounter + 1
 
-            dblPrice = dblPrice + Val(component.openNull(rsRow.Item("UnitPrice"), False)) + Val(component.openNull(rsRow.Item("RecurringPrice"), False)) * Val(component.openNull(rsRow.Item("Quantity"), False))
+            dblPrice = dblPrice + (Val(component.openNull(rsRow.Item("UnitPrice"), False)) + Val(component.openNull(rsRow.Item("RecurringPrice"), False))) * Val(component.openNull(rsRow.Item("Quantity"), False))
 
             strHTML.Send(component.startRow(0, "", ""))
             strHTML.Send(component.drawColumn(1, intCounter, component.openNull(rsRow.Item("OrderDate"), False), False, "", 0, "", "", "", "", True, "", "", ""))

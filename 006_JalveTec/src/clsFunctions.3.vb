@@ -397,7 +397,7 @@ Partial Public Class clsFunctions
         End Select
     End Function
 
-    ''' <summary>A number from a value or text (currency signs and group separators allowed), to the cent; 0 when none.</summary>
+    ''' <summary>A number from a value or text (currency signs and group separators allowed), to the cent, a half cent up; 0 when none.</summary>
     Public Function Format_Double(ByVal objValue As Object) As Double
         Dim strValue As String = Trim(openNull(objValue, False))
         Dim dblValue As Double = 0
@@ -409,7 +409,7 @@ Partial Public Class clsFunctions
                 Double.TryParse(strValue, NumberStyles.Number, CultureInfo.CurrentCulture, dblValue)
             End If
         End If
-        Return Math.Round(dblValue, 2)
+        Return CDbl(Math.Round(CDec(dblValue), 2, MidpointRounding.AwayFromZero))
     End Function
 
     ''' <summary>An amount in the site's currency (CurrencyCode), with two decimals when FCURDEC is Yes.</summary>

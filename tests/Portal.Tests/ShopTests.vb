@@ -118,13 +118,15 @@ Public Class ShopTests
         Dim buyer As Browser = Member("ida", "&State=Iowa")
         buyer.Post("addcart.aspx", "ProductID=" & Product(admin, "Cashew", "19.75", "0") & "&ModuleID=41&Quantity=1")
         buyer.Post("addcart.aspx", "ProductID=" & Product(admin, "Almond", "12", "2") & "&ModuleID=41&Quantity=3")
-        ' 19.75 + 3 x 12, 2 handling on the almonds' line, 6% tax on 55.75 (3.345, shown $3.34): the total rounds once
-        Assert.Contains("$61.10", buyer.Get("viewcart.aspx"))
+        ' 19.75 + 3 x 12, 2 handling on the almonds' line, 6% tax on 55.75 (3.345): a half cent rounds up, tax $3.35 and total $61.10 alike
+        Dim html As String = buyer.Get("viewcart.aspx")
+        Assert.Contains("$3.35", html)
+        Assert.Contains("$61.10", html)
         Dim invoice As String = Cart("ida")
         Assert.Matches(invoice & "</td>(.|\n)*?\$61\.10", admin.Get("cwadmin/adminvoices.aspx"))
-        Dim html As String = admin.Get("cwadmin/adminvoices.aspx?DoAction=ModifyInvoice&InvoiceID=" & invoice)
+        html = admin.Get("cwadmin/adminvoices.aspx?DoAction=ModifyInvoice&InvoiceID=" & invoice)
         Assert.Contains("Plus $2.00 Handling Fee", html)
-        Assert.Contains("$3.34", html)
+        Assert.Contains("$3.35", html)
         Assert.Contains("id=""idGrandTotal"">$61.10", html)
         ' Marked paid from the form with its e-mail: both invoice mails the buyer gets say the same.
         admin.Submit(html, "frmProduct", New Dictionary(Of String, String) From {{"OrderStatus", "1"}, {"SendEmail", "1"}})
@@ -135,6 +137,9 @@ Public Class ShopTests
         Assert.Equal(2, mails.Count)
         Assert.All(mails, Sub(m) Assert.Contains("Plus $2.00 Handling Fee", m))
         Assert.All(mails, Sub(m) Assert.Contains("Grand Total:</td><td align=""center"">$61.10", m))
+        Assert.All(mails, Sub(m) Assert.Contains("$3.35", m))
+        ' The paid order in the buyer's My Account Orders tab: each line's price times its quantity, 19.75 + 3 x 12.
+        Assert.Contains("Total Price:</b> $55.75", buyer.Get("account_ajax.aspx?DoAction=Orders"))
     End Sub
 
     <Fact>
