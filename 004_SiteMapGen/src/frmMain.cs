@@ -36,8 +36,9 @@ namespace SiteMapGen {
                     continue;
                 }
 
+                HttpWebRequest objRequest = null;
                 try {
-                    HttpWebRequest objRequest = (HttpWebRequest)WebRequest.Create(pageURI);
+                    objRequest = (HttpWebRequest)WebRequest.Create(pageURI);
                     objRequest.UserAgent = "SiteMapGen";
                     using (HttpWebResponse objResponse = (HttpWebResponse)objRequest.GetResponse()) {
                         baseURI = objResponse.ResponseUri;
@@ -49,6 +50,7 @@ namespace SiteMapGen {
                     }
                 }
                 catch (Exception ex) {
+                    objRequest?.Abort();   // frees the site's connection a request ended by Stop Extract (th.Abort()) still holds
                     continue;   // pages that cannot be fetched are left out of the sitemap
                 }
 

@@ -14,6 +14,7 @@ namespace SiteMapGen.Tests {
     public class SpiderTests : IDisposable {
         private readonly HttpListener listener = new HttpListener();
         private readonly string root;
+        private readonly System.Collections.Generic.List<HttpListenerContext> held = new System.Collections.Generic.List<HttpListenerContext>();
 
         public SpiderTests() {
             var probe = new TcpListener(IPAddress.Loopback, 0);
@@ -39,6 +40,7 @@ namespace SiteMapGen.Tests {
                     case "/a.html": page = "<a href=/>home</a> <a href=\"sub/c.html?p=1&amp;q=2\">C</a> <a href=\"gone.html\">gone</a>"; break;
                     case "/b.html": page = "<a href=\"a.html\">A</a>"; break;
                     case "/sub/c.html": page = "<a href=\"../b.html\">B</a>"; break;
+                    case "/held.html": lock (held) { held.Add(ctx); } continue;   // never answered
                     default: ctx.Response.StatusCode = 404; page = "missing"; break;
                 }
                 byte[] body = Encoding.UTF8.GetBytes("<html><body>" + page + "</body></html>");
@@ -67,6 +69,10 @@ namespace SiteMapGen.Tests {
             SetFilter(form, filter);
             ((TextBox)typeof(frmMain).GetProperty("txtURL", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(form)).Text = root;
             typeof(frmMain).GetMethod("Run_Spider", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(form, null);
+            return Sitemap(form);
+        }
+
+        private static string[] Sitemap(frmMain form) {
             var sitemap = ((RichTextBox)typeof(frmMain).GetProperty("txtSitemap", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(form)).Text;
             XNamespace ns = "http://www.sitemaps.org/schemas/sitemap/0.9";
             return XDocument.Parse(sitemap).Root.Elements(ns + "url").Select(u => (string)u.Element(ns + "loc")).ToArray();
@@ -87,6 +93,28 @@ namespace SiteMapGen.Tests {
             // a.html is the only way to c.html, so filtering a.html leaves both out
             var locs = Spider("A.HTML", out form);
             Assert.Equal(new[] { root, root + "b.html" }, locs);
+        }
+
+        // Extract starts the spider in a thread, Stop Extract ends it with th.Abort() while it waits for a page
+        private static Thread Extract(frmMain form, string url) {
+            ((TextBox)typeof(frmMain).GetProperty("txtURL", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(form)).Text = url;
+            var th = new Thread((ThreadStart)Delegate.CreateDelegate(typeof(ThreadStart), form, "StartSpider"));
+            th.Start();
+            return th;
+        }
+
+        [Fact]
+        public void Spider_ListsThePagesAgainAfterStopExtractTwiceWhileAPageWasAwaited() {
+            frmMain form = new frmMain();
+            SetFilter(form, "");
+            for (int i = 1; i <= 2; i++) {   // two aborted requests would hold both connections to the site (the limit is 2)
+                var th = Extract(form, root + "held.html");
+                while (held.Count < i) Thread.Sleep(50);
+                th.Abort();
+                th.Join();
+            }
+            Assert.True(Extract(form, root).Join(20000));
+            Assert.Equal(new[] { root, root + "a.html", root + "b.html", root + "sub/c.html?p=1&q=2" }, Sitemap(form));
         }
 
         [Fact]
