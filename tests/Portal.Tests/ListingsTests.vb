@@ -148,6 +148,16 @@ Public Class ListingsTests
     End Sub
 
     <Fact>
+    Public Sub CategoryMadeFromTheModuleAdminOpensAtItsUrlRewrite()
+        Dim admin As Browser = Member("admin")
+        ' The module's admin page links its categories; the category form saves through the upload page.
+        Dim form As String = admin.Follow(admin.Follow(admin.Get("cwadmin/admclassifieds.aspx?PortalID=0"), "Categories"), "Add Category")
+        admin.Submit(admin.Submit(form, "frmModifyCategory", New Dictionary(Of String, String) From {{"CategoryName", "Gliders"}, {"ISAPIURL", "gliders"}}), "frmUpload", New Dictionary(Of String, String))
+        Post(admin, "classifieds.aspx?DoAction=Modify&CatID=" & Id("SELECT CatID FROM Categories WHERE CategoryName='Gliders'"), "frmClassified", "Title", "Hang glider", "ClassifiedDescription", "Flown twice", "Price", "900")
+        Assert.Contains("Hang glider", New Browser(site).Get("gliders_44.aspx"))
+    End Sub
+
+    <Fact>
     Public Sub OodlePageListsTheCategoryFeedFromItsStandIn()
         ' More views than the connections a host gets: each view hands its connection back.
         For i As Integer = 1 To 4

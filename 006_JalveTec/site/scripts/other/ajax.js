@@ -6,12 +6,12 @@ function ajaxRequest(method, url, body) {
     x.send(body);
     return x.responseText;
 }
-// Loads a page fragment (an *_ajax.aspx page) into the element with id divID.
+// Loads a page fragment (an *_ajax.aspx page) into the element with id divID, from a save's hidden frame into the page around it.
 function ajaxLoadPage(url, divID) {
     var x = new XMLHttpRequest();
     x.onreadystatechange = function () {
         if (x.readyState == 4) {
-            var el = document.getElementById(divID);
+            var el = document.getElementById(divID) || (window != parent ? parent.document.getElementById(divID) : null);
             if (el) {
                 el.innerHTML = x.responseText;
                 var s = el.getElementsByTagName('script');
