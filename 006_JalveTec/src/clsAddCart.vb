@@ -35,9 +35,8 @@ Public Class clsAddCart
         End If
 
 
-        If CStr(HttpContext.Current.Session("InvoiceID")) = "" And InvoiceID = "" Then
+        If (CStr(HttpContext.Current.Session("InvoiceID")) = "" Or component.Session_User_ID() <> "") And InvoiceID = "" Then
             HttpContext.Current.Session("InvoiceID") = GetIdentity()
-            'Invoice in session could have finished with sign-in above.
         End If
         InvoiceID = CStr(HttpContext.Current.Session("InvoiceID"))
 

@@ -143,6 +143,21 @@ Public Class ShopTests
     End Sub
 
     <Fact>
+    Public Sub AnOrderTheAdminMarksPaidTakesNoMoreItems()
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
+        Dim spruce As String = Product(admin, "Spruce", "19.75", "0")
+        Dim buyer As Browser = Member("pearl")
+        buyer.Post("addcart.aspx", "ProductID=" & spruce & "&ModuleID=41&Quantity=1")
+        Dim paid As String = Cart("pearl")
+        admin.Post("cwadmin/adminvoices.aspx?PortalID=0", "DoAction=MarkPaid&InvoiceID=" & paid)
+        ' Shopping on in the same visit starts a new order; the paid one keeps its one line.
+        buyer.Post("addcart.aspx", "ProductID=" & spruce & "&ModuleID=41&Quantity=1")
+        Assert.NotEqual(paid, Cart("pearl"))
+        Assert.Equal(1, CInt(site.Scalar("SELECT COUNT(*) FROM Invoices WHERE InvoiceID=" & paid)))
+        Assert.Equal(1, CInt(site.Scalar("SELECT Quantity FROM Invoices_Products WHERE InvoiceID=" & paid)))
+    End Sub
+
+    <Fact>
     Public Sub AdminMarksAMembershipPaidAndTheMemberChangesClass()
         site.Scalar("INSERT INTO ShopProducts (ProductID,ModuleID,ModelNumber,ProductName,UnitPrice,RecurringPrice,RecurringCycle,Active,CatID,PortalID) VALUES (3801,38,'Plan-3','Class Name - Moderators',0,9.95,'1m',1,0,0)")
         Assert.Contains("Invalid request", New Browser(site).Get("memberships.aspx?DoAction=SelectPlan&UserID=nobody"))
