@@ -537,7 +537,7 @@ Partial Public Class clsFunctions
     End Function
 
     ''' <summary>The module ids a feature serves (the modules whose classes call it).</summary>
-    Private Function Module_Group_IDs(ByVal strGroup As String) As String
+    Public Function Module_Group_IDs(ByVal strGroup As String) As String
         Select Case LCase(strGroup)
             Case "categories" : Return "5,9,10,12,19,20,31,35,36,37,41,44,52,60,62,65"
             Case "customfields" : Return "7,18,19,20,29,31,32,33,35,41,44,62,63,64,995"

@@ -269,7 +269,7 @@ Public Class clsTemplate
         arrNames.Add("Settings") : arrLinks.Add("/cwadmin/admsetup.aspx?DoAction=Main&" & sQuery)
         arrNames.Add("Security") : arrLinks.Add("/cwadmin/admsecurity.aspx?DoAction=Main&" & sQuery)
         arrNames.Add("Custom Fields") : arrLinks.Add("/cwadmin/admcustomfields.aspx?DoAction=CustomFields&" & sQuery)
-        If InStr("," & component.GetModuleArray("Categories", "IDs") & ",", "," & lModuleID & ",") > 0 Then arrNames.Add("Categories") : arrLinks.Add("/cwadmin/admcategory.aspx?" & sQuery)
+        If InStr("," & component.Module_Group_IDs("Categories") & ",", "," & lModuleID & ",") > 0 Then arrNames.Add("Categories") : arrLinks.Add("/cwadmin/admcategory.aspx?" & sQuery)
 
         S.Send("<div class=""AdminTopMenu"">")
         If sTitle <> "" Then S.Send(component.drawHeading(HttpUtility.HtmlEncode(sTitle), False))
