@@ -367,9 +367,17 @@ Partial Public Class clsFunctions
     ' holds <FEATURED>, <BOLDTITLE>, <HIGHLIGHT> Yes; PricingOptions keeps what a
     ' record has; cart lines are Invoices_Products of the session's open invoice)
     '------------------------------------------------------------
-    ''' <summary>A price, a recurring price per cycle, or a setup fee with a recurring fee (as membership prices show).</summary>
+    ''' <summary>The amounts alone on one line, for the caller's own label: a price, a recurring price per cycle, or both.</summary>
     Public Function Pricing_Long_Price(ByVal dblPrice As Double, ByVal dblRecurringPrice As Double, ByVal objCycle As Object) As String
-        Return New clsAccount().USR_Memberships_Pricing(dblPrice, dblRecurringPrice, openNull(objCycle, False))
+        Dim strPrice As String = IIf(dblPrice <> 0, Format_Currency(dblPrice), "")
+        If dblRecurringPrice = 0 Then Return strPrice
+        Dim strCycle As String = "/month"
+        Select Case openNull(objCycle, False)
+            Case "3m" : strCycle = "/3 months"
+            Case "6m" : strCycle = "/6 months"
+            Case "1y" : strCycle = "/year"
+        End Select
+        Return IIf(strPrice = "", "", strPrice & " + ") & LangText("~~" & Format_Currency(dblRecurringPrice) & "~~" & strCycle, True)
     End Function
 
     ''' <summary>A title in bold when the record's plan gives a bold title.</summary>

@@ -42,8 +42,11 @@ Public Class ShopTests
         Dim guest As New Browser(site)
         Dim html As String = guest.Get("shopmall.aspx?CatID=41001&ListUnder=0")
         Assert.Contains("Pecan", html)
-        Assert.Contains("$12.00", html)
+        ' Each price carries its label once.
+        Assert.Matches("Price: \s*\$20\.00\s*</span>", html)
+        Assert.Matches("Sale Price: \s*\$12\.00\s*</span>", html)
         Assert.Contains("Pecan details", guest.Get("shopmall.aspx?DoAction=Display&ProductID=" & nuts))
+        Assert.Matches("\$12\.00\s*\+ \$2\.00 Handling Fee", guest.Get("shopmall.aspx?DoAction=Display&ProductID=" & shirt))
         Assert.Contains("invalid product", guest.Get("shopmall.aspx?DoAction=Display&ProductID=1"))
 
         guest.Post("addcart.aspx", "ProductID=" & nuts & "&ModuleID=41&Quantity=1&ContinueURL=shopmall.aspx")
