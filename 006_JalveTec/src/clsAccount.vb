@@ -1140,18 +1140,7 @@ Public Class clsAccount
          strHTML.Send(component.LangText("Recurring Fee:", True) & " ")
       End If
 
-      If Val(strRecurringPrice) <> 0 Then
-         Select Case strRecurringCycle
-            Case "3m"
-               strHTML.Send(component.LangText("~~" & component.Format_Currency(strRecurringPrice) & "~~/3 months", True))
-            Case "6m"
-               strHTML.Send(component.LangText("~~" & component.Format_Currency(strRecurringPrice) & "~~/6 months", True))
-            Case "1y"
-               strHTML.Send(component.LangText("~~" & component.Format_Currency(strRecurringPrice) & "~~/year", True))
-            Case Else
-               strHTML.Send(component.LangText("~~" & component.Format_Currency(strRecurringPrice) & "~~/month", True))
-         End Select
-      End If
+      If Val(strRecurringPrice) <> 0 Then strHTML.Send(component.Pricing_Long_Price(0, strRecurringPrice, strRecurringCycle))
 
       strReturn = strHTML.HTMLsource
 
