@@ -17,7 +17,9 @@
                 m_name = value
                 ' The new name is joined to the current directory, so "C:\data\a.txt" renamed to
                 ' "b.txt" moves to "C:\data\b.txt".
-                System.IO.File.Move(m_path, FileSystemObject.trimslash(System.IO.Path.GetDirectoryName(m_path)) + FileSystemObject.directoryseparator + value)
+                Dim newpath As String = FileSystemObject.trimslash(System.IO.Path.GetDirectoryName(m_path)) + FileSystemObject.directoryseparator + value
+                System.IO.File.Move(m_path, newpath)
+                m_path = newpath
             End Set
         End Property
 

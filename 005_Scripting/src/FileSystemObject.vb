@@ -1,9 +1,9 @@
     Public Class FileSystemObject
         ''' <summary>
-        ''' Set only by the constructor, so shared members that read it, including trimslash and the
-        ''' path building in Folder and File, rely on a FileSystemObject having been created first.
+        ''' Set when the class loads, so shared members that read it, including trimslash and the
+        ''' path building in Folder and File, work before any FileSystemObject has been created.
         ''' </summary>
-        Protected Friend Shared directoryseparator As String
+        Protected Friend Shared directoryseparator As String = Path.DirectorySeparatorChar
 
         Public Sub New()
             directoryseparator = Path.DirectorySeparatorChar

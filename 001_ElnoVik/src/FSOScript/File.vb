@@ -26,10 +26,12 @@ Public Class File
 
         End Get
         Set(ByVal Value As String)
-            ' Renames within the same directory. m_path is not changed, so later calls on this
-            ' object use the old path.
+            ' Renames within the same directory. m_path is updated, so later calls on this
+            ' object use the new path.
             m_name = Value
-            System.IO.File.Move(m_path, FileSystemObject.trimslash(System.IO.Path.GetDirectoryName(m_path)) & FileSystemObject.directoryseparator & Value)
+            Dim newPath As String = FileSystemObject.trimslash(System.IO.Path.GetDirectoryName(m_path)) & System.IO.Path.DirectorySeparatorChar & Value
+            System.IO.File.Move(m_path, newPath)
+            m_path = newPath
         End Set
     End Property
 

@@ -7,10 +7,10 @@ Namespace FSOScript
 Public Class FileSystemObject
 
     ''' <summary>
-    ''' Set only by the constructor, yet trimslash and the path joins in Folder and File read it. It
-    ''' stays Nothing until one FileSystemObject has been constructed.
+    ''' Set when the class loads, so trimslash and the path joins in Folder and File can read it
+    ''' before any FileSystemObject has been constructed.
     ''' </summary>
-    Protected Friend Shared directoryseparator As String
+    Protected Friend Shared directoryseparator As String = System.IO.Path.DirectorySeparatorChar
 
     Public Sub New()
         FileSystemObject.directoryseparator = System.IO.Path.DirectorySeparatorChar
