@@ -122,7 +122,7 @@
             Try
                 System.IO.File.Copy(Source, Destination)
             Catch ex As Exception
-
+                Throw
             End Try
 
         End Sub

@@ -21,7 +21,7 @@ Public Class FileSystemObject
    Optional ByVal Overwrite As Boolean = True, _
    Optional ByVal Unicode As Boolean = False) As TextStream
 
-        If Overwrite Then
+        If Not Overwrite Then
             If System.IO.File.Exists(FileName) Then Return Nothing
         End If
 
@@ -158,12 +158,12 @@ Public Class FileSystemObject
     End Sub
 
     Public Shared Sub CopyFile(ByVal Source As String, ByVal Destination As String)
-        ' Without overwrite, File.Copy fails if Destination exists. Every failure is discarded, so
-        ' the caller gets no signal.
+        ' Without overwrite, File.Copy fails if Destination exists. Every failure is passed on to
+        ' the caller.
         Try
             System.IO.File.Copy(Source, Destination)
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
