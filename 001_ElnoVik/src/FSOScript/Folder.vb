@@ -68,8 +68,8 @@ Public Class Folder
    Optional ByVal Overwrite As Boolean = True, _
    Optional ByVal Unicode As Boolean = False) As TextStream
 
-        If Overwrite Then
-            If System.IO.File.Exists(FileName) Then Return Nothing
+        If Not Overwrite Then
+            If System.IO.File.Exists(FileSystemObject.trimslash(m_path) & FileSystemObject.directoryseparator & FileName) Then Return Nothing
         End If
 
 
