@@ -47,6 +47,7 @@ Namespace FSOScript
             End Select
 
             m_IOMode = IOMode
+            Return True
         End Function
 
         Public Sub Close()
@@ -95,6 +96,7 @@ Namespace FSOScript
 
         Public Function ReadAll() As String
             m_streamreader.BaseStream.Seek(0, SeekOrigin.Begin)
+            m_streamreader.DiscardBufferedData()
             Return m_streamreader.ReadToEnd()
         End Function
 
@@ -102,6 +104,7 @@ Namespace FSOScript
             Dim buffer As Byte() = New Byte(m_streamreader.BaseStream.Length - 1) {}
             m_streamreader.BaseStream.Seek(0, SeekOrigin.Begin)
             Dim num As Integer = m_streamreader.BaseStream.Read(buffer, 0, CInt(Fix(m_streamreader.BaseStream.Length)))
+            m_streamreader.DiscardBufferedData()
             If num < m_streamreader.BaseStream.Length Then
                 ReDim Preserve buffer(num - 1)
             End If
@@ -128,6 +131,7 @@ Namespace FSOScript
         End Sub
 
         Public Sub Write(ByVal bytes As Byte())
+            m_streamwriter.Flush()
             m_streamwriter.BaseStream.Write(bytes, 0, bytes.Length)
         End Sub
 
