@@ -8,7 +8,7 @@ Partial Public Class _Default
 	Function Check_Database_Connection() As Object
 		Try
 			Dim strConn As String = "DATABASE=" & cComponent.fixword(context.Request("Database")) & ";SERVER=" & cComponent.fixword(context.Request("Server")) & ";user id=" & cComponent.fixword(context.Request("User")) & ";PASSWORD=" & cComponent.fixword(context.Request("Pass")) & ";"
-			Dim cnTest As New SqlConnection(strConn)
+			Using cnTest As New SqlConnection(strConn)
 			cnTest.Open()
 			'Database Connection Made...Now Be Sure We Have Create Table rights by Creating a bogus table....Then...Drop it
 			Dim cdTest As New SqlCommand
@@ -26,6 +26,7 @@ Partial Public Class _Default
 			End With
 			cdTest.ExecuteNonQuery()
 			Return "Status: 200"
+			End Using
 		Catch ex As Exception
 			'Database Connection Failed..Bad Setup/Credentials Error out with 201
 			Return "Status: 201"
