@@ -37,7 +37,7 @@ Partial Public Class [_Default]
         WebConfigSource &= "</appSettings>" & vbCrLf & vbCrLf
         WebConfigSource &= "<system.web>" & vbCrLf
         WebConfigSource &= vbTab & "<compilation defaultLanguage=""vb"" debug=""false"" />" & vbCrLf
-        WebConfigSource &= vbTab & "<customErrors mode=""Off"" />" & vbCrLf
+        WebConfigSource &= vbTab & "<customErrors mode=""RemoteOnly"" />" & vbCrLf
         WebConfigSource &= vbTab & "<authentication mode=""Windows"" />" & vbCrLf
         WebConfigSource &= vbTab & "<authorization>" & vbCrLf
         WebConfigSource &= vbTab & vbTab & "<allow users=""*"" /> " & vbCrLf
