@@ -99,6 +99,7 @@ Partial Public Class clsComponent
             ' Any province missing from this list cannot be chosen for a "ca" address. A stored
             ' value that is not listed here renders with only the prompt selected.
             Case "ca"
+                myBlock.Send("<option value=""British Columbia""" & IIf(strSelected = "British Columbia", " selected=""selected""", "") & ">British Columbia</option>")
                 myBlock.Send("<option value=""Alberta""" & IIf(strSelected = "Alberta", " selected=""selected""", "") & ">Alberta</option>")
                 myBlock.Send("<option value=""Saskatchewan""" & IIf(strSelected = "Saskatchewan", " selected=""selected""", "") & ">Saskatchewan</option>")
                 myBlock.Send("<option value=""Manitoba""" & IIf(strSelected = "Manitoba", " selected=""selected""", "") & ">Manitoba</option>")
@@ -109,6 +110,8 @@ Partial Public Class clsComponent
                 myBlock.Send("<option value=""PEI""" & IIf(strSelected = "PEI", " selected=""selected""", "") & ">PEI</option>")
                 myBlock.Send("<option value=""Newfoundland""" & IIf(strSelected = "Newfoundland", " selected=""selected""", "") & ">Newfoundland</option>")
                 myBlock.Send("<option value=""Yukon""" & IIf(strSelected = "Yukon", " selected=""selected""", "") & ">Yukon</option>")
+                myBlock.Send("<option value=""North West Territories""" & IIf(strSelected = "North West Territories", " selected=""selected""", "") & ">North West Territories</option>")
+                myBlock.Send("<option value=""Nunavut""" & IIf(strSelected = "Nunavut", " selected=""selected""", "") & ">Nunavut</option>")
             ' Like the other branches, this list is written with the plain same-text value/label
             ' pattern. A stored value has to match one of these names exactly to be shown as
             ' chosen.
