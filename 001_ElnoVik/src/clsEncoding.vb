@@ -5,10 +5,14 @@ Public Module clsEncoding
 #Region " Base64 Encoding"
 
 	''' <summary>
-	''' Captured once, when the module is first used; every Server call below goes through this one
+	''' Read on each use, so every Server call below goes through the current request's
 	''' context.
 	''' </summary>
-	Private context As HttpContext =  System.Web.HttpContext.Current
+	Private ReadOnly Property context As HttpContext
+		Get
+			Return System.Web.HttpContext.Current
+		End Get
+	End Property
 
 	''' <summary>
 	''' Base64 of the string's bytes in the system default ANSI code page, so Base64Decode must use
