@@ -7,16 +7,19 @@ Public Class clsHTTPPost
     Public Function Send(ByVal URL As String, Optional ByVal PostData As String = "") As String
         On Error Resume Next
         Dim hwr As WebRequest = WebRequest.Create(URL)
-        Dim hwrp As WebResponse = hwr.GetResponse
-        Dim sw As New StreamWriter(hwr.GetRequestStream)
-
-        hwrp.ContentType = "text/xml"
         hwr.Method = "POST"
         hwr.ContentType = "text/xml"
+        Dim sw As New StreamWriter(hwr.GetRequestStream)
         sw.Write(PostData)
+        sw.Close()
+        Dim hwrp As WebResponse = hwr.GetResponse
+
+        hwrp.ContentType = "text/xml"
 
         Dim sr As New StreamReader(hwrp.GetResponseStream)
         Send = sr.ReadLine
+        sr.Close()
+        hwrp.Close()
 
     End Function
     Public Function Send_Get(ByVal URL As String) As String
@@ -26,6 +29,8 @@ Public Class clsHTTPPost
         Dim sr As New StreamReader(hwrp.GetResponseStream)
 
         Send_Get = sr.ReadToEnd
+        sr.Close()
+        hwrp.Close()
     End Function
 
     Public Function Send_XML(ByVal url As String, ByVal PostData As String, Optional ByVal contentType As String = "text/xml") As String
