@@ -33,7 +33,9 @@ Public Class BusinessLayer
     '''
 
     Public Function ExecuteSQL(ByVal mode As Integer, ByVal SQLStatement As String, ByVal sConn As String) As Object
-        connection(sConn)
+        If Not connection(sConn) Then
+            Return "error"
+        End If
         myCommand = New SqlCommand(SQLStatement, myConnection)
         myCommand.CommandType = CommandType.Text
         ' This is outside the Try, so open failures reach the caller instead of returning "error".
@@ -52,6 +54,8 @@ Public Class BusinessLayer
 
             Catch ex As Exception
 
+                ' Close rolls back any pending transaction.
+                myConnection.Close()
                 MsgBox(ex.Message)
                 Return "error" & ex.Message
 
@@ -69,6 +73,7 @@ Public Class BusinessLayer
 
             Catch ex As Exception
 
+                myConnection.Close()
                 MsgBox(ex.Message)
                 Return "error" & ex.Message
             End Try
