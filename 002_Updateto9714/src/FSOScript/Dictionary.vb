@@ -59,13 +59,13 @@ Public Class Dictionary
     End Sub
 
     Public Sub Remove(ByVal key As String)
-        If (mydic(key) IsNot Nothing) Then
+        If (ItemFromKey(key) IsNot Nothing) Then
             mydic.Remove(key)
         End If
     End Sub
 
     Public Sub Remove(ByVal index As Integer)
-        If (mydic(index) IsNot Nothing) Then
+        If (ItemFromKey(index) IsNot Nothing) Then
             mydic.Remove(index)
         End If
     End Sub
