@@ -14,11 +14,11 @@
                 Return m_name
             End Get
             Set(ByVal value As String)
-                m_name = value
                 ' The new name is joined to the current directory, so "C:\data\a.txt" renamed to
                 ' "b.txt" moves to "C:\data\b.txt".
                 Dim newpath As String = FileSystemObject.trimslash(System.IO.Path.GetDirectoryName(m_path)) + FileSystemObject.directoryseparator + value
                 System.IO.File.Move(m_path, newpath)
+                m_name = value
                 m_path = newpath
             End Set
         End Property
@@ -106,10 +106,13 @@
         End Sub
 
         Public Sub Delete(Optional ByVal Force As Boolean = False)
+            If Force Then System.IO.File.SetAttributes(m_path, System.IO.File.GetAttributes(m_path) And Not System.IO.FileAttributes.ReadOnly)
             System.IO.File.Delete(m_path)
         End Sub
         Public Sub Move(ByVal Destination As String)
             System.IO.File.Move(m_path, Destination)
+            m_path = System.IO.Path.GetFullPath(Destination)
+            m_name = System.IO.Path.GetFileName(m_path)
         End Sub
 
 

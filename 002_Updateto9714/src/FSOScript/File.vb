@@ -19,10 +19,12 @@ Public Class File
             Return m_name
         End Get
         Set(ByVal Value As String)
-            m_name = Value
             ' Renames the file within its current folder: the new name is joined onto the
             ' directory of m_path.
-            System.IO.File.Move(m_path, FileSystemObject.trimslash(System.IO.Path.GetDirectoryName(m_path)) & FileSystemObject.directoryseparator & Value)
+            Dim newpath As String = FileSystemObject.trimslash(System.IO.Path.GetDirectoryName(m_path)) & FileSystemObject.directoryseparator & Value
+            System.IO.File.Move(m_path, newpath)
+            m_name = Value
+            m_path = newpath
         End Set
     End Property
 
@@ -100,16 +102,23 @@ Public Class File
         System.IO.File.Copy(m_path, Destination, OverWriteFiles)
     End Sub
     Public Sub Delete(Optional ByVal Force As Boolean = False)
+        If Force Then
+            System.IO.File.SetAttributes(m_path, System.IO.File.GetAttributes(m_path) And Not System.IO.FileAttributes.ReadOnly)
+        End If
         System.IO.File.Delete(m_path)
     End Sub
     Public Sub Move(ByVal Destination As String)
         System.IO.File.Move(m_path, Destination)
+        m_path = System.IO.Path.GetFullPath(Destination)
+        m_name = System.IO.Path.GetFileName(m_path)
     End Sub
 
     Public Sub Rename(ByVal newname As String)
         ' newname goes to File.Move as given, so a bare name resolves against the process's
         ' current directory, not the file's folder.
         System.IO.File.Move(m_path, newname)
+        m_path = System.IO.Path.GetFullPath(newname)
+        m_name = System.IO.Path.GetFileName(m_path)
     End Sub
     Public Function GetExtensionName(ByVal Path As String) As String
         Return System.IO.Path.GetExtension(Path)

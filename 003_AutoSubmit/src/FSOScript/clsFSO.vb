@@ -111,6 +111,8 @@ Namespace FSOScript
 
         Public Sub Move(ByVal Destination As String)
             System.IO.File.Move(m_path, Destination)
+            m_path = System.IO.Path.GetFullPath(Destination)
+            m_name = System.IO.Path.GetFileName(m_path)
         End Sub
 
         Public Sub Rename(ByVal newname As String)
