@@ -10,6 +10,6 @@ Public Enum FileAttribute
     [ReadOnly] = 1
     Hidden = 2
     System = 4
-    Compressed = 8
+    Compressed = 2048
 End Enum
 End Namespace
