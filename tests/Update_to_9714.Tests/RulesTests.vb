@@ -55,4 +55,16 @@ Public Class RulesTests
         ts.Close()
         System.IO.File.Delete(missing)
     End Sub
+
+    <Fact>
+    Public Sub CreateTextFile_OverwritesUnlessTold()
+        Dim name = Path.Combine(Path.GetTempPath(), "upd9714-" & Guid.NewGuid().ToString("N") & ".txt")
+        System.IO.File.WriteAllText(name, "old")
+        Dim fso As New FileSystemObject
+        Assert.Null(fso.CreateTextFile(name, False))
+        Assert.Equal("old", System.IO.File.ReadAllText(name))
+        fso.CreateTextFile(name).Close()
+        Assert.Equal("", System.IO.File.ReadAllText(name))
+        System.IO.File.Delete(name)
+    End Sub
 End Class

@@ -18,7 +18,7 @@ Public Class FileSystemObject
 
     Public Function CreateTextFile(ByVal FileName As String, Optional ByVal Overwrite As Boolean = True, Optional ByVal Unicode As Boolean = False) As TextStream
 
-        If ((Overwrite = True) AndAlso (System.IO.File.Exists(FileName) = True)) Then
+        If ((Overwrite = False) AndAlso (System.IO.File.Exists(FileName) = True)) Then
             Return Nothing
         End If
 
