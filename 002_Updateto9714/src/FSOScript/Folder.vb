@@ -57,7 +57,7 @@ Public Class Folder
     End Property
     Public Function CreateTextFile(ByVal FileName As String, Optional ByVal Overwrite As Boolean = True, Optional ByVal Unicode As Boolean = False) As TextStream
 
-        If ((Overwrite = True) AndAlso (System.IO.File.Exists(FileName) = True)) Then
+        If ((Overwrite = False) AndAlso (System.IO.File.Exists(FileSystemObject.trimslash(m_path) & FileSystemObject.directoryseparator & FileName) = True)) Then
             Return Nothing
         End If
 
@@ -146,13 +146,20 @@ Public Class Folder
         FileSystemObject.CopyFolder(m_path, Destination)
     End Sub
     Public Sub Delete(Optional ByVal Force As Boolean = False)
-        Directory.Delete(m_path)
+        If (Force = True) Then
+            For Each f As String In Directory.GetFiles(m_path, "*", SearchOption.AllDirectories)
+                System.IO.File.SetAttributes(f, FileAttributes.Normal)
+            Next
+        End If
+        Directory.Delete(m_path, True)
     End Sub
     Public Sub Move(ByVal Destination As String)
         Directory.Move(m_path, Destination)
+        m_path = Destination
     End Sub
     Public Sub Rename(ByVal Destination As String)
         Directory.Move(m_path, Destination)
+        m_path = Destination
     End Sub
     ''' <summary>
     ''' Child folders are created without wildcards, so the filters here do not pass down to them.
