@@ -39,6 +39,7 @@ Namespace FSOScript
                     End If
             End Select
             m_IOMode = IOMode
+            Open = True
         End Function
 
         ''' <summary>

@@ -190,7 +190,7 @@ Namespace FSOScript
 
 
         Friend Function Open(ByVal filename As String, Optional ByVal IOMode As FSOScript.IOMode = FSOScript.IOMode.ForReading, Optional ByVal Format As TriState = TriState.False, Optional ByVal Create As Boolean = True) As Boolean
-            If Create AndAlso Not System.IO.File.Exists(filename) Then System.IO.File.Create(filename).Close()
+            System.IO.File.Open(filename, If(Create, System.IO.FileMode.OpenOrCreate, System.IO.FileMode.Open), System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite).Close()
             Select Case IOMode
                 Case AutoSubmit.FSOScript.IOMode.ForReading
                     If Format = TriState.False Then
@@ -213,6 +213,7 @@ Namespace FSOScript
                     End If
             End Select
             m_IOMode = IOMode
+            Open = True
         End Function
 
         Public Sub Close()
