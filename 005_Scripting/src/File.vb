@@ -117,9 +117,7 @@
 
 
         Public Sub Rename(ByVal newname As String)
-            ' newname is passed as a full destination path. A bare name resolves against the
-            ' process working directory, not this file's folder.
-            System.IO.File.Move(m_path, newname)
+            Me.Name = newname
         End Sub
 
 

@@ -114,11 +114,7 @@ Public Class File
     End Sub
 
     Public Sub Rename(ByVal newname As String)
-        ' newname goes to File.Move as given, so a bare name resolves against the process's
-        ' current directory, not the file's folder.
-        System.IO.File.Move(m_path, newname)
-        m_path = System.IO.Path.GetFullPath(newname)
-        m_name = System.IO.Path.GetFileName(m_path)
+        Me.Name = newname
     End Sub
     Public Function GetExtensionName(ByVal Path As String) As String
         Return System.IO.Path.GetExtension(Path)

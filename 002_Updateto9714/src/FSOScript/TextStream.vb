@@ -146,10 +146,8 @@ Namespace FSOScript
             m_streamwriter.Write(Text)
         End Sub
 
-        ''' <summary>
-        ''' The writer is not flushed first, so text still buffered in it lands after these bytes.
-        ''' </summary>
         Public Sub Write(bytes() As Byte)
+            m_streamwriter.Flush()
             m_streamwriter.BaseStream.Write(bytes, 0, bytes.Length)
         End Sub
 

@@ -20,8 +20,10 @@ Namespace FSOScript
                 Return m_name
             End Get
             Set(ByVal Value As String)
+                Dim newpath As String = FileSystemObject.trimslash(System.IO.Path.GetDirectoryName(m_path)) & FileSystemObject.directoryseparator & Value
+                System.IO.File.Move(m_path, newpath)
                 m_name = Value
-                System.IO.File.Move(m_path, FileSystemObject.trimslash(System.IO.Path.GetDirectoryName(m_path)) & FileSystemObject.directoryseparator & Value)
+                m_path = newpath
             End Set
         End Property
 
@@ -105,6 +107,7 @@ Namespace FSOScript
         End Sub
 
         Public Sub Delete(Optional ByVal Force As Boolean = False)
+            If Force Then System.IO.File.SetAttributes(m_path, System.IO.File.GetAttributes(m_path) And Not System.IO.FileAttributes.ReadOnly)
             System.IO.File.Delete(m_path)
         End Sub
 
@@ -116,7 +119,7 @@ Namespace FSOScript
         End Sub
 
         Public Sub Rename(ByVal newname As String)
-            System.IO.File.Move(m_path, newname)
+            Me.Name = newname
         End Sub
 
         Public Function GetExtensionName(ByVal Path As String) As String
@@ -268,6 +271,7 @@ Namespace FSOScript
 
         Public Function ReadAll() As String
             m_streamreader.BaseStream.Seek(0, System.IO.SeekOrigin.Begin)
+            m_streamreader.DiscardBufferedData()
             Return m_streamreader.ReadToEnd
         End Function
 
@@ -304,6 +308,7 @@ Namespace FSOScript
         End Sub
 
         Public Sub Write(ByVal bytes() As Byte)
+            m_streamwriter.Flush()
             m_streamwriter.BaseStream.Write(bytes, 0, bytes.Length)
         End Sub
 
