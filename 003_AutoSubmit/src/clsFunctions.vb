@@ -22,7 +22,7 @@ Public Class clsFunctions
         If Method = HTTPMethod.HTTP_POST AndAlso PostData <> "" AndAlso ContentType = "" Then ContentType = "application/x-www-form-urlencoded"
         If ContentType <> "" Then
             hRequest.ContentType = ContentType
-            hRequest.ContentLength = PostData.Length
+            hRequest.ContentLength = System.Text.Encoding.UTF8.GetByteCount(PostData)
         End If
 
         If Method = HTTPMethod.HTTP_POST Then
@@ -41,6 +41,7 @@ Public Class clsFunctions
             strReader = New StreamReader(hResponse.GetResponseStream)
             Return strReader.ReadToEnd
         Catch e As WebException
+            If e.Response Is Nothing Then Throw
             strReader = New StreamReader(e.Response.GetResponseStream)
             Dim strError As String
             strError = strReader.ReadToEnd
