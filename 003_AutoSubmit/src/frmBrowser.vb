@@ -46,9 +46,10 @@ Public Class frmBrowser
     End Sub
 
     Private Sub btRefresh_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btRefresh.Click
-        ' Only empty text is screened. Text that is not an absolute URI makes New Uri throw.
-        If Not txtURL.Text = "" Then
-            WebBrowser1.Url = New Uri(txtURL.Text)
+        ' Only text that forms an absolute URI is loaded. Any other text is ignored.
+        Dim uriTarget As Uri = Nothing
+        If Not txtURL.Text = "" AndAlso Uri.TryCreate(txtURL.Text, UriKind.Absolute, uriTarget) Then
+            WebBrowser1.Url = uriTarget
         End If
     End Sub
 
@@ -98,9 +99,8 @@ Public Class frmBrowser
 
         txtStream = fso.OpenTextFile(Application.StartupPath & "\profiles\" & frmMain.lblProfileName.Text & ".submitted", FSOScript.IOMode.ForWriting, True)
 
-        ' Replace removes every occurrence of CRLF plus this URL, including where it is the start
-        ' of a longer entry.
-        txtStream.Write(Replace(strContents, vbCrLf & txtURL.Text, ""))
+        ' Every entry that is exactly this URL is removed. Longer entries that start with it are kept.
+        txtStream.Write(Remove_Entry(strContents, txtURL.Text))
         txtStream.Close()
     End Sub
 
@@ -122,9 +122,17 @@ Public Class frmBrowser
 
         txtStream = fso.OpenTextFile(Application.StartupPath & "\profiles\" & frmMain.lblProfileName.Text & ".failed", FSOScript.IOMode.ForWriting, True)
 
-        txtStream.Write(Replace(strContents, vbCrLf & txtURL.Text, ""))
+        txtStream.Write(Remove_Entry(strContents, txtURL.Text))
         txtStream.Close()
     End Sub
+
+    Private Function Remove_Entry(ByVal strContents As String, ByVal strURL As String) As String
+        Dim strResult As String = strContents & vbCrLf
+        Do While InStr(strResult, vbCrLf & strURL & vbCrLf) > 0
+            strResult = Replace(strResult, vbCrLf & strURL & vbCrLf, vbCrLf)
+        Loop
+        Return Strings.Left(strResult, Len(strResult) - 2)
+    End Function
 
     Sub Write_Submission_Failed()
         Dim fso As New FSOScript.FileSystemObject
@@ -209,6 +217,9 @@ Public Class frmBrowser
 
             If result = MsgBoxResult.Cancel Then
                 e.Cancel = True
+            Else
+                frmMain.Load_Form_Options()
+                frmMain.Visible = True
             End If
         Else
             frmMain.Load_Form_Options()

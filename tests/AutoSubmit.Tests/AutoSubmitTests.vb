@@ -160,6 +160,17 @@ Public Class AutoSubmitTests
     End Sub
 
     <Fact>
+    Public Sub RemoveSubmission_DropsOnlyExactEntry()
+        If InHost() Then Return
+        ' The browser form names the status files after the main form's label, here its default text.
+        Put("profiles\No Profile Loaded.submitted", vbCrLf & "http://a.example.com/" & vbCrLf & "http://a.example.com/x/")
+        Dim b As New frmBrowser
+        Ctl(b, "txtURL").Text = "http://a.example.com/"
+        b.Remove_Submission_Successful()
+        Assert.Equal(vbCrLf & "http://a.example.com/x/", File.ReadAllText(Path.Combine(dir, "profiles/No Profile Loaded.submitted")))
+    End Sub
+
+    <Fact>
     Public Sub CheckUpdates_InstallsNewerListFromStandIn_ThenReportsNone()
         If InHost() Then Return
         Dim served As String = Path.Combine(dir, "served.csv")
