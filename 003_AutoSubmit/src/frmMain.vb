@@ -16,7 +16,7 @@ Public Class frmMain
 
         If FSOScript.FileSystemObject.FileExists(Application.StartupPath & "\directories.csv") Then
 
-            If lblProfileName.Text <> "" Then
+            If lblProfileName.Text <> "No Profile Loaded" Then
                 frmBrowser.Visible = True
                 frmBrowser.BringToFront()
 
@@ -111,13 +111,8 @@ Public Class frmMain
     Private Sub frmMain_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         Dim fso As New FSOScript.FileSystemObject
-        Dim strVersion() As String
         Dim f As FSOScript.TextStream
-        strVersion = Nothing
-        strVersion = Split(Environment.Version.ToString, ".")
-        ' Pads the split version to four parts so indexes 0 to 3 always exist.
-        ReDim Preserve strVersion(3)
-        If Val(strVersion(0)) < 2 And Val(strVersion(1)) < 0 And Val(strVersion(2)) < 50727 And Val(strVersion(3)) < 1434 Then
+        If Environment.Version.CompareTo(New Version(2, 0, 50727, 1434)) < 0 Then
 
             MsgBox("You must have .NET Framework 3.5 or later installed to use AutoSubmit. Please visit microsoft.com to install the correct version.")
 
@@ -271,17 +266,17 @@ Public Class frmMain
             Application.DoEvents()
 
             Try
-                fso.CreateTextFile(Application.StartupPath & "\profiles\" & lblProfileName.Text & ".failed", True, False).Close()
+                fso.CreateTextFile(Application.StartupPath & "\profiles\" & lblProfileName.Text & ".failed", False, False).Close()
             Catch ex As Exception
             End Try
 
             Try
-                fso.CreateTextFile(Application.StartupPath & "\profiles\" & lblProfileName.Text & ".deleted", True, False).Close()
+                fso.CreateTextFile(Application.StartupPath & "\profiles\" & lblProfileName.Text & ".deleted", False, False).Close()
             Catch ex As Exception
             End Try
 
             Try
-                fso.CreateTextFile(Application.StartupPath & "\profiles\" & lblProfileName.Text & ".submitted", True, False).Close()
+                fso.CreateTextFile(Application.StartupPath & "\profiles\" & lblProfileName.Text & ".submitted", False, False).Close()
             Catch ex As Exception
             End Try
 
@@ -289,21 +284,30 @@ Public Class frmMain
 
             Try
                 f = FSOScript.FileSystemObject.OpenTextFile(Application.StartupPath & "\profiles\" & lblProfileName.Text & ".deleted", FSOScript.IOMode.ForReading, True, TriState.False)
-                strDeleted = f.ReadAll
+                Try
+                    strDeleted = f.ReadAll
+                Catch ex As Exception
+                End Try
                 f.Close()
             Catch ex As Exception
             End Try
 
             Try
                 f = FSOScript.FileSystemObject.OpenTextFile(Application.StartupPath & "\profiles\" & lblProfileName.Text & ".submitted", FSOScript.IOMode.ForReading, True, TriState.False)
-                strSubmitted = f.ReadAll
+                Try
+                    strSubmitted = f.ReadAll
+                Catch ex As Exception
+                End Try
                 f.Close()
             Catch ex As Exception
             End Try
 
             Try
                 f = FSOScript.FileSystemObject.OpenTextFile(Application.StartupPath & "\profiles\" & lblProfileName.Text & ".failed", FSOScript.IOMode.ForReading, True, TriState.False)
-                strFailed = f.ReadAll
+                Try
+                    strFailed = f.ReadAll
+                Catch ex As Exception
+                End Try
                 f.Close()
             Catch ex As Exception
             End Try
@@ -412,8 +416,8 @@ Public Class frmMain
         lblTotalSuccess.Text = CStr(s)
         lblTotalPaying.Text = CStr(p)
         lblTotalFailed.Text = CStr(f2)
-        ' Drops one from the count for the trailing empty line. For example, 3 deleted sites plus
-        ' the final empty element give d = 4, and 3 is shown.
+        ' Drops one from the count for the version number on the first line, which has no URL and
+        ' is read in demo mode too. For example, 3 deleted sites plus that line give d = 4, and 3 is shown.
         lblTotalDeleted.Text = Val(Val(d) - 1)
 
         dgts.AlternatingBackColor = Color.LightGoldenrodYellow
