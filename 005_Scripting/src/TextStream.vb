@@ -31,6 +31,7 @@ Public Class TextStream
                 m_streamwriter = New StreamWriter(filename, True, IIf(Format = TriState.True, Encoding.Unicode, Encoding.Default))
         End Select
         m_IOMode = IOMode
+        Return True
     End Function
 
     ''' <summary>
@@ -100,6 +101,7 @@ Public Class TextStream
         Dim Bytes(m_streamreader.BaseStream.Length - 1) As Byte
         m_streamreader.BaseStream.Seek(0, SeekOrigin.Begin)
         Dim count As Long = m_streamreader.BaseStream.Read(Bytes, 0, m_streamreader.BaseStream.Length)
+        m_streamreader.DiscardBufferedData()
         If count < m_streamreader.BaseStream.Length Then
             ReDim Preserve Bytes(count - 1)
         End If
@@ -126,8 +128,8 @@ Public Class TextStream
     End Sub
 
     Public Sub Write(ByVal bytes As Byte())
-        ' Bytes bypass the writer's buffer and can land before earlier text that has not yet been
-        ' flushed.
+        ' Bytes bypass the writer's buffer, so earlier text is flushed first to keep the order.
+        m_streamwriter.Flush()
         m_streamwriter.BaseStream.Write(bytes, 0, bytes.Length)
     End Sub
 
