@@ -17,6 +17,8 @@ Partial Public Class clsOodleClassifieds
 
         Dim strContent As String = ""
         Dim intCounter As Int32
+        Dim SoldAds As New ArrayList
+        Dim PriorUsers As New ArrayList
 
         If component.Session_User_Name = "" Then
             component.Redirect("login.aspx?ComeBackTo=" & clsEncoding.UrlEncode("classifieds.aspx?DoAction=Display&CatID=" & component.Request("CatID", True) & "&AdID=" & component.Request("AdID", True) & "&ListUnder=" & component.Request("ListUnder", True)))
@@ -41,17 +43,21 @@ Partial Public Class clsOodleClassifieds
 
         If component.Request("DoAction", True) = "Proceed" Then
             For intCounter = 1 To Val(component.Request("Quantity", True))
-                ds2 = control.ExecuteSQL(1, "SELECT AdID FROM ClassifiedsAds WHERE LinkID='" & component.FixWord(component.Request("AdID", True)) & "' AND AdID <> '" & component.FixWord(component.Request("AdID", True)) & "' AND SoldOut='0'")
+                ds2 = control.ExecuteSQL(1, "SELECT AdID,SoldUserID FROM ClassifiedsAds WHERE LinkID='" & component.FixWord(component.Request("AdID", True)) & "' AND AdID <> '" & component.FixWord(component.Request("AdID", True)) & "' AND SoldOut='0'")
 
                 If ds2.Tables(0).Rows.Count = 0 Then
-                    ds3 = control.ExecuteSQL(1, "SELECT AdID FROM ClassifiedsAds WHERE AdID='" & component.FixWord(component.Request("AdID", True)) & "' AND SoldOut='0'")
+                    ds3 = control.ExecuteSQL(1, "SELECT AdID,SoldUserID FROM ClassifiedsAds WHERE AdID='" & component.FixWord(component.Request("AdID", True)) & "' AND SoldOut='0'")
 
                     If ds3.Tables(0).Rows.Count = 0 Then
+                        Classifieds_Order_Undo(SoldAds, PriorUsers)
                         Return "<p class=""errorMsg"">" & component.LangText("This Item has been sold.", True) & "</p>"
                     Else
                         If CurrentQuanitity > 0 Then
+                            SoldAds.Add(component.openNull(ds3.Tables(0).Rows(0).Item("AdID"), False))
+                            PriorUsers.Add(component.openNull(ds3.Tables(0).Rows(0).Item("SoldUserID"), False))
                             control.ExecuteSQL(0, "UPDATE ClassifiedsAds SET SoldUserID='" & component.Session_User_ID & "',SoldOut='1' WHERE AdID='" & component.openNull(ds3.Tables(0).Rows(0).Item("AdID"), True) & "'")
                         Else
+                            Classifieds_Order_Undo(SoldAds, PriorUsers)
                             Return "<p class=""errorMsg"">" & component.LangText("This Item has been sold.", True) & "</p>"
                         End If
                     End If
@@ -59,20 +65,22 @@ Partial Public Class clsOodleClassifieds
                     ds3.Dispose()
                 Else
                     If CurrentQuanitity > 0 Then
+                        SoldAds.Add(component.openNull(ds2.Tables(0).Rows(0).Item("AdID"), False))
+                        PriorUsers.Add(component.openNull(ds2.Tables(0).Rows(0).Item("SoldUserID"), False))
                         control.ExecuteSQL(0, "UPDATE ClassifiedsAds SET SoldUserID='" & component.Session_User_ID & "',SoldOut='1' WHERE AdID='" & component.openNull(ds2.Tables(0).Rows(0).Item("AdID"), True) & "'")
                     Else
+                        Classifieds_Order_Undo(SoldAds, PriorUsers)
                         Return "<p class=""errorMsg"">" & component.LangText("This Item has been sold.", True) & "</p>"
                     End If
                 End If
 
                 ds2.Dispose()
             Next
+            strContent = component.LangText("[[Username]] has bought a classified ad") & vbNewLine
+            strContent &= component.LangText("Price: ~~" & component.Format_Currency(Val(component.Request("GrandTotal", True))) & "~~") & vbNewLine
+            component.Activity_Write("BUYCLASSAD", strContent, GetModuleID, component.Request("AdID", True), "", "")
             component.Redirect("classifieds.aspx?DoAction=Ordered&AdID=" & clsEncoding.UrlEncode(component.Request("AdID", True)) & "&Quantity=" & clsEncoding.UrlEncode(component.Request("Quantity", True)) & "&GrandTotal=" & clsEncoding.UrlEncode(component.Request("GrandTotal", True)) & "&CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)))
         End If
-
-        strContent = component.LangText("[[Username]] has bought a classified ad") & vbNewLine
-        strContent &= component.LangText("Price: ~~" & component.Format_Currency(TotalPrice) & "~~") & vbNewLine
-        component.Activity_Write("BUYCLASSAD", strContent, GetModuleID, component.Request("AdID", True), "", "")
 
         output.Send("<b>" & component.LangText("Total Price", True) & "</b> " & component.Format_Currency(TotalPrice) & "<br/>")
         output.Send("<b>" & component.LangText("Note", True) & "</b> " & component.LangText("Shipping charges may apply depending on the seller and item you are ordering") & "<br/><br/>")
@@ -80,6 +88,12 @@ Partial Public Class clsOodleClassifieds
 
         Return output.HTMLsource
     End Function
+
+    Private Sub Classifieds_Order_Undo(ByVal SoldAds As ArrayList, ByVal PriorUsers As ArrayList)
+        For Counter As Int32 = 0 To SoldAds.Count - 1
+            control.ExecuteSQL(0, "UPDATE ClassifiedsAds SET SoldUserID=@p0,SoldOut='0' WHERE AdID=@p1", PriorUsers(Counter), SoldAds(Counter))
+        Next
+    End Sub
 
     Public Function USR_Classifieds_Thanks() As String
         Dim ds As DataSet
@@ -90,6 +104,7 @@ Partial Public Class clsOodleClassifieds
         Dim PayPalAddress As String = ""
         Dim ItemName As String = ""
         Dim ToUserID As String = ""
+        Dim GrandTotal As Double = 0
 
 
         ds = New DataSet()
@@ -105,6 +120,7 @@ Partial Public Class clsOodleClassifieds
             If ds2.Tables(0).Rows.Count > 0 Then
                 PayPalAddress = component.openNull(ds2.Tables(0).Rows(0).Item("PayPal"))
                 ItemName = component.openNull(ds.Tables(0).Rows(0).Item("Title"))
+                GrandTotal = Val(component.openNull(ds.Tables(0).Rows(0).Item("Price"))) * Val(component.Request("Quantity", True))
                 mailSubject = component.LangText("Someone has bought your product at ~~" & component.GetSiteName & "~~")
                 mailContent = component.LangText("The following user has bought your product on our web site.") & "<br/><b>" & component.LangText("Item Name") & "</b> " & ItemName & "<br/>" _
                     & "<b>" & component.LangText("Quantity") & "</b> " & Val(component.Request("Quantity", True)) & "<br/>" _
@@ -124,7 +140,7 @@ Partial Public Class clsOodleClassifieds
         output.Send("<p align=""center""><a href=""messenger.aspx?DoAction=Compose&ToUsername=" & clsEncoding.UrlEncode(component.UserIDRead(ToUserID)) & """>" & component.LangText("Contact the Seller") & "</a></p>")
 
         If PayPalAddress <> "" Then
-            output.Send("<p align=""center"">" & component.insHref("https://www.paypal.com/cwadmin/webscr?cmd=_xclick&business=" & PayPalAddress & "&item_name=" & ItemName & "&item_number=" & component.Request("AdID", True) & "&amount=" & component.Request("GrandTotal", True) & "&no_shipping=0&no_note=1", "Pay seller via PayPal", "_blank") & "</p>")
+            output.Send("<p align=""center"">" & component.insHref("https://www.paypal.com/cwadmin/webscr?cmd=_xclick&business=" & clsEncoding.UrlEncode(PayPalAddress) & "&item_name=" & clsEncoding.UrlEncode(ItemName) & "&item_number=" & clsEncoding.UrlEncode(component.Request("AdID", True)) & "&amount=" & GrandTotal & "&no_shipping=0&no_note=1", "Pay seller via PayPal", "_blank") & "</p>")
         End If
 
         Return output.HTMLsource
@@ -135,7 +151,11 @@ Partial Public Class clsOodleClassifieds
         Dim str As String
 
         If component.Request("DoAction", True) = "SaveRate" Then
-            control.ExecuteSQL(0, "INSERT INTO ClassifiedsFeedback (FeedbackID, Message, AdID, ToUserID, FromUserID, BORS, Rating, DatePosted) VALUES('" & GetIdentity() & "','" & component.FixWord(component.Request("Comments", True)) & "', '" & component.FixWord(component.Request("AdID", True)) & "', '" & component.FixWord(component.Request("ToUserID", True)) & "', '" & component.Session_User_ID & "', '" & component.FixWord(component.Request("BORS", True)) & "', '" & component.FixWord(component.Request("Rating", True)) & "', '" & component.Format_Date(Now, 6) & "')")
+            Dim dsRate As DataSet = control.ExecuteSQL(1, "SELECT AdID FROM ClassifiedsAds WHERE (AdID=@p0 OR LinkID=@p0) AND ((UserID=@p1 AND SoldUserID=@p2) OR (UserID=@p2 AND SoldUserID=@p1))", component.Request("AdID", True), component.Request("ToUserID", True), component.Session_User_ID)
+            If dsRate.Tables(0).Rows.Count > 0 AndAlso Array.IndexOf(New String() {"1", "2", "3", "4", "5"}, component.Request("Rating", True)) >= 0 Then
+                control.ExecuteSQL(0, "INSERT INTO ClassifiedsFeedback (FeedbackID, Message, AdID, ToUserID, FromUserID, BORS, Rating, DatePosted) VALUES('" & GetIdentity() & "','" & component.FixWord(component.Request("Comments", True)) & "', '" & component.FixWord(component.Request("AdID", True)) & "', '" & component.FixWord(component.Request("ToUserID", True)) & "', '" & component.Session_User_ID & "', '" & component.FixWord(component.Request("BORS", True)) & "', '" & component.FixWord(component.Request("Rating", True)) & "', '" & component.Format_Date(Now, 6) & "')")
+            End If
+            dsRate.Dispose()
             output.Send(USR_Classifieds_My_Ads())
             str = output.HTMLsource
         Else
@@ -227,7 +247,7 @@ Partial Public Class clsOodleClassifieds
             listPageSize = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
 
             listRecordCount = rsData.Tables(0).Rows.Count
-            listPageCount = listRecordCount / listPageSize
+            listPageCount = listRecordCount / Math.Max(listPageSize, 1)
 
             If listRecordCount Mod 20 <> 0 Then
                 listPageCount = listPageCount
