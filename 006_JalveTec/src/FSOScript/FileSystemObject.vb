@@ -4,10 +4,9 @@ Namespace FSOScript
 
     Public Class FileSystemObject
         ''' <summary>
-        ''' Set only by the constructor, so shared members that read it, including trimslash and the
-        ''' path building in Folder and File, rely on a FileSystemObject having been created first.
+        ''' Read by shared members, including trimslash and the path building in Folder and File.
         ''' </summary>
-        Protected Friend Shared directoryseparator As String
+        Protected Friend Shared directoryseparator As String = Path.DirectorySeparatorChar
 
         Public Sub New()
             directoryseparator = Path.DirectorySeparatorChar
@@ -126,7 +125,7 @@ Namespace FSOScript
             Try
                 System.IO.File.Copy(Source, Destination)
             Catch ex As Exception
-
+                Throw
             End Try
 
         End Sub
