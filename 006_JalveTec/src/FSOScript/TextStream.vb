@@ -14,6 +14,15 @@ Namespace FSOScript
 
         Friend Function Open(ByVal filename As String, Optional ByVal IOMode As JalveTec.FSOScript.IOMode = IOMode.ForReading, Optional ByVal Format As TriState = TriState.[False], Optional ByVal Create As Boolean = True) As Boolean
 
+            ' A missing file is made only when Create is True.
+            If Not System.IO.File.Exists(filename) Then
+                If IOMode = FSOScript.IOMode.ForReading Then
+                    If Create Then System.IO.File.Create(filename).Dispose()
+                ElseIf Not Create Then
+                    Throw New FileNotFoundException("File not found", filename)
+                End If
+            End If
+
             Select Case IOMode
                 Case FSOScript.IOMode.ForReading
                     If Format = TriState.False Then
@@ -55,7 +64,7 @@ Namespace FSOScript
                 End If
 
             Catch
-
+                Throw
             End Try
 
         End Sub
@@ -173,6 +182,7 @@ Namespace FSOScript
 
         Public Overloads Sub Write(ByVal bytes As Byte())
 
+            m_streamwriter.Flush()
             m_streamwriter.BaseStream.Write(bytes, 0, bytes.Length)
 
         End Sub
