@@ -90,7 +90,7 @@ Namespace FSOScript
         ''' <param name="key"></param>
         ''' <remarks></remarks>
         Public Sub Remove(ByVal key As String)
-            If Not mydic(key) Is Nothing Then mydic.Remove(key)
+            If Not Me.ItemFromKey(key) Is Nothing Then mydic.Remove(key)
 
         End Sub
 
@@ -100,7 +100,7 @@ Namespace FSOScript
         ''' <param name="index"></param>
         ''' <remarks></remarks>
         Public Sub Remove(ByVal index As Integer)
-            If Not mydic(index) Is Nothing Then mydic.Remove(index)
+            If Not Me.ItemFromKey(index) Is Nothing Then mydic.Remove(index)
 
         End Sub
 
