@@ -21,7 +21,9 @@ Namespace FSOScript
                 m_name = value
                 ' The new name is joined to the current directory, so "C:\data\a.txt" renamed to
                 ' "b.txt" moves to "C:\data\b.txt".
-                System.IO.File.Move(m_path, FileSystemObject.trimslash(System.IO.Path.GetDirectoryName(m_path)) + FileSystemObject.directoryseparator + value)
+                Dim newpath As String = FileSystemObject.trimslash(System.IO.Path.GetDirectoryName(m_path)) + FileSystemObject.directoryseparator + value
+                System.IO.File.Move(m_path, newpath)
+                m_path = newpath
             End Set
         End Property
 
@@ -108,17 +110,22 @@ Namespace FSOScript
         End Sub
 
         Public Sub Delete(Optional ByVal Force As Boolean = False)
+            If Force Then System.IO.File.SetAttributes(m_path, System.IO.File.GetAttributes(m_path) And Not System.IO.FileAttributes.ReadOnly)
             System.IO.File.Delete(m_path)
         End Sub
         Public Sub Move(ByVal Destination As String)
             System.IO.File.Move(m_path, Destination)
+            m_path = Destination
+            m_name = System.IO.Path.GetFileName(Destination)
         End Sub
 
 
         Public Sub Rename(ByVal newname As String)
-            ' newname is passed as a full destination path. A bare name resolves against the
-            ' process working directory, not this file's folder.
+            ' newname is a full destination path, or a bare name within this file's folder.
+            If InStr(newname, "\") = 0 And InStr(newname, "/") = 0 Then newname = FileSystemObject.trimslash(System.IO.Path.GetDirectoryName(m_path)) + FileSystemObject.directoryseparator + newname
             System.IO.File.Move(m_path, newname)
+            m_path = newname
+            m_name = System.IO.Path.GetFileName(newname)
         End Sub
 
 
