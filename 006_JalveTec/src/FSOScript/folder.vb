@@ -137,17 +137,23 @@ Namespace FSOScript
         End Sub
 
         Public Sub Delete(Optional ByVal Force As Boolean = False)
-            ' This delete is not recursive, so a folder that still holds files or subfolders
-            ' throws.
-            Directory.Delete(m_path)
+            ' The folder goes with all it holds; Force also takes read-only files.
+            If Force Then
+                For Each f As String In Directory.GetFiles(m_path, "*", SearchOption.AllDirectories)
+                    System.IO.File.SetAttributes(f, FileAttributes.Normal)
+                Next
+            End If
+            Directory.Delete(m_path, True)
         End Sub
 
         Public Sub Move(ByVal Destination As String)
             Directory.Move(m_path, Destination)
+            m_path = Destination
         End Sub
 
         Public Sub Rename(ByVal Destination As String)
             Directory.Move(m_path, Destination)
+            m_path = Destination
         End Sub
         Public ReadOnly Property SubFolders() As Folders
             Get
