@@ -116,11 +116,19 @@ Partial Public Class clsOodleClassifieds
             If component.Request("Keywords", True) <> "" And component.Request("State", True) <> "" Then
                 strCriteria += ") "
             End If
-            dsCA = control.ExecuteSQL(1, "SELECT CA.AdID,CA.UserID,CA.CatID,CA.Title,CA.Description,CA.EndDate,M.Username,CA.Visits FROM ClassifiedsAds AS CA, Members AS M" & component.Custom_Fields_Select_Clause(GetModuleID) & " WHERE CA.UserID=M.UserID AND CA.EndDate > '" & component.Format_Date(Now(), 6, 0) & "' AND CA.SoldOut='0' AND CA.LinkID=CA.AdID AND CA.Approved='1' AND CA.PortalID='" & component.intPortalID & "'" & strCriteria & component.Custom_Fields_Where_Clause(GetModuleID, "CA.AdID", "CF.UserID=CA.UserID") & " ORDER BY CA.EndDate DESC")
+            If component.Request("UserID", True) <> "" Then
+                strCriteria += " AND CA.UserID=@p0"
+            End If
+            dsCA = control.ExecuteSQL(1, "SELECT CA.AdID,CA.UserID,CA.CatID,CA.Title,CA.Description,CA.EndDate,M.Username,CA.Visits FROM ClassifiedsAds AS CA, Members AS M" & component.Custom_Fields_Select_Clause(GetModuleID) & " WHERE CA.UserID=M.UserID AND CA.EndDate > '" & component.Format_Date(Now(), 6, 0) & "' AND CA.SoldOut='0' AND CA.LinkID=CA.AdID AND CA.Approved='1' AND CA.PortalID='" & component.intPortalID & "'" & strCriteria & component.Custom_Fields_Where_Clause(GetModuleID, "CA.AdID", "CF.UserID=CA.UserID") & " ORDER BY CA.EndDate DESC", component.Request("UserID", True))
+            If component.Request("PostalCode", True) <> "" And component.Request("Miles", True) <> "ANY" Then
+                For i As Integer = dsCA.Tables(0).Rows.Count - 1 To 0 Step -1
+                    If Not (Val(component.Radius_findZipDistance(component.Request("PostalCode", True), component.GetUserZip(component.openNull(dsCA.Tables(0).Rows(i)("UserID"), False)))) < Val(component.Request("Miles", True))) Then dsCA.Tables(0).Rows.RemoveAt(i)
+                Next
+            End If
             intCount = Val(component.Request("Page", True))
             intPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             Dim intTotal As Integer = dsCA.Tables(0).Rows.Count
-            intPageMax = intTotal / intPage
+            intPageMax = intTotal / Math.Max(intPage, 1)
             If intTotal Mod 20 <> 0 Then
                 intPageMax = intPageMax
             End If
@@ -131,7 +139,7 @@ Partial Public Class clsOodleClassifieds
                 intStart = (intCount * intPage) - intPage + intCount - 1
             End If
             intEnd = intStart + intPage
-            If intTotal < intEnd Then
+            If intTotal <= intEnd Then
                 intEnd = intTotal - 1
             End If
             If dsCA.Tables(0).Rows.Count > 0 Then
@@ -159,7 +167,7 @@ Partial Public Class clsOodleClassifieds
                         intShown += 1
                     End If
                 Next
-                MyValue.Send(component.PageList(intTotal, intPage, intCount, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&", ""))
+                MyValue.Send(component.PageList(intTotal, intPage, intCount, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&State=" & clsEncoding.UrlEncode(component.Request("State", True)) & "&PostalCode=" & clsEncoding.UrlEncode(component.Request("PostalCode", True)) & "&Miles=" & clsEncoding.UrlEncode(component.Request("Miles", True)) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)) & "&", ""))
             Else
                 MyValue.Send("<p class=""errorMsg"">" & component.LangText("Sorry, no matching record was found.", True) & "</p>")
             End If
