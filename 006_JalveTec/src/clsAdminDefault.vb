@@ -28,6 +28,7 @@ Public Class clsAdminDefault
 
         Dim strContent As String
         Dim strURL As String
+        Dim strDivList As String = ""
         Dim iSubID As Long
         Dim ds As DataSet
         Dim dRow As DataRow
@@ -63,6 +64,7 @@ Public Class clsAdminDefault
         If component.CompareKeys(component.Security("AdminModuleMan"), True, "") Then
             iSubID = iSubID + 1
             sbBuffer.Send(ADM_Tree_Item("Modules", "#", iSubID, 2, False, True))
+            strDivList = strDivList & "," & iSubID
             ds = control.ExecuteSQL(1, "SELECT ID,ModuleID,LinkText,AdminPageName FROM ModulesNPages WHERE Activated=1 AND AdminPageName <> '' ORDER BY LinkText")
             For Each dRow In ds.Tables(0).Rows
                 '//get administration permissions
@@ -99,6 +101,7 @@ Public Class clsAdminDefault
             Else
                 sbBuffer.Send(ADM_Tree_Item(component.LangText("Members", True), "/cwadmin/admportals.aspx?DoAction=Members&PortalID=" & component.intPortalID, iSubID, 2, False, True))
             End If
+            strDivList = strDivList & "," & iSubID
 
             ' Affiliate, Group Lists, Classes/Keys and Newsletters appear only on the main portal.
             ' Invoices needs only its key.
@@ -163,6 +166,7 @@ Public Class clsAdminDefault
 
             iSubID = iSubID + 1
             sbBuffer.Send(ADM_Tree_Item(component.LangText("Stats/Reports", True), "#", iSubID, 2, False, True))
+            strDivList = strDivList & "," & iSubID
             iSubID = iSubID + 1
             ' Site Statistics is always listed once the AdminStats key passes. The other reports
             ' below are main portal only.
@@ -199,6 +203,7 @@ Public Class clsAdminDefault
         If component.CompareKeys(component.Security("AdminAdvance"), False, "") And component.intPortalID = 0 Then
             iSubID = iSubID + 1
             sbBuffer.Send(ADM_Tree_Item(component.LangText("Utilities", True), "#", iSubID, 2, False, True))
+            strDivList = strDivList & "," & iSubID
             iSubID = iSubID + 1
             sbBuffer.Send(ADM_Tree_Item(component.LangText("Approval Chains", True), "/cwadmin/admapproval.aspx?PortalID=" & component.intPortalID, iSubID, 3, False, True))
             iSubID = iSubID + 1
@@ -259,7 +264,7 @@ Public Class clsAdminDefault
         sbBuffer.Send(ADM_Tree_Item(component.LangText("Help Manual", True), "http://help.portal.example", iSubID, 5, True, True))
 
         sbBuffer.Send("<script type=""text/javascript"" language=""JavaScript"">")
-        sbBuffer.Send("divlist = [1,14,22];")
+        sbBuffer.Send("divlist = [" & Mid(strDivList, 2) & "];")
         sbBuffer.Send("</script>")
 
         Return sbBuffer.HTMLsource
