@@ -300,16 +300,16 @@ Public Class clsAdvertising
 
             ' When ZONE is empty, Split returns one empty element, so UBound is 0.
             StrZone = Split(Replace(dbZone, "|", ""), ",")
-            ' The zone select is drawn only when the plan lists two or more zones. With one zone
-            ' or none, no ZoneID is posted and the saved AdType is empty.
-            If UBound(StrZone) > 0 Then
+            ' The zone select is drawn whenever the plan lists a zone. With none, no ZoneID is
+            ' posted and the saved AdType is empty.
+            If dbZone <> "" Then
 
                 BodyBlock.Send(component.makeLabel("Target Zone", True, True, False, False, "", "", ""))
                 BodyBlock.Send("<select name=""ZoneID"" class=""Dropdown"" style=""width:200px"">")
                 For ctr = 0 To UBound(StrZone)
                     rstCatlist = control.ExecuteSQL(1, "SELECT ZoneID,ZoneName FROM TargetZones WHERE ZoneID='" & component.FixWord(StrZone(ctr)) & "'")
                     If rstCatlist.Tables(0).Rows.Count > 0 Then
-                        BodyBlock.Send("<option value=""" & component.openNull(rstCatlist.Tables(0).Rows(0)("ZoneID"), False) & """>" & _
+                        BodyBlock.Send("<option value=""" & component.openNull(rstCatlist.Tables(0).Rows(0)("ZoneName"), False) & """>" & _
                             component.openNull(rstCatlist.Tables(0).Rows(0)("ZoneName"), False) & "</option>")
                     End If
                     rstCatlist.Dispose()
@@ -429,14 +429,14 @@ Public Class clsAdvertising
                 ' below.
                 sAdID = GetIdentity()
 
-                If Left(component.Request("WebsiteURL", True), 7) <> "http://" Then
+                If LCase(Left(component.Request("WebsiteURL", True), 7)) <> "http://" And LCase(Left(component.Request("WebsiteURL", True), 8)) <> "https://" Then
                     sAdSite = "http://" & component.Request("WebsiteURL", True)
                 Else
                     sAdSite = component.Request("WebsiteURL", True)
                 End If
 
-                sAdSiteURL = Replace(Replace(sAdSite, "http://", ""), "www.", "")
-                ' iUseHTML carries the ZoneID chosen on the order form. The INSERT writes it into
+                sAdSiteURL = Replace(Replace(Replace(sAdSite, "https://", "", 1, -1, CompareMethod.Text), "http://", "", 1, -1, CompareMethod.Text), "www.", "")
+                ' iUseHTML carries the zone name chosen on the order form. The INSERT writes it into
                 ' the AdType column, while UseHTML is written as 0.
                 iUseHTML = component.Request("ZoneID", True)
 
@@ -469,13 +469,12 @@ Public Class clsAdvertising
     Public Function PUB_Advertising_Status(ByVal iTotalExposures As Long, ByVal iMaxExposures As Long, ByVal iTotalClicks As Long, ByVal iMaxClicks As Long, ByVal dStartDate As Date, ByVal dEndDate As Date) As String
         '// Return advertisement status
 
-        If iTotalExposures >= iMaxExposures Then
+        If iMaxExposures > 0 And iTotalExposures >= iMaxExposures Then
             ' The checks run in this order and the first hit wins: exposures, clicks, start date,
-            ' end date. A maximum of 0 or blank (Val gives 0) reports ME at once, because a total
-            ' of 0 already reaches it.
+            ' end date. A maximum of 0 or blank (Val gives 0) means no limit.
             PUB_Advertising_Status = "ME"
 
-        ElseIf iTotalClicks >= iMaxClicks Then
+        ElseIf iMaxClicks > 0 And iTotalClicks >= iMaxClicks Then
             PUB_Advertising_Status = "MC"
 
         ElseIf DateDiff(DateInterval.Day, Today.Date, component.Format_Date(dStartDate, 1, 1)) > 0 Then

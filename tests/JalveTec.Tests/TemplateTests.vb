@@ -95,6 +95,15 @@ Public Class TemplateTests
     End Sub
 
     <Fact>
+    Public Sub AdWithoutExposureOrClickLimitIsShown()
+        db.Execute("INSERT INTO TargetZones (ZoneName, ZoneID, ModuleID) VALUES ('Top', 501, 2)")
+        db.Execute("INSERT INTO Advertisements (AdID, AdType, PageIDs, TotalExposures, MaxExposures, EndDate, UseHTML, HTMLCode, ImageURL, SiteURL, TotalClicks, MaxClicks, StartDate, Status, CatIDs, PortalIDs, Description) " &
+                   "VALUES (6, 'Top', '|12|', 0, 0, '" & Today.AddDays(30).ToString("yyyy-MM-dd") & "', 1, '<b>ad-no-limit</b>', '', 'http://ads.test/', 0, 0, '" & Today.AddDays(-1).ToString("yyyy-MM-dd") & "', 1, '', '', 'Banner')")
+        Visit("forums.aspx")
+        Assert.Contains("<b>ad-no-limit</b>", New clsReplace().Replace_Functions("[[Ads|Top]]", 12, "127.0.0.1"))
+    End Sub
+
+    <Fact>
     Public Sub PageTextAndSeoTextsComeFromThePagesRowAndTheSeoTitles()
         AddPage("200", "About Us", "1", "0", "")
         db.Execute("UPDATE ModulesNPages SET PageText='<p>Earn with us.</p>[[SiteMenu5]]' WHERE PageID=39")
