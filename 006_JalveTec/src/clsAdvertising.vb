@@ -836,7 +836,7 @@ Public Class clsAdvertising
             ' ends, so a page still shows RecPerAPage rows.
             NumPerPage = Val(component.Setup(992, "RecPerAPage")) - 1
             RecordCount = rstAdlist.Tables(0).Rows.Count
-            iPageCount = RecordCount / NumPerPage
+            If NumPerPage <> 0 Then iPageCount = RecordCount / NumPerPage
 
             If RecordCount Mod 20 <> 0 Then
                 iPageCount = (iPageCount)

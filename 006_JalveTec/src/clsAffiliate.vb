@@ -69,7 +69,7 @@ Public Class clsAffiliate
             intFirstRec = Val(component.Request("Page", True))
             intPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             intTotalRecs = DS.Tables(0).Rows.Count
-            intTotalPages = CInt(intTotalRecs / intPage)
+            If intPage <> 0 Then intTotalPages = CInt(intTotalRecs / intPage)
             If (intTotalRecs Mod CInt(20)) <> 0 Then
                 intTotalPages = intTotalPages
             End If
@@ -357,7 +357,8 @@ Public Class clsAffiliate
             strDate = component.Format_Date(Date.Now(), 2)
             'End dates on users needing rest start again
             control.ExecuteSQL(0, "UPDATE Members SET AffiliatePaid='" & component.FixWord(strDate) & "' WHERE AffiliateID='" & component.FixWord(AffiliateArray(x)) & "' AND Active='1' AND Deleted='0'")
-            strTotal = PUB_Affiliate_Five_Level_Sales(AffiliateArray(x), dblAffiliatePayout, 0)
+            PUB_Affiliate_Five_Level_Sales(AffiliateArray(x), dblAffiliatePayout, 0)
+            strTotal = CStr(dblAffiliatePayout)
             'Add Reset users Invoices
             'Level One
             affDS1 = control.ExecuteSQL(1, "SELECT INV.InvoiceID,M.AffiliateID FROM Members AS M,Invoices AS INV WHERE INV.UserID=M.UserID AND INV.OrderStatus <> '0' AND M.ReferralID='" & component.FixWord(AffiliateArray(x)) & "' AND Deleted='0' AND Active='1'" & PUB_Affiliate_JoinKeys() & " AND INV.InvoiceID NOT IN (SELECT InvoiceID FROM AffiliatePaid WHERE InvoiceID=INV.InvoiceID AND AffiliateID='" & component.FixWord(AffiliateArray(x)) & "')")
@@ -404,7 +405,7 @@ Public Class clsAffiliate
         Dim sTotal As New StringBlock
         '/*End Template Setup*/
         sTotal.Send("<p align=""center"">" & component.insImage(component.Request("ViewImage", True), "Affiliate Image") & "</p>")
-        sTotal.Send("<p align=""center"">" & component.insHref("/cwadmin/admaffiliate.aspx?DoAction=Images&PortalID=" & component.intPortalID, "Go Back") & "</a>")
+        sTotal.Send("<p align=""center"">" & component.insHref("/cwadmin/admaffiliate.aspx?DoAction=Images&PortalID=" & component.intPortalID, "Go Back") & "</p>")
         strTotal = sTotal.HTMLsource
         Return strTotal
     End Function
@@ -428,7 +429,7 @@ Public Class clsAffiliate
             sTotal.Send(component.endRow)
             For Each DSx As DataRow In DS.Tables(0).Rows
                 intFlip = intFlip + 1
-                sTotal.Send(component.startRow(0))
+                sTotal.Send(component.startRow(intFlip))
                 sTotal.Send(component.drawColumn(1, intFlip, component.Format_Currency(component.openNull(DSx("AmountPaid"))), False))
                 sTotal.Send(component.drawColumn(2, intFlip, component.openNull(DSx("DatePaid")), False))
                 sTotal.Send(component.endRow())

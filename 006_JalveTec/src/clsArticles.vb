@@ -50,7 +50,7 @@ Public Function USR_Article_Category() As String
     'Take the row count
     iTotalRecords = ds_Articles.Tables(0).Rows.Count
     'Divide the rows by the rows per page
-    iMaxPages = CInt(iTotalRecords / iRowsPerPage)
+    If iRowsPerPage <> 0 Then iMaxPages = CInt(iTotalRecords / iRowsPerPage)
     If iTotalRecords Mod 20 Then iMaxPages = iMaxPages
     If iPage <= 1 Then
         iStartRow = 0
@@ -413,7 +413,7 @@ Public Function ADM_Articles_Manage() As String
         iPage = CInt(Val(component.Request("Page", True)))
         iRowsPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
         iTotalRecords = ds_Articles.Tables(0).Rows.Count
-        iMaxPages = CInt(iTotalRecords / iRowsPerPage)
+        If iRowsPerPage <> 0 Then iMaxPages = CInt(iTotalRecords / iRowsPerPage)
         If iTotalRecords Mod 20 Then iMaxPages = iMaxPages
         If iPage <= 1 Then
             iStartRow = 0
@@ -594,7 +594,7 @@ Public Function PUB_Articles_Search(ByVal strPageName As String) As String
         'Take the row count
         iTotalRecords = ds_Results.Tables(0).Rows.Count
         'Divide the rows by the rows per page
-        iMaxPages = CInt(iTotalRecords / iRowsPerPage)
+        If iRowsPerPage <> 0 Then iMaxPages = CInt(iTotalRecords / iRowsPerPage)
         If iTotalRecords Mod 20 Then iMaxPages = iMaxPages
         If iPage <= 1 Then
             iStartRow = 0
@@ -719,7 +719,7 @@ Public Function PUB_Articles_Related_Select() As String
         'Take the row count
         iTotalRecords = ds_Results.Tables(0).Rows.Count
         'Divide the rows by the rows per page
-        iMaxPages = CInt(iTotalRecords / iRowsPerPage)
+        If iRowsPerPage <> 0 Then iMaxPages = CInt(iTotalRecords / iRowsPerPage)
         If iTotalRecords Mod 20 Then iMaxPages = iMaxPages
         If iPage <= 1 Then
             iStartRow = 0

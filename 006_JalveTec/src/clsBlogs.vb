@@ -59,7 +59,7 @@ Public Class clsBlogs
 			intCurrentPageNo = Val(component.Request("Page", True))
 			intEndPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
 			intTotalRecords = objResults.Tables(0).Rows.Count
-			intTotalPages = intTotalRecords / intEndPage
+			If intEndPage <> 0 Then intTotalPages = intTotalRecords / intEndPage
 			If intTotalRecords Mod 20 <> 0 Then
 				intTotalPages = intTotalPages
 			End If
@@ -242,7 +242,7 @@ Public Class clsBlogs
 			intCurrentPageNo = Val(component.Request("Page", True))
 			intEndPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
 			intTotalRecords = objResults.Tables(0).Rows.Count
-			intTotalPages = intTotalRecords / intEndPage
+			If intEndPage <> 0 Then intTotalPages = intTotalRecords / intEndPage
 			If intTotalRecords Mod 20 <> 0 Then
 				intTotalPages = intTotalPages
 			End If
@@ -333,7 +333,7 @@ Public Class clsBlogs
 			intCurrentPageNo = Val(component.Request("Page", True))
 			intEndPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
 			intTotalRecords = objResults.Tables(0).Rows.Count
-			intTotalPages = intTotalRecords / intEndPage
+			If intEndPage <> 0 Then intTotalPages = intTotalRecords / intEndPage
 			If intTotalRecords Mod 20 <> 0 Then
 				intTotalPages = intTotalPages
 			End If
