@@ -256,7 +256,7 @@ Public Function USR_Article_Display() As String
             StringBlock.Send("</td>")
             StringBlock.Send("<td valign=""top"" align=""right"" width=""50%"">")
             'Another Articles from the same author
-            ds_UserProfile = control.ExecuteSQL(1, "SELECT TOP " & Val(component.Setup(992, "RecPerAPage")) & " A.ArticleID,A.Headline,C.CatID FROM Articles as A,Categories as C WHERE A.CatID=C.CatID AND A.Author='" & component.FixWord(component.openNull(ds_Articles.Tables(0).Rows(0)("Author"), False)) & "' AND A.ArticleID <> '" & component.FixWord(component.Request("ArticleID", True)) & "' AND (C.Sharing='0' AND A.PortalID='" & component.intPortalID & "' OR C.Sharing='1' AND C.CatID IN (SELECT CatID FROM CategoriesPortals WHERE PortalID='" & component.intPortalID & "' AND CatID=C.CatID)) ORDER BY A.Headline_Date DESC")
+            ds_UserProfile = control.ExecuteSQL(1, "SELECT TOP " & Val(component.Setup(992, "RecPerAPage")) & " A.ArticleID,A.Headline,C.CatID FROM Articles as A,Categories as C WHERE A.CatID=C.CatID AND A.Author<>'' AND A.Author='" & component.FixWord(component.openNull(ds_Articles.Tables(0).Rows(0)("Author"), False)) & "' AND A.ArticleID <> '" & component.FixWord(component.Request("ArticleID", True)) & "' AND (C.Sharing='0' AND A.PortalID='" & component.intPortalID & "' OR C.Sharing='1' AND C.CatID IN (SELECT CatID FROM CategoriesPortals WHERE PortalID='" & component.intPortalID & "' AND CatID=C.CatID)) ORDER BY A.Headline_Date DESC")
             If ds_UserProfile.Tables(0).Rows.Count > 0 Then
                 StringBlock.Send("<br/><br/>")
                 StringBlock.Send("<b>" & component.LangText("Articles from This Author", True) & "</b><br/>")
@@ -603,7 +603,7 @@ Public Function PUB_Articles_Search(ByVal strPageName As String) As String
             iStartRow = iPage * iRowsPerPage - iRowsPerPage + iPage - 1
         End If
         iEndRow = iStartRow + iRowsPerPage
-        If iTotalRecords < iEndRow Then iEndRow = iTotalRecords - 1
+        If iTotalRecords <= iEndRow Then iEndRow = iTotalRecords - 1
         'Create a list of Articles
         If ds_Results.Tables(0).Rows.Count > 0 Then
             StringBlock.Send("<div style=""width:100%"" class=""TableTitle"">" & component.LangText("Search Results", True) & " " & iStartRow + 1 & " - " & iEndRow + 1 & " " & component.LangText("of about", True) & " " & iTotalRecords & "</div>" & "<br/>")
@@ -625,7 +625,7 @@ Public Function PUB_Articles_Search(ByVal strPageName As String) As String
                 intFound = intFound + 1
             Next
             'Draw the Page List
-            StringBlock.Send(component.PageList(iTotalRecords, iRowsPerPage, iPage, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&", ""))
+            StringBlock.Send(component.PageList(iTotalRecords, iRowsPerPage, iPage, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)) & "&", ""))
         Else
             StringBlock.Send("<p class=""errorMsg"">" & component.LangText("Sorry, no matching record was found.", True) & "</p>")
         End If

@@ -345,7 +345,7 @@ Public Class clsBlogs
 			End If
 
 			intTotalRows = intCurrentRow + intEndPage
-			If intTotalRecords < intTotalRows Then
+			If intTotalRecords <= intTotalRows Then
 				intTotalRows = intTotalRecords - 1
 			End If
 
