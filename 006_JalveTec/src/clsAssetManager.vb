@@ -169,7 +169,7 @@ Public Class clsAssetManager
 
                 strHTML = strHTML & "<td>" & component.ShowImageForType(Afilename.Name) & " " & component.insHref(GetDirUser & rffilter & "/" & Afilename.Name, Afilename.Name, "iimage", False, "", "parent.document.getElementById('imageurl').value=unescape('" & clsEncoding.EscQuotes(GetDirUser & rffilter & "/" & Afilename.Name) & "')", "", "", "", True, "") & "</td>"
                 strHTML = strHTML & "<td align=""right"">" & FormatNumber(Afilename.Size / 1024, 1) & "</td>"
-                strHTML = strHTML & "<td>" & component.insHref("javascript:if(confirm('" & component.LangText("Are you sure you want to delete the following image:", True) & "\n\n" & Afilename.Name & "')){document.location.href='/cwadmin/assetmanager.aspx?DoAction=DeleteImage" & "&UserAction=" & clsEncoding.UrlEncode(component.Request("UserAction", True)) & "&FileName=" & clsEncoding.UrlEncode(Afilename.Name) & "&ffilter=" & clsEncoding.UrlEncode(rffilter) & "&PortalID=" & component.intPortalID & "'}", "Del", "", True, "", "", "", "", "", True, "") & "</td>"
+                strHTML = strHTML & "<td>" & component.insHref("javascript:if(confirm('" & component.LangText("Are you sure you want to delete the following image:", True) & "\n\n" & clsEncoding.EscQuotes(Afilename.Name) & "')){document.location.href='/cwadmin/assetmanager.aspx?DoAction=DeleteImage" & "&UserAction=" & clsEncoding.UrlEncode(component.Request("UserAction", True)) & "&FileName=" & clsEncoding.EscQuotes(clsEncoding.UrlEncode(Afilename.Name)) & "&ffilter=" & clsEncoding.UrlEncode(rffilter) & "&PortalID=" & component.intPortalID & "'}", "Del", "", True, "", "", "", "", "", True, "") & "</td>"
                 strHTML = strHTML & "</tr>"
             Next
 

@@ -359,15 +359,15 @@ Public Class clsSiteLooks
                 imgType = ShowImageForType(imgName)
                 If Right(imgName, 4) = ".jpg" Or Right(imgName, 4) = ".gif" Or Right(imgName, 4) = ".png" Then
                     If component.intPortalID = 0 Then
-                        folderName = "javascript:window.open('/skins/" & IIf(portalDir <> component.GetDirValue("SkinsDir", False), Replace(Replace(portalDir, component.GetDirValue("SkinsDir", False), ""), "\", "/"), "") & imgName & "')"
+                        folderName = "javascript:window.open('/skins/" & IIf(portalDir <> component.GetDirValue("SkinsDir", False), Replace(Replace(portalDir, component.GetDirValue("SkinsDir", False), ""), "\", "/"), "") & clsEncoding.EscQuotes(imgName) & "')"
                     Else
-                        folderName = "javascript:window.open('/portals/" & IIf(portalDir <> component.GetDirValue("PortalsDir", False), Replace(Replace(portalDir, component.GetDirValue("PortalsDir", False), ""), "\", "/"), "") & imgName & "')"
+                        folderName = "javascript:window.open('/portals/" & IIf(portalDir <> component.GetDirValue("PortalsDir", False), Replace(Replace(portalDir, component.GetDirValue("PortalsDir", False), ""), "\", "/"), "") & clsEncoding.EscQuotes(imgName) & "')"
                     End If
                 Else
                     If component.intPortalID = 0 Then
-                        folderName = "javascript:window.open('/cwadmin/download_file.aspx?Dir=SkinsDir&Name=" & clsEncoding.UrlEncode(imgName) & "&Path=" & clsEncoding.UrlEncode(Replace(portalDir, component.GetDirValue("SkinsDir", False), "")) & "')"
+                        folderName = "javascript:window.open('/cwadmin/download_file.aspx?Dir=SkinsDir&Name=" & clsEncoding.EscQuotes(clsEncoding.UrlEncode(imgName)) & "&Path=" & clsEncoding.UrlEncode(Replace(portalDir, component.GetDirValue("SkinsDir", False), "")) & "')"
                     Else
-                        folderName = "javascript:window.open('/cwadmin/download_file.aspx?Dir=PortalsDir&Name=" & clsEncoding.UrlEncode(imgName) & "&Path=" & clsEncoding.UrlEncode(Replace(portalDir, component.GetDirValue("PortalsDir", False), "")) & "')"
+                        folderName = "javascript:window.open('/cwadmin/download_file.aspx?Dir=PortalsDir&Name=" & clsEncoding.EscQuotes(clsEncoding.UrlEncode(imgName)) & "&Path=" & clsEncoding.UrlEncode(Replace(portalDir, component.GetDirValue("PortalsDir", False), "")) & "')"
                     End If
                 End If
                 tmpSource.Send(component.startRow(iLoop, "", ""))
@@ -375,7 +375,7 @@ Public Class clsSiteLooks
                 tmpSource.Send(component.drawColumn(2, iLoop, li_File.DateLastModified, False, "", 0, folderName, "", "", "", True, "", "", ""))
                 tmpSource.Send(component.drawColumn(3, iLoop, li_File.Type, False, "", 0, folderName, "", "", "", True, "", "", ""))
                 tmpSource.Send(component.drawColumn(4, iLoop, li_File.Size, False, "", 0, folderName, "", "", "", True, "", "", ""))
-                tmpSource.Send(component.drawColumn(5, iLoop, component.insHref("#", "Del", "", True, "", "if(confirm('" & component.LangText("Are you sure you want to delete this file", True) & "\n\n" & imgName & "')){document.getElementById('ajaxpublicframe').src='/cwadmin/admlooks.aspx?DoAction=DeleteFile&CurrentDir=" & clsEncoding.UrlEncode(portalDir) & "&FileName=" & clsEncoding.UrlEncode(imgName) & "&parent=" & clsEncoding.UrlEncode(component.Request("parent", True)) & "&sublevel=" & clsEncoding.UrlEncode(component.Request("sublevel", True)) & "';return false;};", "", "", "", True, ""), False, "", 0, "", "", "", "", True, "", "", ""))
+                tmpSource.Send(component.drawColumn(5, iLoop, component.insHref("#", "Del", "", True, "", "if(confirm('" & component.LangText("Are you sure you want to delete this file", True) & "\n\n'+unescape('" & clsEncoding.EscQuotes(imgName) & "'))){document.getElementById('ajaxpublicframe').src='/cwadmin/admlooks.aspx?DoAction=DeleteFile&CurrentDir=" & clsEncoding.UrlEncode(portalDir) & "&FileName=" & clsEncoding.UrlEncode(imgName) & "&parent=" & clsEncoding.UrlEncode(component.Request("parent", True)) & "&sublevel=" & clsEncoding.UrlEncode(component.Request("sublevel", True)) & "';return false;};", "", "", "", True, ""), False, "", 0, "", "", "", "", True, "", "", ""))
                 tmpSource.Send(component.endRow())
 
             Next
