@@ -53,7 +53,7 @@ Public Class clsAsterisk
         ' Only an 11-character number is dialled, otherwise the server is never contacted. Unlike
         ' Click2Call_Call, no leading 1 is added here.
         If Len(p_Number) = 11 Then
-            Dim sock As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
+            Using sock As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
             ' IPAddress.Parse needs a literal IPv4 address, since the socket is InterNetwork. A
             ' host name throws.
             Dim endPt As New IPEndPoint(Net.IPAddress.Parse(component.Setup(GetModuleID, "AsteriskAddress")), CInt(Val(component.Setup(GetModuleID, "AsteriskPort"))))
@@ -68,6 +68,11 @@ Public Class clsAsterisk
             ' the caller name into "?".
             sock.Send(Encoding.ASCII.GetBytes("Action: Originate" & vbCrLf & "Channel: SIP/" & component.GetUserInformation("AsteriskExt") & vbCrLf & "CallerID: " & CallerName & vbCrLf & "Exten: " & p_Number & vbCrLf & "Context: from-internal" & vbCrLf & "Priority: 1" & vbCrLf & vbCrLf))
             sock.Send(Encoding.ASCII.GetBytes("Action: Logoff" & vbCrLf & vbCrLf))
+            ' Closing with the server's answers unread resets the connection before the actions
+            ' are carried out, so they are read until the server closes.
+            sock.Shutdown(SocketShutdown.Send)
+            Do While sock.Receive(New Byte(255) {}) > 0 : Loop
+            End Using
         End If
     End Sub
     Public Function Click2Call_Call() As String
@@ -78,6 +83,7 @@ Public Class clsAsterisk
         p_Number = AmiValue(component.Request("Phone"))
 
         sock = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
+        Try
         endPt = New IPEndPoint(Net.IPAddress.Parse(component.Setup(GetModuleID, "AsteriskAddress")), CInt(Val(component.Setup(GetModuleID, "AsteriskPort"))))
 
         ' The connection is made before the length check, so an unreachable server throws even for
@@ -93,6 +99,11 @@ Public Class clsAsterisk
             sock.Send(Encoding.ASCII.GetBytes("Action: Originate" & vbCrLf & "Channel: SIP/" & component.Setup(GetModuleID, "AsteriskC2C") & vbCrLf & "CallerID: " & component.LangText("Click2Call") & vbCrLf & "Exten: " & p_Number & vbCrLf & "Context: from-internal" & vbCrLf & "Priority: 1" & vbCrLf & vbCrLf))
             sock.Send(Encoding.ASCII.GetBytes("Action: Logoff" & vbCrLf & vbCrLf))
         End If
+        sock.Shutdown(SocketShutdown.Send)
+        Do While sock.Receive(New Byte(255) {}) > 0 : Loop
+        Finally
+            sock.Close()
+        End Try
 
         ' This text is returned whether or not an originate was sent.
         strTemp.Send(component.LangText("Calling your number... Please Wait...") & "<br/><br/>")
@@ -124,7 +135,7 @@ Public Class clsAsterisk
 
     Public Sub Hangup_Channel()
 
-        Dim sock As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
+        Using sock As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
         Dim endPt As New IPEndPoint(Net.IPAddress.Parse(component.Setup(GetModuleID, "AsteriskAddress")), CInt(Val(component.Setup(GetModuleID, "AsteriskPort"))))
 
         sock.Connect(endPt)
@@ -133,6 +144,9 @@ Public Class clsAsterisk
         ' Hangs up the channel named SIP/ plus the current user's extension.
         sock.Send(Encoding.ASCII.GetBytes("Action: Hangup" & vbCrLf & "Channel: SIP/" & component.GetUserInformation("AsteriskExt") & vbCrLf & vbCrLf))
         sock.Send(Encoding.ASCII.GetBytes("Action: Logoff" & vbCrLf & vbCrLf))
+        sock.Shutdown(SocketShutdown.Send)
+        Do While sock.Receive(New Byte(255) {}) > 0 : Loop
+        End Using
 
     End Sub
     Public Function Phone_Dialer() As String
