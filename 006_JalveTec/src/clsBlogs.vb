@@ -375,7 +375,7 @@ Public Class clsBlogs
 					strOutput.Send("<br/><br/>")
 					intRowCounter = intRowCounter + 1
 				Next
-				strOutput.Send(component.PageList(intTotalRecords, intEndPage, intCurrentPageNo, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&"))
+				strOutput.Send(component.PageList(intTotalRecords, intEndPage, intCurrentPageNo, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)) & "&"))
 			Else
 				strOutput.Send("<p class=""errorMsg"">" & component.LangText("Sorry, no matching record was found.", True) & "</p>")
 			End If
@@ -532,6 +532,21 @@ Public Class clsBlogs
 		Dim lngDelBlogID As String = ""
 		Dim strDesc As String = ""
 		Dim strFieldNames As String
+		Dim objResults As DataSet
+
+		component.RequireLogin(component.Security("BlogsCreate"))
+		If Not component.CompareKeys(component.Security("BlogsCreate")) Then
+			Exit Sub
+		End If
+
+		If fromAdmin = False And component.Request("BlogID", True) <> "" Then
+			objResults = control.ExecuteSQL(1, "SELECT BlogID FROM Blog WHERE BlogID=@p0 AND UserID<>@p1", component.Request("BlogID", True), component.Session_User_ID())
+			If objResults.Tables(0).Rows.Count > 0 Then
+				objResults.Dispose()
+				Exit Sub
+			End If
+			objResults.Dispose()
+		End If
 
 		If component.Request("NewRec", True) <> "Y" Then
 			lngDelBlogID = component.Request("BlogID", True)
