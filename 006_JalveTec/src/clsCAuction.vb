@@ -69,7 +69,7 @@ Public Class clsCAuction
             intCurrentPage = Val(component.Request("Page"))
             intRecPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             intRecordCount = dstDataSet.Tables(0).Rows.Count                              ' TOTAL RECORDS IN TABLE
-            intNumberOfPages = intRecordCount / intRecPerPage                             ' NUMBER OF PAGES
+            intNumberOfPages = intRecordCount / Math.Max(intRecPerPage, 1)                ' NUMBER OF PAGES
             If (intRecordCount Mod 20) <> 0 Then intNumberOfPages = intNumberOfPages
 
             If intCurrentPage <= 1 Then                                                 ' CHECK TO SEE WHAT RECORDS TO DISPLAY
@@ -304,7 +304,7 @@ Public Class clsCAuction
                 If dstDataSet.Tables(0).Rows.Count = intLoopCount Then Exit For
 
                 intCounter = intCounter + 1
-                If numItems = intCounter Then objCategoryHTML.Send("<tr>")
+                If intCounter = 1 Then objCategoryHTML.Send("<tr>")
 
                 numBuyNowPrice = numBuyNowPrice + 1
                 strHREF = "cauction.aspx?DoAction=Display&AuctionID=" & component.openNull(dstDataSet.Tables(0).Rows(intLoopCount).Item("AuctionID")) & "&CatID=" & component.openNull(dstDataSet.Tables(0).Rows(intLoopCount).Item("CatID"))
@@ -377,7 +377,7 @@ Public Class clsCAuction
         Dim drdRow As DataRow
 
         dstDataSet = New DataSet
-        dstDataSet = control.ExecuteSQL(1, "SELECT * FROM Scripts WHERE PortalIDs LIKE '%|" & component.intPortalID & "|%' AND ModuleIDs LIKE '%" & GetModuleID & "%' AND CatIDs LIKE '%|" & component.FixWord(component.Request("CatID")) & "|%' AND ScriptType='MODPRICE'")
+        dstDataSet = control.ExecuteSQL(1, "SELECT * FROM Scripts WHERE PortalIDs LIKE '%|" & component.intPortalID & "|%' AND ModuleIDs LIKE '%|" & GetModuleID & "|%' AND CatIDs LIKE '%|" & component.FixWord(component.Request("CatID")) & "|%' AND ScriptType='MODPRICE'")
 
         If dstDataSet.Tables(0).Rows.Count > 0 Then
             If component.ParseXML("PRICE", component.openNull(dstDataSet.Tables(0).Rows(0).Item("ScriptText"))) <> "" Then
@@ -386,7 +386,7 @@ Public Class clsCAuction
         End If
         dstDataSet.Dispose()
 
-        dstDataSet = control.ExecuteSQL(1, "SELECT * FROM Scripts WHERE PortalIDs LIKE '%|" & component.intPortalID & "|%' AND ModuleIDs LIKE '%" & GetModuleID & "%' AND ScriptType='CUSTOMCLASS'")
+        dstDataSet = control.ExecuteSQL(1, "SELECT * FROM Scripts WHERE PortalIDs LIKE '%|" & component.intPortalID & "|%' AND ModuleIDs LIKE '%|" & GetModuleID & "|%' AND ScriptType='CUSTOMCLASS'")
 
         If dstDataSet.Tables(0).Rows.Count > 0 Then
             If component.ParseXML("PRICE" & component.Request("CatID"), component.openNull(dstDataSet.Tables(0).Rows(0).Item("ScriptText"))) <> "No" Then strCustomSplit = "Yes"
@@ -564,6 +564,15 @@ Public Class clsCAuction
         If dstDataSet.Tables(0).Rows.Count > 0 Then strManageKeysCategory = component.openNull(dstDataSet.Tables(0).Rows(0).Item("ManageKeys"))
         dstDataSet.Dispose()
 
+        If Not fromAdmin Then
+            dstDataSet = control.ExecuteSQL(1, "SELECT AuctionID FROM CAuction WHERE AuctionID=@p0 AND UserID<>@p1", component.Request("AuctionID"), component.Session_User_ID)
+            If dstDataSet.Tables(0).Rows.Count > 0 Then
+                dstDataSet.Dispose()
+                Exit Sub
+            End If
+            dstDataSet.Dispose()
+        End If
+
         If component.Request("NewRec") <> "Y" Then
             strRecordID = component.Request("AuctionID")
             strActivity = component.LangText("Auction successfully edited") & vbCrLf
@@ -690,7 +699,7 @@ Public Class clsCAuction
                         "<p align=""center"">" & component.insHref("cauction.aspx?AuctionID=" & clsEncoding.UrlEncode(component.Request("AuctionID")) & "&CatID=" & clsEncoding.UrlEncode(component.Request("CatID")) & "&ListUnder=" & clsEncoding.UrlEncode(component.Request("ListUnder")), "Go Back", "", True) & "</p>"
                 End If
 
-                control.ExecuteSQL(0, "UPDATE CAuction SET CurrentBid='" & component.FixWord(component.Request("CurrentBid")) & "', TotalBids=TotalBids+1 WHERE AuctionID='" & component.FixWord(component.Request("AuctionID")) & "' AND OldAd='0'")
+                control.ExecuteSQL(0, "UPDATE CAuction SET CurrentBid='" & component.FixWord(component.Request("CurrentBid")) & "', MaxBid=@p0, BidUserID=@p1, TotalBids=TotalBids+1 WHERE AuctionID='" & component.FixWord(component.Request("AuctionID")) & "' AND OldAd='0'", Val(component.Request("MaxBid")), component.Session_User_ID)
                 component.Redirect("cauction.aspx?DoAction=Ordered&CatID=" & clsEncoding.UrlEncode(component.Request("CatID")) & "&ListUnder=" & clsEncoding.UrlEncode(component.Request("ListUnder")))
                 dstDataSet.Dispose()
             End If
@@ -713,7 +722,7 @@ Public Class clsCAuction
         Else
             numBuyNowPrice = Val(component.openNull(dstDataSet.Tables(0).Rows(0).Item("CurrentBid"))) + Val(component.openNull(dstDataSet.Tables(0).Rows(0).Item("BidIncrease")))
 
-            If Val(component.Request("MaxBid")) < Val(numBuyNowPrice) Or component.Request("MaxBid") <= component.openNull(dstDataSet.Tables(0).Rows(0).Item("MaxBid")) Then
+            If Val(component.Request("MaxBid")) < Val(numBuyNowPrice) Or Val(component.Request("MaxBid")) <= Val(component.openNull(dstDataSet.Tables(0).Rows(0).Item("MaxBid"))) Then
                 If Val(component.Request("MaxBid")) >= CInt(numBuyNowPrice) Then
                     control.ExecuteSQL(0, "UPDATE CAuction SET CurrentBid='" & component.FixWord(component.Request("MaxBid")) & "', TotalBids='" & (Val(component.openNull(dstDataSet.Tables(0).Rows(0).Item("TotalBids"))) + 1) & "' WHERE AuctionID='" & component.FixWord(component.Request("AuctionID")) & "' AND OldAd='0'")
                 End If
@@ -763,7 +772,7 @@ Public Class clsCAuction
             If lItems = 0 Then lItems = 2
             If lRows = 0 Then lRows = 5
 
-            lTotalItems = lItems + lRows
+            lTotalItems = lItems * lRows
 
             dstDataSet = New DataSet
             dstDataSet = control.ExecuteSQL(1, component.Data_Table_Reader(clsFunctions.enTable.CAuction, lTotalItems))
@@ -817,7 +826,7 @@ Public Class clsCAuction
 
             lTotalRecords = dstDataSet.Tables(0).Rows.Count
 
-            intNumPages = lTotalRecords / numItemsPerPage                             ' NUMBER OF PAGES
+            intNumPages = lTotalRecords / Math.Max(numItemsPerPage, 1)                ' NUMBER OF PAGES
 
             If (lTotalRecords Mod 20) <> 0 Then
                 intNumPages = intNumPages
@@ -831,7 +840,7 @@ Public Class clsCAuction
             End If
 
             numLastRecord = lStart + numItemsPerPage
-            If lTotalRecords < numLastRecord Then numLastRecord = lTotalRecords - 1
+            If lTotalRecords <= numLastRecord Then numLastRecord = lTotalRecords - 1
 
             If dstDataSet.Tables(0).Rows.Count > 0 Then
 
@@ -854,7 +863,7 @@ Public Class clsCAuction
                     numVisitsCount = numVisitsCount + 1
                 Next
 
-                objCategoryHTML.Send(component.PageList(lTotalRecords, numItemsPerPage, intCurrentPage, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords")) & "&"))
+                objCategoryHTML.Send(component.PageList(lTotalRecords, numItemsPerPage, intCurrentPage, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords")) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID")) & "&"))
             Else
                 objCategoryHTML.Send("<p class=""errorMsg"">" & component.LangText("Sorry, no matching record was found.") & "</p>")
             End If

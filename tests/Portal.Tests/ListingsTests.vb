@@ -210,6 +210,7 @@ Public Class ListingsTests
         kim.Submit(html, "BidForm", New Dictionary(Of String, String))
         Assert.Contains("DoAction=Ordered", kim.Location)
         Assert.Equal(110, CInt(site.Scalar("SELECT CurrentBid FROM CAuction WHERE AuctionID='" & auctionID & "' AND TotalBids=1")))
+        Assert.Equal(Id("SELECT UserID FROM Members WHERE Username='kim'"), Id("SELECT BidUserID FROM CAuction WHERE AuctionID='" & auctionID & "'"))
         Assert.Contains("out bidded", kim.Post("cauction.aspx?DoAction=Proceed", "AuctionID=" & auctionID & "&CatID=62101&CurrentBid=115"))
     End Sub
 
