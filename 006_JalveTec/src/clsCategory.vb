@@ -194,7 +194,7 @@ Public Class clsCategory
     Public Function ADM_Category_Modify(ByVal intModuleID As Long) As String
         Dim sCatID, sListUnder, sCategoryName, sDescription, sSEODescription, sAccessKeys, sAccessHide, sWriteKeys, sWriteHide As String
         Dim sManageKeys, sExcAdmSecurity, sPortalIDs, sModuleIDs, sModerator, sKeywords, sSEOPageTitle As String
-        Dim sTitle, sISAPIURL, sFileName As String
+        Dim sTitle, sISAPIURL, sFileName, sCatType As String
         Dim lnKeys As Long
         Dim X, Y As DataSet
         Dim drKeys, drPortalIDs, drModuleIDs As DataRow
@@ -222,6 +222,7 @@ Public Class clsCategory
         lnKeys = 0
         sTitle = ""
         sFileName = ""
+        sCatType = ""
         sSel1 = ""
         sSel4 = ""
         sSel5 = ""
@@ -253,7 +254,7 @@ Public Class clsCategory
             Next
             Y.Dispose()
             sAccessKeys = sSel1
-            sWriteKeys = Replace(sSel1, "1,", "")
+            sWriteKeys = Replace(Replace(sSel1, "|1|,", ""), ",|1|", "")
             sManageKeys = "|2|"
             sModuleIDs = "|" & component.Request("ModuleID", True) & "|"
             sSel4 = " selected=""selected"""
@@ -295,7 +296,8 @@ Public Class clsCategory
                 sSel5 = " selected=""selected"""
             End If
             sFileName = component.openNull(X.Tables(0).Rows(0).Item("FileName"))
-            Select Case component.openNull(X.Tables(0).Rows(0).Item("CatType"))
+            sCatType = component.openNull(X.Tables(0).Rows(0).Item("CatType"))
+            Select Case sCatType
                 Case "Audio"
                     sSelAudio = " selected=""selected"""
                 Case "Document"
@@ -353,7 +355,7 @@ Public Class clsCategory
             sb.Send("<option value=""Video""" & sSelVideo & ">" & component.LangText("Video", True) & "</option>")
             sb.Send("</select><br/>")
         Else
-            sb.Send(component.insHidden("CatType", ""))
+            sb.Send(component.insHidden("CatType", sCatType))
         End If
 
         sb.Send(component.makeLabel("Category Name", True))
@@ -362,7 +364,7 @@ Public Class clsCategory
             sb.Send(component.makeLabel("Moderator"))
             sb.Send(component.insTextbox("Moderator", "100", "25", sModerator) & "<br/>")
         Else
-            sb.Send(component.insHidden("Moderator", "Moderator"))
+            sb.Send(component.insHidden("Moderator", sModerator))
         End If
         sb.Send(component.makeLabel("Description"))
         sb.Send(component.insTextarea("Description", "250", "70", sDescription) & "<br/>")
@@ -493,7 +495,7 @@ Public Class clsCategory
 
             If bMassUpdate = True Then
 
-                sSQL = "UPDATE Categories SET ExcPortalSecurity='" & Val(component.Request("ExcPortalSecurity", True)) & "'"
+                sSQL = "UPDATE Categories SET ExcPortalSecurity=" & IIf(bPortalSecurity = True, "'" & Val(component.Request("ExcPortalSecurity", True)) & "'", "ExcPortalSecurity")
                 If bAccessKeys = True Then sSQL = sSQL & ",AccessKeys='" & component.FixWord(component.Request("Sel1", True)) & "',AccessHide='" & Val(component.Request("AccessHide", True)) & "'"
                 If bWriteKeys = True Then sSQL = sSQL & ",WriteKeys='" & component.FixWord(component.Request("Sel2", True)) & "',WriteHide='" & Val(component.Request("WriteHide", True)) & "'"
                 If bManageKeys = True Then sSQL = sSQL & ",ManageKeys='" & component.FixWord(component.Request("Sel3", True)) & "'"
@@ -903,7 +905,7 @@ Public Class clsCategory
         W.Dispose()
 
         sSel2 = sSel1
-        sSel7 = Replace(sSel1, "1,", "")
+        sSel7 = Mid(Replace("," & sSel1, ",1,", ","), 2)
         sSel3 = "2"
 
         If component.Request("Show", True) = "Save" Then sb.Send("<p class=""successMsg"">" & component.LangText("Changes successfully saved.", True) & "</p>")
@@ -914,7 +916,7 @@ Public Class clsCategory
         sb.Send("<tr class=""TableTitle"">")
         sb.Send("<td colspan=""2"" align=""center""><b>" & component.LangText("Mass Update Category", True) & "</b></td>")
         sb.Send("</tr><tr class=""TableHeader"">")
-        sb.Send("<td colspan=""2""><table cellpadding=""0"" cellspacing=""0"" width=""98%"" align=""center""><tr><td id=""excAccessText""><b>" & component.LangText("Keys to access this category.", True) & "</b></td>")
+        sb.Send("<td colspan=""2""><table cellpadding=""0"" cellspacing=""0"" width=""98%"" align=""center""><tr><td id=""ExcAccessText""><b>" & component.LangText("Keys to access this category.", True) & "</b></td>")
         sb.Send("<td align=""right"">" & component.insCheckbox("CheckAccessKeys", "1", "", "CheckAccessKeys", " onclick=""if(document.getElementById('CheckAccessKeys').checked == true){document.getElementById('ExcAccessKeys').style.display='none';document.getElementById('ExcAccessText').style.display='none'}else{document.getElementById('ExcAccessKeys').style.display='';document.getElementById('ExcAccessText').style.display='';}""") & " " & component.LangText("Exclude Option", True) & "</td>")
         sb.Send("</tr></table></td>")
         sb.Send("</tr><tr class=""TableBody1"" id=""ExcAccessKeys"">")
@@ -923,7 +925,7 @@ Public Class clsCategory
         sb.Send(component.insCheckbox("AccessHide", "1", sSel6, "", "") & " " & component.LangText("Hide if no access is granted.", True))
         sb.Send("</td>")
         sb.Send("</tr><tr class=""TableHeader"">")
-        sb.Send("<td colspan=""2""><table cellpadding=""0"" cellspacing=""0"" width=""98%"" align=""center""><tr><td id=""excWriteText""><b>" & component.LangText("Keys to write to this category.", True) & "</b></td>")
+        sb.Send("<td colspan=""2""><table cellpadding=""0"" cellspacing=""0"" width=""98%"" align=""center""><tr><td id=""ExcWriteText""><b>" & component.LangText("Keys to write to this category.", True) & "</b></td>")
         sb.Send("<td align=""right"">" & component.insCheckbox("CheckWriteKeys", "1", "", "CheckWriteKeys", " onclick=""if(document.getElementById('CheckWriteKeys').checked == true){document.getElementById('ExcWriteKeys').style.display='none';document.getElementById('ExcWriteText').style.display='none'}else{document.getElementById('ExcWriteKeys').style.display='';document.getElementById('ExcWriteText').style.display='';}""") & " " & component.LangText("Exclude Option", True) & "</td>")
         sb.Send("</tr></table></td>")
         sb.Send("</tr><tr class=""TableBody1"" id=""ExcWriteKeys"">")
@@ -932,7 +934,7 @@ Public Class clsCategory
         sb.Send(component.insCheckbox("WriteHide", "1", sSel9, "", "") & " " & component.LangText("Hide if no access is granted.", True))
         sb.Send("</td>")
         sb.Send("</tr><tr class=""TableHeader"">")
-        sb.Send("<td colspan=""2""><table cellpadding=""0"" cellspacing=""0"" width=""98%"" align=""center""><tr><td id=""excManageText""><b>" & component.LangText("Keys to manage this category.", True) & "</b></td>")
+        sb.Send("<td colspan=""2""><table cellpadding=""0"" cellspacing=""0"" width=""98%"" align=""center""><tr><td id=""ExcManageText""><b>" & component.LangText("Keys to manage this category.", True) & "</b></td>")
         sb.Send("<td align=""right"">" & component.insCheckbox("CheckManageKeys", "1", "", "CheckManageKeys", " onclick=""if(document.getElementById('CheckManageKeys').checked == true){document.getElementById('ExcManageKeys').style.display='none';document.getElementById('ExcManageText').style.display='none'}else{document.getElementById('ExcManageKeys').style.display='';document.getElementById('ExcManageText').style.display='';}""") & " " & component.LangText("Exclude Option", True) & "</td>")
         sb.Send("</tr></table></td>")
         sb.Send("</tr><tr class=""TableBody1"" id=""ExcManageKeys"">")
