@@ -705,8 +705,8 @@ Public Class clsClasses
         Else
             rst = New DataSet
             control.ExecuteSQL(0, "INSERT INTO AccessClasses (ClassName, KeyIDs, LoggedDays, LoggedSwitchTo, InDays, InSwitchTo, PrivateClass, PortalIDs, Description, SortGroup) VALUES('" & component.FixWord(component.RemoveHTML(component.Request("ClassName", True))) & "', '" & component.FixWord(component.Request("Sel1", True)) & "', '" & component.FixWord(component.Request("LoggedDays", True)) & "', '" & component.FixWord(component.Request("LoggedSwitchTo", True)) & "', '" & component.FixWord(component.Request("InDays", True)) & "', '" & component.FixWord(component.Request("InSwitchTo", True)) & "', '" & component.FixWord(component.Request("PrivateClass", True)) & "', '" & component.FixWord(component.Request("PortalIDs", True)) & "', '" & component.FixWord(component.Request("ClassDescription", True)) & "', '1')")
-            strSQL = "SELECT ID FROM AccessClasses ORDER BY ID DESC"
-            rst = control.ExecuteSQL(1, strSQL)
+            strSQL = "SELECT ID FROM AccessClasses WHERE ClassName=@p0 AND KeyIDs=@p1 AND PortalIDs=@p2 ORDER BY ID DESC"
+            rst = control.ExecuteSQL(1, strSQL, component.RemoveHTML(component.Request("ClassName", True)), component.Request("Sel1", True), component.Request("PortalIDs", True))
             If rst.Tables(0).Rows.Count > 0 Then
                 ClassID = component.openNull(rst.Tables(0).Rows(0)("ID"))
             End If
