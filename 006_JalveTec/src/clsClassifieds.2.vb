@@ -82,7 +82,7 @@ Partial Public Class clsClassifieds
         ' zero-based row to its last.
         lngNavMaxSet = Val(component.Setup(992, "RecPerAPage")) - 1
         lngRecordCount = rstData.Tables(0).Rows.Count
-        lngNavPageNumber = lngRecordCount / lngNavMaxSet
+        If lngNavMaxSet <> 0 Then lngNavPageNumber = lngRecordCount / lngNavMaxSet
         If lngRecordCount Mod 20 <> 0 Then
             lngNavPageNumber = lngNavPageNumber
         End If
@@ -171,7 +171,7 @@ Partial Public Class clsClassifieds
         End If
         rstData.Dispose()
 
-        strString.Send(component.PageList(lngRecordCount, lngNavMaxSet, lngNavCurRecord, "classifieds.aspx?CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&"))
+        strString.Send(component.PageList(lngRecordCount, lngNavMaxSet, lngNavCurRecord, "classifieds.aspx?CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&DoAction=" & clsEncoding.UrlEncode(component.Request("DoAction", True)) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)) & "&OrderBy=" & clsEncoding.UrlEncode(component.Request("OrderBy", True)) & "&View=" & clsEncoding.UrlEncode(component.Request("View", True)) & "&"))
 
         Return strString.HTMLsource
     End Function
