@@ -140,7 +140,7 @@ Partial Public Class clsClassifieds
         KeepCount = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
 
         RecCount = DS.Tables(0).Rows.Count
-        ColCount = CInt(RecCount / KeepCount)
+        ColCount = CInt(RecCount / Math.Max(KeepCount, 1))
 
         If RecCount Mod 20 <> 0 Then
             ColCount = ColCount
@@ -221,10 +221,10 @@ Partial Public Class clsClassifieds
 
                 RowCount = RowCount + 1
 
-                ' When the records run out after this cell, an empty cell is added and the row
-                ' is closed.
+                ' When the records run out after this cell, an empty cell is added, and the
+                ' check below adds another and closes the row.
                 If C = RecCount - 1 Then
-                    TempStructure.Send("<td></td></tr>")
+                    TempStructure.Send("<td></td>")
                 Else
                     ' Moves on to the second ad of the row. The check above makes sure this
                     ' record exists.
@@ -298,6 +298,7 @@ Partial Public Class clsClassifieds
                     TempStructure.Send("</div></td>")
 
                     RowCount = RowCount + 1
+                    TempStructure.Send("</tr>")
 
                 End If
 
@@ -311,7 +312,7 @@ Partial Public Class clsClassifieds
 
         ' The page list receives the same KeepCount and the corrected PageNum that the paging
         ' math used.
-        TempStructure.Send(component.PageList(RecCount, KeepCount, PageNum, "classifieds.aspx?CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&", ""))
+        TempStructure.Send(component.PageList(RecCount, KeepCount, PageNum, "classifieds.aspx?CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&DoAction=" & clsEncoding.UrlEncode(component.Request("DoAction", True)) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)) & "&OrderBy=" & clsEncoding.UrlEncode(component.Request("OrderBy", True)) & "&View=" & clsEncoding.UrlEncode(component.Request("View", True)) & "&", ""))
 
         USR_Classifieds_Category_Gallery_View = TempStructure.HTMLsource
 
