@@ -166,7 +166,7 @@ Partial Public Class clsClassifieds
                 Block.Send(component.insHidden("CatID", component.Request("CatID", True), ""))
                 Block.Send(component.insHidden("ListUnder", component.Request("ListUnder", True), ""))
 
-                If qtyCount >= 2 Then
+                If qtyCount >= 2 And QuantityDisplay Then
                     Block.Send("<tr>")
                     If qtyCount > 0 And QuantityDisplay Then
                         Block.Send("<td valign=""top"" align=""right""><b>" & component.LangText("Quantity to Order", True) & "</b> " & component.insTextbox("Quantity", "40", "2", "1", "Textbox", "", "", "", "", "") & IIf(PriceDisplay = True, "<br/>" & component.Format_Currency(component.openNull(rsRecord.Tables(0).Rows(0).Item("Price"), False)) & " " & component.LangText("for 1", True), "") & "<br/><br/>" & component.InsButton("Buy Now", "javascript:document.frmBuy.submit()", "", "", "", "", "") & "</td>")
