@@ -113,7 +113,7 @@ Partial Public Class clsClassifieds
         Next
         objDB.Dispose()
 
-        If iTotalPoints = 0 Then
+        If iTotalVotes = 0 Then
             ssSource.Send("<p>" & component.LangText("You have not been rated yet", True) & "<br/>")
         Else
             sAverage = FormatNumber(iTotalPoints / iTotalVotes)
