@@ -38,6 +38,8 @@ Partial Public Class clsClassifieds
         Dim rstRead As New DataSet
         Dim rstRead2 As New DataSet
         Dim rstRead3 As New DataSet
+        Dim SoldAds As New ArrayList
+        Dim PriorUsers As New ArrayList
         rstRead = control.ExecuteSQL(1, "SELECT Count(AdID) AS Quantity FROM ClassifiedsAds WHERE LinkID='" & component.FixWord(component.Request("AdID", True)) & "' AND SoldOut='0'")
         ItemsSold = component.openNull(rstRead.Tables(0).Rows(0).Item("Quantity"), False)
         '
@@ -50,16 +52,20 @@ Partial Public Class clsClassifieds
         '
         If component.Request("DoAction", True) = "Proceed" Then
             For loop1 = 1 To Val(component.Request("Quantity", True))
-                rstRead2 = control.ExecuteSQL(1, "SELECT AdID FROM ClassifiedsAds WHERE LinkID='" & component.FixWord(component.Request("AdID", True)) & "' AND AdID <> '" & component.FixWord(component.Request("AdID", True)) & "' AND SoldOut='0'")
+                rstRead2 = control.ExecuteSQL(1, "SELECT AdID,SoldUserID FROM ClassifiedsAds WHERE LinkID='" & component.FixWord(component.Request("AdID", True)) & "' AND AdID <> '" & component.FixWord(component.Request("AdID", True)) & "' AND SoldOut='0'")
                 If rstRead2.Tables(0).Rows.Count = 0 Then
-                    rstRead3 = control.ExecuteSQL(1, "SELECT AdID FROM ClassifiedsAds WHERE AdID='" & component.FixWord(component.Request("AdID", True)) & "' AND SoldOut='0'")
+                    rstRead3 = control.ExecuteSQL(1, "SELECT AdID,SoldUserID FROM ClassifiedsAds WHERE AdID='" & component.FixWord(component.Request("AdID", True)) & "' AND SoldOut='0'")
                     If rstRead3.Tables(0).Rows.Count = 0 Then
+                        Classifieds_Order_Undo(SoldAds, PriorUsers)
                         Return "<p class=""errorMsg"">" & component.LangText("This Item has been sold.", True) & "</p>"
                     Else
                         'This is the main classified ad 
                         If ItemsSold > 0 Then
+                            SoldAds.Add(component.openNull(rstRead3.Tables(0).Rows(0).Item("AdID"), False))
+                            PriorUsers.Add(component.openNull(rstRead3.Tables(0).Rows(0).Item("SoldUserID"), False))
                             control.ExecuteSQL(0, "UPDATE ClassifiedsAds SET SoldUserID='" & component.Session_User_ID() & "',SoldOut='1' WHERE AdID='" & component.openNull(rstRead3.Tables(0).Rows(0).Item("AdID"), True) & "'")
                         Else
+                            Classifieds_Order_Undo(SoldAds, PriorUsers)
                             Return "<p class=""errorMsg"">" & component.LangText("This Item has been sold.", True) & "</p>"
                         End If
                     End If
@@ -67,22 +73,24 @@ Partial Public Class clsClassifieds
                     rstRead3.Dispose()
                 Else
                     If ItemsSold > 0 Then
+                        SoldAds.Add(component.openNull(rstRead2.Tables(0).Rows(0).Item("AdID"), False))
+                        PriorUsers.Add(component.openNull(rstRead2.Tables(0).Rows(0).Item("SoldUserID"), False))
                         control.ExecuteSQL(0, "UPDATE ClassifiedsAds SET SoldUserID='" & component.Session_User_ID() & "',SoldOut='1' WHERE AdID='" & component.openNull(rstRead2.Tables(0).Rows(0).Item("AdID"), True) & "'")
                     Else
+                        Classifieds_Order_Undo(SoldAds, PriorUsers)
                         Return "<p class=""errorMsg"">" & component.LangText("This Item has been sold.", True) & "</p>"
                     End If
                     '
                 End If
                 rstRead2.Dispose()
             Next
+            strResult = component.LangText("[[Username]] has bought a classified ad", True) & vbCrLf
+            strBody = strResult
+            strBody = strBody & component.LangText("Price: ~~" & component.Format_Currency(Val(component.Request("GrandTotal", True))) & "~~", True) & vbCrLf
+            '
+            component.Activity_Write("BUYCLASSAD", strBody, GetModuleID, component.Request("AdID", True), "", "")
             component.Redirect("classifieds.aspx?DoAction=Ordered&AdID=" & clsEncoding.UrlEncode(component.Request("AdID", True)) & "&Quantity=" & clsEncoding.UrlEncode(component.Request("Quantity", True)) & "&GrandTotal=" & clsEncoding.UrlEncode(component.Request("GrandTotal", True)) & "&CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)))
         End If
-        '
-        strResult = component.LangText("[[Username]] has bought a classified ad", True) & vbCrLf
-        strBody = strResult
-        strBody = strBody & component.LangText("Price: ~~" & component.Format_Currency(Price) & "~~", True) & vbCrLf
-        '
-        component.Activity_Write("BUYCLASSAD", strBody, GetModuleID, component.Request("AdID", True), "", "")
         '
         strHTML.Send("<b>" & component.LangText("Total Price", True) & "</b> " & component.Format_Currency(Price) & "<br/>")
         strHTML.Send("<b>" & component.LangText("Note", True) & "</b> " & component.LangText("Shipping charges may apply depending on the seller and item you are ordering", True) & "<br/><br/>")
@@ -90,6 +98,12 @@ Partial Public Class clsClassifieds
         '
         Return strHTML.HTMLsource
     End Function
+
+    Private Sub Classifieds_Order_Undo(ByVal SoldAds As ArrayList, ByVal PriorUsers As ArrayList)
+        For loop2 As Integer = 0 To SoldAds.Count - 1
+            control.ExecuteSQL(0, "UPDATE ClassifiedsAds SET SoldUserID=@p0,SoldOut='0' WHERE AdID=@p1", PriorUsers(loop2), SoldAds(loop2))
+        Next
+    End Sub
 
 #End Region
 #Region "Thanks"
@@ -108,6 +122,7 @@ Partial Public Class clsClassifieds
         Dim intCompany As String
         Dim CompanyTitle As String
         Dim strUserID As String
+        Dim dblTotal As Double = 0
         strBody = ""
         strBody2 = ""
         intCompany = ""
@@ -123,6 +138,7 @@ Partial Public Class clsClassifieds
             If rstRead2.Tables(0).Rows.Count > 0 Then
                 intCompany = component.openNull(rstRead2.Tables(0).Rows(0).Item("PayPal"), False)
                 CompanyTitle = component.openNull(rstRead.Tables(0).Rows(0).Item("Title"), False)
+                dblTotal = Val(component.openNull(rstRead.Tables(0).Rows(0).Item("Price"), False)) * Val(component.Request("Quantity", True))
                 '
                 strBody = component.LangText("Someone has bought your product at ~~" & component.GetSiteName & "~~", True)
                 '
@@ -142,7 +158,7 @@ Partial Public Class clsClassifieds
         strHTML.Send("<p align=""center""><a href=""messenger.aspx?DoAction=Compose&ToUsername=" & clsEncoding.UrlEncode(component.UserIDRead(strUserID)) & """>" & component.LangText("Contact the Seller", True) & "</a></p>")
         '
         If intCompany <> "" Then
-            strHTML.Send("<p align=""center"">" & component.insHref("https://www.paypal.com/cgi-bin/webscr?cmd=_xclick&business=" & intCompany & "&item_name=" & CompanyTitle & "&item_number=" & component.Request("AdID", True) & "&amount=" & component.Request("GrandTotal", True) & "&no_shipping=0&no_note=1", "Pay seller via PayPal", "_blank", True, "", "", "", "", "", True, "") & "</p>")
+            strHTML.Send("<p align=""center"">" & component.insHref("https://www.paypal.com/cgi-bin/webscr?cmd=_xclick&business=" & intCompany & "&item_name=" & clsEncoding.UrlEncode(CompanyTitle) & "&item_number=" & clsEncoding.UrlEncode(component.Request("AdID", True)) & "&amount=" & dblTotal & "&no_shipping=0&no_note=1", "Pay seller via PayPal", "_blank", True, "", "", "", "", "", True, "") & "</p>")
         End If
         '
         Return strHTML.HTMLsource
@@ -159,7 +175,8 @@ Partial Public Class clsClassifieds
         Dim strHTML As New StringBlock
         Dim strResult As String
         If component.Request("DoAction", True) = "SaveRate" Then
-            control.ExecuteSQL(0, "INSERT INTO ClassifiedsFeedback (FeedbackID, Message, AdID, ToUserID, FromUserID, BORS, Rating, DatePosted) VALUES('" & _
+            Dim rstRate As DataSet = control.ExecuteSQL(1, "SELECT AdID FROM ClassifiedsAds WHERE (AdID=@p0 OR LinkID=@p0) AND ((UserID=@p1 AND SoldUserID=@p2) OR (UserID=@p2 AND SoldUserID=@p1))", component.Request("AdID", True), component.Request("ToUserID", True), component.Session_User_ID())
+            If rstRate.Tables(0).Rows.Count > 0 AndAlso Array.IndexOf(New String() {"1", "2", "3", "4", "5"}, component.Request("Rating", True)) >= 0 Then control.ExecuteSQL(0, "INSERT INTO ClassifiedsFeedback (FeedbackID, Message, AdID, ToUserID, FromUserID, BORS, Rating, DatePosted) VALUES('" & _
                 GetIdentity() & _
                 "','" & component.FixWord(component.Request("Comments", True)) & _
                 "', '" & component.FixWord(component.Request("AdID", True)) & _
@@ -275,7 +292,7 @@ Partial Public Class clsClassifieds
             Pages = Val(component.Request("Page", True))
             StartPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             Items = rstRead.Tables(0).Rows.Count
-            Ups = Items / StartPage
+            Ups = Items / Math.Max(StartPage, 1)
             If Items Mod 20 <> 0 Then Ups = Ups
             If Pages <= 1 Then
                 StartAt = 0

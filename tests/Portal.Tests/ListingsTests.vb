@@ -98,8 +98,12 @@ Public Class ListingsTests
 
         Dim html As String = dan.Submit(dan.Get("classifieds.aspx?DoAction=Display&AdID=" & adID & "&CatID=44102"), "frmBuy", New Dictionary(Of String, String))
         Assert.Contains("Proceed with the order", html)
+        ' Only the proceed buys, and logs the purchase.
+        Dim bought As String = "SELECT COUNT(*) FROM Activities WHERE ActType='BUYCLASSAD' AND Description LIKE '%15.00%' AND UserID=(SELECT UserID FROM Members WHERE Username='dan')"
+        Assert.Equal(0, CInt(site.Scalar(bought)))
         dan.Get("classifieds.aspx?DoAction=Proceed&AdID=" & adID & "&Quantity=1&GrandTotal=15&CatID=44102")
         Assert.Contains("DoAction=Ordered", dan.Location)
+        Assert.Equal(1, CInt(site.Scalar(bought)))
         Assert.Equal(Id("SELECT UserID FROM Members WHERE Username='dan'"), Id("SELECT SoldUserID FROM ClassifiedsAds WHERE AdID='" & adID & "'"))
         html = dan.Get(dan.Location)
         Assert.Matches("https://www\.paypal\.com/cgi-bin/webscr\?cmd=_xclick&(amp;)?business=cat-pay@example\.com", html)
