@@ -151,13 +151,20 @@ Partial Public Class clsClassifieds
             If Not component.Request("Keywords", True) = "" And Not component.Request("State", True) = "" Then strTempCriteria = strTempCriteria & " OR "
             If Not component.Request("State", True) = "" Then strTempCriteria = strTempCriteria & "M.State='" & component.FixWord(component.Request("State", True)) & "'"
             If Not component.Request("Keywords", True) = "" And Not component.Request("State", True) = "" Then strTempCriteria = strTempCriteria & ") "
+            If Not component.Request("UserID", True) = "" Then strTempCriteria = strTempCriteria & " AND CA.UserID=@p0"
 
-            RS = control.ExecuteSQL(1, "SELECT CA.AdID,CA.UserID,CA.CatID,CA.Title,CA.Description,CA.EndDate,M.Username,CA.Visits FROM ClassifiedsAds AS CA, Members AS M" & component.Custom_Fields_Select_Clause(GetModuleID) & " WHERE CA.UserID=M.UserID AND CA.EndDate > '" & component.Format_Date(CStr(Now()), 6, 0) & "' AND CA.SoldOut='0' AND CA.LinkID=CA.AdID AND CA.Approved='1' AND CA.PortalID='" & component.intPortalID & "'" & strTempCriteria & component.Custom_Fields_Where_Clause(GetModuleID, "CA.AdID", "CF.UserID=CA.UserID") & " ORDER BY CA.EndDate DESC")
+            RS = control.ExecuteSQL(1, "SELECT CA.AdID,CA.UserID,CA.CatID,CA.Title,CA.Description,CA.EndDate,M.Username,CA.Visits FROM ClassifiedsAds AS CA, Members AS M" & component.Custom_Fields_Select_Clause(GetModuleID) & " WHERE CA.UserID=M.UserID AND CA.EndDate > '" & component.Format_Date(CStr(Now()), 6, 0) & "' AND CA.SoldOut='0' AND CA.LinkID=CA.AdID AND CA.Approved='1' AND CA.PortalID='" & component.intPortalID & "'" & strTempCriteria & component.Custom_Fields_Where_Clause(GetModuleID, "CA.AdID", "CF.UserID=CA.UserID") & " ORDER BY CA.EndDate DESC", component.Request("UserID", True))
+
+            If Not component.Request("PostalCode", True) = "" And Not component.Request("Miles", True) = "ANY" Then
+                For i = RS.Tables(0).Rows.Count - 1 To 0 Step -1
+                    If Not (Val(component.Radius_findZipDistance(component.Request("PostalCode", True), component.GetUserZip(component.openNull(RS.Tables(0).Rows(i)("UserID"), False)))) < Val(component.Request("Miles", True))) Then RS.Tables(0).Rows.RemoveAt(i)
+                Next i
+            End If
 
             intPage = CInt(Val(component.Request("Page", True)))
             intPageSize = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             intTotalCount = RS.Tables(0).Rows.Count
-            intPageCount = CInt(intTotalCount / intPageSize)
+            intPageCount = CInt(intTotalCount / Math.Max(intPageSize, 1))
             If intTotalCount Mod 20 <> 0 Then intPageCount = intPageCount
             If intPage <= 1 Then
                 intStartRecord = 0
@@ -166,7 +173,7 @@ Partial Public Class clsClassifieds
                 intStartRecord = intPage * intPageSize - intPageSize + intPage - 1
             End If
             intEndRecord = intStartRecord + intPageSize
-            If intTotalCount < intEndRecord Then intEndRecord = intTotalCount - 1
+            If intTotalCount <= intEndRecord Then intEndRecord = intTotalCount - 1
 
             If RS.Tables(0).Rows.Count > 0 Then
 
@@ -198,7 +205,7 @@ Partial Public Class clsClassifieds
 
                 Next i
 
-                StringBlock.Send(component.PageList(intTotalCount, intPageSize, intPage, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&", ""))
+                StringBlock.Send(component.PageList(intTotalCount, intPageSize, intPage, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&State=" & clsEncoding.UrlEncode(component.Request("State", True)) & "&PostalCode=" & clsEncoding.UrlEncode(component.Request("PostalCode", True)) & "&Miles=" & clsEncoding.UrlEncode(component.Request("Miles", True)) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)) & "&", ""))
 
             Else
 

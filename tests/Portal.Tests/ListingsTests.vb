@@ -81,6 +81,11 @@ Public Class ListingsTests
         Assert.DoesNotContain("Red bicycle", New Browser(site).Get("classifieds.aspx"))
         admin.Post("cwadmin/admclassifieds.aspx?PortalID=0", "DoAction=ApproveClassified&AdID=" & adID)
         Assert.Contains("Red bicycle", New Browser(site).Get("classifieds.aspx"))
+
+        ' A search by seller lists that seller's ads alone.
+        html = New Browser(site).Get("classifieds.aspx?DoAction=Search&UserID=" & Id("SELECT UserID FROM Members WHERE Username='ann'"))
+        Assert.Contains("Red bicycle", html)
+        Assert.DoesNotContain("Blue tandem", html)
     End Sub
 
     <Fact>
