@@ -213,7 +213,7 @@ Partial Public Class clsClassifieds
     ''' carried over from the current request.
     ''' </summary>
     Public Function USR_Classifieds_Sorting(ByVal sView) As [String]
-        Dim strReturn As String = "<table border=""0"" cellspacing=""0"" classpadding=""0"" width=""100%""><tr><td>"
+        Dim strReturn As String = "<table border=""0"" cellspacing=""0"" cellpadding=""0"" width=""100%""><tr><td>"
 
         strReturn &= component.LangText("Sort By:", True) & " "
         ' Most Recent toggles direction. If the current OrderBy contains "CA.DatePosted ASC"
