@@ -210,7 +210,7 @@ Public Class clsComments
         sb.Send("<div id=""idCommentShow"" style=""overflow:hidden""></div>")
         sb.Send("<script type=""text/javascript"" language=""JavaScript"">ajaxLoadPage('comment_ajax.aspx?DoAction=ViewComments&ModuleID=" & intModuleID & "&UniqueID=" & clsEncoding.UrlEncode(intUniqueID) & "&UserID=" & clsEncoding.UrlEncode(sUserID) & "&URL=" & clsEncoding.UrlEncode(sURL) & "','idCommentShow')</script>")
 
-        If component.Request("Save") = "Yes" Then
+        If component.Request("Save") = "Yes" And (component.Session_User_ID() <> "" Or component.Request("rndNumber") <> "" And component.Request("rndNumber") = CStr(HttpContext.Current.Session("vcode"))) Then
 
             PUB_Comments_Save(component.Request("UniqueID"), Val(component.Request("ModuleID")))
 
@@ -399,7 +399,7 @@ Public Class clsComments
         sb.Send("}")
         sb.Send("</script>")
 
-        component.Points_Check_Redirect(GetModuleID, "PostLeaveComment")
+        component.Points_Check_Redirect(iModuleID, "PostLeaveComment")
 
         If component.Setup(8, "CNRREnable") = "Yes" Or component.Setup(8, "CNRCEnable") = "Yes" Then
 
@@ -459,7 +459,7 @@ Public Class clsComments
                     sb.Send(component.insTextbox("rndNumber", "100", "7"))
                     sb.Send("</td>")
                     sb.Send("</tr><tr>")
-                    sb.Send("<td colspan=""2"">" & component.InsButton("Add review", "javascript:if(VerifyComment() == true){ajaxLoadPage('comment.aspx?DoAction=AJAX&Show=Comments&&ModuleID=" & iModuleID & "&UniqueID=" & clsEncoding.UrlEncode(sUniqueID) & "&Save=Yes&Message='+document.frmComments.Message.value+'&FullName='+document.frmComments.FullName.value+'&rndNumber='+document.frmComments.rndNumber.value,'idCommentShow');document.getElementById('commentShow').style.display='none';}") & "</td>")
+                    sb.Send("<td colspan=""2"">" & component.InsButton("Add review", "javascript:if(VerifyComment() == true){ajaxLoadPage('comment.aspx?DoAction=AJAX&Show=Comments&&ModuleID=" & iModuleID & "&UniqueID=" & clsEncoding.UrlEncode(sUniqueID) & "&Save=Yes&Message='+encodeURIComponent(document.frmComments.Message.value)+'&FullName='+encodeURIComponent(document.frmComments.FullName.value)+'&rndNumber='+encodeURIComponent(document.frmComments.rndNumber.value),'idCommentShow');document.getElementById('commentShow').style.display='none';}") & "</td>")
                     sb.Send("</tr></table>")
                     sb.Send(component.endForm())
 
@@ -557,7 +557,7 @@ Public Class clsComments
     'Parameters: none
     Sub PUB_Comments_Delete_Single()
 
-        control.ExecuteSQL(0, "DELETE FROM Comments WHERE UserID='" & component.FixWord(component.Request("UserID")) & "' AND ID='" & component.FixWord(component.FixWord(component.Request("CommentID"))) & "'")
+        control.ExecuteSQL(0, "DELETE FROM Comments WHERE (UserID=@p0 OR ModuleID='63' AND UniqueID IN (SELECT ProfileID FROM Profiles WHERE UserID=@p0)) AND ID='" & component.FixWord(component.FixWord(component.Request("CommentID"))) & "'", component.Session_User_ID())
         component.Redirect(component.Request("URL"))
 
     End Sub
