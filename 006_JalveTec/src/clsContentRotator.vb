@@ -54,6 +54,7 @@ Public Class clsContentRotator
                 ' Every row's checkbox shares the name ContentID, so the posted value lists all
                 ' selected blocks for the DeleteCR action.
                 results.Send(component.drawColumn(1, PageCounter, component.insCheckbox("ContentID", component.openNull(rowContent("ContentID"), False), "", "", ""), False, "", 0, "", "", "", "", True, "", "", ""))
+                strZone = ""
                 rstZone = control.ExecuteSQL(GetModuleID, "SELECT ZoneName FROM TargetZones WHERE ZoneID='" & component.openNull(rowContent("ZoneID"), True) & "'")
                 If rstZone.Tables(0).Rows.Count > 0 Then strZone = component.openNull(rstZone.Tables(0).Rows(0)("ZoneName"), False)
                 rstZone.Dispose()
