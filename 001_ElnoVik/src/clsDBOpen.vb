@@ -68,6 +68,7 @@ Public Class clsDBOpen
 
                     ExecuteSQL = Nothing
                 Catch ex As Exception
+                    myConnection.Close()
                     ExecuteSQL = Nothing
                 End Try
 
@@ -85,6 +86,7 @@ Public Class clsDBOpen
                     ExecuteSQL = myDataSet
 
                 Catch ex As Exception
+                    myConnection.Close()
                     ExecuteSQL = Nothing
                 End Try
 

@@ -57,13 +57,14 @@ Public Class clsDBOpen
 
                 myConnection.Close()
 
-                ' Mode 0 returns Nothing whether or not the statement succeeded.
+                ' Mode 0 returns Nothing when the statement succeeds.
                 Return Nothing
 
             Catch ExcptError As Exception
 
-
-                Return Nothing
+                If myTransaction IsNot Nothing AndAlso myTransaction.Connection IsNot Nothing Then myTransaction.Rollback()
+                myConnection.Close()
+                Throw
 
             End Try
         Else
@@ -77,6 +78,7 @@ Public Class clsDBOpen
                 myConnection.Close()
                 Return ds
             Catch ExcptError As Exception
+                myConnection.Close()
 
                 Return Nothing
 

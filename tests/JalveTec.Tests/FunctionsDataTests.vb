@@ -68,6 +68,12 @@ Public Class FunctionsDataTests
     End Sub
 
     <Fact>
+    Public Sub StatementThatFailsIsNotReportedAsDone()
+        Visit("newsletters.aspx")
+        Assert.ThrowsAny(Of Exception)(Function() New clsDBOpen().ExecuteSQL(0, "INSERT INTO NoSuchTable (ID) VALUES(1)"))
+    End Sub
+
+    <Fact>
     Public Sub RealEstateBoxAddsItsForSaleConditionAndThePicture()
         db.Execute("INSERT INTO RStateProperty (PropertyID, Title, ForSale, Price, City, PortalID) VALUES(11, 'Lake house', 1, '250000', 'Springfield', 0)")
         db.Execute("INSERT INTO RStateProperty (PropertyID, Title, ForSale, Price, City, PortalID) VALUES(12, 'Flat to let', 0, '900', 'Springfield', 0)")

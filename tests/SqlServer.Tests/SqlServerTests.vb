@@ -65,7 +65,7 @@ Public Class SqlServerTests
     Public Sub FailingMode0StatementLeavesNextWriterUnblocked()
         Dim db As New clsDBOpen()
         Dim started = Now
-        Assert.Null(db.ExecuteSQL(0, "INSERT INTO Members (UserID,Username) VALUES ('1','Duplicate')"))
+        Assert.ThrowsAny(Of Exception)(Sub() db.ExecuteSQL(0, "INSERT INTO Members (UserID,Username) VALUES ('1','Duplicate')"))
         Assert.Null(db.ExecuteSQL(1, "SELECT * FROM NoSuchTable"))
         Call New clsDBOpen().ExecuteSQL(0, "INSERT INTO Members (UserID,Username) VALUES ('41','Next')")
         Assert.Equal("Next", Column("SELECT Username FROM Members WHERE UserID='41'"))
