@@ -44,8 +44,8 @@ Public Class clsDefault
                                 HasSubScribed = True
                             End If
                             rsC.Dispose()
+                            FoundItems += 1
                         End If
-                        FoundItems += 1
                     Next
                     If HasSubScribed = True Then
                         ErrorMsg = IIf(FoundItems = 1, component.LangText("You have already joined this newsletter", True), component.LangText("You have already joined one of the selected newsletters", True))
