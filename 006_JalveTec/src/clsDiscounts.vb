@@ -432,6 +432,11 @@ Public Class clsDiscounts
             LinkPath = "discounts.aspx?CatID=" & clsEncoding.UrlEncode(component.Request("CatID")) & "&ListUnder=" & clsEncoding.UrlEncode(component.Request("ListUnder"))
         End If
 
+        If fromAdmin <> True AndAlso Discount_Owned_By_Other(component.Request("DiscountID")) Then
+            component.Redirect(LinkPath)
+            Exit Sub
+        End If
+
         If component.Request("NewRec") <> "Y" Then
             DiscountID = component.Request("DiscountID")
             ActionText = component.LangText("Discount coupon successfully edited", True) & vbCrLf
@@ -511,12 +516,12 @@ Public Class clsDiscounts
         End If
 
         'Save the data file
-        If component.Request("DoAction") = "ImageSave" Then
+        If component.Request("DoAction") = "ImageSave" And (fromAdmin = True OrElse Not Discount_Owned_By_Other(component.Request("DiscountID"))) Then
             component.Upload_Save_Record(GetModuleID, component.Request("DiscountID"), "ImageDir", "1")
         End If
 
         'Save the data file
-        If component.Request("DoAction") = "BarCodeSave" Then
+        If component.Request("DoAction") = "BarCodeSave" And (fromAdmin = True OrElse Not Discount_Owned_By_Other(component.Request("DiscountID"))) Then
             component.Upload_Save_Record(GetModuleID, component.Request("DiscountID"), "ImageDir", "2")
         End If
 
@@ -651,7 +656,7 @@ Public Class clsDiscounts
         StringBlock.Send(component.insTextbox("Quantity", "60", "6", strQuantity, "Textbox") & "<br/>")
 
         StringBlock.Send(component.makeLabel("Expiration Date", True))
-        StringBlock.Send(component.insTextbox("ExpireDate", "100", "12", DateAdd(DateInterval.Day, Val("30"), Today()), ExpireDate))
+        StringBlock.Send(component.insTextbox("ExpireDate", "100", "12", IIf(ExpireDate <> "", ExpireDate, DateAdd(DateInterval.Day, Val("30"), Today())), "Textbox"))
         StringBlock.Send(component.insImage("/images/admin/calendar.gif", "Select Date", , , , "imgExpireDate"))
         StringBlock.Send("<br/>")
 
@@ -943,6 +948,13 @@ Public Class clsDiscounts
             End If
             ModuleData = control.ExecuteSQL(1, strCommand)
 
+            'Remove records outside the radius before paging
+            If component.Request("Miles") <> "ANY" And component.Request("PostalCode") <> "" Then
+                For intCounter = ModuleData.Tables(0).Rows.Count - 1 To 0 Step -1
+                    If Val(component.Radius_findZipDistance(component.Request("PostalCode"), component.openNull(ModuleData.Tables(0).Rows(intCounter)("PostalCode")))) >= Val(component.Request("Miles")) Then ModuleData.Tables(0).Rows.RemoveAt(intCounter)
+                Next intCounter
+            End If
+
             'Find out what page to show
             iPageNum = Val(component.Request("Page"))
 
@@ -1071,10 +1083,17 @@ Public Class clsDiscounts
             ModuleData.Dispose()
 
             'Create page list
-            StringBlock.Send(component.PageList(intTotalRecords, intPageSize, iPageNum, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords")) & "&Miles=" & component.Request("Miles") & "&PostalCode=" & component.Request("PostalCode") & "&"))
+            StringBlock.Send(component.PageList(intTotalRecords, intPageSize, iPageNum, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords")) & "&Miles=" & clsEncoding.UrlEncode(component.Request("Miles")) & "&PostalCode=" & clsEncoding.UrlEncode(component.Request("PostalCode")) & "&"))
         End If
 
         PUB_Discounts_Search = StringBlock.HTMLsource
+    End Function
+
+    Private Function Discount_Owned_By_Other(ByVal DiscountID As String) As Boolean
+        Dim ModuleData As DataSet
+        ModuleData = control.ExecuteSQL(1, "SELECT DiscountID FROM DiscountSystem WHERE DiscountID=@p0 AND UserID<>@p1", DiscountID, component.Session_User_ID)
+        Discount_Owned_By_Other = ModuleData.Tables(0).Rows.Count > 0
+        ModuleData.Dispose()
     End Function
 #End Region
 
