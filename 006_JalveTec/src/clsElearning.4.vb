@@ -54,7 +54,7 @@ Partial Public Class clsElearning
             rstUser.Dispose()
 
             'Now show past homework submitted
-            rstUser = control.ExecuteSQL(1, "SELECT * FROM ELearnHomework WHERE CourseID='" & component.openNull(rstHome.Tables(0).Rows(0)("CourseID"), True) & "' AND DueDate >= '" & component.Format_Date(Now(), 6, 0) & "' ORDER BY DueDate DESC")
+            rstUser = control.ExecuteSQL(1, "SELECT * FROM ELearnHomework WHERE CourseID='" & component.openNull(rstHome.Tables(0).Rows(0)("CourseID"), True) & "' ORDER BY DueDate DESC")
             If rstUser.Tables(0).Rows.Count > 0 Then
                 i = 0
                 objStringBlock.Send(component.startTable(GetModuleID))
@@ -79,7 +79,7 @@ Partial Public Class clsElearning
                         If component.openNull(rstSub.Tables(0).Rows(0)("Grade")) <> "" Then
                             objStringBlock.Send(component.drawColumn(3, i, component.openNull(rstSub.Tables(0).Rows(0)("Grade")) & "%", False))
                         Else
-                            objStringBlock.Send(component.drawColumn(2, i, component.LangText("N/A"), False))
+                            objStringBlock.Send(component.drawColumn(3, i, component.LangText("N/A"), False))
                         End If
                         objStringBlock.Send(component.endRow())
                     End If
