@@ -28,15 +28,17 @@ Partial Public Class clsElearning
             component.Session_User_ID & "' AND Active=1")
         If dsData.Tables(0).Rows.Count > 0 Then
             '-- Get the courses
-            dsCourses = New DataSet
-            dsCourses = control.ExecuteSQL(1, "SELECT * FROM ELearnCourses WHERE CourseID='" & _
-                component.openNull(dsData.Tables(0).Rows(0).Item("CourseID"), True) & "' ORDER BY CourseName")
-            For Each drSteps In dsCourses.Tables(0).Rows
-                If Val(component.openNull(drSteps.Item("Credits"), False)) <> 0 Then
-                    lngCredits += 1
-                End If
+            For Each drCourses In dsData.Tables(0).Rows
+                dsCourses = New DataSet
+                dsCourses = control.ExecuteSQL(1, "SELECT * FROM ELearnCourses WHERE CourseID='" & _
+                    component.openNull(drCourses.Item("CourseID"), True) & "' ORDER BY CourseName")
+                For Each drSteps In dsCourses.Tables(0).Rows
+                    If Val(component.openNull(drSteps.Item("Credits"), False)) <> 0 Then
+                        lngCredits += 1
+                    End If
+                Next
+                dsCourses.Dispose()
             Next
-            dsCourses.Dispose()
 
             '-- Start a table
             strOutput.Send(component.startTable(GetModuleID))
