@@ -67,6 +67,8 @@ Partial Public Class clsElearning
                         StrBlk.Send("<tr class=""TableBody1"">")
                         If component.openNull(rstQuestion.Tables(0).Rows(0)("RightAnswer"), False) <> "" Then
                             StrBlk.Send("<td width=""5"" align=""center"" valign=""top""><b>*</b></td>")
+                        Else
+                            StrBlk.Send("<td width=""5"" align=""center"" valign=""top"">&nbsp;</td>")
                         End If
                         StrBlk.Send("<td width=""15"" valign=""top""><b>" & component.openNull(dr("QuestionNo"), False) & "</b></td>")
                         StrBlk.Send("<td valign=""top"">" & component.openNull(rstQuestion.Tables(0).Rows(0)("QuestionHeader"), False) & " " & component.openNull(rstQuestion.Tables(0).Rows(0)("QuestionFooter"), False) & "</td>")
