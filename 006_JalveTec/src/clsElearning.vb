@@ -117,6 +117,8 @@ Partial Public Class clsElearning
                             End If
                             output.Send("</td>")
                         End If
+                    ElseIf myProductCount > 0
+                        output.Send("<td width=""150"" valign=""top""></td>")
                     End If
                     DS_Our.Dispose()
 
@@ -219,6 +221,8 @@ Partial Public Class clsElearning
                     If myProductCount > 0
                         output.Send(component.drawColumn(3, iRowCount, component.Pricing_Long_Price(Val(component.openNull(DS_Product.Tables(0).Rows(0).Item("UnitPrice"))), Val(component.openNull(DS_Product.Tables(0).Rows(0).Item("RecurringPrice"))), component.openNull(DS_Product.Tables(0).Rows(0).Item("RecurringCycle")))))
                     End If
+                ElseIf myProductCount > 0
+                    output.Send(component.drawColumn(3, iRowCount, ""))
                 End If
                 DS_Product.Dispose()
 
