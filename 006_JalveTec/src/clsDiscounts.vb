@@ -105,7 +105,7 @@ Public Class clsDiscounts
             intTotalRecords = ModuleData.Tables(0).Rows.Count
 
             'find out how many pages there are
-            intTotalPages = intTotalRecords / intPageSize
+            If intPageSize <> 0 Then intTotalPages = intTotalRecords / intPageSize
 
             'if the page number they want is the first page they want, no back buttons
             If iPageNum <= 1 Then
@@ -226,7 +226,7 @@ Public Class clsDiscounts
         intTotalRecords = ModuleData.Tables(0).Rows.Count
 
         'find out how many pages there are
-        intTotalPages = intTotalRecords / intPageSize
+        If intPageSize <> 0 Then intTotalPages = intTotalRecords / intPageSize
 
         'if the page number they want is the first page they want, no back buttons
         If iPageNum <= 1 Then
@@ -965,7 +965,7 @@ Public Class clsDiscounts
             intTotalRecords = ModuleData.Tables(0).Rows.Count
 
             'find out how many pages there are
-            intTotalPages = intTotalRecords / intPageSize
+            If intPageSize <> 0 Then intTotalPages = intTotalRecords / intPageSize
 
             'if the page number they want is the first page they want, no back buttons
             If iPageNum <= 1 Then

@@ -210,7 +210,7 @@ Partial Public Class clsElearning
 
             '-- Get PageCount
             lngRecNum = dsCourses.Tables(0).Rows.Count
-            i = lngRecNum / lngMaxRecords
+            If lngMaxRecords <> 0 Then i = lngRecNum / lngMaxRecords
             If (lngRecNum Mod 20) <> 0 Then
                 i = i
             End If

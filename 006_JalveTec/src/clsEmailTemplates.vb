@@ -72,7 +72,7 @@ Public Class clsEmailTemplates
             ' 10 gives intArg 9.
             intArg = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             intNoItems = rsCommon.Tables(0).Rows.Count
-            NoOfPages = intNoItems / intArg
+            If intArg <> 0 Then NoOfPages = intNoItems / intArg
             If intNoItems Mod 20 Then
                 NoOfPages = NoOfPages
             End If

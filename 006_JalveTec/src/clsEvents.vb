@@ -176,7 +176,7 @@ Public Class clsEvents
             intPage = Val(component.Request("Page", True))
             intPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             intTotalRecs = intTotalRecs + dsTable.Tables(0).Rows.Count
-            intTotalPages = intTotalRecs / intPerPage
+            If intPerPage <> 0 Then intTotalPages = intTotalRecs / intPerPage
             If intTotalRecs Mod 20 <> 0 Then intTotalPages = intTotalPages
             If intPage <= 1 Then
                 intBeg = 0
@@ -879,7 +879,7 @@ Public Class clsEvents
             intPage = Val(component.Request("Page", True))
             intPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             intTotalRecs = dsEvents.Tables(0).Rows.Count
-            intTotalPages = intTotalRecs / intPerPage
+            If intPerPage <> 0 Then intTotalPages = intTotalRecs / intPerPage
             If intTotalRecs Mod 20 <> 0 Then intTotalPages = intTotalPages
             If intPage <= 1 Then
                 intValue1 = 0
@@ -977,7 +977,7 @@ Public Class clsEvents
             intPage = Val(component.Request("Page", True))
             intPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             intTotalRecs = dsCategory.Tables(0).Rows.Count
-            intTotalPages = intTotalRecs / intPerPage
+            If intPerPage <> 0 Then intTotalPages = intTotalRecs / intPerPage
             If intTotalRecs Mod 20 <> 0 Then intTotalPages = intTotalPages
             If intPage <= 1 Then
                 intValue1 = 0
@@ -1189,7 +1189,7 @@ Public Class clsEvents
             intPage = Val(component.Request("Page", True))
             intPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             intTotalRecs = dsResults.Tables(0).Rows.Count
-            intTotalPages = intTotalRecs / intPerPage
+            If intPerPage <> 0 Then intTotalPages = intTotalRecs / intPerPage
             If intTotalRecs Mod 20 <> 0 Then intTotalPages = intTotalPages
             If intPage <= 1 Then
                 intValue1 = 0

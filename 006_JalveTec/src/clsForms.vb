@@ -285,7 +285,7 @@ Public Class clsForms
             pageStart = Val(component.Request("Page", True))
             pageLimit = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             recordCount = formData.Tables(0).Rows.Count
-            pageStyle = recordCount / pageLimit
+            If pageLimit <> 0 Then pageStyle = recordCount / pageLimit
             If recordCount Mod 20 <> 0 Then
                 pageStyle = pageStyle
             End If

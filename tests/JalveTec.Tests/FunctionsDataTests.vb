@@ -155,4 +155,18 @@ Public Class FunctionsDataTests
         Assert.Contains("/images/large_harbour.jpg", html)
         Assert.DoesNotContain("car.jpg", html)
     End Sub
+
+
+
+    <Fact>
+    Public Sub EmailTemplatesListOneAPageWhenTheSettingIsOne()
+        db.Execute("DELETE FROM EmailTemplates")
+        db.Execute("INSERT INTO EmailTemplates (TemplateID, TemplateName, EmailSubject) VALUES(41, 'Welcome', 'A welcome')")
+        db.Execute("INSERT INTO EmailTemplates (TemplateID, TemplateName, EmailSubject) VALUES(42, 'Reminder', 'B reminder')")
+        Visit("cwadmin/admemailtemp.aspx", "PortalID=0", "1001").Items("clsFunctions.SetupXML") = SetupXML.Replace("<SiteLang>", "<RecPerAPage>1</RecPerAPage><SiteLang>")
+        Dim html = New clsEmailTemplates().ADM_Templates_Manage()
+        Assert.Contains("Welcome", html)
+        Assert.DoesNotContain("Reminder", html)
+    End Sub
+
 End Class
