@@ -102,7 +102,7 @@ Public Class clsEvents
         If Val(component.Request("Month", True)) > 0 Then
             intCurrentMonth = CInt(Val(component.Request("Month", True)))
             intChangeType = 1
-            strQueryString22 = "Month=" & intCurrentMonth & "&Year=" & intCurrentYear & "&"
+            strQueryString22 = "Month=" & intCurrentMonth & "&Year=" & Microsoft.VisualBasic.DateAndTime.Year(dateSession) & "&"
         Else
             intCurrentMonth = Val(Microsoft.VisualBasic.DateAndTime.Month(dateSession))
         End If
@@ -236,7 +236,7 @@ Public Class clsEvents
                             If component.Session_User_ID() <> "" Then
                                 If component.openNull(dsTable.Tables(0).Rows(intIterator).Item("UserID"), False) = component.Session_User_ID() Or component.CompareKeys(component.Security("EventsAdmin"), True, "") Then
                                     sbEventsList.Send("<td valign=""top"" width=""30"" align=""center"">" & component.InsButton("Edit", "events.aspx?DoAction=ModifyEvent&EventID=" & component.openNull(dsTable.Tables(0).Rows(intIterator).Item("LinkID"), False) & "&Date=" & clsEncoding.UrlEncode(component.openNull(dsTable.Tables(0).Rows(intIterator).Item("EventDate"), False)), "", "", "", "", "") & "</td>")
-                                    sbEventsList.Send("<td valign=""top"" width=""30"" align=""center"">" & component.InsButton("Del", "events.aspx?DoAction=DeleteEvent&EventID=" & component.openNull(dsTable.Tables(0).Rows(intIterator).Item("LinkID"), False) & "&Action=ConfirmDelete&&Month=" & clsEncoding.UrlEncode(component.Request("Month", True)) & "&Year=" & clsEncoding.UrlEncode(component.Request("Year", True)) & "&Date=" & clsEncoding.UrlDecode(component.Request("Date", True)), "", "", "", "", "") & "</td>")
+                                    sbEventsList.Send("<td valign=""top"" width=""30"" align=""center"">" & component.InsButton("Del", "events.aspx?DoAction=DeleteEvent&EventID=" & component.openNull(dsTable.Tables(0).Rows(intIterator).Item("LinkID"), False) & "&Action=ConfirmDelete&&Month=" & clsEncoding.UrlEncode(component.Request("Month", True)) & "&Year=" & clsEncoding.UrlEncode(component.Request("Year", True)) & "&Date=" & clsEncoding.UrlEncode(component.Request("Date", True)), "", "", "", "", "") & "</td>")
                                 Else
                                     sbEventsList.Send("<td valign=""top"">" & component.LangText("N/A", True) & "</td>")
                                     sbEventsList.Send("<td valign=""top"">" & component.LangText("N/A", True) & "</td>")
@@ -328,11 +328,11 @@ Public Class clsEvents
         'Get date for next month
         dateForward = DateAdd("m", 1, datInput)
         'Get number of days in the current month
-        intMonthDays = DateDiff("d", datInput, dateForward)
+        intMonthDays = Date.DaysInMonth(Microsoft.VisualBasic.DateAndTime.Year(datInput), Microsoft.VisualBasic.DateAndTime.Month(datInput))
         'Get the day of the week the month starts on
         intStartDay = Weekday(DateAdd(DateInterval.Day, (-Microsoft.VisualBasic.DateAndTime.Day(datInput) + 1), datInput)) - 1
         'Adust start day for non-US sites (Sunday first or not)
-        If blnEuro Then intStartDay = intStartDay - 1
+        If blnEuro Then intStartDay = (intStartDay + 6) Mod 7
 
         Dim datRecords As New DataSet
         datRecords = control.ExecuteSQL(1, "SELECT DISTINCT EventDate FROM EventCalendar WHERE (Month(EventDate)='" & intMonth & "' AND Year(EventDate)='" & intYear & "' AND PortalID='" & component.intPortalID & "' AND Approved='1') AND (Shared='1' OR Shared='0' AND UserID='" & component.FixWord(component.Session_User_ID()) & "')")
@@ -471,6 +471,10 @@ Public Class clsEvents
             strRecurringCycle = "W"
         Else
             strTitle = "Edit an Event"
+            If fromAdmin = False AndAlso component.openNull(dsEvents.Tables(0).Rows(0).Item("UserID"), False) <> component.Session_User_ID() AndAlso Not component.CompareKeys(component.Security("EventsAdmin"), True, "") Then
+                dsEvents.Dispose()
+                Return component.Error_Show(300)
+            End If
             strEventID = component.openNull(dsEvents.Tables(0).Rows(0).Item("EventID"), False)
             strTypeID = component.openNull(dsEvents.Tables(0).Rows(0).Item("TypeID"), False)
             [datE] = component.Format_Date(component.openNull(dsEvents.Tables(0).Rows(0).Item("EventDate"), False), 1, 1)
@@ -769,9 +773,13 @@ Public Class clsEvents
         End If
 
         dsEvents = New DataSet
-        dsEvents = control.ExecuteSQL(1, "SELECT LinkID,Hits FROM EventCalendar WHERE EventID='" & component.FixWord(component.Request("EventID", True)) & "'")
+        dsEvents = control.ExecuteSQL(1, "SELECT LinkID,Hits,UserID,PortalID FROM EventCalendar WHERE EventID='" & component.FixWord(component.Request("EventID", True)) & "'")
 
         If dsEvents.Tables(0).Rows.Count > 0 Then
+            If component.openNull(dsEvents.Tables(0).Rows(0).Item("PortalID"), False) <> CStr(component.intPortalID) OrElse (fromAdmin = False AndAlso component.openNull(dsEvents.Tables(0).Rows(0).Item("UserID"), False) <> component.Session_User_ID() AndAlso Not component.CompareKeys(component.Security("EventsAdmin"), True, "")) Then
+                dsEvents.Dispose()
+                Exit Sub
+            End If
             intHits = Val(component.openNull(dsEvents.Tables(0).Rows(0).Item("Hits"), False))
             control.ExecuteSQL(0, "DELETE FROM EventCalendar WHERE EventID='" & component.FixWord(component.Request("EventID", True)) & "'")
             control.ExecuteSQL(0, "DELETE FROM EventCalendar WHERE LinkID='" & component.openNull(dsEvents.Tables(0).Rows(0).Item("LinkID"), True) & "'")
@@ -1180,9 +1188,9 @@ Public Class clsEvents
         If component.Request("Keywords", True) <> "" Or component.Request("UserID", True) <> "" Then
             dsResults = New DataSet
             If component.Request("Keywords", True) <> "" Then
-                dsResults = control.ExecuteSQL(1, "SELECT * FROM EventCalendar WHERE (LinkID=EventID AND Approved='1') AND (Subject LIKE '%" & component.FixWord(component.Request("Keywords", True)) & "%' OR Notes LIKE '%" & component.FixWord(component.Request("Keywords", True)) & "%') AND (Shared='1' OR Shared='0' AND UserID='" & component.FixWord(component.Session_User_ID()) & "') ORDER BY EventDate DESC")
+                dsResults = control.ExecuteSQL(1, "SELECT * FROM EventCalendar WHERE (LinkID=EventID AND Approved='1' AND PortalID='" & component.intPortalID & "') AND (Subject LIKE '%" & component.FixWord(component.Request("Keywords", True)) & "%' OR Notes LIKE '%" & component.FixWord(component.Request("Keywords", True)) & "%') AND (Shared='1' OR Shared='0' AND UserID='" & component.FixWord(component.Session_User_ID()) & "') ORDER BY EventDate DESC")
             Else
-                dsResults = control.ExecuteSQL(1, "SELECT * FROM EventCalendar WHERE (LinkID=EventID AND Approved='1') AND (Shared='1' OR Shared='0' AND UserID='" & component.FixWord(component.Request("UserID", True)) & "') ORDER BY EventDate DESC")
+                dsResults = control.ExecuteSQL(1, "SELECT * FROM EventCalendar WHERE (LinkID=EventID AND Approved='1' AND PortalID='" & component.intPortalID & "') AND (Shared='1' OR Shared='0' AND UserID='" & component.FixWord(component.Session_User_ID()) & "') ORDER BY EventDate DESC")
             End If
 
             'Page routine

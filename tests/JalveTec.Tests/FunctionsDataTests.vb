@@ -169,4 +169,9 @@ Public Class FunctionsDataTests
         Assert.DoesNotContain("Reminder", html)
     End Sub
 
+    <Fact>
+    Public Sub CalendarOpenedOnTheLastDayOfTheMonthDrawsEveryDay()
+        Visit("events.aspx", "Date=2027-01-31")
+        Assert.Contains(">31</div>", New clsEvents().USR_Draw_Calendar(210))
+    End Sub
 End Class
