@@ -74,7 +74,7 @@ Public Class clsFacebook
                 strXML.Send("<title>" & clsEncoding.HTMLEncode(component.Setup(992, "WebSiteName")) & "</title>")
                 strXML.Send("<meta property=""og:title"" content=""" & clsEncoding.HTMLEncode(component.Setup(992, "WebSiteName")) & """/>")
                 strXML.Send("<meta property=""og:type"" content=""website""/>")
-                strXML.Send("<meta property=""og:image"" content=""" & clsEncoding.HTMLEncode(component2.REP_Site_Logo()) & """/>")
+                strXML.Send("<meta property=""og:image"" content=""" & clsEncoding.HTMLEncode(strAbsLoc & "/" & component2.REP_Site_Logo()) & """/>")
                 strXML.Send("<meta property=""og:url"" content=""" & clsEncoding.HTMLEncode(strAbsLoc) & """/>")
 
         End Select
