@@ -131,7 +131,7 @@ Public Class clsForms
                     End If
                 Next
                 requestData.Dispose()
-                displayString.Send("if(document.frmForms.rndNumber.value.toLowerCase() == '" & CStr(HttpContext.Current.Session("vcode")) & "' || document.frmForms.rndNumber.value.toUpperCase() == '" & CStr(HttpContext.Current.Session("vcode")) & "'){}else")
+                displayString.Send("if(document.frmForms.rndNumber.value != ''){}else")
                 displayString.Send("{atext = atext + '" & component.LangText("Validation Code is incorrect") & "\n';}")
 
                 displayString.Send(component.Verify_Form("frmForms", , , , "END"))
@@ -541,7 +541,7 @@ Public Class clsForms
 
         control.ExecuteSQL(0, "DELETE FROM FormOptions WHERE QuestionID='" & component.FixWord(component.Request("QuestionID", True)) & "'")
 
-        If (component.Request("TypeID", True) = "DD" Or component.Request("TypeID", True) = "CB") And component.Request("QuestionID", True) <> "" And component.Request("Options", True) <> "" Then
+        If (component.Request("TypeID", True) = "DD" Or component.Request("TypeID", True) = "CB" Or component.Request("TypeID", True) = "RB") And component.Request("QuestionID", True) <> "" And component.Request("Options", True) <> "" Then
             optionsArray = Split(component.Request("Options", True), "|%|")
             For counter As Integer = 1 To UBound(optionsArray)
                 control.ExecuteSQL(0, "INSERT INTO FormOptions (OptionID,QuestionID,OptionValue) VALUES('" & GetIdentity() & "','" & component.FixWord(component.Request("QuestionID", True)) & "','" & component.FixWord(optionsArray(counter)) & "')")
@@ -644,7 +644,7 @@ Public Class clsForms
 
         display.Send("function changeTypeID()")
         display.Send("{")
-        display.Send("if(document.frmQuestion.TypeID.value == 'DD' || document.frmQuestion.TypeID.value == 'CB')")
+        display.Send("if(document.frmQuestion.TypeID.value == 'DD' || document.frmQuestion.TypeID.value == 'CB' || document.frmQuestion.TypeID.value == 'RB')")
         display.Send("{")
         display.Send("document.getElementById('idOptions').style.display='';")
         display.Send("}else{")
@@ -679,7 +679,7 @@ Public Class clsForms
         display.Send("<option value=""DD""" & formRB & ">" & component.LangText("Dropdown") & "</option>")
         display.Send("</select><br/>")
 
-        display.Send("<div id=""idOptions"" style=""" & IIf(formRB = " selected=""selected""" Or formWYSIWYG = " selected=""selected""", "", "Display:none;") & "Margin-left:160px;"">")
+        display.Send("<div id=""idOptions"" style=""" & IIf(formRB = " selected=""selected""" Or formWYSIWYG = " selected=""selected""" Or formFile = " selected=""selected""", "", "Display:none;") & "Margin-left:160px;"">")
         display.Send("<div id=""idListOptions"">")
 
         optionData = control.ExecuteSQL(1, "SELECT OptionValue FROM FormOptions WHERE QuestionID='" & component.FixWord(component.Request("QuestionID", True)) & "'")
@@ -689,7 +689,7 @@ Public Class clsForms
         optionData.Dispose()
 
         display.Send("</div>")
-        display.Send(component.insHref("#", "Delete All", , True, , "if(confirm('" & component.LangText("Are you sure you want to delete all options?") & "')){deleteAll();}else{return false;}", "idDeleteAll", IIf((formRB = " selected=""selected""" Or formWYSIWYG = " selected=""selected""") And formOptions <> "", "", " style=""Display:none""")) & "<br/>")
+        display.Send(component.insHref("#", "Delete All", , True, , "if(confirm('" & component.LangText("Are you sure you want to delete all options?") & "')){deleteAll();}else{return false;}", "idDeleteAll", IIf((formRB = " selected=""selected""" Or formWYSIWYG = " selected=""selected""" Or formFile = " selected=""selected""") And formOptions <> "", "", " style=""Display:none""")) & "<br/>")
 
         display.Send(component.insTextbox("AddOption", "200", "100", "", "Textbox") & " " & component.InsButton("Add Option", "javascript:addOption()"))
         display.Send("</div>")
@@ -769,7 +769,7 @@ Public Class clsForms
                     display.Send("<td valign=""top"" width=""250"">" & component.openNull(formRow.Item("Question"), False) & "</td>")
                     formString = "SELECT * FROM FormAnswers WHERE QuestionID='" & component.openNull(formRow.Item("QuestionID"), True) & "' AND UserID='" & component.FixWord(component.Request("UserID", True)) & "'"
                     answerData = control.ExecuteSQL(1, formString)
-                    If component.openNull(answerData.Tables(0).Rows(0).Item("Answer"), False) = "1" Then
+                    If answerData.Tables(0).Rows.Count > 0 AndAlso component.openNull(answerData.Tables(0).Rows(0).Item("Answer"), False) = "1" Then
 
                         display.Send("<td valign=""top"">" & component.LangText("Yes") & "</td>")
 
@@ -788,7 +788,7 @@ Public Class clsForms
                     display.Send("<td valign=""top"" width=""250"">" & component.openNull(formRow.Item("Question"), False) & "</td>")
                     formString = "SELECT * FROM FormAnswers WHERE QuestionID='" & component.openNull(formRow.Item("QuestionID"), True) & "' AND UserID='" & component.FixWord(component.Request("UserID", True)) & "'"
                     answerData = control.ExecuteSQL(1, formString)
-                    If component.openNull(answerData.Tables(0).Rows(0).Item("Answer"), False) = "1" Then
+                    If answerData.Tables(0).Rows.Count > 0 AndAlso component.openNull(answerData.Tables(0).Rows(0).Item("Answer"), False) = "True" Then
 
                         display.Send("<td valign=""top"">" & component.LangText("True") & "</td>")
 
@@ -807,9 +807,9 @@ Public Class clsForms
                     display.Send("<td valign=""top"" width=""250"">" & component.openNull(formRow.Item("Question"), False) & "</td>")
                     formString = "SELECT * FROM FormAnswers WHERE QuestionID='" & component.openNull(formRow.Item("QuestionID"), True) & "' AND UserID='" & component.FixWord(component.Request("UserID", True)) & "'"
                     answerData = control.ExecuteSQL(1, formString)
-                    If component.openNull(answerData.Tables(0).Rows(0).Item("Answer"), False) = "1" Then
+                    If answerData.Tables(0).Rows.Count > 0 AndAlso component.openNull(answerData.Tables(0).Rows(0).Item("Answer"), False) <> "" Then
 
-                        display.Send("<td valign=""top"">" & component.insCheckbox("Answer", "1", "checked") & "</td>")
+                        display.Send("<td valign=""top"">" & component.insCheckbox("Answer", "1", "checked") & " " & HttpUtility.HtmlEncode(component.openNull(answerData.Tables(0).Rows(0).Item("Answer"), False)) & "</td>")
 
                     Else
 
@@ -826,9 +826,9 @@ Public Class clsForms
                     display.Send("<td valign=""top"" width=""250"">" & component.openNull(formRow.Item("Question"), False) & "</td>")
                     formString = "SELECT * FROM FormAnswers WHERE QuestionID='" & component.openNull(formRow.Item("QuestionID"), True) & "' AND UserID='" & component.FixWord(component.Request("UserID", True)) & "'"
                     answerData = control.ExecuteSQL(1, formString)
-                    If component.openNull(answerData.Tables(0).Rows(0).Item("Answer"), False) <> "" Then
+                    If answerData.Tables(0).Rows.Count > 0 AndAlso component.openNull(answerData.Tables(0).Rows(0).Item("Answer"), False) <> "" Then
 
-                        display.Send("<td valign=""top"">" & component.openNull(answerData.Tables(0).Rows(0).Item("Answer"), False) & "</td>")
+                        display.Send("<td valign=""top"">" & HttpUtility.HtmlEncode(component.openNull(answerData.Tables(0).Rows(0).Item("Answer"), False)) & "</td>")
 
                     Else
 
@@ -845,9 +845,9 @@ Public Class clsForms
                     display.Send("<td valign=""top"" width=""250"">" & component.openNull(formRow.Item("Question"), False) & "</td>")
                     formString = "SELECT * FROM FormAnswers WHERE QuestionID='" & component.openNull(formRow.Item("QuestionID"), True) & "' AND UserID='" & component.FixWord(component.Request("UserID", True)) & "'"
                     answerData = control.ExecuteSQL(1, formString)
-                    If component.openNull(answerData.Tables(0).Rows(0).Item("Answer"), False) <> "" Then
+                    If answerData.Tables(0).Rows.Count > 0 AndAlso component.openNull(answerData.Tables(0).Rows(0).Item("Answer"), False) <> "" Then
 
-                        display.Send("<td valign=""top"">" & component.openNull(answerData.Tables(0).Rows(0).Item("Answer"), False) & "</td>")
+                        display.Send("<td valign=""top"">" & HttpUtility.HtmlEncode(component.openNull(answerData.Tables(0).Rows(0).Item("Answer"), False)) & "</td>")
 
                     Else
 
@@ -914,7 +914,7 @@ Public Class clsForms
         formString = ""
         Dim formCount, formSecond As DataRow
 
-        formString = "SELECT SectionID,Weight FROM FormSections WHERE SectionID <> '" & component.FixWord(component.Request("SectionID", True)) & "' ORDER BY Weight, SectionID"
+        formString = "SELECT SectionID,Weight FROM FormSections WHERE SectionID <> '" & component.FixWord(component.Request("SectionID", True)) & "' AND FormID='" & component.FixWord(component.Request("FormID", True)) & "' ORDER BY Weight, SectionID"
         formData = control.ExecuteSQL(1, formString)
         If formData.Tables(0).Rows.Count > 0 Then
             For Each formCount In formData.Tables(0).Rows
@@ -927,7 +927,7 @@ Public Class clsForms
 
         control.ExecuteSQL(0, "UPDATE FormSections SET Weight='" & component.FixWord(component.Request("NewWeight", True)) & "' WHERE SectionID='" & component.FixWord(component.Request("SectionID", True)) & "'")
 
-        formString = "SELECT SectionID,Weight FROM FormSections WHERE SectionID <> '" & component.FixWord(component.Request("SectionID", True)) & "' AND Weight >= '" & component.FixWord(component.Request("NewWeight", True)) & "' ORDER BY Weight, SectionID"
+        formString = "SELECT SectionID,Weight FROM FormSections WHERE SectionID <> '" & component.FixWord(component.Request("SectionID", True)) & "' AND Weight >= '" & component.FixWord(component.Request("NewWeight", True)) & "' AND FormID='" & component.FixWord(component.Request("FormID", True)) & "' ORDER BY Weight, SectionID"
         formData = control.ExecuteSQL(1, formString)
         If formData.Tables(0).Rows.Count > 0 Then
             iWeight = Val(component.Request("NewWeight", True))
