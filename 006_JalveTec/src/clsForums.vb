@@ -586,7 +586,7 @@ Public Class clsForums
             If component.Session_User_Name() <> "" Then
                 If component.Points_Check_Return(GetModuleID, "PostReplyTopic") = False Then
                     dstForum = control.ExecuteSQL(1, "SELECT WriteKeys, WriteHide FROM Categories WHERE CatID='" & component.FixWord(component.Request("CatID", True)) & "'")
-                    If component.CompareKeys(component.openNull(dstForum.Tables(0).Rows(0).Item("WriteKeys")), True) = True Or (component.CompareKeys(component.openNull(dstForum.Tables(0).Rows(0).Item("WriteKeys")), True) = False And component.openBoolean(dstForum.Tables(0).Rows(0).Item("WriteHide")) = False) Then
+                    If dstForum.Tables(0).Rows.Count > 0 AndAlso (component.CompareKeys(component.openNull(dstForum.Tables(0).Rows(0).Item("WriteKeys")), True) = True Or (component.CompareKeys(component.openNull(dstForum.Tables(0).Rows(0).Item("WriteKeys")), True) = False And component.openBoolean(dstForum.Tables(0).Rows(0).Item("WriteHide")) = False)) Then
                         returnValue.Send(component.Verify_Form("frmForums", "Subject", "Subject", "String", "START", "", "", "Verify", False, "1", False, True))
                         returnValue.Send(component.Verify_Form("frmForums", "Message", "Message", "WYSIWYG", "END", "", "", "Verify", False, "1", False, True))
 
@@ -868,7 +868,7 @@ Public Class clsForums
                 control.ExecuteSQL(0, "UPDATE ForumsMessages SET Message='" _
                  & component.FixWord(component.Request("Message", True)) & "', EmailReply='" _
                  & Val(component.Request("EmailReply", True)) & "', PortalID='" & component.intPortalID & "' WHERE TopicID='" _
-                 & component.FixWord(component.Request("TopicID", True)) & "'")
+                 & component.FixWord(component.Request("TopicID", True)) & "' AND UserID=@p0", component.Session_User_ID())
             Else
                 strGetTopicID = GetIdentity()
                 strActivity = component.LangText("New topic successfully saved") & vbCrLf
@@ -1237,7 +1237,7 @@ Public Class clsForums
 
                 Next
 
-                returnValue.Send(component.PageList(rowCount, numberOfPages, intPage, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&"))
+                returnValue.Send(component.PageList(rowCount, numberOfPages, intPage, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)) & "&"))
 
             Else
                 returnValue.Send("<p class=""errorMsg"">" & component.LangText("Sorry, no matching record was found.") & "</p>")
