@@ -71,7 +71,7 @@ Public Class clsGallery
         intStart = CInt(Val(component.Request("Page", True)))
         intMaxDisplay = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
         intCheckNumber = ds.Tables(0).Rows.Count
-        intCheckStart = CInt(intCheckNumber / intMaxDisplay)
+        intCheckStart = CInt(Math.Ceiling(intCheckNumber / (intMaxDisplay + 1)))
 
         If intCheckNumber Mod 20 = 0 Then
             intCheckStart = intCheckStart
@@ -125,7 +125,7 @@ Public Class clsGallery
                 strTB.Send(component.drawColumn(1, I, strContent, False, "", 0, "", "", "33%", "center", False, "", "", ""))
                 intFormNumber = intFormNumber + 1
 
-                If intCheckNumber - 1 = I Then
+                If intCheckNumber - 1 = I Or I >= Y Then
                     strTB.Send(component.drawColumn(2, I, "", False, "", 0, "", "", "", "", False, "", "", ""))
                     strTB.Send(component.drawColumn(3, I, "", False, "", 0, "", "", "", "", False, "", "", ""))
                     strTB.Send(component.endRow())
@@ -157,7 +157,7 @@ Public Class clsGallery
                     intFormNumber = intFormNumber + 1
                 End If
 
-                If intCheckNumber - 1 = I Then
+                If intCheckNumber - 1 = I Or I >= Y Then
                     strTB.Send(component.drawColumn(3, I, "", False, "", 0, "", "", "", "", False, "", "", ""))
                     strTB.Send(component.endRow())
                 Else
@@ -247,7 +247,7 @@ Public Class clsGallery
             dblNewVotes = CLng(component.openNull(dr.Tables(0).Rows(0).Item("RatingUsers"), False)) + 1
         End If
         dr.Dispose()
-        control.ExecuteSQL(0, "update GalleryPhotos set TotalRatings='" & CStr(dblTotalRatings) & "',RatingUsers='" & CStr(dblNewVotes) & "' WHERE PhotoID='" & component.FixWord(component.Request("PhotoID", True)) & "'")
+        control.ExecuteSQL(0, "update GalleryPhotos set TotalRatings=TotalRatings+@p0,RatingUsers=RatingUsers+1 WHERE PhotoID='" & component.FixWord(component.Request("PhotoID", True)) & "'", CLng(Val(component.Request("Rating", True))))
 
         dr = control.ExecuteSQL(1, "SELECT * FROM GalleryPhotos WHERE PhotoID='" & component.FixWord(component.Request("PhotoID", True)) & "'")
         component.Write_Rating(GetModuleID, component.Request("PhotoID", True), "")
@@ -468,7 +468,7 @@ Public Class clsGallery
                     Exit For
                 End If
                 intRow = intRow + 1
-                strLink = "/cwadmin/admgallery.aspx?DoAction=ModifyPhoto&PhotoID=" & component.openNull(ds.Tables(0).Rows(X).Item("PhotoID"), False) & "&CatID=" & component.openNull(ds.Tables(0).Rows(X).Item("CatID"), False) & "&Page=" & component.Request("Page", True) & "&PortalID=" & component.intPortalID
+                strLink = "/cwadmin/admgallery.aspx?DoAction=ModifyPhoto&PhotoID=" & component.openNull(ds.Tables(0).Rows(X).Item("PhotoID"), False) & "&CatID=" & component.openNull(ds.Tables(0).Rows(X).Item("CatID"), False) & "&Page=" & clsEncoding.UrlEncode(component.Request("Page", True)) & "&PortalID=" & component.intPortalID
                 TB.Send(component.startRow(intRow, "", ""))
                 TB.Send(component.drawColumn(1, intRow, component.insCheckbox("PhotoID", component.openNull(ds.Tables(0).Rows(X).Item("PhotoID"), False), "", "", ""), False, "", 0, "", "", "", "", True, "", "", ""))
                 TB.Send(component.drawColumn(2, intRow, component.openNull(ds.Tables(0).Rows(X).Item("DatePosted"), False), False, "", 0, strLink, "", "", "", True, "", "", ""))
