@@ -10,7 +10,6 @@ Public Class clsGetUpload
 
     Sub Load_Module()
         Dim RetrieveDS As DataSet = New DataSet
-        On Error Resume Next
 
         RetrieveDS = control.ExecuteSQL(1, "SELECT ContentType,FileName,FileSize,FileContents FROM Uploads WHERE UploadID='" + component.FixWord(component.Request("UploadID", True)) + "'")
 
@@ -18,7 +17,7 @@ Public Class clsGetUpload
             context.Response.ContentType = component.openNull(RetrieveDS.Tables(0).Rows(0).Item("ContentType"), False)
             'If file must be downloaded - add header and set content disposition
             If component.Request("Download", True) = "Yes" Then
-                context.Response.AddHeader("content-disposition", "filename=" + component.openNull(RetrieveDS.Tables(0).Rows(0).Item("FileName"), False))
+                context.Response.AddHeader("content-disposition", "attachment; filename=""" + component.openNull(RetrieveDS.Tables(0).Rows(0).Item("FileName"), False) + """")
             End If
             context.Response.BinaryWrite(Convert.FromBase64String(component.openNull(RetrieveDS.Tables(0).Rows(0).Item("FileContents"), False)))
             context.ApplicationInstance.CompleteRequest()

@@ -132,7 +132,7 @@ Public Class ServicesTests
         Dim uploadID As String = Regex.Match(ann.Get("uploadimages.aspx?ModuleID=28&UniqueID="), "UploadID=(\d+)").Groups(1).Value
         Using client As New WebClient()
             Assert.Equal(Picture, client.DownloadData("http://127.0.0.1:" & site.SitePort & "/getupload.aspx?UploadID=" & uploadID & "&Download=Yes"))
-            Assert.Equal("filename=" & name, client.ResponseHeaders("content-disposition"))
+            Assert.Equal("attachment; filename=""" & name & """", client.ResponseHeaders("content-disposition"))
             Assert.Equal("image/png", client.ResponseHeaders("Content-Type"))
             Assert.Empty(client.DownloadData("http://127.0.0.1:" & site.SitePort & "/getupload.aspx?UploadID=24999"))
         End Using
