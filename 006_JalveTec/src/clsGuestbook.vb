@@ -30,8 +30,8 @@ Public Class clsGuestbook
 		CurrentPage = Val(component.Request("Page", True))
 		CurrentPageEnd = Val(component.Setup(992, "RecPerAPage")) - 1
 		TotalRecords = objRS.Tables(0).Rows.Count
-		TotalPages = TotalRecords / CurrentPageEnd
-		If TotalRecords Mod 20 <> 0 Then TotalPages = TotalPages
+		TotalPages = TotalRecords \ (CurrentPageEnd + 1)
+		If TotalRecords Mod (CurrentPageEnd + 1) <> 0 Then TotalPages = TotalPages + 1
 
 		If CurrentPage <= 1 Then
 			CurrentPageStart = 0
@@ -146,6 +146,14 @@ Public Class clsGuestbook
 
 		If fromAdmin = False Then
 			UserID = component.Session_User_ID
+			If component.Request("EntryID", True) <> "" Then
+				Dim ownerRS As DataSet = control.ExecuteSQL(1, "SELECT UserID FROM Guestbook WHERE EntryID=@p0", component.Request("EntryID", True))
+				If ownerRS.Tables(0).Rows.Count > 0 AndAlso component.openNull(ownerRS.Tables(0).Rows(0).Item("UserID")) <> UserID Then
+					ownerRS.Dispose()
+					Exit Sub
+				End If
+				ownerRS.Dispose()
+			End If
 		Else
 			If component.Request("UserID", True) <> "" Then
 				UserID = component.Request("UserID", True)

@@ -120,6 +120,17 @@ Public Class FunctionsFieldsTests
     End Sub
 
     <Fact>
+    Public Sub GuestbookEntryIsChangedOnlyByItsAuthor()
+        db.ExecuteSQL(0, "INSERT INTO Guestbook (EntryID,UserID,PortalID,Message) VALUES('801','u-gb1','0','Mine')")
+        Visit("guestbook.aspx", "DoAction=SaveEntry&EntryID=801&Message=Changed", "u-gb2")
+        RunUntilRedirect(Sub() Call New clsGuestbook().PUB_Guestbook_Save(False))
+        Assert.Equal("Mine", Value("SELECT Message FROM Guestbook WHERE EntryID='801'"))
+        Visit("guestbook.aspx", "DoAction=SaveEntry&EntryID=801&Message=Changed", "u-gb1")
+        RunUntilRedirect(Sub() Call New clsGuestbook().PUB_Guestbook_Save(False))
+        Assert.Equal("Changed", Value("SELECT Message FROM Guestbook WHERE EntryID='801'"))
+    End Sub
+
+    <Fact>
     Public Sub ActivityIsWrittenAndTheListKeepsToTheFilteredType()
         db.ExecuteSQL(0, "INSERT INTO Members (UserID,Username) VALUES('u-act','alice')")
         For Each act In {"LOGIN|[[Username]] logged in", "SIGNUP|[[Username]] signed up"}
