@@ -8,23 +8,21 @@ Public Class clsHTTPPost
 
     Function Send(ByVal URL As String, Optional ByVal PostData As String = "") As String
 
-        On Error Resume Next
-
-
         Dim Request As WebRequest
         Dim response As WebResponse
         Dim sendStream As StreamWriter
         Dim receiveStream As StreamReader
 
         Request = WebRequest.Create(URL)
-        response = Request.GetResponse()
-        sendStream = New StreamWriter(Request.GetRequestStream)
-        response.ContentType = "text/xml"
         Request.Method = "POST"
         Request.ContentType = "text/xml"
+        sendStream = New StreamWriter(Request.GetRequestStream)
         sendStream.Write(PostData)
+        sendStream.Close()
+        response = Request.GetResponse()
         receiveStream = New StreamReader(response.GetResponseStream())
-        Send = receiveStream.ReadLine()
+        Send = receiveStream.ReadToEnd()
+        receiveStream.Close()
         response.Close()
 
 
@@ -34,8 +32,6 @@ Public Class clsHTTPPost
     Function Send_Get(ByVal URL As String) As String
 
 
-        On Error Resume Next
-
         Dim Request As WebRequest
         Dim response As WebResponse
         Dim receiveStream As StreamReader
@@ -44,6 +40,7 @@ Public Class clsHTTPPost
         response = Request.GetResponse()
         receiveStream = New StreamReader(response.GetResponseStream())
         Send_Get = receiveStream.ReadToEnd()
+        receiveStream.Close()
         response.Close()
 
     End Function

@@ -39,6 +39,24 @@ Public Class FunctionsSettingsTests
     End Sub
 
     <Fact>
+    Public Sub HttpPostSendsItsDataAndReturnsTheWholeReply()
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start() : Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port : probe.Stop()
+        Using listener As New HttpListener()
+            listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
+            listener.Start()
+            Dim server = Threading.Tasks.Task.Run(Sub()
+                                                      Dim c = listener.GetContext()
+                                                      Dim reply = Text.Encoding.UTF8.GetBytes(c.Request.HttpMethod & vbLf & New StreamReader(c.Request.InputStream).ReadToEnd())
+                                                      c.Response.OutputStream.Write(reply, 0, reply.Length)
+                                                      c.Response.Close()
+                                                  End Sub)
+            Assert.Equal("POST" & vbLf & "<caInfo/>", New clsHTTPPost().Send("http://127.0.0.1:" & port & "/pcrbin/commwiz.exe", "<caInfo/>"))
+            server.Wait()
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SetupFallsBackToAnotherModuleThenToTheDefaults()
         Site("<SiteLang>EN-US</SiteLang>", "<MODULE997><SignupAgreement>Be &amp; stay nice</SignupAgreement></MODULE997><MODULE991><AdminEmailAddress>a@b.test</AdminEmailAddress></MODULE991>")
         Assert.Equal("Be & stay nice", New clsSignup().Signup_Load_Agreement())
