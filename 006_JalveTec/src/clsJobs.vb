@@ -265,8 +265,8 @@ Public Class clsJobs
             Next
             objSubDataSet.Dispose()
             strViewGroups = strAllAccessKeys
-            strPostGroups = Replace(strAllAccessKeys,"1,","")
-            strApplyGroups = Replace(strAllAccessKeys,"1,","")
+            strPostGroups = Replace("," & strAllAccessKeys & ",",",1,",",").Trim(","c)
+            strApplyGroups = Replace("," & strAllAccessKeys & ",",",1,",",").Trim(","c)
             strManageGroups = "2"
         Else
             strBuildHeading = "Edit Job Title"
@@ -504,6 +504,7 @@ Public Class clsJobs
         Dim strID As String = "", strBuildText As String="", strNewRecord As String = ""
         Dim strBuildEmail As String = "", strBuildJobTitle As String = ""
         Dim strSalary As String = "", strSQL As String = "", strSearch As String = ""
+        Dim strJobType As String = ""
         Dim objDataSet As DataSet
 
         component.RequireLogin("2",,,False)
@@ -531,6 +532,7 @@ Public Class clsJobs
             strSalary = component.openNull(objDataSet.Tables(0).Rows(0)("Salary"))
             strBuildJobTitle = component.openNull(objDataSet.Tables(0).Rows(0)("JobTitle"))
             strBuildText = component.openNull(objDataSet.Tables(0).Rows(0)("Description"))
+            strJobType = component.openNull(objDataSet.Tables(0).Rows(0)("JobType"))
             strBuildEmail = component.openNull(objDataSet.Tables(0).Rows(0)("EmailAddress"))
         End If
         objDataSet.Dispose()
@@ -584,9 +586,9 @@ Public Class clsJobs
 
         objStringBlock.Send(component.makeLabel("Job Type"))
         objStringBlock.Send("<select name=""JobType"" class=""Dropdown"">")
-            objStringBlock.Send("<option value=""F"">" & component.LangText("Full Time",True) & "</option>")
-            objStringBlock.Send("<option value=""P"">" & component.LangText("Part Time",True) & "</option>")
-            objStringBlock.Send("<option value=""C"">" & component.LangText("Contract/Temp",True) & "</option>")
+            objStringBlock.Send("<option value=""F""" & IIf(strJobType = "F"," selected=""selected""","") & ">" & component.LangText("Full Time",True) & "</option>")
+            objStringBlock.Send("<option value=""P""" & IIf(strJobType = "P"," selected=""selected""","") & ">" & component.LangText("Part Time",True) & "</option>")
+            objStringBlock.Send("<option value=""C""" & IIf(strJobType = "C"," selected=""selected""","") & ">" & component.LangText("Contract/Temp",True) & "</option>")
         objStringBlock.Send("</select><br/>")
 
         objStringBlock.Send(component.makeLabel("Job Title",True))
@@ -914,12 +916,12 @@ Public Class clsJobs
         objSubDataSet = new DataSet
         If component.Request("DoAction", True) = "SaveResume" Then
             'If user does not have a resume in the database
-            objSubDataSet = control.ExecuteSQL(1,"SELECT UserID FROM JobListResumes WHERE UserID='" & component.Session_User_ID & "'")
+            objSubDataSet = control.ExecuteSQL(1,"SELECT UserID FROM JobListResumes WHERE UserID='" & component.Session_User_ID & "' AND PortalID=@p0", component.intPortalID)
             blnNewResume = (objSubDataSet.Tables(0).Rows.Count = 0)
             objSubDataSet.Dispose()
 
             objListSql = "DatePosted,UserID,JobTitle1,JobTitle2,JobTitle3,JobTitle4,JobTitle5,ResumeText,[[INT]]Viewable"
-            component.UpdateRecord(objListSql, "JobListResumes", "UserID", component.Session_User_ID,,"ResumeID|%|PortalID|$$|" & GetIdentity & "|%|" & component.intPortalID)
+            component.UpdateRecord(objListSql, "JobListResumes", "UserID,PortalID", component.Session_User_ID & "," & component.intPortalID,,"ResumeID|%|PortalID|$$|" & GetIdentity & "|%|" & component.intPortalID)
 
             If blnNewResume = True Then
                 component.Activity_Write("ADDRESUME", component.LangText("Resume successfully saved in the job listings",True) & vbCrLf, GetModuleID)
@@ -1298,7 +1300,7 @@ Public Class clsJobs
             intPageNew = CInt(Val(component.Request("Page", True)))
             intRecordsPerPage = CInt(Val(component.Setup(992,"RecPerAPage"))) - 1 'Number of records per page
             intTotalResults = objDataSet.Tables(0).Rows.Count
-            intEnd = CInt(intTotalResults / intRecordsPerPage)
+            intEnd = CInt(intTotalResults / (intRecordsPerPage + 1))
             If intTotalResults Mod 20 <> 0 Then intEnd = intEnd
 
             If intPageNew <= 1 Then
@@ -1338,7 +1340,7 @@ Public Class clsJobs
                     End If
                 Next
 
-                objStringBlock.Send(component.PageList(intTotalResults,intRecordsPerPage,intPageNew,strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&"))
+                objStringBlock.Send(component.PageList(intTotalResults,intRecordsPerPage,intPageNew,strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&TitleID=" & clsEncoding.UrlEncode(component.Request("TitleID", True)) & "&JobType=" & clsEncoding.UrlEncode(component.Request("JobType", True)) & "&PostalCode=" & clsEncoding.UrlEncode(component.Request("PostalCode", True)) & "&Miles=" & clsEncoding.UrlEncode(component.Request("Miles", True)) & "&State=" & clsEncoding.UrlEncode(component.Request("State", True)) & "&"))
             Else
                 objStringBlock.Send("<p class=""errorMsg"">" & component.LangText("Sorry, no matching record was found.",True) & "</p>")
             End If
