@@ -264,7 +264,7 @@ Public Class clsLayout
         Next iLoopCount2
         'Custom Fields
         If InStr(xConfig, "Custom:", CompareMethod.Text) = 0 Then
-            result.Send(modLayout_drawCustom("frm" & xFormName, component.Request(xUnique_Id, True), iModuleID, component.ParseXML("Form_Type", xList), component.Session_User_ID))
+            result.Send(modLayout_drawCustom("frm" & xFormName, xUnique_Id, iModuleID, component.ParseXML("Form_Type", xList), component.Session_User_ID))
         End If
         'Close the form tags
         If xSector = "Fieldset" Then
@@ -467,7 +467,7 @@ Public Class clsLayout
         If InStr(xFieldName, "[[REQUEST||", CompareMethod.Text) > 0 Then
             strResult = Right(xFieldName, Len(xFieldName) - InStr(xFieldName, "[[REQUEST||", CompareMethod.Text) - 10)
             strResult = Left(strResult, InStr(strResult, "]]", CompareMethod.Text) - 1)
-            xFieldName = Replace(xFieldName, "[[REQUEST||" & strResult & "]]", component.Request(strResult, True))
+            xFieldName = Replace(xFieldName, "[[REQUEST||" & strResult & "]]", HttpUtility.UrlEncode(component.Request(strResult, True)))
         End If
         modLayout_Replace_URL = clsEncoding.HTMLDecode(xFieldName)
     End Function
@@ -541,7 +541,7 @@ Public Class clsLayout
         Dim drCustom As DataRow
         Dim xCustomAnswer As String = ""
 
-        dsCustom = control.ExecuteSQL(1, "SELECT FieldID,AnswerType,FieldName FROM CustomFields WHERE ModuleIDs LIKE '%|" & iModuleID & "|%' AND PortalIDs LIKE '%|" & component.intPortalID & "|%'")
+        dsCustom = control.ExecuteSQL(1, "SELECT FieldID,AnswerType,FieldName FROM CustomFields WHERE ModuleIDs LIKE '%|" & iModuleID & "|%' AND (PortalIDs LIKE '%|" & component.intPortalID & "|%' OR PortalIDs LIKE '%|-1|%')")
         For Each drCustom In dsCustom.Tables(0).Rows
             xCustomAnswer = component.Request("Custom:" & component.openNull(drCustom.Item("FieldName")), True)
             If xCustomAnswer = "" Then xCustomAnswer = component.Request("Custom" & component.openNull(drCustom.Item("FieldID")), True)
@@ -582,7 +582,7 @@ Public Class clsLayout
             Case "Integer"
                 modLayout_Format_Request = Val(strResult)
             Case "URL"
-                If LCase(Left(strResult, 7)) <> "http://" Then
+                If LCase(Left(strResult, 7)) <> "http://" And LCase(Left(strResult, 8)) <> "https://" Then
                     modLayout_Format_Request = component.FixWord("http://" & strResult)
                 Else
                     modLayout_Format_Request = component.FixWord(strResult)
