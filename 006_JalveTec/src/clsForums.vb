@@ -363,7 +363,7 @@ Public Class clsForums
                 returnValue.Send("<p class=""successMsg"">" & component.LangText("Your post has been successfully saved.") & "</p>")
             End If
 
-            control.ExecuteSQL(0, "UPDATE ForumsMessages SET Hits='" & Val(component.openNull(dstForum.Tables(0).Rows(0).Item("Hits"))) + 1 & "' WHERE TopicID='" & component.FixWord(component.Request("TopicID", True)) & "'")
+            control.ExecuteSQL(0, "UPDATE ForumsMessages SET Hits=Hits+1 WHERE TopicID='" & component.FixWord(component.Request("TopicID", True)) & "'")
 
             dstWrite = control.ExecuteSQL(1, "SELECT CategoryName, WriteKeys, WriteHide FROM Categories WHERE CatID='" & component.openNull(dstForum.Tables(0).Rows(0).Item("CatID"), True) & "'")
             If dstWrite.Tables(0).Rows.Count <= 0 Then

@@ -116,7 +116,7 @@ Public Class clsLibrary
             Call component.Activity_Write("DOWNLOADFILE", strImageText, GetModuleID, strFileID)
 
             If component.Check_Rating(GetModuleID, strFileID) = False Then
-                control.ExecuteSQL(0, "UPDATE LibrariesFiles SET Downloads='" & Val(component.openNull(dsCount.Tables(0).Rows(0)("Downloads"))) + 1 & "' WHERE FileID='" & component.FixWord(strFileID) & "'")
+                control.ExecuteSQL(0, "UPDATE LibrariesFiles SET Downloads=Downloads+1 WHERE FileID='" & component.FixWord(strFileID) & "'")
                 Call component.Write_Rating(GetModuleID, strFileID)
 
                 strStringBuilder.Send("<script type=""text/javascript"" language=""JavaScript"">try{parent.document.getElementById('fcount" & System.Web.HttpUtility.JavaScriptStringEncode(strFileID) & "').innerHTML='" & Val(component.openNull(dsCount.Tables(0).Rows(0)("Downloads"))) + 1 & "';}catch(e){}</script>")
@@ -141,7 +141,7 @@ Public Class clsLibrary
         If component.Request("TopMenu", True) <> "False" Then
             strStringBuilder.Send(component.startForm("library.aspx?DoAction=Search", "frmLibSearch"))
             strStringBuilder.Send("<p align=""center"">")
-            strStringBuilder.Send(component.LangText("Search") & " " & component.insTextbox("Keywords", "150", "200", component.Request("Search", True)) & " " & component.InsButton("Go", "javascript:document.frmLibSearch.submit()") & "</p>")
+            strStringBuilder.Send(component.LangText("Search") & " " & component.insTextbox("Keywords", "150", "200", component.Request("Keywords", True)) & " " & component.InsButton("Go", "javascript:document.frmLibSearch.submit()") & "</p>")
             strStringBuilder.Send(component.endForm)
         End If
         strStringBuilder.Send(PUB_Library_Search("library.aspx?DoAction=Search&"))
@@ -791,7 +791,7 @@ Public Class clsLibrary
                 strStringBuilder.Send("</tr><tr class=""TableBody1"">")
                 strStringBuilder.Send("<td>" & component.openNull(dsDatabase.Tables(0).Rows(intLoopNum)("Field3")) & "<br/>")
                 strStringBuilder.Send("<table width=""96%"" border=""0"" cellpadding=""1"" cellspacing=""0""><tr class=""TableBody1"">")
-                strStringBuilder.Send("<td valign=""top""><b>" & component.insHref("library.aspx?DoAction=UpdateCount&DownloadFile=Yes&FileID=" & component.openNull(dsDatabase.Tables(0).Rows(intLoopNum)("FileID")) & "&CatID=" & component.openNull(dsDatabase.Tables(0).Rows(intLoopNum)("CatID")) & "&ListUnder=" & component.openNull(dsDatabase.Tables(0).Rows(0)("ListUnder")), "Download Now", , True, "UpdateCount('" & strFileID & "')", , , , , True) & "</b></td>")
+                strStringBuilder.Send("<td valign=""top""><b>" & component.insHref("library.aspx?DoAction=UpdateCount&DownloadFile=Yes&FileID=" & component.openNull(dsDatabase.Tables(0).Rows(intLoopNum)("FileID")) & "&CatID=" & component.openNull(dsDatabase.Tables(0).Rows(intLoopNum)("CatID")) & "&ListUnder=" & component.openNull(dsDatabase.Tables(0).Rows(0)("ListUnder")), "Download Now", , True, , "UpdateCount('" & strFileID & "')", , , , True) & "</b></td>")
                 strStringBuilder.Send("<td align=""right""><b>" & component.LangText("Username") & "</b> ")
                 strStringBuilder.Send(component.insHref("userinfo.aspx?UserID=" & component.openNull(dsDatabase.Tables(0).Rows(intLoopNum)("UserID")), component.openNull(dsDatabase.Tables(0).Rows(intLoopNum)("Username")), , False, , , , , , True))
                 strStringBuilder.Send("</td></tr></table></td>")
@@ -1107,6 +1107,7 @@ Public Class clsLibrary
                             strFileInfo = component.insHref("library.aspx?DoAction=ViewVideo&FileID=" & component.openNull(drRows("FileID")) & "&CatID=" & component.openNull(drRows("CatID")) & "&ListUnder=" & component.openNull(drRows("ListUnder")), component.openNull(drRows("Field1")))
                         Case "Image"
                             strTypeImage = component.insImage(component.GetDirValue("ImageDir") & "admin/libimage.gif", "Image")
+                            strFileInfo = ""
                             If fso.FileExists(component.GetDirValue("LibraryDir", False) & component.openNull(drRows("FileName"))) = True Then
                                 If Microsoft.VisualBasic.Right(component.openNull(drRows("FileName")), 4) = ".jpg" Or Microsoft.VisualBasic.Right(component.openNull(drRows("FileName")), 4) = ".gif" Or Microsoft.VisualBasic.Right(component.openNull(drRows("FileName")), 5) = ".jpeg" Then
                                     strFileInfo = component.insHref(component.GetMasterDomain() & "/library/" & component.openNull(drRows("FileName")), component.openNull(drRows("Field1")), , , , , , , , True, "lightbox")
@@ -1161,6 +1162,7 @@ Public Class clsLibrary
                         Case "Video"
                             strFileInfo = component.insHref("library.aspx?DoAction=ViewVideo&FileID=" & component.openNull(drRows("FileID")) & "&CatID=" & component.openNull(drRows("CatID")) & "&ListUnder=" & component.openNull(drRows("ListUnder")), component.openNull(drRows("Field1")), , False, "NewestSimple")
                         Case "Image"
+                            strFileInfo = ""
                             If fso.FileExists(component.GetDirValue("LibraryDir", False) & component.openNull(drRows("FileName"))) = True Then
                                 If Microsoft.VisualBasic.Right(component.openNull(drRows("FileName")), 4) = ".jpg" Or Microsoft.VisualBasic.Right(component.openNull(drRows("FileName")), 4) = ".gif" Or Microsoft.VisualBasic.Right(component.openNull(drRows("FileName")), 5) = ".jpeg" Then
                                     strFileInfo = component.insHref(component.GetMasterDomain() & "/library/" & component.openNull(drRows("FileName")), component.openNull(drRows("Field1")), , False, "NewestSimple", , , , , True, "lightbox")
@@ -1245,7 +1247,7 @@ Public Class clsLibrary
                     strStringBuilder.Send("<br/><br/>")
                     intCounter = intCounter + 1
                 Next
-                strStringBuilder.Send(component.PageList(intTotalResults, intResultsPerPage, intPage, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&", ""))
+                strStringBuilder.Send(component.PageList(intTotalResults, intResultsPerPage, intPage, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)) & "&", ""))
             Else
                 strStringBuilder.Send("<p class=""errorMsg"">" & component.LangText("Sorry, no matching record was found.") & "</p>")
             End If

@@ -197,7 +197,7 @@ Public Class clsLinks
 
             component.Activity_Write("VIEWLINK", strMessage, GetModuleID, component.Request("LinkID", True))
 
-            control.ExecuteSQL(portalEnums.DBCommand.ExecuteNonQuery, "UPDATE LinksWebsites SET Visits='" & Val(component.openNull(rsData.Tables(0).Rows(0)("Visits"))) + 1 & "' WHERE LinkID='" & component.FixWord(component.Request("LinkID", True)) & "'")
+            control.ExecuteSQL(portalEnums.DBCommand.ExecuteNonQuery, "UPDATE LinksWebsites SET Visits=Visits+1 WHERE LinkID='" & component.FixWord(component.Request("LinkID", True)) & "'")
             component.Redirect(component.Get_URL(component.openNull(rsData.Tables(0).Rows(0)("LinkURL"))))
 
         End If
