@@ -1184,7 +1184,7 @@ Public Class clsForums
 
             rowStart = rowTally + numberOfPages
 
-            If rowCount < rowStart Then
+            If rowCount <= rowStart Then
                 rowStart = rowCount - 1
             End If
 

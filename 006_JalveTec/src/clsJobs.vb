@@ -1313,7 +1313,7 @@ Public Class clsJobs
             intLoop = intStart + intRecordsPerPage
 
             'Display records on current page
-            If intTotalResults < intLoop Then intLoop = intTotalResults - 1
+            If intTotalResults <= intLoop Then intLoop = intTotalResults - 1
             If objDataSet.Tables(0).Rows.Count > 0 Then
                 objStringBlock.Send("<div style=""width:100%"" class=""TableTitle"">" & component.LangText("Search Results",True) & " " & (intStart + 1) & " - " & (intLoop + 1) & " " & component.LangText("of about",True) & " " & intTotalResults & "</div><br/>")
                 For intCounter = intStart To intLoop

@@ -38,6 +38,10 @@ Public Class clsLinks
 
         End If
 
+        If fromAdmin = False AndAlso Link_Owned_By_Other(lngRecID) Then
+            Exit Sub
+        End If
+
         component.Custom_Fields_Answers_Save(GetModuleID, lngRecID, component.Session_User_ID)
 
         component.UpdateRecord(strExcludeColumns, strTable, strKeyField, lngRecID, strFieldList, "DatePosted|%|Visits|%|LinkID|%|UserID|$$|" & component.Format_Date(Now(), portalEnums.DateFormat.dtfISO, portalEnums.TimeFormat.tfNone) & "|%|0|%|" & lngRecID & "|%|" & component.Session_User_ID)
@@ -49,6 +53,20 @@ Public Class clsLinks
         End If
 
     End Sub
+
+    Private Function Link_Owned_By_Other(ByVal strLinkID As String) As Boolean
+
+        Dim rsData As DataSet
+        Dim blnOther As Boolean = False
+
+        rsData = control.ExecuteSQL(portalEnums.DBCommand.ExecuteReader, "SELECT UserID FROM LinksWebsites WHERE LinkID=@p0", strLinkID)
+        If rsData.Tables(0).Rows.Count > 0 Then
+            blnOther = (component.openNull(rsData.Tables(0).Rows(0)("UserID")) <> CStr(component.Session_User_ID))
+        End If
+        rsData.Dispose()
+
+        Return blnOther
+    End Function
 
     'Admin
     Public Function ADM_Links_Manage() As String
@@ -352,7 +370,7 @@ Public Class clsLinks
 
                 db.Send(component.startRow(0, , ))
                 db.Send(component.drawColumn(1, intChecks, component.insHref("links.aspx?DoAction=Redirect&LinkID=" & component.openNull(rsData.Tables(0).Rows(intRow)("LinkID")), component.openNull(rsData.Tables(0).Rows(intRow)("LinkName")), "_blank", False)))
-                db.Send(component.drawColumn(2, intChecks, component.openNull(rsData.Tables(0).Rows(intRow)("Description"))))
+                db.Send(component.drawColumn(2, intChecks, System.Web.HttpUtility.HtmlEncode(component.openNull(rsData.Tables(0).Rows(intRow)("Description")))))
                 db.Send(component.drawColumn(3, intChecks, component.openNull(rsData.Tables(0).Rows(intRow)("DatePosted"))))
                 db.Send(component.drawColumn(4, intChecks, component.openNull(rsData.Tables(0).Rows(intRow)("Visits"))))
                 db.Send(component.endRow)
@@ -508,7 +526,7 @@ Public Class clsLinks
             End If
 
             intTotalRecords = (intStart + intEnd)
-            If intRecords < intTotalRecords Then
+            If intRecords <= intTotalRecords Then
                 intTotalRecords = intRecords - 1
             End If
 
@@ -522,7 +540,7 @@ Public Class clsLinks
 
                     db.Send("<b>" & component.insHref("links.aspx?DoAction=Redirect&LinkID=" & component.openNull(rsData.Tables(0).Rows(intRow)("LinkID")), component.openNull(rsData.Tables(0).Rows(intRow)("LinkName")), "_blank", False, "SearchTitle") & "</b><br/>")
                     If component.openNull(rsData.Tables(0).Rows(intRow)("Description")) <> "" Then
-                        db.Send(component.openNull(rsData.Tables(0).Rows(intRow)("Description")) & "<br/>")
+                        db.Send(System.Web.HttpUtility.HtmlEncode(component.openNull(rsData.Tables(0).Rows(intRow)("Description"))) & "<br/>")
                     Else
                         db.Send(component.LangText("(No Description Available)", True) & "<br/>")
                     End If
@@ -532,7 +550,7 @@ Public Class clsLinks
                     intTotalResults = intTotalResults + 1
                 Next
 
-                db.Send(component.PageList(intRecords, intEnd, intPage, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&"))
+                db.Send(component.PageList(intRecords, intEnd, intPage, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)) & "&"))
             Else
                 db.Send("<p class=""errorMsg"">" & component.LangText("Sorry, no matching record was found.", True) & "</p>")
             End If
