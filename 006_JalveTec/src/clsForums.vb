@@ -121,7 +121,7 @@ Public Class clsForums
 
             'Determine total numbers of pages
             intEnd = dstForum.Tables(0).Rows.Count()
-            intCount = CInt(intEnd / numberOfPages)
+            If numberOfPages <> 0 Then intCount = CInt(intEnd / numberOfPages)
             If intEnd Mod 20 <> 0 Then
                 intCount = intCount
             End If
@@ -263,7 +263,7 @@ Public Class clsForums
         intPage = Val(component.Request("Page", True))
         numberOfPages = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
         rowCounts = dstForum.Tables(0).Rows.Count()
-        intEnd = CInt(rowCounts / numberOfPages)
+        If numberOfPages <> 0 Then intEnd = CInt(rowCounts / numberOfPages)
         If rowCounts Mod 20 <> 0 Then
             intEnd = intEnd
         End If
@@ -489,7 +489,7 @@ Public Class clsForums
             intPage = Val(component.Request("Page", True))
             numberOfPages = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             intEnd = dstForum.Tables(0).Rows.Count()
-            intCount = CInt(intEnd / numberOfPages)
+            If numberOfPages <> 0 Then intCount = CInt(intEnd / numberOfPages)
             If intEnd Mod 20 <> 0 Then
                 intCount = intCount
             End If
@@ -1169,7 +1169,7 @@ Public Class clsForums
             intPage = Val(component.Request("Page", True))
             numberOfPages = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             rowCount = dstSearch.Tables(0).Rows.Count
-            intEnd = CInt(rowCount / numberOfPages)
+            If numberOfPages <> 0 Then intEnd = CInt(rowCount / numberOfPages)
 
             If rowCount Mod 20 <> 0 Then
                 intEnd = intEnd

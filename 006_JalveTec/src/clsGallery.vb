@@ -442,7 +442,7 @@ Public Class clsGallery
 
             VALUE = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             NumOfRecs = ds.Tables(0).Rows.Count
-            Y = CInt(NumOfRecs / VALUE)
+            If VALUE <> 0 Then Y = CInt(NumOfRecs / VALUE)
 
             If NumOfRecs Mod 20 = 0 Then
                 Y = Y

@@ -315,7 +315,7 @@ Public Class clsLibrary
             intPage = Val(component.Request("Page", True))
             intResultsPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             intTotalResults = dsDatabase.Tables(0).Rows.Count
-            intTotalPages = intTotalResults / intResultsPerPage
+            If intResultsPerPage <> 0 Then intTotalPages = intTotalResults / intResultsPerPage
             If (intTotalResults Mod 20) <> 0 Then
                 intTotalPages = intTotalPages
             End If
@@ -400,7 +400,7 @@ Public Class clsLibrary
 
         intResultsPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
         intTotalResults = dsDatabase.Tables(0).Rows.Count
-        intTotalPages = intTotalResults / intResultsPerPage
+        If intResultsPerPage <> 0 Then intTotalPages = intTotalResults / intResultsPerPage
         If (intTotalResults Mod 20) <> 0 Then
             intTotalPages = intTotalPages
         End If
@@ -492,7 +492,7 @@ Public Class clsLibrary
 
         intResultsPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
         intTotalResults = dsDatabase.Tables(0).Rows.Count
-        intTotalPages = intTotalResults / intResultsPerPage
+        If intResultsPerPage <> 0 Then intTotalPages = intTotalResults / intResultsPerPage
         If (intTotalResults Mod 20) <> 0 Then
             intTotalPages = intTotalPages
         End If
@@ -579,7 +579,7 @@ Public Class clsLibrary
 
         intResultsPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
         intTotalResults = dsDatabase.Tables(0).Rows.Count
-        intTotalPages = intTotalResults / intResultsPerPage
+        If intResultsPerPage <> 0 Then intTotalPages = intTotalResults / intResultsPerPage
         If (intTotalResults Mod 20) <> 0 Then
             intTotalPages = intTotalPages
         End If
@@ -663,7 +663,7 @@ Public Class clsLibrary
 
         intResultsPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
         intTotalResults = dsDatabase.Tables(0).Rows.Count
-        intTotalPages = intTotalResults / intResultsPerPage
+        If intResultsPerPage <> 0 Then intTotalPages = intTotalResults / intResultsPerPage
         If (intTotalResults Mod 20) <> 0 Then
             intTotalPages = intTotalPages
         End If
@@ -741,7 +741,7 @@ Public Class clsLibrary
 
         intResultsPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
         intTotalResults = dsDatabase.Tables(0).Rows.Count
-        intTotalPages = intTotalResults / intResultsPerPage
+        If intResultsPerPage <> 0 Then intTotalPages = intTotalResults / intResultsPerPage
         If (intTotalResults Mod 20) <> 0 Then
             intTotalPages = intTotalPages
         End If
@@ -1219,7 +1219,7 @@ Public Class clsLibrary
             intPage = Val(component.Request("Page", True))
             intResultsPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             intTotalResults = dsSearch.Tables(0).Rows.Count
-            intTotalPages = intTotalResults / intResultsPerPage
+            If intResultsPerPage <> 0 Then intTotalPages = intTotalResults / intResultsPerPage
             If (intTotalResults Mod 20) <> 0 Then
                 intTotalPages = intTotalPages
             End If

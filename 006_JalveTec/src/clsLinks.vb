@@ -139,7 +139,7 @@ Public Class clsLinks
             intCounter = Val(component.Request("Page", True))
             intEnd = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             intRecords = rsData.Tables(0).Rows.Count
-            intTotalPages = (intRecords / intEnd)
+            If intEnd <> 0 Then intTotalPages = (intRecords / intEnd)
 
             If intCounter <= 1 Then
                 intStart = 0
@@ -338,7 +338,7 @@ Public Class clsLinks
         intPage = Val(component.Request("Page", True))
         intEnd = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
         intRecords = rsData.Tables(0).Rows.Count
-        intTotalPages = (intRecords / intEnd)
+        If intEnd <> 0 Then intTotalPages = (intRecords / intEnd)
 
         If intPage <= 1 Then
             intStart = 0
@@ -516,7 +516,7 @@ Public Class clsLinks
             intPage = Val(component.Request("Page", True))
             intEnd = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             intRecords = rsData.Tables(0).Rows.Count
-            intTotalPages = (intRecords / intEnd)
+            If intEnd <> 0 Then intTotalPages = (intRecords / intEnd)
 
             If intPage <= 1 Then
                 intStart = 0

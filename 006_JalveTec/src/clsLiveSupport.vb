@@ -315,7 +315,7 @@ Public Class clsLiveSupport
             RecordCounter = CInt(Val(component.Request("Page")))
             PageNumber = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             maxrows = rsData.Tables(0).Rows.Count
-            counter = CInt(maxrows / PageNumber)
+            If PageNumber <> 0 Then counter = CInt(maxrows / PageNumber)
             If maxrows Mod 20 = 0 Then
                 counter = counter + 0
             Else
