@@ -78,7 +78,7 @@ Public Class clsLogin
         sb.Send(component.insPassword("Password", "150", "25") & "<br/>")
 
         If (component.Request("fromAdmin") <> "Yes") Then
-            sb.Send("<center>" & component.insHref("signup.aspx?ComeBackTo=" & clsEncoding.UrlEncode(component.Request("ComeBackTo")), "Register Now") & " | " & component.insHref("login.aspx?DoAction=Password&comebackto=" & clsEncoding.UrlDecode(component.Request("comebackto")) & IIf(component.Request("fromAdmin") <> "", "&fromAdmin=" & component.Request("fromAdmin"), ""), "Recover Password") & "</center>")
+            sb.Send("<center>" & component.insHref("signup.aspx?ComeBackTo=" & clsEncoding.UrlEncode(component.Request("ComeBackTo")), "Register Now") & " | " & component.insHref("login.aspx?DoAction=Password&comebackto=" & clsEncoding.UrlEncode(component.Request("comebackto")) & IIf(component.Request("fromAdmin") <> "", "&fromAdmin=" & component.Request("fromAdmin"), ""), "Recover Password") & "</center>")
         End If
 
         sb.Send("<input type=""image"" src=""" & component.GetMasterDomain(False) & "/images/admin/spacer.gif""/>")
@@ -180,7 +180,7 @@ Public Class clsLogin
 
 
         If (component.Request("fromAdmin") <> "Yes") Then
-            sb.Send("<center>" & component.insHref("signup.aspx?ComeBackTo=" & clsEncoding.UrlEncode(component.Request("ComeBackTo")), "Register Now") & " | " & component.insHref("login.aspx?DoAction=Password&comebackto=" & clsEncoding.UrlDecode(component.Request("comebackto")) & "&fromAdmin=" & component.Request("fromAdmin"), "Recover Password") & "</center>")
+            sb.Send("<center>" & component.insHref("signup.aspx?ComeBackTo=" & clsEncoding.UrlEncode(component.Request("ComeBackTo")), "Register Now") & " | " & component.insHref("login.aspx?DoAction=Password&comebackto=" & clsEncoding.UrlEncode(component.Request("comebackto")) & "&fromAdmin=" & component.Request("fromAdmin"), "Recover Password") & "</center>")
         End If
 
         sb.Send("<div class=""fieldsetButton"">" & component.InsButton("Login", "#", "", "document.frmLogin.submit();") & "</div>")
@@ -252,7 +252,7 @@ Public Class clsLogin
         sb.Send(component.makeLabel("Your Email Address", False, True))
         sb.Send(component.insTextbox("EmailAddress", "200", "100") & "<br/>")
 
-        sb.Send("<p align=""center"">" & component.insHref("login.aspx?comebackto=" & clsEncoding.UrlDecode(component.Request("comebackto")) & IIf(component.Request("fromAdmin") <> "", "&fromAdmin=" & component.Request("fromAdmin"), ""), "Login Form") & "</p>")
+        sb.Send("<p align=""center"">" & component.insHref("login.aspx?comebackto=" & clsEncoding.UrlEncode(component.Request("comebackto")) & IIf(component.Request("fromAdmin") <> "", "&fromAdmin=" & component.Request("fromAdmin"), ""), "Login Form") & "</p>")
 
         sb.Send(component.FieldsetButtons("javascript:document.frmPassword.submit()", False, "Submit"))
 
@@ -331,7 +331,7 @@ Public Class clsLogin
             ' Make sure the user is not inactive
             If intAllowLogin = False Then
                 dsLogIn.Dispose()
-                component.Redirect("login.aspx?Action=NotActive&comebackto=" & clsEncoding.UrlDecode(component.Request("comebackto")) & IIf(component.Request("fromAdmin") <> "", "&fromAdmin=" & component.Request("fromAdmin"), "") & IIf(component.Request("Username") <> "", "&Username=" & clsEncoding.UrlEncode(component.Request("Username")), ""))
+                component.Redirect("login.aspx?Action=NotActive&comebackto=" & clsEncoding.UrlEncode(component.Request("comebackto")) & IIf(component.Request("fromAdmin") <> "", "&fromAdmin=" & component.Request("fromAdmin"), "") & IIf(component.Request("Username") <> "", "&Username=" & clsEncoding.UrlEncode(component.Request("Username")), ""))
                 Return
             End If
 
@@ -427,7 +427,7 @@ Public Class clsLogin
         If (component.Request("Activate") = "Yes" And component.Setup(997, "SignupPage") <> "") Then
             component.Redirect(component.GetMasterDomain(False) & "/" & component.Setup(997, "SignupPage"))
             Exit Sub
-        ElseIf (component.Request("ComeBackTo") <> "") Then
+        ElseIf (component.Request("ComeBackTo") <> "" AndAlso IsLocalReturnUrl(clsEncoding.UrlDecode(component.Request("ComeBackTo")))) Then
             If (InStr(component.Request("ComeBackTo"), "FavoritePageURL=", CompareMethod.Text) > 0) Then
                 intPos = InStr(component.Request("ComeBackTo"), "FavoritePageURL=", CompareMethod.Text)
                 component.Redirect(Replace(clsEncoding.UrlDecode(Mid(component.Request("ComeBackTo"), 1, intPos + 15)) & clsEncoding.UrlEncode(Mid(component.Request("ComeBackTo"), intPos + 16, Len(component.Request("ComeBackTo")))), "FavoritePageURL=", "PageURL="))
@@ -446,6 +446,22 @@ Public Class clsLogin
         End If
     End Sub
 
+    Private Function IsLocalReturnUrl(ByVal strUrl As String) As Boolean
+        Dim uriTarget As Uri = Nothing
+        Dim uriSite As Uri = Nothing
+        Dim strTarget As String = Trim(strUrl)
+
+        If strTarget.StartsWith("//") Or strTarget.StartsWith("\") Or strTarget.StartsWith("/\") Then Return False
+        If strTarget.StartsWith("/") Then Return True
+        If Not Uri.TryCreate(strTarget, UriKind.Absolute, uriTarget) Then Return True
+        If uriTarget.Scheme <> Uri.UriSchemeHttp And uriTarget.Scheme <> Uri.UriSchemeHttps Then Return False
+        If String.Equals(uriTarget.Host, HttpContext.Current.Request.Url.Host, StringComparison.OrdinalIgnoreCase) Then Return True
+        For Each strDomain As String In New String() {component.GetSiteDomain(), component.GetMasterDomain(False)}
+            If Uri.TryCreate(strDomain, UriKind.Absolute, uriSite) AndAlso String.Equals(uriTarget.Host, uriSite.Host, StringComparison.OrdinalIgnoreCase) Then Return True
+        Next
+        Return False
+    End Function
+
     Public Function USR_Password_Reset() As String
         Dim sb As New StringBlock
         Dim dsStock As New DataSet
@@ -455,16 +471,16 @@ Public Class clsLogin
             If (component.Request("Secret_Answer") <> "" And component.Request("Password") <> "") Then
                 ' check if whmcs is on
                 If (component.Serial_Information(0, clsFunctions.enSerialReturn.isEvbeZo) = "True") Then
-                    strSQL = "SELECT Secret_Answer,WHMCS_Id FROM Members WHERE Active='1' AND Deleted='0' AND PasswordResetID='" & component.FixWord(component.Request("ResetID")) & "' AND UserID='" & component.FixWord(component.Request("UserID")) & "'"
+                    strSQL = "SELECT Secret_Answer,WHMCS_Id,PasswordResetDate FROM Members WHERE Active='1' AND Deleted='0' AND PasswordResetID='" & component.FixWord(component.Request("ResetID")) & "' AND UserID='" & component.FixWord(component.Request("UserID")) & "'"
                 Else
-                    strSQL = "SELECT Secret_Answer FROM Members WHERE Active='1' AND Deleted='0' AND PasswordResetID='" & component.FixWord(component.Request("ResetID")) & "' AND UserID='" & component.FixWord(component.Request("UserID")) & "'"
+                    strSQL = "SELECT Secret_Answer,PasswordResetDate FROM Members WHERE Active='1' AND Deleted='0' AND PasswordResetID='" & component.FixWord(component.Request("ResetID")) & "' AND UserID='" & component.FixWord(component.Request("UserID")) & "'"
                 End If
 
                 dsStock = control.ExecuteSQL(1, strSQL)
                 If dsStock.Tables(0).Rows.Count = 0 Then
                     sb.Send(component.Error_Show(501))
                 Else
-                    If (Trim(component.openNull(dsStock.Tables(0).Rows(0).Item("Secret_Answer"))) = Trim(component.Request("Secret_Answer"))) Then
+                    If (Trim(component.openNull(dsStock.Tables(0).Rows(0).Item("Secret_Answer"))) = Trim(component.Request("Secret_Answer"))) AndAlso CType(component.openNull(dsStock.Tables(0).Rows(0).Item("PasswordResetDate")), Date).AddHours(24) > Date.Now Then
                         control.ExecuteSQL(0, "UPDATE Members SET Password='" & component.FixWord(component.MD5Hash_Encrypt(component.Request("Password"))) & "',PasswordResetID='' WHERE Active='1' AND Deleted='0' AND PasswordResetID='" & component.FixWord(component.Request("ResetID")) & "' AND UserID='" & component.FixWord(component.Request("UserID")) & "'")
 
                         'WHMCS Begin
@@ -494,7 +510,7 @@ Public Class clsLogin
             sb.Send(component.Error_Show(500))
         Else
             ' check to make sure password reset date is not over 24 hours ago.
-            If DateDiff(DateInterval.Day, CType(component.openNull(dsStock.Tables(0).Rows(0).Item("PasswordResetDate")), Date), Date.Now) < 2 Then
+            If CType(component.openNull(dsStock.Tables(0).Rows(0).Item("PasswordResetDate")), Date).AddHours(24) > Date.Now Then
 
                 sb.Send(component.Verify_Form("frmPasswordReset", "", "", "", "START", ""))
                 sb.Send(component.Verify_Form("frmPasswordReset", "Secret_Answer", component.openNull(dsStock.Tables(0).Rows(0).Item("Secret_Question")), "String", , , , "Verify", , "1"))

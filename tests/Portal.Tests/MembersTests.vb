@@ -383,6 +383,26 @@ Public Class MembersTests
     End Sub
 
     <Fact>
+    Public Sub TheAdminLoginGoesBackToTheAdminPageAsked()
+        Dim b As New Browser(site)
+        b.Get("cwadmin/admsetup.aspx?ModuleID=992")
+        Dim html As String = b.Get(b.Location)
+        If b.Status = 302 Then html = b.Get(b.Location)
+        b.Submit(html, "frmLogin", New Dictionary(Of String, String) From {{"Username", "admin"}, {"Password", "Secret1"}})
+        Assert.Equal("/cwadmin/admsetup.aspx?ModuleID=992", b.Location)
+    End Sub
+
+    <Fact>
+    Public Sub AResetLinkChangesThePasswordForADayOnly()
+        site.Scalar("INSERT INTO Members (UserID,Username,EmailAddress,Active,Deleted,AccessClass,AccessKeys,Password,Secret_Answer,PasswordResetID,PasswordResetDate) VALUES ('reset-1','rita','rita@example.com',1,0,4,'|1|,|4|','old','Oak','r1','" & Now.AddHours(-30).ToString("yyyy-MM-dd HH:mm:ss") & "')")
+        Dim form As String = "UserID=reset-1&ResetID=r1&Secret_Answer=Oak&Password=New1&PasswordRe=New1"
+        Assert.DoesNotContain("successfully changed", New Browser(site).Post("login.aspx?DoAction=SecAns", form))
+        Assert.Equal("old", CStr(site.Scalar("SELECT Password FROM Members WHERE UserID='reset-1'")))
+        site.Scalar("UPDATE Members SET PasswordResetDate='" & Now.AddHours(-1).ToString("yyyy-MM-dd HH:mm:ss") & "' WHERE UserID='reset-1'")
+        Assert.Contains("successfully changed", New Browser(site).Post("login.aspx?DoAction=SecAns", form))
+    End Sub
+
+    <Fact>
     Public Sub FriendsAreAddedAndApproved()
         Dim alice As Browser = LoggedIn("alice"), bob As Browser = LoggedIn("bob")
         Assert.Contains("New Friend Added", bob.Post("account.aspx?DoAction=SaveFriend", "Username=alice"))
