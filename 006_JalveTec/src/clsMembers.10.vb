@@ -148,12 +148,12 @@ Partial Public Class clsMembers
         sValue = Split(component.Request("UserID", True), ",")
         For i = 0 To UBound(sValue)
             If component.Setup(997, "SignupAdminApp") = "Yes" Then 'Admin approval needed... Email User
-                sSql = "SELECT Username,Password,EmailAddress FROM Members WHERE UserID='" & component.FixWord(sValue(i)) & "'"
+                sSql = "SELECT Username,EmailAddress FROM Members WHERE UserID='" & component.FixWord(sValue(i)) & "'"
                 rsSQL = control.ExecuteSQL(1, sSql)
                 If rsSQL.Tables(0).Rows.Count > 0 Then
                     strBody = component.LangText("Thank you for registering with us!", True) & "<br/><br/>"
                     strBody = strBody & component.LangText("Username", True) & ": " & component.openNull(rsSQL.Tables(0).Rows(0)("Username"), False) & "<br/>"
-                    strBody = strBody & component.LangText("Password", True) & ": " & component.openNull(rsSQL.Tables(0).Rows(0)("Password"), False)
+                    strBody = strBody & component.LangText("Password", True) & ": " & component.LangText("The password you chose when registering", True)
                     strBody = strBody & "<br/><br/>" & component.LangText("If you have any questions regarding this email or your account, please feel free to email us by responding to this message.", True)
                     component.Send_Email(component.openNull(rsSQL.Tables(0).Rows(0)("EmailAddress"), False), adminMail, adminMail, component.LangText("Your account has been approved", True), strBody, "")
                 End If
