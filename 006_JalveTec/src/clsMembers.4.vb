@@ -57,6 +57,10 @@ Partial Public Class clsMembers
         objInfo = control.ExecuteSQL(1, "SELECT * FROM Members WHERE UserID='" & component.Session_User_ID() & "'")
         If objInfo.Tables(0).Rows.Count = 0 Or component.Session_User_Name() = "" Or component.Session_User_ID() = "" Then
 
+            strUsername = component.Request("Username", True)
+            strPayPal = component.Request("PayPal", True)
+            strState = component.Request("State", True)
+            strBirthMonth = component.Request("BirthYear", True) & "-" & component.Request("BirthMonth", True) & "-" & component.Request("BirthDay", True)
             strPassword = component.Request("Password", True)
             strSecret_Question = component.Request("Secret_Question", True)
             strSecret_Answer = component.Request("Secret_Answer", True)
@@ -84,6 +88,8 @@ Partial Public Class clsMembers
 
             If component.Request("Gender", True) = "" And Not component.Request("Username", True) = "" Then
                 'do nothing
+            ElseIf component.Request("Gender", True) = "0" Then
+                strGender0 = " checked=""checked"""
             Else
                 strGender1 = " checked=""checked"""
             End If
@@ -188,7 +194,7 @@ Partial Public Class clsMembers
         Dim strMemResult As String = ""
 
         If Trim(component.Setup(997, "SignupSelMem")) = "Yes" Then
-            objInfo = control.ExecuteSQL(1, "SELECT ID,ClassName,Description FROM AccessClasses WHERE ID <> '1' AND ID <> '2' AND PrivateClass='0' AND (PortalIDs LIKE '%" & component.intPortalID & "%' OR PortalIDs LIKE '%|-1|%') ORDER BY ClassName")
+            objInfo = control.ExecuteSQL(1, "SELECT ID,ClassName,Description FROM AccessClasses WHERE ID <> '1' AND ID <> '2' AND PrivateClass='0' AND (PortalIDs LIKE '%|" & component.intPortalID & "|%' OR PortalIDs LIKE '%|-1|%') ORDER BY ClassName")
             If objInfo.Tables(0).Rows.Count > 0 Then
 
                 sb.Send(component.makeLabel("Select a Membership", False, True, False, False, "", "", ""))
@@ -229,21 +235,21 @@ Partial Public Class clsMembers
 
         Else
 
-            objInfo = control.ExecuteSQL(1, "SELECT AC.ID,SP.ProductID,SP.ModelNumber,SP.ProductName,SP.UnitPrice,SP.RecurringPrice,SP.RecurringCycle,SP.Description FROM AccessClasses AS AC,ShopProducts AS SP WHERE SP.ModuleID='38' AND SP.ModelNumber LIKE '%-'+Cast(AC.ID AS varchar) AND SP.ProductName LIKE 'Class Name%' AND (AC.PortalIDs LIKE '%" & component.intPortalID & "%' OR AC.PortalIDs LIKE '%|-1|%')")
+            objInfo = control.ExecuteSQL(1, "SELECT AC.ID,SP.ProductID,SP.ModelNumber,SP.ProductName,SP.UnitPrice,SP.RecurringPrice,SP.RecurringCycle,SP.Description FROM AccessClasses AS AC,ShopProducts AS SP WHERE SP.ModuleID='38' AND SP.ModelNumber LIKE '%-'+Cast(AC.ID AS varchar) AND SP.ProductName LIKE 'Class Name%' AND (AC.PortalIDs LIKE '%|" & component.intPortalID & "|%' OR AC.PortalIDs LIKE '%|-1|%')")
             If objInfo.Tables(0).Rows.Count > 0 Then
 
                 sb.Send(component.makeLabel("Select a Membership", False, True, False, False, "", "", ""))
                 sb.Send("<table>")
 
                 'First grab current product
-                objInfo2 = control.ExecuteSQL(1, "SELECT ID,ClassName,Description FROM AccessClasses WHERE ID='" & Val(lngWebSkinID) & "' AND (PortalIDs LIKE '%" & component.intPortalID & "%' OR PortalIDs LIKE '%|-1|%')")
+                objInfo2 = control.ExecuteSQL(1, "SELECT ID,ClassName,Description FROM AccessClasses WHERE ID='" & Val(lngWebSkinID) & "' AND (PortalIDs LIKE '%|" & component.intPortalID & "|%' OR PortalIDs LIKE '%|-1|%')")
                 If objInfo2.Tables(0).Rows.Count > 0 Then
                     strMemdRCycle = component.openNull(objInfo2.Tables(0).Rows(0).Item("ID"), False)
                     strMemClassName = component.openNull(objInfo2.Tables(0).Rows(0).Item("ClassName"), False)
                     strMemResult = component.openNull(objInfo2.Tables(0).Rows(0).Item("Description"), False)
                 End If
                 objInfo2.Dispose()
-                objInfo2 = control.ExecuteSQL(1, "SELECT AC.ID FROM AccessClasses AS AC,ShopProducts AS SP WHERE SP.ModuleID='38' AND SP.ModelNumber LIKE '%-'+Cast(AC.ID AS varchar) AND SP.ProductName LIKE 'Class Name%' AND AC.ID='" & Val(lngWebSkinID) & "' AND (AC.PortalIDs LIKE '%" & component.intPortalID & "%' OR AC.PortalIDs LIKE '%|-1|%')")
+                objInfo2 = control.ExecuteSQL(1, "SELECT AC.ID FROM AccessClasses AS AC,ShopProducts AS SP WHERE SP.ModuleID='38' AND SP.ModelNumber LIKE '%-'+Cast(AC.ID AS varchar) AND SP.ProductName LIKE 'Class Name%' AND AC.ID='" & Val(lngWebSkinID) & "' AND (AC.PortalIDs LIKE '%|" & component.intPortalID & "|%' OR AC.PortalIDs LIKE '%|-1|%')")
                 If objInfo2.Tables(0).Rows.Count = 0 Then
                     lngMemID += 1
                     If lngMemID = 1 Then
