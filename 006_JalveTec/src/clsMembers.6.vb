@@ -116,7 +116,7 @@ Partial Public Class clsMembers
 
 
         If InStr(strSQL, " or ") <> 0 Then
-            strSQL2 = Replace(strSQL, " or ", strBankSQL & " or ")
+            strSQL2 = " (" & strSQL & ")" & strBankSQL
         Else
             strSQL2 = strSQL & strBankSQL
         End If
@@ -230,7 +230,7 @@ Partial Public Class clsMembers
                 intPage = Val(component.Request("Page", True))
                 intRecPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
                 intTotalRec = objSectionData.Tables(0).Rows.Count
-                intPageCount = intTotalRec / intRecPerPage
+                If intRecPerPage <> 0 Then intPageCount = intTotalRec / intRecPerPage
                 If (intTotalRec) Mod 20 <> 0 Then
                     intPageCount = intPageCount
                 End If

@@ -403,6 +403,15 @@ Public Class MembersTests
     End Sub
 
     <Fact>
+    Public Sub AdminListsTheMembersWhoseNamesStartWithADigit()
+        site.Scalar("INSERT INTO Members (UserID,Username,EmailAddress,Active,Deleted,AccessClass,AccessKeys) VALUES ('num-1','7ok','7ok@example.com',1,0,4,'|1|,|4|')")
+        site.Scalar("INSERT INTO Members (UserID,Username,EmailAddress,Active,Deleted,AccessClass,AccessKeys) VALUES ('num-2','7gone','7gone@example.com',1,1,4,'|1|,|4|')")
+        Dim list As String = LoggedIn("admin", "Secret1").Get("cwadmin/admmembers.aspx?DoAction=Main&Letter=num")
+        Assert.Contains("ModifyMember&amp;UserID=num-1", list)
+        Assert.DoesNotContain("ModifyMember&amp;UserID=num-2", list)
+    End Sub
+
+    <Fact>
     Public Sub FriendsAreAddedAndApproved()
         Dim alice As Browser = LoggedIn("alice"), bob As Browser = LoggedIn("bob")
         Assert.Contains("New Friend Added", bob.Post("account.aspx?DoAction=SaveFriend", "Username=alice"))
