@@ -136,8 +136,9 @@ Partial Public Class clsMembers
         If dsData.Tables(0).Rows.Count > 0 Then
             HttpContext.Current.Response.Clear()
             HttpContext.Current.Response.Buffer = True
-            HttpContext.Current.Response.AddHeader("ContentType", "text/plain")
-            HttpContext.Current.Response.AddHeader("content-disposition", "attachment;filename=" & component.openNull(dsData.Tables(0).Rows(0)("FirstName")) & " " & component.openNull(dsData.Tables(0).Rows(0)("LastName")) & ".vcf")
+            HttpContext.Current.Response.ContentType = "text/plain"
+            Dim strFileName As String = component.openNull(dsData.Tables(0).Rows(0)("FirstName")) & " " & component.openNull(dsData.Tables(0).Rows(0)("LastName")) & ".vcf"
+            HttpContext.Current.Response.AddHeader("content-disposition", "attachment;filename=""" & Replace(strFileName, """", "'") & """;filename*=UTF-8''" & System.Uri.EscapeDataString(strFileName))
             sb.Send("BEGIN:VCARD")
             sb.Send("N:" & component.openNull(dsData.Tables(0).Rows(0)("LastName")) & ";" & component.openNull(dsData.Tables(0).Rows(0)("FirstName")) & ";")
             sb.Send("FN: " & component.openNull(dsData.Tables(0).Rows(0)("FirstName")) & " " & component.openNull(dsData.Tables(0).Rows(0)("LastName")) & "")
