@@ -35,7 +35,7 @@ Public Class clsMessenger
         plCount = objData.Tables(0).Rows.Count
 
         'CALCULATE HOW MANY PAGES
-        lPageCount = CInt(plCount / lPerPage)
+        If lPerPage > 0 Then lPageCount = CInt(plCount / lPerPage)
 
         If iPage <= 1 Then
           lFrom = 0 : iPage = 1
@@ -123,7 +123,7 @@ Public Class clsMessenger
 
         If Val(component.Request("ID")) <> 0 Then 'LOAD EXISTING MESSAGE DATA FOR REPLY
           objData = New DataSet
-          objData = control.ExecuteSQL(1, "SELECT * FROM Messenger WHERE ID='" & component.FixWord(component.Request("ID")) & "'")
+          objData = control.ExecuteSQL(1, "SELECT * FROM Messenger WHERE ID='" & component.FixWord(component.Request("ID")) & "' AND ToUserID='" & component.Session_User_ID & "'")
           If objData.Tables(0).Rows.Count <= 0 Then
             strSubject = "" : strBody = ""
           Else
@@ -495,14 +495,14 @@ Public Class clsMessenger
         component.Activity_Write("SENDMESSAGE", tempStr, GetModuleID)
 
         If EmailNotFound = True Then 'EMAIL WASNT FOUND ON DATABASE
-          Objects.Send("<p class=""errorMsg"">" & component.LangText("The username ~~" & component.Request("txtToUserName") & "~~ wasn't found on our database.") & "</p>")
+          Objects.Send("<p class=""errorMsg"">" & component.LangText("The username ~~" & HttpUtility.HtmlEncode(component.Request("txtToUserName")) & "~~ wasn't found on our database.") & "</p>")
           Objects.Send("<p>" & component.insHref("javascript:history.back(1)", "Go Back", "", True) & "</p>")
         Else 'SEND EMAIL
           component.Send_Email(ToEmailAddress, AdminEmailAddress, AdminEmailAddress, EmailSubject, EmailMessage)
 
           control.ExecuteSQL(0, "INSERT INTO Messenger(ToUserID, FromUserID, DateSent, ExpireDate, Subject, Message, ReadNew) VALUES('" & component.FixWord(component.GetUserID(component.Request("txtToUserName"))) & "', '" & component.Session_User_ID & "', '" & component.Format_Date(Now()) & "', '" & component.Format_Date(DateAdd(DateInterval.Day, CInt(Val(EmailDaysExpired)), Now())) & "', '" & component.FixWord(component.Request("txtSubject")) & "', '" & component.FixWord(component.Request("Message")) & "', 0)")
           control.ExecuteSQL(0, "INSERT INTO MessengerSent(ToUserID, FromUserID, DateSent, ExpireDate, Subject, Message) VALUES('" & component.FixWord(component.GetUserID(component.Request("txtToUserName"))) & "', '" & component.Session_User_ID & "', '" & component.Format_Date(Now()) & "', '" & component.Format_Date(DateAdd(DateInterval.Day, CInt(Val(EmailDaysExpired)), Now())) & "', '" & component.FixWord(component.Request("txtSubject")) & "', '" & component.FixWord(component.Request("Message")) & "')")
-          Objects.Send("<p class=""successMsg"">" & component.LangText("Your message has been successfully sent to ~~" & component.Request("txtToUserName") & "~~.") & "</p>")
+          Objects.Send("<p class=""successMsg"">" & component.LangText("Your message has been successfully sent to ~~" & HttpUtility.HtmlEncode(component.Request("txtToUserName")) & "~~.") & "</p>")
         End If
 
       End If
