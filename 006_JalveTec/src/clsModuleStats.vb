@@ -94,8 +94,8 @@ Public Class clsModuleStats
     ' adm_forums_replies()
     ' ------------------
     Function ADM_Forums_Replies() As Long
-        ' Only messages with ReplyID > 0 are counted here. ADM_Totals_Forums shows the whole-table
-        ' count in the row above, so this figure is a subset of that one.
+        ' Only messages with ReplyID > 0 are counted here. ADM_Totals_Forums shows the other
+        ' messages, the topics, in the row above.
         RS = control.ExecuteSQL(1, "SELECT Count(TopicID) AS Counter FROM ForumsMessages WHERE ReplyID > 0")
         Return component.openNull(RS.Tables(0).Rows(0)("Counter"))
     End Function
@@ -369,8 +369,8 @@ Public Class clsModuleStats
         strReturn = strReturn & component.drawTitleBar("Forums", "2", "", True)
         strReturn = strReturn & component.startRow
         strReturn = strReturn & component.drawColumn(1, 1, component.LangText("Total Topics"), False)
-        ' This counts every ForumsMessages row, so replies are included in the topic figure.
-        strReturn = strReturn & component.drawColumn(2, 1, ADM_Get_Module_Totals("ForumsMessages"))
+        ' This counts every ForumsMessages row that ADM_Forums_Replies does not count as a reply.
+        strReturn = strReturn & component.drawColumn(2, 1, ADM_Get_Module_Totals("ForumsMessages") - ADM_Forums_Replies())
         strReturn = strReturn & component.endRow
         strReturn = strReturn & component.startRow
         strReturn = strReturn & component.drawColumn(1, 1, component.LangText("Total Replies"), False)
