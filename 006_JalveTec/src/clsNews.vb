@@ -45,7 +45,7 @@ Public Class clsNews
 
 			TotalRecords = drNews.Tables(0).Rows.Count	'Get total number of records returned
 
-			TotalPages = TotalRecords / y	'Get total number of pages to be displayed
+			If y <> 0 Then TotalPages = TotalRecords / y	'Get total number of pages to be displayed
 
 			If TotalRecords Mod 20 <> 0 Then
 				TotalPages = TotalPages
@@ -201,7 +201,7 @@ Public Class clsNews
 
 		TotalRecords = drNews.Tables(0).Rows.Count	'Get total number of records returned
 
-		TotalPages = TotalRecords / y	'Get total number of pages to be displayed
+		If y <> 0 Then TotalPages = TotalRecords / y	'Get total number of pages to be displayed
 
 		If TotalRecords Mod 20 <> 0 Then
 			TotalPages = TotalPages
@@ -224,7 +224,7 @@ Public Class clsNews
 				ReDim Preserve arrDisplay(1)
 				Select Case arrDisplay(0)
 					Case "NoLink"
-						ReadMore = ""
+						ReadMore = component.openNull(drNews.Tables(0).Rows(i).Item("Topic"),False)
 					Case "NewWin"
 						ReadMore = component.insHref("news.aspx?DoAction=ReadMore&NewsID=" & component.openNull(drNews.Tables(0).Rows(i).Item("NewsID"),False) & "&View=Print" ,component.openNull(drNews.Tables(0).Rows(i).Item("Topic"),False),"_blank",False,"","","","","",True,"")
 					Case "Forward"
@@ -288,7 +288,7 @@ Public Class clsNews
 					ReDim Preserve arrDisplay(1)
 					Select Case arrDisplay(0)
 						Case "NoLink"
-							Link = ""
+							Link = component.openNull(dr("Topic"),False)
 						Case "NewWin"
 							Link = component.insHref("news.aspx?NewsID=" & component.openNull(dr("NewsID"),False) & "&View=Print" ,component.openNull(dr("Topic"),False),"_blank",False,"","","","","",True,"")
 						Case "Forward"
