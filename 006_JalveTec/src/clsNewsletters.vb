@@ -404,7 +404,7 @@ Public Class clsNewsletters
 		items.Send("<div id=""SentTo""></div>")
 		'Find attachment
 		If component.Request("FileName", True) <> "" Then
-			FileName = component.GetDirValue("AttachmentDir", False) & component.Request("FileName", True)
+			FileName = component.GetDirValue("AttachmentDir", False) & System.IO.Path.GetFileName(component.Request("FileName", True))
 		End If
 
 		Select Case component.Request("LetterID", True)
