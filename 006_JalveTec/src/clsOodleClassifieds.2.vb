@@ -74,7 +74,7 @@ Partial Public Class clsOodleClassifieds
         pstart = CInt(Val(component.Request("Page")))
         pc = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
         tr = dsCat.Tables(0).Rows.Count
-        lv = CInt(tr / pc)
+        If pc <> 0 Then lv = CInt(tr / pc)
         If tr Mod 20 <> 0 Then
             lv = lv
         End If
@@ -142,7 +142,7 @@ Partial Public Class clsOodleClassifieds
         End If
         dsCat.Dispose()
 
-        htmlOpen.Send(component.PageList(tr, pc, pstart, "classifieds.aspx?CatID=" & clsEncoding.UrlEncode(component.Request("CatID")) & "&"))
+        htmlOpen.Send(component.PageList(tr, pc, pstart, "classifieds.aspx?DoAction=" & clsEncoding.UrlEncode(component.Request("DoAction")) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID")) & "&CatID=" & clsEncoding.UrlEncode(component.Request("CatID")) & "&OrderBy=" & clsEncoding.UrlEncode(component.Request("OrderBy")) & "&"))
 
         USR_Classifieds_Category = htmlOpen.HTMLsource
     End Function
