@@ -114,7 +114,7 @@ Partial Public Class clsOodleClassifieds
 
         intRecordCount = myData.Tables(0).Rows.Count
         'Set Number of Pages
-        intNumPages = intRecordCount / intCountPage
+        If intCountPage <> 0 Then intNumPages = intRecordCount / intCountPage
         If intRecordCount Mod 20 <> 0 Then intNumPages = intNumPages
 
         'Sets Pages
@@ -177,8 +177,8 @@ Partial Public Class clsOodleClassifieds
 
                 intAdCount = intAdCount + 1
 
-                If intCount = intRecordCount - 1 Then
-                    strHelp.Send("<td></td></tr>")
+                If intCount = intRecordCount - 1 OrElse intCount = intEnd Then
+                    strHelp.Send("<td></td>")
                 Else
                     intCount = intCount + 1
 
@@ -217,8 +217,8 @@ Partial Public Class clsOodleClassifieds
 
                 End If
 
-                If intCount = intRecordCount - 1 Then
-                    strHelp.Send("<td></td></tr>")
+                If intCount = intRecordCount - 1 OrElse intCount = intEnd Then
+                    strHelp.Send("<td></td>")
                 Else
                     intCount = intCount + 1
 
@@ -256,6 +256,8 @@ Partial Public Class clsOodleClassifieds
                     intAdCount = intAdCount + 1
 
                 End If
+
+                strHelp.Send("</tr>")
 
             Next
 
@@ -264,7 +266,7 @@ Partial Public Class clsOodleClassifieds
 
         myData.Dispose()
 
-        strHelp.Send(component.PageList(intRecordCount, intCountPage, intPage, "classifieds.aspx?CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&", ""))
+        strHelp.Send(component.PageList(intRecordCount, intCountPage, intPage, "classifieds.aspx?CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&DoAction=" & clsEncoding.UrlEncode(component.Request("DoAction", True)) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)) & "&OrderBy=" & clsEncoding.UrlEncode(component.Request("OrderBy", True)) & "&View=" & clsEncoding.UrlEncode(component.Request("View", True)) & "&", ""))
 
         Return strHelp.HTMLsource
     End Function
