@@ -14,8 +14,11 @@ Partial Public Class clsOodleClassifieds
         ' Ignoring the DTD lets the feed load with its DOCTYPE skipped and no DTD fetched.
         AdReader.DtdProcessing = DtdProcessing.Ignore
 
-        AdDoc.Load(AdReader)
-        AdReader.Close()
+        Try
+            AdDoc.Load(AdReader)
+        Finally
+            AdReader.Close()
+        End Try
 
         Dim nodesList As XmlNodeList
         nodesList = AdDoc.GetElementsByTagName("root")
