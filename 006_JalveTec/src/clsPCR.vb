@@ -46,9 +46,9 @@ Public Class clsPCR
 
             If component.ParseXML("status", sCheckResult) = "E" Or component.ParseXML("status", sCheckResult) = "H" Then
 
-                sURL = "http://" & strPCRDomain & "/pcrbin/empl3.exe?email=" & component.GetUserInformation("EmailAddress", "") & "&pair2=PUBLIC&pair3=LOGIN&pair4=Blank&pair5=Blank&pair6=Blank&pair7=Blank&pair8=Blank&password=" & component.GetUserInformation("Password", "") & "&pair10=WEBGUEST&pcr-id=" & sSessionID
+                sURL = "http://" & strPCRDomain & "/pcrbin/empl3.exe?email=" & HttpUtility.UrlEncode(component.GetUserInformation("EmailAddress", "")) & "&pair2=PUBLIC&pair3=LOGIN&pair4=Blank&pair5=Blank&pair6=Blank&pair7=Blank&pair8=Blank&password=" & HttpUtility.UrlEncode(component.GetUserInformation("Password", "")) & "&pair10=WEBGUEST&pcr-id=" & sSessionID
             Else
-                sURL = "http://" & strPCRDomain & "/pcrbin/regmenu.exe?pair1=PUBLIC&pcr-wel=Y&pair3=NAME&pair6=Blank&pair7=Blank&email=" & component.GetUserInformation("EmailAddress", "") & "&password=" & component.GetUserInformation("Password", "") & "&pair8=Blank&regopt=&pair10=" & strDBID & "&pcr-id=" & sSessionID
+                sURL = "http://" & strPCRDomain & "/pcrbin/regmenu.exe?pair1=PUBLIC&pcr-wel=Y&pair3=NAME&pair6=Blank&pair7=Blank&email=" & HttpUtility.UrlEncode(component.GetUserInformation("EmailAddress", "")) & "&password=" & HttpUtility.UrlEncode(component.GetUserInformation("Password", "")) & "&pair8=Blank&regopt=&pair10=" & strDBID & "&pcr-id=" & sSessionID
             End If
         Else 'The user is a guest
             sURL = "http://" & strPCRDomain & "/pcrbin/regmenu.exe?uid=" & strDBID
@@ -74,6 +74,7 @@ Public Class clsPCR
 
         sCheckURL = "http://" & strPCRDomain & "/pcrbin/commwiz.exe?db=" & strDBID & "&DoAction=CheckCandidate&CandidateId=" & component.GetUserInformation("PCRID", sUserID)
         sCheckResult = swPCR.Send_Get(sCheckURL)
+        If Err.Number <> 0 Then Exit Sub
 
 
         If Val(component.ParseXML("result", sCheckResult)) = 0 Then 'The user doesn't currently exist in PC Recruiter

@@ -188,7 +188,7 @@ Public Class ServicesTests
         Assert.Equal(0, CInt(site.Scalar("SELECT COUNT(*) FROM Members WHERE PCRID<>'' AND Username NOT IN ('crmann','crmbob')")))
 
         ' PC Recruiter opens signed in for an exported member, at its sign-up page for a guest.
-        Assert.Contains("pcr.example/pcrbin/empl3.exe?email=crmann@example.com", site.LoggedIn("crmann", "Pass1").Get("pcr.aspx"))
+        Assert.Contains("pcr.example/pcrbin/empl3.exe?email=crmann%40example.com", site.LoggedIn("crmann", "Pass1").Get("pcr.aspx"))
         Assert.Contains("pcr.example/pcrbin/regmenu.exe?uid=DB7", New Browser(site).Get("pcr.aspx"))
     End Sub
 
