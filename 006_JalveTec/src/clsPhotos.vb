@@ -96,6 +96,7 @@ Public Class clsPhotos
                 component.Activity_Write("ADDALBUM", ReturnValue, GetModuleID, NewID, "", "")
                 control.ExecuteSQL(0, "INSERT INTO PhotoAlbums (AlbumID,UserID,AlbumName,Description,SharedAlbum,PortalID,Password) VALUES('" & component.FixWord(NewID) & "','" & component.Session_User_ID() & "','" & component.FixWord(component.Request("AlbumName", True)) & "','" & component.FixWord(component.Request("Description", True)) & "','" & Val(component.Request("SharedAlbum", True)) & "','" & component.intPortalID & "','" & component.FixWord(component.Request("Password", True)) & "')")
             Else
+                NewID = component.Request("AlbumID", True)
                 ReturnValue = component.LangText("Album successfully edited", True) & vbCrLf
                 component.Activity_Write("EDITALBUM", ReturnValue, GetModuleID, component.Request("AlbumID", True), "", "")
                 control.ExecuteSQL(0, "UPDATE PhotoAlbums SET AlbumName='" & component.FixWord(component.Request("AlbumName", True)) & "',Description='" & component.FixWord(component.Request("Description", True)) & "',Password='" & component.FixWord(component.Request("Password", True)) & "',SharedAlbum='" & Val(component.Request("SharedAlbum", True)) & "' WHERE AlbumID='" & component.FixWord(component.Request("AlbumID", True)) & "' AND PortalID='" & component.intPortalID & "'")
@@ -257,7 +258,7 @@ Public Class clsPhotos
         Dim RS As DataSet
         Dim iFound As Boolean = False
         RS = New DataSet()
-        RS = control.ExecuteSQL(1, "SELECT Password FROM PhotoAlbums WHERE AlbumID='" & component.FixWord(component.Request("AlbumID", True)) & "'")
+        RS = control.ExecuteSQL(1, "SELECT Password FROM PhotoAlbums WHERE AlbumID='" & component.FixWord(component.Request("AlbumID", True)) & "' AND PortalID='" & component.intPortalID & "' AND (SharedAlbum='1' OR Password<>'' OR UserID='" & component.Session_User_ID() & "')")
         If RS.Tables(0).Rows.Count = 0 Then
             strHTML.Send(component.Error_Show(102))
         Else
@@ -292,12 +293,11 @@ Public Class clsPhotos
         Dim thisData As DataRow
         Dim strOutput, sGroupName, sAlbumName, DisplayURL As String
         Dim CSSadmin, ImageAdditions, CSS1, ColumnCss, iLink As String
-        Dim i, intStart, intTotalPages, RowCount, intPageNo, intEnd, TotalRows, intPage As Integer
+        Dim i, intStart, RowCount, intPageNo, intEnd, TotalRows, intPage As Integer
         Dim strHTML As New StringBlock
         intStart = 0
         intPageNo = 0
         RowCount = 0
-        intTotalPages = 0
         TotalRows = 0
         intPage = 0
         sGroupName = ""
@@ -322,10 +322,6 @@ Public Class clsPhotos
             intPage = Val(component.Request("Page", True))
             intPageNo = (CInt(Val(component.Setup(992, "RecPerAPage"))) - 1)
             TotalRows = RS.Tables(0).Rows.Count
-            intTotalPages = TotalRows / intPageNo
-            If TotalRows Mod 20 <> 0 Then
-                intTotalPages = intTotalPages
-            End If
             If intPage <= 1 Then
                 intStart = 0
                 intPage = 1
@@ -363,7 +359,7 @@ Public Class clsPhotos
             Next
             strHTML.Send(component.endTable())
             strHTML.Send(component.endForm())
-            strHTML.Send(component.PageList(TotalRows, intTotalPages, intPage, "/cwadmin/admphotos.aspx?PortalID=" & component.intPortalID & "&", ""))
+            strHTML.Send(component.PageList(TotalRows, intPageNo, intPage, "/cwadmin/admphotos.aspx?PortalID=" & component.intPortalID & "&", ""))
         End If
         RS.Dispose()
         Return strHTML.HTMLsource
