@@ -165,7 +165,7 @@ Public Class clsPolls
             sSend.Send("<td colspan=""2"">" & component.GetPortalList(sPAction, "frmPolls", True) & "</td>")
             sSend.Send("</tr>")
         Else
-            sSend.Send(component.insHidden("PortalID", "|0|"))
+            sSend.Send(component.insHidden("PortalIDs", "|0|"))
         End If
         sSend.Send("<tr class=""TableBody1"">")
         sSend.Send("<td width=""100""><b>" & component.LangText("Start Date") & "</b></td>")
@@ -372,7 +372,7 @@ Public Class clsPolls
                 sActivity = component.LangText("[[Username]] has voted for a poll") & Chr(13) & Chr(10)
                 sActivity &= component.LangText("Voted For: ~~" & component.openNull(myData.Tables(0).Rows(0).Item("PollOption")) & "~~") & Chr(13) & Chr(10)
                 component.Activity_Write("VOTEPOLL", sActivity, GetModuleID, component.Request("PollID"))
-                control.ExecuteSQL(0, "UPDATE PNQOptions SET SelectedCount = " & lTotalVotes + 1 & " WHERE OptionID='" & component.FixWord(component.Request("OptionID")) & "' AND PollID='" & component.FixWord(component.Request("PollID")) & "'")
+                control.ExecuteSQL(0, "UPDATE PNQOptions SET SelectedCount = SelectedCount + 1 WHERE OptionID='" & component.FixWord(component.Request("OptionID")) & "' AND PollID='" & component.FixWord(component.Request("PollID")) & "'")
             End If
             myData.Dispose()
             myData = Nothing
