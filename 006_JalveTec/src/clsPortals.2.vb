@@ -31,7 +31,7 @@ Partial Public Class clsPortals
         If Val(component.Request("PortalID", True)) > 0 Then
             PortalID = Val(component.Request("PortalID", True))
             component.UpdateRecord("PortalTitle,Description,DomainName", "Portals", "PortalID", CStr(PortalID), "CatID|%|HideList|%|ManageKeys|%|LoginKeys|%|ListUnder|$$|" & iCatID & "|%|" & Val(component.Request("HideList", True)) & "|%|" & component.Request("sel1", True) & "|%|" & component.Request("sel2", True) & "|%|" & Val(component.Request("ListUnder", True)), "")
-            rsCheck = control.ExecuteSQL(1, "SELECT ScriptText FROM PortalScripts WHERE PortalID='" & component.intPortalID & "' AND ScriptType='SETTINGS'")
+            rsCheck = control.ExecuteSQL(1, "SELECT ScriptText FROM PortalScripts WHERE PortalID='" & CStr(PortalID) & "' AND ScriptType='SETTINGS'")
             If rsCheck.Tables(0).Rows.Count = 0 Then
                 sXML = "<FULLNAME>" & clsEncoding.HTMLEncode(component.GetUserInformation("FirstName", "") & " " & component.GetUserInformation("LastName", "")) & "</FULLNAME>"
                 sXML &= "<EMAILADDRESS>" & clsEncoding.HTMLEncode(component.GetUserInformation("EmailAddress", "")) & "</EMAILADDRESS>"
@@ -50,13 +50,13 @@ Partial Public Class clsPortals
                 sXML &= "<SITEMENU7>" & clsEncoding.HTMLEncode("Site Menu 7") & "</SITEMENU7>"
                 sXML &= "<SITELANG>" & clsEncoding.HTMLEncode(component.Request("Language", True)) & "</SITELANG>"
                 sXML &= "<WEBSITELAYOUT>" & clsEncoding.HTMLEncode(sLayout) & "</WEBSITELAYOUT>"
-                control.ExecuteSQL(0, "INSERT INTO PortalScripts (PortalID,ScriptName,ScriptText,ScriptType) VALUES('" & component.intPortalID & "', 'Settings', '" & component.FixWord(sXML) & "', 'SETTINGS')")
+                control.ExecuteSQL(0, "INSERT INTO PortalScripts (PortalID,ScriptName,ScriptText,ScriptType) VALUES('" & CStr(PortalID) & "', 'Settings', '" & component.FixWord(sXML) & "', 'SETTINGS')")
             Else
                 sOLLayout = component.ParseXML("WEBSITELAYOUT", component.openNull(rsCheck.Tables(0).Rows(0).Item("ScriptText"), False))
                 sXML = component.openNull(rsCheck.Tables(0).Rows(0).Item("ScriptText"), False)
                 sXML = Replace(sXML, "<SITELANG>" & component.ParseXML("SITELANG", sXML) & "</SITELANG>", "<SITELANG>" & clsEncoding.HTMLEncode(component.Request("Language", True)) & "</SITELANG>")
                 sXML = Replace(sXML, "<WEBSITELAYOUT>" & component.ParseXML("WEBSITELAYOUT", sXML) & "</WEBSITELAYOUT>", "<WEBSITELAYOUT>" & sLayout & "</WEBSITELAYOUT>")
-                control.ExecuteSQL(0, "UPDATE PortalScripts SET ScriptText='" & component.FixWord(sXML) & "' WHERE PortalID='" & component.intPortalID & "' AND ScriptType='SETTINGS'")
+                control.ExecuteSQL(0, "UPDATE PortalScripts SET ScriptText='" & component.FixWord(sXML) & "' WHERE PortalID='" & CStr(PortalID) & "' AND ScriptType='SETTINGS'")
             End If
             rsCheck.Dispose()
         Else
@@ -69,7 +69,7 @@ Partial Public Class clsPortals
                 rsCheck = control.ExecuteSQL(1, "SELECT * FROM AccessKeys WHERE KeyName='" & Left(component.FixWord("Portal-" & LCase(component.UserIDRead(sUserID))), 40) & "'")
                 If rsCheck.Tables(0).Rows.Count = 0 Then
                     control.ExecuteSQL(0, "INSERT INTO AccessKeys (KeyName) VALUES('" & Left(component.FixWord("Portal-" & LCase(component.UserIDRead(sUserID))), 40) & "')")
-                    rsTemp = control.ExecuteSQL(1, "SELECT * FROM AccessKeys ORDER BY ID DESC")
+                    rsTemp = control.ExecuteSQL(1, "SELECT * FROM AccessKeys WHERE KeyName='" & Left(component.FixWord("Portal-" & LCase(component.UserIDRead(sUserID))), 40) & "' ORDER BY ID DESC")
                     If rsTemp.Tables(0).Rows.Count > 0 Then AccessID = component.openNull(rsTemp.Tables(0).Rows(0).Item("ID"), False)
                     rsTemp.Dispose()
                 Else
@@ -82,7 +82,7 @@ Partial Public Class clsPortals
                 End If
                 rsCheck.Dispose()
                 control.ExecuteSQL(0, "INSERT INTO Portals (CatID,DomainName,PortalTitle,Description,ManageKeys,LoginKeys,HideList,ListUnder,UserID,Active) VALUES('" & component.FixWord(iCatID) & "','" & component.FixWord(sDomainName) & "','" & component.FixWord(sPortalTitle) & "','" & component.FixWord(sDescription) & "','" & AccessID & ",|2|','" & component.FixWord(GetLoginKeys) & "','" & Val(component.Request("HideList", True)) & "','" & Val(component.Request("ListUnder", True)) & "','" & component.FixWord(sUserID) & "','1')")
-                rsCheck = control.ExecuteSQL(1, "SELECT PortalID FROM Portals ORDER BY PortalID DESC")
+                rsCheck = control.ExecuteSQL(1, "SELECT PortalID FROM Portals WHERE UserID='" & component.FixWord(sUserID) & "' AND PortalTitle='" & component.FixWord(sPortalTitle) & "' ORDER BY PortalID DESC")
                 If rsCheck.Tables(0).Rows.Count > 0 Then
                     PortalID = component.openNull(rsCheck.Tables(0).Rows(0).Item("PortalID"), False)
                     control.ExecuteSQL(0, "INSERT INTO PageStats (StatDate, PageViews, UniqueViews, PortalID) VALUES ('" & component.Format_Date(Today.Date, 1, 0) & "', '1', '1', '" & PortalID & "')")
