@@ -90,7 +90,6 @@ Partial Public Class clsPortals
                 control.ExecuteSQL(clsDBOpen.expSqlCommand.Non, "DELETE FROM LibrariesFiles WHERE PortalID='" & component.FixWord(IDCNTArr(IDCNT)) & "'")
                 control.ExecuteSQL(clsDBOpen.expSqlCommand.Non, "DELETE FROM LinksWebSites WHERE PortalID='" & component.FixWord(IDCNTArr(IDCNT)) & "'")
                 control.ExecuteSQL(clsDBOpen.expSqlCommand.Non, "DELETE FROM MatchMaker WHERE PortalID='" & component.FixWord(IDCNTArr(IDCNT)) & "'")
-                control.ExecuteSQL(clsDBOpen.expSqlCommand.Non, "DELETE FROM Members WHERE PortalID='" & component.FixWord(IDCNTArr(IDCNT)) & "'")
                 control.ExecuteSQL(clsDBOpen.expSqlCommand.Non, "DELETE FROM News WHERE PortalID='" & component.FixWord(IDCNTArr(IDCNT)) & "'")
                 control.ExecuteSQL(clsDBOpen.expSqlCommand.Non, "DELETE FROM PhotoAlbums WHERE PortalID='" & component.FixWord(IDCNTArr(IDCNT)) & "'")
                 control.ExecuteSQL(clsDBOpen.expSqlCommand.Non, "DELETE FROM PageStats WHERE PortalID='" & component.FixWord(IDCNTArr(IDCNT)) & "'")
@@ -136,6 +135,8 @@ Partial Public Class clsPortals
                             ' see them. Deleting them first would make every category look
                             ' unshared.
                             control.ExecuteSQL(clsDBOpen.expSqlCommand.Non, "DELETE FROM CategoriesPortals WHERE CatID='" & component.FixWord(component.openNull(dsTmp3.Tables(0).Rows(0).Item("CatID"), False)) & "'")
+                        Else
+                            control.ExecuteSQL(clsDBOpen.expSqlCommand.Non, "DELETE FROM CategoriesPortals WHERE PortalID=@p0", IDCNTArr(IDCNT))
                         End If
                         dsTmp3.Dispose()
                     Next
@@ -164,6 +165,7 @@ Partial Public Class clsPortals
                     Next
                 End If
                 dsTmp2.Dispose()
+                control.ExecuteSQL(clsDBOpen.expSqlCommand.Non, "DELETE FROM Members WHERE PortalID='" & component.FixWord(IDCNTArr(IDCNT)) & "'")
             End If
             dsTmp.Dispose()
         Next
