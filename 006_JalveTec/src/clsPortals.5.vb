@@ -48,9 +48,9 @@ Partial Public Class clsPortals
         DB.Send(component.insHidden("MenuID", CStr(intMenuID), ""))
         DB.Send(component.insHidden("PortalID", CStr(component.intPortalID), ""))
         DB.Send("<tr class=""TableHeader"">")
-		' This count only decides whether the check-all box is drawn. PageID is compared as text
-		' here, which matches the pages that get a delete checkbox below.
-		strSQL = "SELECT ID FROM PortalPages WHERE UserPageName <> '' AND MenuID=" & intMenuID & " AND PageID > '199' AND PortalID='" & component.intPortalID & "' AND Activated='1' ORDER BY Weight, LinkText"
+		' This count only decides whether the check-all box is drawn. Only PageID 200 and 201 are
+		' counted, which matches the pages that get a delete checkbox below.
+		strSQL = "SELECT ID FROM PortalPages WHERE UserPageName <> '' AND MenuID=" & intMenuID & " AND PageID IN ('200','201') AND PortalID='" & component.intPortalID & "' AND Activated='1' ORDER BY Weight, LinkText"
 		DR = control.ExecuteSQL(1,strSQL)
         If DR.Tables(0).Rows.Count = 0 Then
             DB.Send("<td width=""10"">&nbsp;</td>")
@@ -70,6 +70,8 @@ Partial Public Class clsPortals
 			DB.Send("<tr class=""TableBody1"">")
             DB.Send("<td colspan=""6"" align=""center""><b>" & component.LangText("Sorry, no pages to list for this menu.", True) & "</b></td>")
 			DB.Send("</tr>")
+			DB.Send("</table>")
+			DB.Send(component.endForm())
         Else
             ' Page is read again here. A missing or empty value gives 0, which the next block
             ' turns into page 1.
