@@ -76,7 +76,7 @@ Partial Public Class clsPortals
                 sSource.Send("<td width=""100"" valign=""top""><select name=""" & sRepColumn(2) & """>")
 
                 ' The class with ID 2 is never offered.
-                oData = control.ExecuteSQL(1, "SELECT ID,ClassName FROM AccessClasses WHERE (PortalIDs LIKE '%" & component.intPortalID & "%' OR PortalIDs LIKE '%|-1|%') AND ID <> '2' ORDER BY ClassName")
+                oData = control.ExecuteSQL(1, "SELECT ID,ClassName FROM AccessClasses WHERE (PortalIDs LIKE '%|" & component.intPortalID & "|%' OR PortalIDs LIKE '%|-1|%') AND ID <> '2' ORDER BY ClassName")
 
                 ' Val returns 0 for empty or non-numeric text, so a missing setting also falls
                 ' back.
