@@ -49,7 +49,7 @@ Partial Public Class clsPortals
                 _htmlSB.Send("<td valign=""top"" width=""60%"">" & component.RemoveHTML(component.openNull(rowPortals("Description"))) & "</td>")
                 _htmlSB.Send("</tr>")
 
-                dsList = control.ExecuteSQL(1, "SELECT * FROM Portals WHERE CatID='" & component.FixWord(component.Request("CatID")) & "' AND HideList='0' AND ListUnder='" & component.openNull(rowPortals("PortalID"), True) & "' ORDER BY PortalTitle")
+                dsList = control.ExecuteSQL(1, "SELECT * FROM Portals WHERE CatID='" & component.FixWord(component.Request("CatID")) & "' AND HideList='0' AND ListUnder='" & component.openNull(rowPortals("PortalID"), True) & "' AND Active='1' ORDER BY PortalTitle")
                 If dsList.Tables(0).Rows.Count > 0 Then
                     For Each rowList In dsList.Tables(0).Rows
                         _htmlSB.Send("<tr class=""TableBody1"">")
@@ -181,8 +181,8 @@ Partial Public Class clsPortals
             _htmlSB.Send("<table border=""0"" width=""95%"" align=""center""><tr>")
             TempDS = control.ExecuteSQL(1, "SELECT PP.Enable,PP.PageID,PP.LinkText FROM PortalPages AS PP, ModulesNPages AS MP WHERE PP.PageID=MP.PageID AND MP.Enable='1' AND MP.Activated='1' AND PP.PortalID='0' AND PP.Enable='1' AND PP.PageID <> '201' AND PP.PageID <> '200' ORDER BY PP.LinkText")
             For Each RowPages In TempDS.Tables(0).Rows
-                If Counter Mod 2 = 0 Then
-                    _htmlSB.Send("<tr>")
+                If Counter Mod 2 = 0 AndAlso Counter > 0 Then
+                    _htmlSB.Send("</tr><tr>")
                 End If
                 _htmlSB.Send("<td width=""50%"">" & component.insCheckbox("Page" & component.openNull(RowPages("PageID")), "1", "checked") & " " & component.openNull(RowPages("LinkText")) & "</td>")
                 Counter = Counter + 1
