@@ -80,7 +80,7 @@ Partial Public Class clsPortals
             ' end indexes below are inclusive.
             intPageSize = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             intNoOfRecords = DR.Tables(0).Rows.Count
-            intNoOfPages = CInt(intNoOfRecords / intPageSize)
+            intNoOfPages = If(intPageSize > 0, CInt(intNoOfRecords / intPageSize), 0)
             If intNoOfRecords Mod 20 <> 0 Then
                 intNoOfPages = intNoOfPages
             End If

@@ -243,10 +243,10 @@ Public Class clsPostcards
             ' This runs only when the card exists, and before the counter is raised.
             component.Points_Check_Redirect(GetModuleID, "PostSendPostcard")
 
-            ' The counter is read, raised by one and written back as a separate statement.
+            ' The counter is raised by one inside the UPDATE statement itself.
             ' Example: SentCount 4 is stored as 5.
             count = CLng(component.openNull(rs.Tables(0).Rows(0).Item("SentCount"))) + 1
-            control.ExecuteSQL(0, "UPDATE PostCards SET SentCount='" & count & "' WHERE CardID='" & component.FixWord(component.Request("CardID", True)) & "'")
+            control.ExecuteSQL(0, "UPDATE PostCards SET SentCount=SentCount+1 WHERE CardID='" & component.FixWord(component.Request("CardID", True)) & "'")
         End If
         rs.Dispose()
 
@@ -348,7 +348,7 @@ Public Class clsPostcards
             ' last row on a page. Example: RecPerAPage 10 gives pageID 9.
             pageID = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             rs_count = rs.Tables(0).Rows.Count
-            SearchType = CInt(rs_count / pageID)
+            SearchType = If(pageID > 0, CInt(rs_count / pageID), 0)
 
             ' A missing or non-numeric Page gives Val = 0, which is treated as page 1.
             If pagenum <= 1 Then
@@ -433,7 +433,7 @@ Public Class clsPostcards
         sb.Send("<td valign=""top"" width=""120""><b>" & component.LangText("Category") & "</b></td>")
 
         Dim rs As New DataSet
-        rs = control.ExecuteSQL(1, "SELECT * FROM PostCardsCat ORDER BY CategoryName")
+        rs = control.ExecuteSQL(1, "SELECT * FROM PostCardsCat WHERE PortalID='" & component.intPortalID & "' ORDER BY CategoryName")
         sb.Send("<td><select name=""CatID"" style=""width:200px"">")
         For Each CategoryRow As DataRow In rs.Tables(0).Rows
             sb.Send("<option value=""" & component.openNull(CategoryRow.Item("CatID")) & """>" & component.openNull(CategoryRow.Item("CategoryName")) & "</option>")
@@ -567,7 +567,7 @@ Public Class clsPostcards
             pagenum = Val(component.Request("Page", True))
             pageID = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             rs_count = rs.Tables(0).Rows.Count
-            SearchType = CInt(rs_count / pageID)
+            SearchType = If(pageID > 0, CInt(rs_count / pageID), 0)
 
             If pagenum <= 1 Then
                 start = 0
@@ -611,7 +611,7 @@ Public Class clsPostcards
 
         Dim sb As New StringBlock
 
-        sb.Send("<p align=""center"">" & component.LoadImage(component.Upload_Open_File(component.Request("CardID", True), GetModuleID), 3, 1) & "</p>")
+        sb.Send("<p align=""center"">" & component.LoadImage(component.Upload_Open_File(component.Request("CardID", True), GetModuleID), GetModuleID, 1) & "</p>")
         sb.Send("<p align=""center"">" & component.InsButton("Go Back", "javascript:history.back(1)") & "</p>")
 
         Return sb.HTMLsource

@@ -30,7 +30,7 @@ Public Class clsProfiles
             intPage = Val(component.Request("Page"))
             lngOffset = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             intRecordCount = arrRecord.Tables(0).Rows.Count
-            intTotalPages = (intRecordCount / lngOffset)
+            intTotalPages = If(lngOffset > 0, intRecordCount / lngOffset, 0)
             If intRecordCount Mod 20 Then intTotalPages = intTotalPages + 0
             If intPage <= 1 Then
                 lngFirstRec = 0
@@ -810,7 +810,7 @@ Public Class clsProfiles
             lngPageSize = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
 
             intTotalCount = arrRecord.Tables(0).Rows.Count
-            intNumPages = (intTotalCount / lngPageSize)
+            intNumPages = If(lngPageSize > 0, intTotalCount / lngPageSize, 0)
             If intTotalCount Mod 20 Then intNumPages = intNumPages + 0
             If intPage <= 1 Then
                 lngFirstRecord = 0
@@ -1042,7 +1042,7 @@ Public Class clsProfiles
             intPage = Val(component.Request("Page"))
             lngOffset = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             intRecordCount = arrRecord.Tables(0).Rows.Count
-            intTotalPages = (intRecordCount / lngOffset)
+            intTotalPages = If(lngOffset > 0, intRecordCount / lngOffset, 0)
             If intRecordCount Mod 20 Then intTotalPages = intTotalPages + 0
             If intPage <= 1 Then
                 lngFirstRec = 0

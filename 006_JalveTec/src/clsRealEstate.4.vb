@@ -211,7 +211,7 @@ Partial Public Class clsRealEstate
             lngStart = CInt(Val(component.Request("Page", True)))
             lngPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             lngTotalPages = thisData.Tables(0).Rows.Count
-            lngMax = CInt(lngTotalPages / lngPerPage)
+            lngMax = If(lngPerPage > 0, CInt(lngTotalPages / lngPerPage), 0)
             If (lngTotalPages Mod 20) <> 0 Then lngMax = lngMax
 
             If lngStart <= 1 Then

@@ -86,7 +86,7 @@ Partial Public Class clsRealEstate
         intStart = Val(component.Request("Page", True)) 'Page comes from PageList function
         intRecPerAPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
         intRecCount = myDS.Tables(0).Rows.Count
-        intPages = intRecCount / intRecPerAPage
+        intPages = If(intRecPerAPage > 0, intRecCount / intRecPerAPage, 0)
         If intRecCount Mod 20 <> 0 Then
             intPages = intPages
         End If

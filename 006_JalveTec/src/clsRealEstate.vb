@@ -58,11 +58,10 @@ Partial Public Class clsRealEstate
             'Start looking up the database and displaying it
             CurrentPage = CInt(Val(component.Request("Page", True)))
             ' One is taken off because the loop below includes both ends. With a setting of 20
-            ' this is 19, and StartRecord to EndRecord still covers 20 rows. A setting of 1 or
-            ' less makes the division on the next line fail.
+            ' this is 19, and StartRecord to EndRecord still covers 20 rows.
             RecordsPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             TotalRecords = dsPTR.Tables(0).Rows.Count
-            TotalPages = CInt(TotalRecords / RecordsPerPage)
+            TotalPages = If(RecordsPerPage > 0, CInt(TotalRecords / RecordsPerPage), 0)
             If (TotalRecords Mod 20) <> 0 Then TotalPages = TotalPages
             If CurrentPage <= 1 Then
                 StartRecord = 0
@@ -155,7 +154,7 @@ Partial Public Class clsRealEstate
             ' The same off-by-one rule as the agent list: a setting of 20 gives 20 rows per page.
             RecordsPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             TotalRecords = dsPTR.Tables(0).Rows.Count
-            TotalPages = CInt(TotalRecords / RecordsPerPage)
+            TotalPages = If(RecordsPerPage > 0, CInt(TotalRecords / RecordsPerPage), 0)
             If (TotalRecords Mod 20) <> 0 Then TotalPages = TotalPages
             If CurrentPage <= 1 Then
                 StartRecord = 0

@@ -156,6 +156,16 @@ Public Class FunctionsDataTests
         Assert.DoesNotContain("car.jpg", html)
     End Sub
 
+    <Fact>
+    Public Sub PostcardCategoriesListAtOneRecordPerPage()
+        db.Execute("DELETE FROM PostcardsCat")
+        db.Execute("INSERT INTO PostcardsCat (CatID, CategoryName, PortalID) VALUES(41, 'Beaches', 0)")
+        db.Execute("INSERT INTO PostcardsCat (CatID, CategoryName, PortalID) VALUES(42, 'Harbours', 0)")
+        Visit("cwadmin/admpostcards.aspx", "PortalID=0", "1001").Items("clsFunctions.SetupXML") = Replace(SetupXML, "</MODULE992>", "<RecPerAPage>1</RecPerAPage></MODULE992>")
+        Dim html = New clsPostcards().ADM_Postcards_Categories()
+        Assert.Contains("Beaches", html)
+        Assert.DoesNotContain("Harbours", html)
+    End Sub
 
 
     <Fact>
