@@ -395,7 +395,7 @@ Public Class clsProfiles
             If IsDate(component.openNull(arrRecord.Tables(0).Rows(0).Item("CreateDate"))) = True Then dateCreateDate = component.openNull(arrRecord.Tables(0).Rows(0).Item("CreateDate"))
         End If
         arrRecord.Dispose()
-        control.ExecuteSQL(1, "UPDATE Profiles SET Views=Views+1 WHERE UserID='" & component.FixWord(strUserID) & "' AND PortalID='" & component.intPortalID & "'")
+        control.ExecuteSQL(1, "UPDATE Profiles SET Views=Views+1 WHERE UserID='" & component.FixWord(strUserID) & "'" & IIf(component.Setup(60, "PortalProfiles") = "Yes", "", " AND PortalID='" & component.intPortalID & "'"))
 
         objStrBlk.Send("<table class=""Table"" width=""100%"" align=""center"">")
         objStrBlk.Send("<tr class=""TableHeader"">")
@@ -488,7 +488,7 @@ Public Class clsProfiles
         objStrBlk.Send("</tr>")
         objStrBlk.Send("</table><br/>")
 
-        arrRecord = control.ExecuteSQL(1, "SELECT * FROM Reviews WHERE ModuleIDs LIKE '%" & GetModuleID & "%' ORDER BY Weight,Question")
+        arrRecord = control.ExecuteSQL(1, "SELECT * FROM Reviews WHERE ModuleIDs LIKE '%|" & GetModuleID & "|%' ORDER BY Weight,Question")
         If arrRecord.Tables(0).Rows.Count > 0 Then
             arrReview = New Data.DataSet
             lngRatingCount = arrRecord.Tables(0).Rows.Count
@@ -1032,7 +1032,7 @@ Public Class clsProfiles
             End If
             strTemp = strTemp & ")"
 
-            If component.Request("Standard") = "Yes" Then
+            If component.Request("Standard") = "Yes" And component.Request("Keywords") <> "" Then
                 strTemp = strTemp & " AND (M.Username='" & component.FixWord(component.Request("Keywords")) & "' OR M.FirstName='" & component.FixWord(component.Request("Keywords")) & "' OR M.LastName='" & component.FixWord(component.Request("Keywords")) & "')"
             End If
 
@@ -1067,6 +1067,7 @@ Public Class clsProfiles
                         If component.openBoolean(arrRecord.Tables(0).Rows(intCounter).Item("Male")) Then strGender = "Male" Else strGender = "Female"
                         strLocation = component.openNull(arrRecord.Tables(0).Rows(intCounter).Item("City")) & ", " & component.openNull(arrRecord.Tables(0).Rows(intCounter).Item("State"))
                         intAge = DateDiff(DateInterval.Year, component.openNull(arrRecord.Tables(0).Rows(intCounter).Item("BirthDate")), Today)
+                        If DateAdd(DateInterval.Year, intAge, CDate(component.openNull(arrRecord.Tables(0).Rows(intCounter).Item("BirthDate")))) > Today Then intAge = intAge - 1
                         dateLastLogin = component.openNull(arrRecord.Tables(0).Rows(intCounter).Item("LastLogin"))
 
                         If component.OffSetRows(intRow) = True Then
@@ -1088,7 +1089,7 @@ Public Class clsProfiles
                     End If
                 Next
                 objStrBlk.Send("</table><br/>")
-                objStrBlk.Send(component.PageList(intRecordCount, lngOffset, intPage, strPageName & "Keywords=" & UrlEncode(component.Request("Keywords")) & "&", ""))
+                objStrBlk.Send(component.PageList(intRecordCount, lngOffset, intPage, strPageName & "Keywords=" & UrlEncode(component.Request("Keywords")) & "&ToSex=" & UrlEncode(component.Request("ToSex")) & "&PostalCode=" & UrlEncode(component.Request("PostalCode")) & "&Miles=" & UrlEncode(component.Request("Miles")) & "&Standard=" & UrlEncode(component.Request("Standard")) & "&Match=" & UrlEncode(component.Request("Match")) & "&", ""))
             Else
                 objStrBlk.Send("<p class=""errorMsg"">" & component.LangText("Sorry, no matching record was found.") & "</p>")
             End If
@@ -1129,14 +1130,14 @@ Public Class clsProfiles
                         If intNumRows = 0 Or intNumRows = 2 Or intNumRows = 4 Or intNumRows = 6 Or intNumRows = 8 Then objStrBlk.Send("<tr>")
                         objStrBlk.Send("<td align=""center"" valign=""Bottom"" width=""85"">" & component.LoadImage(component.openNull(arrRecord.Tables(0).Rows(intCol).Item("FileName")), GetModuleID, 1, False, "left", "") & "<br/>" & component.insHref("profiles.aspx?DoAction=ViewProfile&UserID=" & component.openNull(arrRecord.Tables(0).Rows(intCol).Item("UserID")), component.openNull(arrRecord.Tables(0).Rows(intCol).Item("Username")), "", False) & "</td>")
                         intCounter = intCounter + 1
-                        intCol = intCounter - 1
                         Try
+                            intCol = CInt(Val(strFiles(intCounter))) - 1
                             objStrBlk.Send("<td align=""center"" valign=""Bottom"" width=""85"">" & component.LoadImage(component.openNull(arrRecord.Tables(0).Rows(intCol).Item("FileName")), GetModuleID, 1, False, "left", "") & "<br/>" & component.insHref("profiles.aspx?DoAction=ViewProfile&UserID=" & component.openNull(arrRecord.Tables(0).Rows(intCol).Item("UserID")), component.openNull(arrRecord.Tables(0).Rows(intCol).Item("Username")), "", False) & "</td>")
                         Catch ex As Exception
                             Exit For
                         End Try
 
-                        If intCol = UBound(strFiles) Then Exit For
+                        If intCounter - 1 = UBound(strFiles) Then Exit For
                         If intNumRows = 0 Or intNumRows = 2 Or intNumRows = 4 Or intNumRows = 6 Or intNumRows = 8 Then objStrBlk.Send("</tr>")
                         intNumRows = intNumRows + 1
                     Next

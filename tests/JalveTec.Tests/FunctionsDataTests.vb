@@ -167,6 +167,14 @@ Public Class FunctionsDataTests
         Assert.DoesNotContain("Harbours", html)
     End Sub
 
+    <Fact>
+    Public Sub ProfileSearchByGenderAloneFindsTheProfile()
+        db.Execute("DELETE FROM Profiles")
+        db.Execute("UPDATE Members SET Male=0, FirstName='Ann', LastName='Lee', BirthDate='1990-01-01' WHERE UserID='1002'")
+        db.Execute("INSERT INTO Profiles (UserID, PortalID, Approved, ProfileID) VALUES('1002', 0, 1, 51)")
+        Visit("profiles.aspx", "DoAction=Search&Keywords=&ToSex=0&Standard=Yes&Miles=ANY")
+        Assert.Contains(">ann</a>", New clsProfiles().PUB_Profiles_Search("profiles.aspx?DoAction=Search&"))
+    End Sub
 
     <Fact>
     Public Sub EmailTemplatesListOneAPageWhenTheSettingIsOne()
