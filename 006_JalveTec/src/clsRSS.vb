@@ -28,7 +28,7 @@ Public Class clsRSS
     ''' </summary>
     Public Sub Load_RSS_Feed()
 
-        context.Response.AddHeader("ContentType", "text/plain")
+        context.Response.ContentType = "text/plain"
         Dim DoAction As String = component.Request("DoAction", True)
         ' A DoAction that matches none of these branches writes nothing. The request is still
         ' completed below, with an empty body.
