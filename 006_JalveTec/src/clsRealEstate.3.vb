@@ -53,8 +53,8 @@ Partial Public Class clsRealEstate
         End If
 
         If component.Request("DoAction", True) = "DefaultPicture" Then
-            control.ExecuteSQL(0, "UPDATE RStatePropertyPics SET DefaultPicture='0' WHERE PropertyID='" & component.FixWord(component.Request("PropertyID", True)) & "'")
-            control.ExecuteSQL(0, "UPDATE RStatePropertyPics SET DefaultPicture='1' WHERE PropertyID='" & component.FixWord(component.Request("PropertyID", True)) & "' AND PictureID='" & component.FixWord(component.Request("PictureID", True)) & "'")
+            control.ExecuteSQL(0, "UPDATE RStatePropertyPics SET DefaultPicture='0' WHERE PropertyID='" & component.FixWord(component.Request("PropertyID", True)) & "'" & IIf(fromAdmin = False, " AND PropertyID IN (SELECT PropertyID FROM RStateProperty WHERE UserID=@p0)", ""), MemberID)
+            control.ExecuteSQL(0, "UPDATE RStatePropertyPics SET DefaultPicture='1' WHERE PropertyID='" & component.FixWord(component.Request("PropertyID", True)) & "' AND PictureID='" & component.FixWord(component.Request("PictureID", True)) & "'" & IIf(fromAdmin = False, " AND PropertyID IN (SELECT PropertyID FROM RStateProperty WHERE UserID=@p0)", ""), MemberID)
         End If
 
         'If adding property the user must_have_a associated agent profile To add it
