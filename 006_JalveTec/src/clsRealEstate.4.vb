@@ -131,7 +131,7 @@ Partial Public Class clsRealEstate
             objCF.Send("</table></td>")
             If (strAddress <> "") Then
                 objCF.Send("<td valign=""top"" align=""right""><div id=""idGoogleMapDiv""></div></td>")
-                objCF.Send("<script type=""text/javascript"">GoogleMap('idGoogleMapDiv','" & Trim(strAddress) & "');</script>")
+                objCF.Send("<script type=""text/javascript"">GoogleMap('idGoogleMapDiv','" & Replace(Replace(Replace(Trim(strAddress), "\", "\\"), "'", "\'"), "<", "\x3C") & "');</script>")
             Else
                 objCF.Send("<td valign=""top""><table width=""100%"" border=""0"" cellspacing=""0"" cellpadding=""0"">")
                 objCF.Send(objBodyTable.HTMLsource)
@@ -168,7 +168,19 @@ Partial Public Class clsRealEstate
         component.RequireLogin("2", False, "", False)
 
         If component.Request("DoAction", True) = "DeleteProperty" Then
-            component.Module_Delete_Associated("RStateProperty", "PropertyID", component.Request("PropertyID", True), GetModuleID)
+            Dim strDelIDs As String = component.Request("PropertyID", True)
+            If fromAdmin = False Then
+                Dim strOwned As String = ""
+                For Each strID As String In Split(strDelIDs, ",")
+                    Dim ownData As DataSet = control.ExecuteSQL(1, "SELECT PropertyID FROM RStateProperty WHERE PropertyID=@p0 AND UserID=@p1", Trim(strID), component.Session_User_ID())
+                    If ownData.Tables(0).Rows.Count > 0 Then strOwned &= CStr(IIf(strOwned <> "", ",", "")) & Trim(strID)
+                    ownData.Dispose()
+                Next
+                strDelIDs = strOwned
+            End If
+            If fromAdmin = True Or strDelIDs <> "" Then
+                component.Module_Delete_Associated("RStateProperty", "PropertyID", strDelIDs, GetModuleID)
+            End If
         End If
 
         If component.Request("Posted", True) = "Y" Then
