@@ -186,17 +186,16 @@ Partial Public Class clsRealEstate
         If component.Setup(44, "RStateEnable") = "Enable" Then
 
             ' The title and row limit are picked the same way as in the full view. The filters for
-            ' sale and rent test the Price text instead of the ForSale column, so the two views
-            ' can list different rows.
+            ' sale and rent test the ForSale column, so the two views list the same rows.
             Select Case intType
                 Case 0
                     strSQL = component.Data_Table_Reader(clsFunctions.enTable.RealEstate, intTop, "", "")
                     strTitle = "Newest Real Estate Listings"
                 Case 1
-                    strSQL = component.Data_Table_Reader(clsFunctions.enTable.RealEstate, intTop, " AND RE.Price LIKE '%For Sale'", "")
+                    strSQL = component.Data_Table_Reader(clsFunctions.enTable.RealEstate, intTop, " AND RE.ForSale='1'", "")
                     strTitle = "Newest Real Estate Listings for Sale"
                 Case 2
-                    strSQL = component.Data_Table_Reader(clsFunctions.enTable.RealEstate, intTop, " AND RE.Price LIKE '%For Rent'", "")
+                    strSQL = component.Data_Table_Reader(clsFunctions.enTable.RealEstate, intTop, " AND RE.ForSale='0'", "")
                     strTitle = "Newest Real Estate Listings for Rent"
             End Select
 
