@@ -153,7 +153,7 @@ Partial Public Class clsRealEstate
                         SB.Send("</tr></table><br/>")
                     Else
                         SB.Send("<tr>")
-                        SB.Send("<td width=""1px"" valign=""top""><span class=""SearchNum"">" & (intReturn + intIsRecord + 1) & ")</span></td>")
+                        SB.Send("<td width=""1px"" valign=""top""><span class=""SearchNum"">" & (intReturn + intIsRecord) & ")</span></td>")
                         SB.Send("<td valign=""top""><b>" & component.insHref("realestate.aspx?DoAction=Display&PropertyID=" & component.openNull(myDS.Tables(0).Rows(intLCV)("PropertyID"), False), component.openNull(myDS.Tables(0).Rows(intLCV)("Title"), False), "", False, "SearchTitle", "", "", "", "", True, "") & "</b><br/>")
                         If component.openNull(myDS.Tables(0).Rows(intLCV)("Description"), False) <> "" Then
                             SB.Send(Left(component.RemoveHTML(component.openNull(myDS.Tables(0).Rows(intLCV)("Description"), False)), 500) & IIf(Len(component.RemoveHTML(component.openNull(myDS.Tables(0).Rows(intLCV)("Description"), False))) > 500, "...", "") & "<br/>")
@@ -170,7 +170,7 @@ Partial Public Class clsRealEstate
                 SB.Send("</td></tr>")
             End If
             SB.Send("</table>")
-            SB.Send(component.PageList(intRecCount, intRecPerAPage, intStart, strPageName & "Location=" & clsEncoding.UrlEncode(component.Request("Location", True)) & "&PType=" & clsEncoding.UrlEncode(component.Request("PType", True)) & "&PropertyType=" & clsEncoding.UrlEncode(component.Request("PropertyType", True)) & "&Beds=" & clsEncoding.UrlEncode(component.Request("Beds", True)) & "&Baths=" & clsEncoding.UrlEncode(component.Request("Baths", True)) & "&", ""))
+            SB.Send(component.PageList(intRecCount, intRecPerAPage, intStart, strPageName & "Location=" & clsEncoding.UrlEncode(component.Request("Location", True)) & "&PType=" & clsEncoding.UrlEncode(component.Request("PType", True)) & "&PropertyType=" & clsEncoding.UrlEncode(component.Request("PropertyType", True)) & "&Beds=" & clsEncoding.UrlEncode(component.Request("Beds", True)) & "&Baths=" & clsEncoding.UrlEncode(component.Request("Baths", True)) & "&City=" & clsEncoding.UrlEncode(component.Request("City", True)) & "&County=" & clsEncoding.UrlEncode(component.Request("County", True)) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)) & "&Miles=" & clsEncoding.UrlEncode(component.Request("Miles", True)) & "&PostalCode=" & clsEncoding.UrlEncode(component.Request("PostalCode", True)) & "&", ""))
         Else
             SB.Send("<p class=""errorMsg"">" & component.LangText("Sorry, no matching record was found.", True) & "</p>")
         End If
