@@ -892,12 +892,10 @@ Partial Public Class clsRealEstate
         str.Send("{")
 
         str.Send("myEle = document.createElement('option');")
-        ' After a district is chosen, suburb option values are positions in arrNZItems, not suburb
-        ' names; the initial suburb list posts names. Whatever reads the posted City field
-        ' therefore gets a number once a district has been picked. Inserting or reordering table
-        ' entries changes the number a given suburb posts. Example: choosing Mackenzie District
-        ' gives "All SubDistricts" (value 0), then Albury through Twizel with values 169 to 174.
-        str.Send("myEle.value = x;")
+        ' After a district is chosen, suburb option values are the suburb names from arrNZItems,
+        ' as in the initial suburb list. Example: choosing Mackenzie District gives
+        ' "All SubDistricts" (value 0), then Albury through Twizel, each valued by its name.
+        str.Send("myEle.value = arrNZItems[x];")
         ' The visible label is the table string itself, so a spelling change in the table changes
         ' what the user sees.
         str.Send("myEle.text = arrNZItems[x];")
@@ -1050,7 +1048,7 @@ Partial Public Class clsRealEstate
         str.Send("<option value=""Hadlow"">Hadlow</option>")
         str.Send("<option value=""Hakataramea Valley"">Hakataramea Valley</option>")
         str.Send("<option value=""Halswell"">Halswell</option>")
-        str.Send("<option value=""Hampsted"">Hampsted</option>")
+        str.Send("<option value=""Hampstead"">Hampstead</option>")
         str.Send("<option value=""Hanmer Springs"">Hanmer Springs</option>")
         str.Send("<option value=""Haratane"">Haratane</option>")
         str.Send("<option value=""Harewood"">Harewood</option>")
