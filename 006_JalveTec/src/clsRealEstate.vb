@@ -237,7 +237,7 @@ Partial Public Class clsRealEstate
             Username = component.openNull(dsPTR.Tables(0).Rows(0).Item("Username"))
         End If
         dsPTR.Dispose()
-        dsPTR = control.ExecuteSQL(1, "SELECT BrokerID,BrokerName FROM RStateBrokers ORDER BY BrokerName")
+        dsPTR = control.ExecuteSQL(1, "SELECT BrokerID,BrokerName FROM RStateBrokers WHERE PortalID='" & component.intPortalID & "' ORDER BY BrokerName")
         If dsPTR.Tables(0).Rows.Count = 0 Then
             ' Without any brokers no form is drawn, since an agent needs one.
             output.Send("<p align=""center"">" & component.LangText("You must add a broker before adding an agent.", True) & "</p>")
@@ -313,7 +313,7 @@ Partial Public Class clsRealEstate
             End If
             ' An unchecked box is not posted, so Val gives 0. A checked box gives 1. These numbers
             ' are stored as Approval and ShowCommission.
-            component.UpdateRecord(Fields, "RStateBrokers", "BrokerID", BrokerID, "Approval|%|ShowCommission|$$|" & Val(component.Request("ShowApproval", True)) & "|%|" & Val(component.Request("ShowCommission", True)), "BrokerID|%|PortalID|$$|" & modIdentity.GetIdentity & "|%|" & component.intPortalID)
+            component.UpdateRecord(Fields, "RStateBrokers", "BrokerID", BrokerID, "Approval|%|ShowCommission|$$|" & Val(component.Request("ShowApproval", True)) & "|%|" & Val(component.Request("ShowCommission", True)), "BrokerID|%|PortalID|$$|" & BrokerID & "|%|" & component.intPortalID)
             output.Send(ADM_RState_Broker_Manage())
             Return output.HTMLsource
         End If
