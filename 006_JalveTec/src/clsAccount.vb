@@ -817,7 +817,7 @@ Public Class clsAccount
       intPage = CInt(Val(component.Request("Page", True)))
       intStartRec = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
       intTotalRec = rsUserInfo.Tables(0).Rows.Count
-      intMaxPage = CInt(intTotalRec / intStartRec)
+      intMaxPage = If(intStartRec > 0, CInt(intTotalRec / intStartRec), 0)
 
       If intTotalRec Mod 20 <> 0 Then
          intMaxPage = intMaxPage

@@ -39,7 +39,7 @@ Public Class clsActivities
             page = Val(component.Request("Page", True))
             rpage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             total = sdrActivities.Tables(0).Rows.Count
-            pagecount = total / rpage
+            pagecount = If(rpage > 0, total / rpage, 0)
             If total Mod 20 <> 0 Then
                 pagecount = pagecount
             End If

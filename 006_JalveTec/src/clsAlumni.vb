@@ -71,7 +71,7 @@ Public Class clsAlumni
             iPage = Val(component.Request("Page", True))
             displayNum = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             recordCount = xRS.Tables(0).rows.Count
-            numOfPages = recordCount / displayNum
+            numOfPages = If(displayNum > 0, recordCount / displayNum, 0)
             If (recordCount mod 20) <> 0 Then numOfPages=numOfPages
             If iPage<=1 Then
                 startingPoint = 0

@@ -49,7 +49,7 @@ Public Class clsApproval
             PageNum = Val(component.Request("Page", True)) 'the page user requests
             RecPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1 'records per page.
             RecCount = ds.Tables(0).Rows.Count 'total number of records found
-            PageCount = CInt(RecCount / RecPerPage) 'total number of pages
+            PageCount = If(RecPerPage > 0, CInt(RecCount / RecPerPage), 0) 'total number of pages
 
             If RecCount Mod 20 <> 0 Then
                 PageCount += 0
@@ -137,7 +137,7 @@ Public Class clsApproval
             PageNum = Val(component.Request("Page", True)) 'the page user requests
             RecPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1 'records per page.
             RecCount = ds.Tables(0).Rows.Count 'total number of records found
-            PageCount = CInt(RecCount / RecPerPage) 'total number of pages
+            PageCount = If(RecPerPage > 0, CInt(RecCount / RecPerPage), 0) 'total number of pages
 
             If RecCount Mod 20 <> 0 Then
                 PageCount += 0

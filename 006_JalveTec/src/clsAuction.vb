@@ -61,7 +61,7 @@ Public Class clsAuction
             intPage = Val(component.Request("Page", True))
             intPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             intTotal = rsData.Tables(0).Rows.Count
-            intTotalPage = intTotal / intPerPage
+            intTotalPage = If(intPerPage > 0, intTotal / intPerPage, 0)
 
             If intTotal Mod 20 <> 0 Then intTotalPage = intTotalPage
 
@@ -304,7 +304,7 @@ Public Class clsAuction
         intPage = Val(component.Request("Page", True))
         intPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
         intTotal = rsData.Tables(0).Rows.Count
-        intTotalPage = intTotal / intPerPage
+        intTotalPage = If(intPerPage > 0, intTotal / intPerPage, 0)
 
         If intTotal Mod 20 <> 0 Then intTotalPage = intTotalPage
 
@@ -988,7 +988,7 @@ Public Class clsAuction
             intPage = Val(component.Request("Page", True))
             intPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             intTotalMatch = rsSearch.Tables(0).Rows.Count
-            intTotalPage = intTotalMatch / intPerPage
+            intTotalPage = If(intPerPage > 0, intTotalMatch / intPerPage, 0)
             If intTotalMatch Mod 20 <> 0 Then intTotalPage = intTotalPage
             If intPage <= 1 Then
                 intStart = 0

@@ -63,7 +63,7 @@ Public Class clsBusiness
         intPage = Val(component.Request("Page", True))
         intPageCount = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
         intRecordCount = RS.Tables(0).Rows.Count
-        BusNumber = intRecordCount / intPageCount
+        BusNumber = If(intPageCount > 0, intRecordCount / intPageCount, 0)
         If intRecordCount Mod 20 <> 0 Then
             BusNumber = BusNumber
         End If
@@ -883,7 +883,7 @@ Public Class clsBusiness
             PageNumber = Val(component.Request("Page", True))
             ItemsPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             RecordCount = RS.Tables(0).Rows.Count
-            PageCount = RecordCount / ItemsPerPage
+            PageCount = If(ItemsPerPage > 0, RecordCount / ItemsPerPage, 0)
             If RecordCount Mod 20 <> 0 Then
                 PageCount = PageCount
             End If
@@ -1727,7 +1727,7 @@ Public Class clsBusiness
             PageNumber = Val(component.Request("Page", True))
             intPageCount = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             RecordCount = RS.Tables(0).Rows.Count
-            PageCount = RecordCount / intPageCount
+            PageCount = If(intPageCount > 0, RecordCount / intPageCount, 0)
             If RecordCount Mod 20 <> 0 Then
                 PageCount = PageCount
             End If

@@ -188,7 +188,7 @@ Public Class clsFaq
             intPage = Val(component.Request("Page", True))
             intPageSize = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             intRows = objData.Tables(0).Rows.Count
-            intTotalPages = intRows / intPageSize
+            intTotalPages = If(intPageSize > 0, intRows / intPageSize, 0)
             'Decide if there is one more page worth of records
             If intRows Mod 20 Then
                 intTotalPages = intTotalPages

@@ -77,7 +77,7 @@ Public Class clsGroupList
                ' rows.
                iRecPerAPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
                iRecordCount = myData.Tables(0).Rows.Count
-               iPageCount = iRecordCount / iRecPerAPage
+               iPageCount = If(iRecPerAPage > 0, iRecordCount / iRecPerAPage, 0)
                If (iRecordCount Mod 20) <> 0 Then iPageCount = iPageCount
                ' A missing or non-numeric Page becomes 0 through Val, so it is treated as page 1.
                If iCurrentRecord <= 1 Then
@@ -390,7 +390,7 @@ Public Class clsGroupList
                ' and with PageList.
                iRecPerAPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
                iRecordCount = myData.Tables(0).Rows.Count
-               iPageCount = iRecordCount / iRecPerAPage
+               iPageCount = If(iRecPerAPage > 0, iRecordCount / iRecPerAPage, 0)
                If (iRecordCount Mod 20) <> 0 Then iPageCount = iPageCount
                If iCurrentRecord <= 1 Then
                    iStart = 0

@@ -471,7 +471,7 @@ Public Class clsInvoices
             multipage = Val(component.Request("Page", True))
             rpp = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             total = DsSQL.Tables(0).Rows.Count
-            pages = CInt(total / rpp)
+            pages = If(rpp > 0, CInt(total / rpp), 0)
             If total Mod 20 <> 0 Then pages = pages + 0
             If (multipage <= 1) Then
                 start = 0

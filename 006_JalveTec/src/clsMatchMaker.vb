@@ -75,7 +75,7 @@ Public Class clsMatchMaker
                 iMainline = CInt(Val(component.Request("Page", True)))
                 iRecordPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
                 iNumberOfRecords = dstMatch.Tables(0).Rows.Count
-                iNumberOfPages = CInt(iNumberOfRecords / iRecordPerPage)
+                iNumberOfPages = If(iRecordPerPage > 0, CInt(iNumberOfRecords / iRecordPerPage), 0)
                 If (iNumberOfRecords Mod 20) <> 0 Then
                     iNumberOfPages = iNumberOfPages
                 End If
@@ -151,7 +151,7 @@ Public Class clsMatchMaker
         iMainline = CInt(Val(component.Request("Page", True)))
         iRecordPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
         iNumberOfRecords = dstMatchMaker.Tables(0).Rows.Count
-        iNumberOfPages = CInt(iNumberOfRecords / iRecordPerPage)
+        iNumberOfPages = If(iRecordPerPage > 0, CInt(iNumberOfRecords / iRecordPerPage), 0)
         If (iNumberOfRecords Mod 20) <> 0 Then
             iNumberOfPages = iNumberOfPages
         End If
@@ -794,7 +794,7 @@ Public Class clsMatchMaker
             iLimit = CInt(Val(component.Request("Page", True)))
             iRecordPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             iNumberOfRecords = dstMatchMaker.Tables(0).Rows.Count
-            iNumberOfPages = CInt(iNumberOfRecords / iRecordPerPage)
+            iNumberOfPages = If(iRecordPerPage > 0, CInt(iNumberOfRecords / iRecordPerPage), 0)
             If (iNumberOfRecords Mod 20) <> 0 Then
                 iNumberOfPages = iNumberOfPages
             End If

@@ -97,7 +97,7 @@ Partial Public Class clsMembers
 
             intTotalRows = dsData.Tables(0).Rows.Count      '   Gives total rows (amount of members)
 
-            intNavigator = Math.Round(intTotalRows / intColumn)
+            intNavigator = If(intColumn > 0, Math.Round(intTotalRows / intColumn), 0)
 
             If intTotalRows Mod 20 <> 0 Then
                 intNavigator = intNavigator

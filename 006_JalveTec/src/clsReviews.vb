@@ -180,7 +180,7 @@ Public Class clsReviews
             rstPage = CInt(Val(component.Request("Page", True)))
             rstRecPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             rstCount = rsData.Tables(0).Rows.Count
-            rstPageCount = CInt((rstCount / rstRecPerPage))
+            rstPageCount = If(rstRecPerPage > 0, CInt((rstCount / rstRecPerPage)), 0)
             If rstCount Mod 20 <> 0 Then
                 rstPageCount = rstPageCount
             End If
@@ -254,7 +254,7 @@ Public Class clsReviews
             rstPage = CInt(Val(component.Request("Page", True)))
             rstRecPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             rstCount = rsData.Tables(0).Rows.Count
-            rstPageCount = CInt((rstCount / rstRecPerPage))
+            rstPageCount = If(rstRecPerPage > 0, CInt((rstCount / rstRecPerPage)), 0)
             If rstCount Mod 20 <> 0 Then
                 rstPageCount = rstPageCount
             End If
@@ -415,7 +415,7 @@ Public Class clsReviews
             intPage = CInt(Val(component.Request("Page", True)))
             intPerPage = (CInt(Val(component.Setup(992, "RecPerAPage"))) - 1) * NumberOfQuestions
             lngTotalRecords = rsData.Tables(0).Rows.Count
-            intPageCount = CInt((lngTotalRecords / intPerPage))
+            intPageCount = If(intPerPage > 0, CInt((lngTotalRecords / intPerPage)), 0)
             If lngTotalRecords Mod 20 <> 0 Then
                 intPageCount = intPageCount
             End If

@@ -293,7 +293,7 @@ Public Class clsSearch
       intPage = CInt(Val(ps.Request("Page", True)))
       intEnd = CInt(Val(ps.Setup(992, "RecPerAPage"))) - 1
       intTotal = dbRead.Tables(0).Rows.Count
-      intPages = CInt(intTotal / intEnd)
+      intPages = If(intEnd > 0, CInt(intTotal / intEnd), 0)
       If (intTotal Mod 20) <> 0 Then
         intPages = intPages
       End If

@@ -66,7 +66,7 @@ Public Class clsShopMall
         iCurrentPage = component.Format_Double(component.Request("Page"))
         iRecordsPerPage = component.Format_Double(component.Setup(992, "RecPerAPage")) - 1
         iRecordCount = objData.Tables(0).Rows.Count
-        iPageCount = iRecordCount / iRecordsPerPage
+        iPageCount = If(iRecordsPerPage > 0, iRecordCount / iRecordsPerPage, 0)
         If iRecordCount Mod 20 <> 0 Then
             iPageCount = iPageCount
         End If
@@ -1015,7 +1015,7 @@ Public Class clsShopMall
             iCurrentPage = component.Format_Double(component.Request("Page"))
             iRecordsPerPage = component.Format_Double(component.Setup(992, "RecPerAPage")) - 1
             iRecordCount = objData.Tables(0).Rows.Count
-            iPageCount = iRecordCount / iRecordsPerPage
+            iPageCount = If(iRecordsPerPage > 0, iRecordCount / iRecordsPerPage, 0)
             If iRecordCount Mod 20 <> 0 Then iPageCount = iPageCount
 
             If iCurrentPage <= 1 Then
@@ -1195,7 +1195,7 @@ Public Class clsShopMall
             iCurrentPage = component.Format_Double(component.Request("Page"))
             iRecordsPerPage = component.Format_Double(component.Setup(992, "RecPerAPage")) - 1
             iRecordCount = objData.Tables(0).Rows.Count
-            iPageCount = iRecordCount / iRecordsPerPage
+            iPageCount = If(iRecordsPerPage > 0, iRecordCount / iRecordsPerPage, 0)
             If iRecordCount Mod 20 <> 0 Then iPageCount = iPageCount
 
             If iCurrentPage <= 1 Then

@@ -230,7 +230,7 @@ Public Class clsSpeakers
             CurrentCounter = Val(component.Request("Page", True))
             RecPerAPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             TotalRec = Topic.Tables(0).Rows.Count
-            PageCount = TotalRec / RecPerAPage
+            PageCount = If(RecPerAPage > 0, TotalRec / RecPerAPage, TotalRec)
             If TotalRec Mod 20 <> 0 Then
                 PageCount = PageCount
             End If
@@ -416,7 +416,7 @@ Public Class clsSpeakers
             CurrentCounter = Val(component.Request("Page", True))
             RecPerAPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             TotalRec = speakers.Tables(0).Rows.Count
-            PageCount = TotalRec / RecPerAPage
+            PageCount = If(RecPerAPage > 0, TotalRec / RecPerAPage, 0)
             If TotalRec Mod 20 <> 0 Then
                 PageCount = PageCount
             End If
@@ -498,7 +498,7 @@ Public Class clsSpeakers
             CurrentCounter = Val(component.Request("Page", True))
             RecPerAPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             TotalRec = topics.Tables(0).Rows.Count
-            PageCount = TotalRec / RecPerAPage
+            PageCount = If(RecPerAPage > 0, TotalRec / RecPerAPage, 0)
             If TotalRec Mod 20 <> 0 Then
                 PageCount = PageCount
             End If

@@ -60,7 +60,7 @@ Public Class clsSportsMan
             CurrentPage = Val(component.Request("Page", True))
             RecPerAPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             RS = FoundBoards.Tables(0).Rows.Count
-            PageCount = RS / RecPerAPage
+            PageCount = If(RecPerAPage > 0, RS / RecPerAPage, 0)
             If RS Mod 20 = 0 Then
 
             Else
@@ -178,7 +178,7 @@ Public Class clsSportsMan
                     CurrentPage = Val(component.Request("Page", True))
                     RecPerAPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
                     RS = FoundBoards.Tables(0).Rows.Count
-                    PageCount = RS / RecPerAPage
+                    PageCount = If(RecPerAPage > 0, RS / RecPerAPage, 0)
                     If RS Mod 20 = 0 Then
 
                     Else
@@ -272,7 +272,7 @@ Public Class clsSportsMan
             CurrentPage = Val(component.Request("Page", True))
             RecPerAPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             RS = FoundBoards.Tables(0).Rows.Count
-            PageCount = RS / RecPerAPage
+            PageCount = If(RecPerAPage > 0, RS / RecPerAPage, 0)
             If RS Mod 20 = 0 Then
 
             Else
@@ -399,7 +399,7 @@ Public Class clsSportsMan
                     CurrentPage = Val(component.Request("Page", True))
                     RecPerAPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
                     RS = FoundBoards.Tables(0).Rows.Count
-                    PageCount = RS / RecPerAPage
+                    PageCount = If(RecPerAPage > 0, RS / RecPerAPage, 0)
                     If RS Mod 20 = 0 Then
 
                     Else

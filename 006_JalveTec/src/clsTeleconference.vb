@@ -56,7 +56,7 @@ Public Class clsTeleconference
             lngPage = Val(component.Request("Page", True))
             lngPageRecs = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             lngTotalRecs = dsRecords.Tables(0).Rows.Count
-            lngTotalPages = lngTotalRecs / lngPageRecs
+            lngTotalPages = If(lngPageRecs > 0, lngTotalRecs / lngPageRecs, 0)
             If lngTotalRecs Mod 20 Then lngTotalPages = lngTotalPages
             If lngPage <= 1 Then
                 lngTopRec = 0

@@ -44,7 +44,7 @@ Public class clsUserPages
         iRecPerAPage = Val(component.Setup(992, "RecPerAPage")) - 1
         iTotalRecs = rsCheck.Tables(0).Rows.Count
 
-        iTotalPages = iTotalRecs / iRecPerAPage
+        iTotalPages = If(iRecPerAPage > 0, iTotalRecs / iRecPerAPage, 0)
 
         If (iTotalRecs Mod 20) <> 0 Then
             iTotalPages = iTotalPages
@@ -704,7 +704,7 @@ Public class clsUserPages
             iCurrentPage = Val(component.Request("Page"))
             iRecPerAPage = Val(component.Setup(992, "RecPerAPage")) - 1
             iTotalRecs = rsCheck.Tables(0).Rows.Count
-            iTotalPages = iTotalRecs / iRecPerAPage
+            iTotalPages = If(iRecPerAPage > 0, iTotalRecs / iRecPerAPage, 0)
 
             If (iTotalRecs Mod 20) <> 0 Then iTotalPages = iTotalPages
 
@@ -942,7 +942,7 @@ Public class clsUserPages
         iRecPerAPage = Val(component.Setup(992, "RecPerAPage")) - 1
         iTotalRecs = rsCheck.Tables(0).Rows.Count
 
-        iTotalPages = iTotalRecs / iRecPerAPage
+        iTotalPages = If(iRecPerAPage > 0, iTotalRecs / iRecPerAPage, iTotalRecs)
 
         If (iTotalRecs Mod 20) <> 0 Then
             iTotalPages = iTotalPages
@@ -1093,7 +1093,7 @@ Public class clsUserPages
             iCurrentPage = Val(component.Request("Page"))
             iRecPerAPage = Val(component.Setup(992, "RecPerAPage")) - 1
             iTotalRecs = rsCheck.Tables(0).Rows.Count
-            iTotalPages = iTotalRecs / iRecPerAPage
+            iTotalPages = If(iRecPerAPage > 0, iTotalRecs / iRecPerAPage, 0)
 
             If (iTotalRecs Mod 20) <> 0 Then iTotalPages = iTotalPages
 

@@ -185,7 +185,7 @@ Public Class clsVAR
             intPage = Val(component.Request("Page", True))
             intRecPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             intRecords = dtsData.Tables(0).Rows.Count
-            intPages = intRecords / intRecPerPage
+            intPages = If(intRecPerPage > 0, intRecords / intRecPerPage, 0)
             If intRecords Mod 20 <> 0 Then intPages = intPages
             If intPage <= 1 Then
                 intObjectID = 0 : intPage = 1
@@ -249,7 +249,7 @@ Public Class clsVAR
             intPage = Val(component.Request("Page", True))
             intRecPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             intRecords = dtsData.Tables(0).Rows.Count
-            intPages = intRecords / intRecPerPage
+            intPages = If(intRecPerPage > 0, intRecords / intRecPerPage, 0)
             If intRecords Mod 20 <> 0 Then intPages = intPages
             If intPage <= 1 Then
                 intObjectID = 0 : intPage = 1
@@ -314,7 +314,7 @@ Public Class clsVAR
             intPage = Val(component.Request("Page", True))
             intRecPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             intRecords = dtsData.Tables(0).Rows.Count
-            intPages = intRecords / intRecPerPage
+            intPages = If(intRecPerPage > 0, intRecords / intRecPerPage, 0)
             If intRecords Mod 20 <> 0 Then intPages = intPages
             If intPage <= 1 Then
                 intObjectID = 0 : intPage = 1
@@ -378,7 +378,7 @@ Public Class clsVAR
             intPage = Val(component.Request("Page", True))
             intRecPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             intRecords = dtsData.Tables(0).Rows.Count
-            intPages = intRecords / intRecPerPage
+            intPages = If(intRecPerPage > 0, intRecords / intRecPerPage, 0)
             If intRecords Mod 20 <> 0 Then intPages = intPages
             If intPage <= 1 Then
                 intObjectID = 0 : intPage = 1

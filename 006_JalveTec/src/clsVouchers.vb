@@ -72,7 +72,7 @@ Public Class clsVouchers
             intCurPos = CInt(Val(component.Request("Page", True)))
             intRecPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             intTotalRecords = Pagedr.Tables(0).Rows.Count
-            intTotalPages = CInt(intTotalRecords / intRecPerPage)
+            intTotalPages = If(intRecPerPage > 0, CInt(intTotalRecords / intRecPerPage), 0)
             If intTotalRecords Mod 20 <> 0 Then
                 intTotalPages = intTotalPages
             End If
@@ -656,7 +656,7 @@ Public Class clsVouchers
             intCurPos = CInt(Val(component.Request("Page", True)))
             intRecPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             intTotalRecords = tmpDR.Tables(0).Rows.Count
-            intTotalPages = CInt(intTotalRecords / intRecPerPage)
+            intTotalPages = If(intRecPerPage > 0, CInt(intTotalRecords / intRecPerPage), 0)
             If intTotalRecords Mod 20 <> 0 Then
                 intTotalPages = intTotalPages
             End If
@@ -729,7 +729,7 @@ Public Class clsVouchers
         intCurPos = CInt(Val(component.Request("Page", True)))
         intRecPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
         intTotalRecords = dr.Tables(0).Rows.Count
-        intTotalPages = CInt(intTotalRecords / intRecPerPage)
+        intTotalPages = If(intRecPerPage > 0, CInt(intTotalRecords / intRecPerPage), 0)
         If intTotalRecords Mod 20 <> 0 Then
             intTotalPages = intTotalPages
         End If

@@ -69,7 +69,7 @@ Public Class clsWebPages
             StartNumber = Val(component.Request("Page"))
             NumOfRecs = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             TotalPages = DScounter.Tables(0).Rows.Count
-            CurPage = CInt(TotalPages / NumOfRecs)
+            CurPage = If(NumOfRecs > 0, CInt(TotalPages / NumOfRecs), 0)
             If TotalPages Mod 20 <> 0 Then
                 CurPage = CurPage
             End If

@@ -44,7 +44,7 @@ Public Class clsWhosOnline
         iPage = CInt(Val(component.Request("Page", True)))
         iRecPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
         iRecCount = dsList.Tables.Item(0).Rows.Count()
-        iTotalPages = CInt(iRecCount / iRecPerPage)
+        iTotalPages = If(iRecPerPage > 0, CInt(iRecCount / iRecPerPage), 0)
         If iRecCount Mod 20 <> 0 Then
             iTotalPages = iTotalPages
         End If

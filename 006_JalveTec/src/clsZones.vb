@@ -86,7 +86,7 @@ Public Class clsZones
             endNum = dst.Tables(0).Rows.Count
 
             'Find total number of pages         
-            totalPages = endNum / RecsPerPage
+            totalPages = If(RecsPerPage > 0, endNum / RecsPerPage, 0)
 
             If endNum Mod 20 <> 0 Then
                 totalPages = totalPages
