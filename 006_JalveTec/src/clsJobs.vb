@@ -198,11 +198,12 @@ Public Class clsJobs
         Next i
     End Sub
 
-    Public Sub PUB_Jobs_Company_Save()
+    Public Sub PUB_Jobs_Company_Save(ByVal fromAdmin As Boolean)
         Dim strID As String = "", strSql As String = ""
         Dim strFields As String
 
         If component.Request("NewRec", True) <> "Y" Then
+            If fromAdmin = False AndAlso control.ExecuteSQL(1, "SELECT CompanyID FROM JobListCompanies WHERE CompanyID=@p0 AND UserID<>@p1", component.Request("CompanyID", True), component.Session_User_ID).Tables(0).Rows.Count > 0 Then Exit Sub
             strID = component.Request("CompanyID", True)
             strSql = component.LangText("Company successfully edited in the job listings",True) & vbCrLf
             component.Activity_Write("EDITCOMPANY", strSql, GetModuleID, strID)
