@@ -1024,7 +1024,7 @@ Public Class clsAuction
                     intCount = intCount + 1
                 Next
 
-                StringBlock.Send(component.PageList(intTotalMatch, intPerPage, intPage, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&"))
+                StringBlock.Send(component.PageList(intTotalMatch, intPerPage, intPage, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)) & "&"))
             Else
                 StringBlock.Send("<p class=""errorMsg"">" & component.LangText("Sorry, no matching record was found.", True) & "</p>")
             End If

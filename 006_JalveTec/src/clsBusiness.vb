@@ -1787,7 +1787,7 @@ Public Class clsBusiness
 
                 Next
 
-                sb.Send(component.PageList(RecordCount, intPageCount, PageNumber, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&"))
+                sb.Send(component.PageList(RecordCount, intPageCount, PageNumber, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&State=" & clsEncoding.UrlEncode(component.Request("State", True)) & "&PostalCode=" & clsEncoding.UrlEncode(component.Request("PostalCode", True)) & "&Miles=" & clsEncoding.UrlEncode(component.Request("Miles", True)) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)) & "&"))
 
             Else
 

@@ -849,7 +849,7 @@ Public Class clsMatchMaker
                     End If
                 Next
                 Block.Send("</table><br/>")
-                Block.Send(component.PageList(iNumberOfRecords, iRecordPerPage, iLimit, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&", ""))
+                Block.Send(component.PageList(iNumberOfRecords, iRecordPerPage, iLimit, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&ToSex=" & clsEncoding.UrlEncode(component.Request("ToSex", True)) & "&PostalCode=" & clsEncoding.UrlEncode(component.Request("PostalCode", True)) & "&Miles=" & clsEncoding.UrlEncode(component.Request("Miles", True)) & "&FromAge=" & clsEncoding.UrlEncode(component.Request("FromAge", True)) & "&ToAge=" & clsEncoding.UrlEncode(component.Request("ToAge", True)) & "&", ""))
             Else
                 Block.Send("<p class=""errorMsg"">" & component.LangText("Sorry, no matching record was found.", True) & "</p>")
             End If
