@@ -1003,7 +1003,7 @@ Public Class clsAuction
             End If
 
             intList = intStart + intPerPage
-            If intTotalMatch < intList Then intList = intTotalMatch - 1
+            If intTotalMatch <= intList Then intList = intTotalMatch - 1
 
             If rsSearch.Tables(0).Rows.Count > 0 Then
                 StringBlock.Send("<div style=""width:100%"" class=""TableTitle"">" & component.LangText("Search Results", True) & " " & CStr((intStart + 1)) & " - " & CStr((intList + 1)) & " " & component.LangText("of about", True) & " " & CStr(intTotalMatch) & "</div><br/>")

@@ -1746,7 +1746,7 @@ Public Class clsBusiness
 
             intEnd = intStart + intPageCount
 
-            If RecordCount < intEnd Then
+            If RecordCount <= intEnd Then
                 intEnd = RecordCount - 1
             End If
 
