@@ -756,7 +756,7 @@ Public Class clsAuction
                 Exit Function
             End If
             strPoints = Val(component.openNull(rsInvoice.Tables(0).Rows(0).Item("CurrentBid"))) + (Val(component.openNull(rsInvoice.Tables(0).Rows(0).Item("BidIncrease"))))
-            control.ExecuteSQL(clsFunctions.enRecord.UpdateRec, "UPDATE AuctionAds SET MaxBid='" & component.FixWord(component.Request("MaxBid", True)) & "', CurrentBid='" & component.FixWord(CStr(strPoints)) & "', BidUserID='" & component.Session_User_ID & "', TotalBids='" & CStr(Val(component.openNull(rsInvoice.Tables(0).Rows(0).Item("TotalBids"))) + 1) & "' WHERE AdID='" & component.FixWord(component.Request("AdID", True)) & "' AND OldAd='0'")
+            control.ExecuteSQL(clsFunctions.enRecord.UpdateRec, "UPDATE AuctionAds SET MaxBid='" & component.FixWord(component.Request("MaxBid", True)) & "', CurrentBid='" & component.FixWord(CStr(strPoints)) & "', BidUserID='" & component.Session_User_ID & "', TotalBids=TotalBids+1 WHERE AdID='" & component.FixWord(component.Request("AdID", True)) & "' AND OldAd='0'")
             component.Redirect("auction.aspx?DoAction=Ordered&CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&ListUnder=" & clsEncoding.UrlEncode(component.Request("ListUnder", True)))
             rsInvoice.Dispose()
         End If
@@ -780,7 +780,7 @@ Public Class clsAuction
 
                 If Val(component.Request("MaxBid", True)) < Val(strPoints) Or Val(component.Request("MaxBid", True)) <= Val(component.openNull(rsInvoice.Tables(0).Rows(0).Item("MaxBid"))) Then
                     If Val(component.Request("MaxBid", True)) >= CInt(strPoints) Then
-                        control.ExecuteSQL(clsFunctions.enRecord.UpdateRec, "UPDATE AuctionAds SET CurrentBid='" & component.FixWord(component.Request("MaxBid", True)) & "', TotalBids='" & CStr(Val(component.openNull(rsInvoice.Tables(0).Rows(0).Item("TotalBids"))) + 1) & "' WHERE AdID='" & component.FixWord(component.Request("AdID", True)) & "' AND OldAd='0'")
+                        control.ExecuteSQL(clsFunctions.enRecord.UpdateRec, "UPDATE AuctionAds SET CurrentBid='" & component.FixWord(component.Request("MaxBid", True)) & "', TotalBids=TotalBids+1 WHERE AdID='" & component.FixWord(component.Request("AdID", True)) & "' AND OldAd='0'")
                     End If
                     StringBlock.Send("<p class=""errorMsg"">" & component.LangText("Sorry, you have been out bidded.", True) & "</p>")
                     StringBlock.Send("<p align=""center"">" & component.insHref("auction.aspx?AdID=" & clsEncoding.UrlEncode(component.Request("AdID", True)) & "&CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&ListUnder=" & clsEncoding.UrlEncode(component.Request("ListUnder", True)), "Go Back", "", True, , , , , , True) & "</p>")

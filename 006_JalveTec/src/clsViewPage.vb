@@ -48,7 +48,7 @@ Public Class clsViewPage
 
                     ' The count is the stored value plus one, e.g. 41 becomes 42. It is written
                     ' before the page text is rendered.
-                    control.ExecuteSQL(1, "UPDATE PortalPages SET Visits='" & Val(component.openNull(dsList.Tables(0).Rows.Item(0).Item("Visits"))) + 1 & "' WHERE ID='" & Val(component.Request("ID")) & "' AND Activated='1'")
+                    control.ExecuteSQL(1, "UPDATE PortalPages SET Visits=Visits+1 WHERE ID='" & Val(component.Request("ID")) & "' AND Activated='1'")
 
                     ' Both [RSS] and [/RSS] must be present, in any letter case. In this branch
                     ' the feed output skips Replace_Functions, unlike the module branch.
@@ -80,7 +80,7 @@ Public Class clsViewPage
                     If component.CompareKeys(component.openNull(dsList.Tables(0).Rows.Item(0).Item("AccessKeys")), True, "") = True Then
 
                         ' Visits are counted only once access has been granted.
-                        control.ExecuteSQL(1, "UPDATE ModulesNPages SET Visits='" & Val(component.openNull(dsList.Tables(0).Rows.Item(0).Item("Visits"))) + 1 & "' WHERE ID='" & Val(component.Request("ID")) & "'")
+                        control.ExecuteSQL(1, "UPDATE ModulesNPages SET Visits=Visits+1 WHERE ID='" & Val(component.Request("ID")) & "'")
 
                         If InStr(component.openNull(dsList.Tables(0).Rows.Item(0).Item("PageText")), "[RSS]", CompareMethod.Text) > 0 And InStr(component.openNull(dsList.Tables(0).Rows.Item(0).Item("PageText")), "[/RSS]", CompareMethod.Text) > 0 Then
                             strOutput.Send(objReplace.Replace_Functions(component.RSS_Feed_Parse(component.openNull(dsList.Tables(0).Rows.Item(0).Item("PageText"))), Val(component.Request("ID")), (HttpContext.Current.Request.ServerVariables("SERVER_NAME"))))
