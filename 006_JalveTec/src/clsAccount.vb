@@ -1058,7 +1058,7 @@ Public Class clsAccount
             If strClass <> strModelNum(1) Then
 
                'get access level and description of that access level
-               rsClasses = control.ExecuteSQL(1, "SELECT ID,Description FROM AccessClasses WHERE ID='" & component.FixWord(strModelNum(1)) & "' AND PrivateClass='0' AND (PortalIDs LIKE '%" & component.intPortalID & "%' OR PortalIDs LIKE '%|-1|%')")
+               rsClasses = control.ExecuteSQL(1, "SELECT ID,Description FROM AccessClasses WHERE ID='" & component.FixWord(strModelNum(1)) & "' AND PrivateClass='0' AND (PortalIDs LIKE '%|" & component.intPortalID & "|%' OR PortalIDs LIKE '%|-1|%')")
 
                If rsClasses.Tables(0).Rows.Count > 0 Then
 

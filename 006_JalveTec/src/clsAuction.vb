@@ -407,7 +407,7 @@ Public Class clsAuction
         Dim dbRow As DataRow
 
         rsData = New DataSet
-        rsData = control.ExecuteSQL(clsFunctions.enRecord.SelectRec, "SELECT * FROM Scripts WHERE PortalIDs LIKE '%|" & component.intPortalID & "|%' AND ModuleIDs LIKE '%" & GetModuleID & "%' AND CatIDs LIKE '%|" & component.FixWord(component.Request("CatID", True)) & "|%' AND ScriptType='MODPRICE'")
+        rsData = control.ExecuteSQL(clsFunctions.enRecord.SelectRec, "SELECT * FROM Scripts WHERE PortalIDs LIKE '%|" & component.intPortalID & "|%' AND ModuleIDs LIKE '%|" & GetModuleID & "|%' AND CatIDs LIKE '%|" & component.FixWord(component.Request("CatID", True)) & "|%' AND ScriptType='MODPRICE'")
 
         If rsData.Tables(0).Rows.Count > 0 Then
             If component.ParseXML("PRICE", component.openNull(rsData.Tables(0).Rows(0).Item("ScriptText"))) <> "" Then
@@ -417,7 +417,7 @@ Public Class clsAuction
 
         rsData.Dispose()
 
-        rsData = control.ExecuteSQL(clsFunctions.enRecord.SelectRec, "SELECT * FROM Scripts WHERE PortalIDs LIKE '%|" & component.intPortalID & "|%' AND ModuleIDs LIKE '%" & GetModuleID & "%' AND ScriptType='CUSTOMCLASS'")
+        rsData = control.ExecuteSQL(clsFunctions.enRecord.SelectRec, "SELECT * FROM Scripts WHERE PortalIDs LIKE '%|" & component.intPortalID & "|%' AND ModuleIDs LIKE '%|" & GetModuleID & "|%' AND ScriptType='CUSTOMCLASS'")
 
         If rsData.Tables(0).Rows.Count > 0 Then
             If component.ParseXML("PRICE" & component.Request("CatID", True), component.openNull(rsData.Tables(0).Rows(0).Item("ScriptText"))) <> "No" Then

@@ -434,7 +434,7 @@ Public Class clsMatchMaker
             Block.Send("</table><br/>")
             '##################################################
             '######## REVIEWS START
-            dstMatchMaker = control.ExecuteSQL(1, "SELECT * FROM Reviews WHERE ModuleIDs LIKE '%" & GetModuleID & "%' ORDER BY Weight,Question")
+            dstMatchMaker = control.ExecuteSQL(1, "SELECT * FROM Reviews WHERE ModuleIDs LIKE '%|" & GetModuleID & "|%' ORDER BY Weight,Question")
             If dstMatchMaker.Tables(0).Rows.Count > 0 Then
                 Dim ds2 As DataSet = New DataSet
                 iCurrent = dstMatchMaker.Tables(0).Rows.Count
