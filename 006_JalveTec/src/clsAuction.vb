@@ -694,7 +694,7 @@ Public Class clsAuction
         Next
         rsUser.Dispose()
 
-        If strPoints = 0 Then
+        If strTotal = 0 Then
             StringBlock.Send("<p>" & component.LangText("You have not been rated yet", True) & "</p>")
         Else
             strRating = FormatNumber(strPoints / strTotal)

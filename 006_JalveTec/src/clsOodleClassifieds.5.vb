@@ -121,7 +121,7 @@ Partial Public Class clsOodleClassifieds
             TotalCount = TotalCount + 1
         Next
         rstData.Dispose()
-        If TotalRate = 0 Then
+        If TotalCount = 0 Then
             sb.Send("<p>" & component.LangText("You have not been rated yet") & "<br/>")
         Else
             OverallRate = FormatNumber(TotalRate / TotalCount)

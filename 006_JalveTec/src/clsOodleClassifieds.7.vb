@@ -157,7 +157,7 @@ Partial Public Class clsOodleClassifieds
 
     Public Function USR_Classifieds_Sorting(ByVal sView As Object) As String
         Dim sTemp As String
-        sTemp = "<table border=""0"" cellspacing=""0"" classpadding=""0"" width=""100%""><tr><td>"
+        sTemp = "<table border=""0"" cellspacing=""0"" cellpadding=""0"" width=""100%""><tr><td>"
         With component
             sTemp &= .LangText("Sort By:") & " "
             ' If the current OrderBy contains "CA.DatePosted ASC" (case-insensitive), the link
