@@ -446,7 +446,7 @@ Public Class clsLogin
         End If
     End Sub
 
-    Private Function IsLocalReturnUrl(ByVal strUrl As String) As Boolean
+    Friend Function IsLocalReturnUrl(ByVal strUrl As String) As Boolean
         Dim uriTarget As Uri = Nothing
         Dim uriSite As Uri = Nothing
         Dim strTarget As String = Trim(strUrl)

@@ -528,7 +528,7 @@ Public Class clsSignup
                 HttpContext.Current.Session(Left(component.GetSiteName, 5) & "Username") = sUsername
                 HttpContext.Current.Session(Left(component.GetSiteName, 5) & "UserID") = UserID
                 control.ExecuteSQL(0, "INSERT INTO OnlineUsers(UserID, Location, LoginTime, LastActive, isChatting) VALUES ('" & component.FixWord(UserID) & "', 'Login', '" & component.Format_Date(Now, 2) & "', '" & component.Format_Date(Now, 2) & "', '0')")
-                If component.Request("ComeBackTo", True) <> "" Then
+                If component.Request("ComeBackTo", True) <> "" AndAlso New clsLogin().IsLocalReturnUrl(component.Request("ComeBackTo", True)) Then
                     component.Redirect(component.Request("ComeBackTo", True))
                     PUB_Signup_Save = Sb.HTMLsource
                     Exit Function
