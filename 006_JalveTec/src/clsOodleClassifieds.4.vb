@@ -194,7 +194,7 @@ Partial Public Class clsOodleClassifieds
                 mySB.Send(component.insHidden("AdID", component.openNull(scripts.Tables(0).Rows(0).Item("AdID"), False), ""))
                 mySB.Send(component.insHidden("CatID", component.Request("CatID", True), ""))
                 mySB.Send(component.insHidden("ListUnder", component.Request("ListUnder", True), ""))
-                If Quantity >= 2 Then
+                If Quantity >= 2 And ShowQuantity = True Then
                     mySB.Send("<tr>")
                     If Quantity > 0 And ShowQuantity = True Then
                         mySB.Send("<td valign=""top"" align=""right""><b>" & component.LangText("Quantity to Order", True) & "</b> " & component.insTextbox("Quantity", "40", "2", "1", "Textbox", "", "", "", "", "") & CStr(IIf(ShowPrice = True, "<br/>" & component.Format_Currency(component.openNull(scripts.Tables(0).Rows(0).Item("Price"), False)) & " " & component.LangText("for 1", True), "")) & "<br/><br/>")
