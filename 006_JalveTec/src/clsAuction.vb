@@ -515,7 +515,7 @@ Public Class clsAuction
             End If
 
             rsUser.Dispose()
-            If strFeedbackPoints = 0 Then
+            If strFeedbackTotal = 0 Then
                 StringBlock.Send("<td colspan=""2"" valign=""top""><b>" & component.LangText("This user has not been rated yet.", True) & "</b></td>")
             Else
                 strTempReply = FormatNumber(strFeedbackPoints / strFeedbackTotal)

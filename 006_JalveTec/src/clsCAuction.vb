@@ -475,7 +475,7 @@ Public Class clsCAuction
             End If
             dstDataSetBids.Dispose()
 
-            If strUserRating = 0 Then
+            If numUserFeedbackCount = 0 Then
                 objAuctionHTML.Send("<td colspan=""2"" valign=""top""><b>" & component.LangText("This user has not been rated yet.") & "</b></td>")
             Else
                 strItemRating = FormatNumber((strUserRating / numUserFeedbackCount), -1)
@@ -632,7 +632,7 @@ Public Class clsCAuction
 
         dstDataSet.Dispose()
 
-        If numUserRating = 0 Then
+        If numFeedbackCount = 0 Then
             objAuctionHTML.Send("<p>" & component.LangText("You have not been rated yet") & "</p>")
         Else
             strItemRating = FormatNumber((numUserRating / numFeedbackCount), -1)

@@ -105,7 +105,7 @@ Partial Public Class clsClassifieds
                 Next
             End If
             rsPages.Dispose()
-            If sbRating = 0 Then
+            If ratingCount = 0 Then
                 Block.Send("<td colspan=""2"" valign=""top""><b>" & component.LangText("This user has not been rated yet.", True) & "</b></td>")
             Else
                 ratingValue = FormatNumber(sbRating / ratingCount)

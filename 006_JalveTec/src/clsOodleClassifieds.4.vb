@@ -125,7 +125,7 @@ Partial Public Class clsOodleClassifieds
                 Next
             End If
             lookupData.Dispose()
-            If Total = 0 Then
+            If RatingCount = 0 Then
                 mySB.Send("<td colspan=""2"" valign=""top""><b>" & component.LangText("This user has not been rated yet.", True) & "</b></td>")
             Else
                 AverageFull = FormatNumber(Total / RatingCount)
