@@ -724,7 +724,7 @@ Public Class clsCAuction
 
             If Val(component.Request("MaxBid")) < Val(numBuyNowPrice) Or Val(component.Request("MaxBid")) <= Val(component.openNull(dstDataSet.Tables(0).Rows(0).Item("MaxBid"))) Then
                 If Val(component.Request("MaxBid")) >= CInt(numBuyNowPrice) Then
-                    control.ExecuteSQL(0, "UPDATE CAuction SET CurrentBid='" & component.FixWord(component.Request("MaxBid")) & "', TotalBids='" & (Val(component.openNull(dstDataSet.Tables(0).Rows(0).Item("TotalBids"))) + 1) & "' WHERE AuctionID='" & component.FixWord(component.Request("AuctionID")) & "' AND OldAd='0'")
+                    control.ExecuteSQL(0, "UPDATE CAuction SET CurrentBid='" & component.FixWord(component.Request("MaxBid")) & "', TotalBids=TotalBids+1 WHERE AuctionID='" & component.FixWord(component.Request("AuctionID")) & "' AND OldAd='0'")
                 End If
 
                 objAuctionHTML.Send("<p class=""errorMsg"">" & component.LangText("Sorry, you have been out bidded.") & "</p>")

@@ -668,7 +668,7 @@ Public Class clsEvents
             strResults = component.LangText("[[Username]] has viewed an event", True) & vbCrLf
             component.Activity_Write("VIEWEVENT", strResults, GetModuleID, component.Request("EventID", True), "", "")
             'Update Hits
-            control.ExecuteSQL(0, "UPDATE EventCalendar SET Hits='" & Val(component.openNull(dsEvents.Tables(0).Rows(0).Item("Hits"), False)) + 1 & "' WHERE EventID='" & component.FixWord(component.Request("EventID", True)) & "' AND PortalID='" & component.intPortalID & "' AND Approved='1'")
+            control.ExecuteSQL(0, "UPDATE EventCalendar SET Hits=Hits+1 WHERE EventID='" & component.FixWord(component.Request("EventID", True)) & "' AND PortalID='" & component.intPortalID & "' AND Approved='1'")
 
             sbEventsView.Send(component.drawHeading("View an Event", True))
             sbEventsView.Send("<table align=""center"" width=""95%"">")
