@@ -513,7 +513,7 @@ Public Class clsAffiliate
                     If acTemp > 1 Then
                         sTotal.Send(" OR ")
                     End If
-                    sTotal.Send(sPrefix & "AccessKeys LIKE '%" & TempArray(x) & "%'")
+                    sTotal.Send(sPrefix & "AccessKeys LIKE '%|" & Replace(TempArray(x), "|", "") & "|%'")
                 End If
             Next x
             sTotal.Send(")")
