@@ -1229,7 +1229,7 @@ Public Class clsEvents
                     intIterator1 = intIterator1 + 1
                 Next
 
-                sbEvents.Send(component.PageList(intTotalRecs, intPerPage, intPage, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&", ""))
+                sbEvents.Send(component.PageList(intTotalRecs, intPerPage, intPage, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)) & "&", ""))
             Else
                 sbEvents.Send("<p class=""errorMsg"">" & component.LangText("Sorry, no matching record was found.", True) & "</p>")
             End If
