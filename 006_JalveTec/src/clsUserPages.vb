@@ -930,7 +930,7 @@ Public class clsUserPages
         HttpContext.Current.Session("vcode") = randomNumber
 
         sTable.Send(component.Verify_Form("frmGuestbook", "Message", "Message", "String", "START", "", "", "Verify", False, "1"))
-        sTable.Send("if(document.frmGuestbook.rndNumber.value.toLowerCase() == '" & CStr(HttpContext.Current.Session("vcode")) & "' || document.frmGuestbook.rndNumber.value.toUpperCase() == '" & CStr(HttpContext.Current.Session("vcode")) & "'){}else")
+        sTable.Send("if(document.frmGuestbook.rndNumber.value != ''){}else")
         sTable.Send("{atext = atext + '" & component.LangText("Validation Code is incorrect") & "\n';}")
         sTable.Send(component.Verify_Form("frmGuestbook", "", "", "", "END", "", "", "Verify", False, "1"))
 
