@@ -581,7 +581,7 @@ Public Class clsBusiness
                 sb.Send("<td width=""50%"" align=""right"" valign=""top"">")
                 sb.Send("<div id=""idGoogleMapDiv""></div>")
                 sb.Send("</td>")
-                sb.Send("<script type=""text/javascript"">GoogleMap('idGoogleMapDiv','" & Trim(strGoogleMap) & "');</script>")
+                sb.Send("<script type=""text/javascript"">GoogleMap('idGoogleMapDiv','" & System.Web.HttpUtility.JavaScriptStringEncode(Trim(strGoogleMap)) & "');</script>")
             Else
                 sb.Send("<td width=""50%"" valign=""top"">")
                 sb.Send("<b>" & component.LangText("Date Posted") & "</b> " & component.Format_Date(component.openNull(RS.Tables(0).Rows(0).Item("DatePosted"))) & "<br/>")
@@ -598,7 +598,7 @@ Public Class clsBusiness
                 sb.Send("</tr><tr>")
                 sb.Send("<td colspan=""2"">")
                 sb.Send("<div id=""idGoogleMapDiv""></div>")
-                sb.Send("<script type=""text/javascript"">GoogleMap('idGoogleMapDiv','" & Trim(strGoogleMap) & "');</script>")
+                sb.Send("<script type=""text/javascript"">GoogleMap('idGoogleMapDiv','" & System.Web.HttpUtility.JavaScriptStringEncode(Trim(strGoogleMap)) & "');</script>")
                 sb.Send("</td>")
             End If
 

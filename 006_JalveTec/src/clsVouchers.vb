@@ -862,7 +862,7 @@ Public Class clsVouchers
                 '//google map
                 If strAddress <> "" Then
                     StringBlock.Send("<div id=""idGoogleMapDiv""></div>")
-                    StringBlock.Send("<script type=""text/javascript"">GoogleMap('idGoogleMapDiv','" & Trim(strAddress) & "');</script>")
+                    StringBlock.Send("<script type=""text/javascript"">GoogleMap('idGoogleMapDiv','" & System.Web.HttpUtility.JavaScriptStringEncode(Trim(strAddress)) & "');</script>")
                 End If
 
                 '#Buy and details block
