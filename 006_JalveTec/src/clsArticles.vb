@@ -311,10 +311,7 @@ Public Sub PUB_Articles_Save(ByVal fromAdmin As Boolean)
     Dim objLayoutComponent As New clsLayout
     Dim sArticleID As String = ""
     Dim sActivityLog As String = ""
-    If fromAdmin = False Then
-        Dim ds_Owner As DataSet = control.ExecuteSQL(1, "SELECT ArticleID FROM Articles WHERE ArticleID=@p0 AND UserID<>@p1", component.Request("ArticleID", True), component.Session_User_ID())
-        If ds_Owner.Tables(0).Rows.Count > 0 Then Exit Sub
-    End If
+    If fromAdmin = False AndAlso component.Record_Owned_By_Other("Articles", "ArticleID", component.Request("ArticleID", True)) Then Exit Sub
     'Check if the page is on update mode or add mode and write activity log accordingly
     If component.Request("NewRec", True) <> "Y" Then
         sArticleID = component.Request("ArticleID", True)

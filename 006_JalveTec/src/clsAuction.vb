@@ -618,10 +618,7 @@ Public Class clsAuction
 
         rsData.Dispose()
 
-        If fromAdmin = False Then
-            rsData = control.ExecuteSQL(clsFunctions.enRecord.SelectRec, "SELECT AdID FROM AuctionAds WHERE AdID=@p0 AND UserID<>@p1", component.Request("AdID", True), component.Session_User_ID)
-            If rsData.Tables(0).Rows.Count > 0 Then Exit Sub
-        End If
+        If fromAdmin = False AndAlso component.Record_Owned_By_Other("AuctionAds", "AdID", component.Request("AdID", True)) Then Exit Sub
 
         If component.Request("NewRec", True) <> "Y" Then
             strAdID = component.Request("AdID", True)

@@ -532,21 +532,13 @@ Public Class clsBlogs
 		Dim lngDelBlogID As String = ""
 		Dim strDesc As String = ""
 		Dim strFieldNames As String
-		Dim objResults As DataSet
 
 		component.RequireLogin(component.Security("BlogsCreate"))
 		If Not component.CompareKeys(component.Security("BlogsCreate")) Then
 			Exit Sub
 		End If
 
-		If fromAdmin = False And component.Request("BlogID", True) <> "" Then
-			objResults = control.ExecuteSQL(1, "SELECT BlogID FROM Blog WHERE BlogID=@p0 AND UserID<>@p1", component.Request("BlogID", True), component.Session_User_ID())
-			If objResults.Tables(0).Rows.Count > 0 Then
-				objResults.Dispose()
-				Exit Sub
-			End If
-			objResults.Dispose()
-		End If
+		If fromAdmin = False AndAlso component.Request("BlogID", True) <> "" AndAlso component.Record_Owned_By_Other("Blog", "BlogID", component.Request("BlogID", True)) Then Exit Sub
 
 		If component.Request("NewRec", True) <> "Y" Then
 			lngDelBlogID = component.Request("BlogID", True)

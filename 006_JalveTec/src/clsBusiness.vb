@@ -958,10 +958,7 @@ Public Class clsBusiness
         MaxCat = CInt(Val(component.Setup(GetModuleID, "BusinessMaxCat")))
         If MaxCat = 0 Then MaxCat = 1
 
-        If Not fromAdmin Then
-            Dim RS As DataSet = control.ExecuteSQL(1, "SELECT BusinessID FROM BusinessListings WHERE BusinessID=@p0 AND UserID<>@p1", component.Request("BusinessID", True), component.Session_User_ID())
-            If RS.Tables(0).Rows.Count > 0 Then Exit Sub
-        End If
+        If Not fromAdmin AndAlso component.Record_Owned_By_Other("BusinessListings", "BusinessID", component.Request("BusinessID", True)) Then Exit Sub
 
         If component.Request("NewRec", True) <> "Y" Then
 

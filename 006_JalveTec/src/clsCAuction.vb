@@ -564,14 +564,7 @@ Public Class clsCAuction
         If dstDataSet.Tables(0).Rows.Count > 0 Then strManageKeysCategory = component.openNull(dstDataSet.Tables(0).Rows(0).Item("ManageKeys"))
         dstDataSet.Dispose()
 
-        If Not fromAdmin Then
-            dstDataSet = control.ExecuteSQL(1, "SELECT AuctionID FROM CAuction WHERE AuctionID=@p0 AND UserID<>@p1", component.Request("AuctionID"), component.Session_User_ID)
-            If dstDataSet.Tables(0).Rows.Count > 0 Then
-                dstDataSet.Dispose()
-                Exit Sub
-            End If
-            dstDataSet.Dispose()
-        End If
+        If Not fromAdmin AndAlso component.Record_Owned_By_Other("CAuction", "AuctionID", component.Request("AuctionID")) Then Exit Sub
 
         If component.Request("NewRec") <> "Y" Then
             strRecordID = component.Request("AuctionID")

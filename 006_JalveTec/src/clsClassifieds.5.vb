@@ -26,10 +26,7 @@ Partial Public Class clsClassifieds
         End If
         objDB.Dispose()
 
-        If Not fromAdmin Then
-            objDB = control.ExecuteSQL(1, "SELECT AdID FROM ClassifiedsAds WHERE AdID=@p0 AND UserID<>@p1", component.Request("AdID", True), component.Session_User_ID)
-            If objDB.Tables(0).Rows.Count > 0 Then Exit Sub
-        End If
+        If Not fromAdmin AndAlso component.Record_Owned_By_Other("ClassifiedsAds", "AdID", component.Request("AdID", True)) Then Exit Sub
 
         If component.Request("NewRec", True) <> "Y" Then
             sCurrentID = component.Request("AdID", True)

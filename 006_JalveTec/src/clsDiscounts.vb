@@ -432,7 +432,7 @@ Public Class clsDiscounts
             LinkPath = "discounts.aspx?CatID=" & clsEncoding.UrlEncode(component.Request("CatID")) & "&ListUnder=" & clsEncoding.UrlEncode(component.Request("ListUnder"))
         End If
 
-        If fromAdmin <> True AndAlso Discount_Owned_By_Other(component.Request("DiscountID")) Then
+        If fromAdmin <> True AndAlso component.Record_Owned_By_Other("DiscountSystem", "DiscountID", component.Request("DiscountID")) Then
             component.Redirect(LinkPath)
             Exit Sub
         End If
@@ -516,12 +516,12 @@ Public Class clsDiscounts
         End If
 
         'Save the data file
-        If component.Request("DoAction") = "ImageSave" And (fromAdmin = True OrElse Not Discount_Owned_By_Other(component.Request("DiscountID"))) Then
+        If component.Request("DoAction") = "ImageSave" And (fromAdmin = True OrElse Not component.Record_Owned_By_Other("DiscountSystem", "DiscountID", component.Request("DiscountID"))) Then
             component.Upload_Save_Record(GetModuleID, component.Request("DiscountID"), "ImageDir", "1")
         End If
 
         'Save the data file
-        If component.Request("DoAction") = "BarCodeSave" And (fromAdmin = True OrElse Not Discount_Owned_By_Other(component.Request("DiscountID"))) Then
+        If component.Request("DoAction") = "BarCodeSave" And (fromAdmin = True OrElse Not component.Record_Owned_By_Other("DiscountSystem", "DiscountID", component.Request("DiscountID"))) Then
             component.Upload_Save_Record(GetModuleID, component.Request("DiscountID"), "ImageDir", "2")
         End If
 
@@ -1087,13 +1087,6 @@ Public Class clsDiscounts
         End If
 
         PUB_Discounts_Search = StringBlock.HTMLsource
-    End Function
-
-    Private Function Discount_Owned_By_Other(ByVal DiscountID As String) As Boolean
-        Dim ModuleData As DataSet
-        ModuleData = control.ExecuteSQL(1, "SELECT DiscountID FROM DiscountSystem WHERE DiscountID=@p0 AND UserID<>@p1", DiscountID, component.Session_User_ID)
-        Discount_Owned_By_Other = ModuleData.Tables(0).Rows.Count > 0
-        ModuleData.Dispose()
     End Function
 #End Region
 

@@ -1,6 +1,6 @@
 ''' <summary>
 ''' clsFunctions, part 4: the newest-records readers, saving a record from the request, categories
-''' and uploads. clsDBOpen has no parameter path, so values in the SQL below go through FixWord.
+''' and uploads. Values in the SQL below go through FixWord or, in newer SQL, as parameters @p0, @p1.
 ''' </summary>
 Partial Public Class clsFunctions
 
@@ -253,6 +253,17 @@ Partial Public Class clsFunctions
             control.ExecuteSQL(0, "INSERT INTO " & strTable & " (" & strNames & ") VALUES(" & sSQL & ")")
         End If
     End Sub
+
+    ''' <summary>
+    ''' True when strTable holds the record strIDField = strID under another member's UserID: the
+    ''' member pages' saves and deletes stop there. strTable and strIDField are names from the code.
+    ''' </summary>
+    Public Function Record_Owned_By_Other(ByVal strTable As String, ByVal strIDField As String, ByVal strID As String) As Boolean
+        Dim control As New clsDBOpen
+        Dim ds As DataSet = control.ExecuteSQL(1, "SELECT " & strIDField & " FROM " & strTable & " WHERE " & strIDField & "=@p0 AND UserID<>@p1", strID, Session_User_ID())
+        Record_Owned_By_Other = ds.Tables(0).Rows.Count > 0
+        ds.Dispose()
+    End Function
 
     ''' <summary>
     ''' Deletes a module's record (the rows of strTable where any of strKeyFields holds strID) with

@@ -146,14 +146,7 @@ Public Class clsGuestbook
 
 		If fromAdmin = False Then
 			UserID = component.Session_User_ID
-			If component.Request("EntryID", True) <> "" Then
-				Dim ownerRS As DataSet = control.ExecuteSQL(1, "SELECT UserID FROM Guestbook WHERE EntryID=@p0", component.Request("EntryID", True))
-				If ownerRS.Tables(0).Rows.Count > 0 AndAlso component.openNull(ownerRS.Tables(0).Rows(0).Item("UserID")) <> UserID Then
-					ownerRS.Dispose()
-					Exit Sub
-				End If
-				ownerRS.Dispose()
-			End If
+			If component.Request("EntryID", True) <> "" AndAlso component.Record_Owned_By_Other("Guestbook", "EntryID", component.Request("EntryID", True)) Then Exit Sub
 		Else
 			If component.Request("UserID", True) <> "" Then
 				UserID = component.Request("UserID", True)

@@ -203,7 +203,7 @@ Public Class clsJobs
         Dim strFields As String
 
         If component.Request("NewRec", True) <> "Y" Then
-            If fromAdmin = False AndAlso control.ExecuteSQL(1, "SELECT CompanyID FROM JobListCompanies WHERE CompanyID=@p0 AND UserID<>@p1", component.Request("CompanyID", True), component.Session_User_ID).Tables(0).Rows.Count > 0 Then Exit Sub
+            If fromAdmin = False AndAlso component.Record_Owned_By_Other("JobListCompanies", "CompanyID", component.Request("CompanyID", True)) Then Exit Sub
             strID = component.Request("CompanyID", True)
             strSql = component.LangText("Company successfully edited in the job listings",True) & vbCrLf
             component.Activity_Write("EDITCOMPANY", strSql, GetModuleID, strID)

@@ -213,10 +213,7 @@ Public Class clsLibrary
             Call component.Activity_Write("ADDFILE", component.LangText("File has been successfully uploaded in the file libraries.") & vbNewLine, GetModuleID, strUniqueID)
         End If
 
-        If fromAdmin = False Then
-            Dim dsOwner As DataSet = control.ExecuteSQL(1, "SELECT UserID FROM LibrariesFiles WHERE FileID=@p0", strUniqueID)
-            If dsOwner.Tables(0).Rows.Count > 0 AndAlso component.openNull(dsOwner.Tables(0).Rows(0)("UserID")) <> component.Session_User_ID() Then Exit Sub
-        End If
+        If fromAdmin = False AndAlso component.Record_Owned_By_Other("LibrariesFiles", "FileID", strUniqueID) Then Exit Sub
 
         Call component.UpdateRecord("CatID,Field1,Field2,Field3,Field4,PortalID", "LibrariesFiles", "FileID", strUniqueID, "Approved|%|eDownload|$$|0|%|" & Val(component.Request("OfferPrice", True)), "Downloads|%|FileID|%|DatePosted|%|UserID|$$|0|%|" & strUniqueID & "|%|" & component.Format_Date(Date.Now(), 2) & "|%|" & component.Session_User_ID())
 

@@ -38,7 +38,7 @@ Public Class clsLinks
 
         End If
 
-        If fromAdmin = False AndAlso Link_Owned_By_Other(lngRecID) Then
+        If fromAdmin = False AndAlso component.Record_Owned_By_Other("LinksWebsites", "LinkID", lngRecID) Then
             Exit Sub
         End If
 
@@ -53,20 +53,6 @@ Public Class clsLinks
         End If
 
     End Sub
-
-    Private Function Link_Owned_By_Other(ByVal strLinkID As String) As Boolean
-
-        Dim rsData As DataSet
-        Dim blnOther As Boolean = False
-
-        rsData = control.ExecuteSQL(portalEnums.DBCommand.ExecuteReader, "SELECT UserID FROM LinksWebsites WHERE LinkID=@p0", strLinkID)
-        If rsData.Tables(0).Rows.Count > 0 Then
-            blnOther = (component.openNull(rsData.Tables(0).Rows(0)("UserID")) <> CStr(component.Session_User_ID))
-        End If
-        rsData.Dispose()
-
-        Return blnOther
-    End Function
 
     'Admin
     Public Function ADM_Links_Manage() As String

@@ -8,10 +8,7 @@ Partial Public Class clsRealEstate
         Dim strFld As String = "AgentID,PortalID,Title,MLSNumber,PropertyType,Status,StreetAddress,City,State,PostalCode,County,Country,YearBuilt,NumBedrooms,NumBathrooms,NumRooms,SQFeet,Type,Style,SizeMBedroom,SizeLivingRoom,SizeDiningRoom,SizeKitchen,SizeLot,Garage,Heating,FeatureInterior,FeatureExterior"
         Dim strSQL As String
 
-        If isAdmin = False Then
-            Dim ownData As DataSet = control.ExecuteSQL(1, "SELECT PropertyID FROM RStateProperty WHERE PropertyID=@p0 AND UserID<>@p1", component.Request("PropertyID", True), component.Session_User_ID())
-            If ownData.Tables(0).Rows.Count > 0 Then Exit Sub
-        End If
+        If isAdmin = False AndAlso component.Record_Owned_By_Other("RStateProperty", "PropertyID", component.Request("PropertyID", True)) Then Exit Sub
 
         If component.Request("NewRec", True) <> "Y" Then
             PropertyID = component.Request("PropertyID", True)

@@ -212,10 +212,7 @@ Public Class clsVouchers
             strURL = "vouchers.aspx?DoAction=Saved&CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&ListUnder=" & clsEncoding.UrlEncode(component.Request("ListUnder", True))
         End If
 
-        If fromAdmin = False Then
-            drAfield = control.ExecuteSQL(1, "SELECT VoucherID FROM Vouchers WHERE VoucherID=@p0 AND UserID<>@p1", component.Request("VoucherID", True), component.Session_User_ID())
-            If drAfield.Tables(0).Rows.Count > 0 Then Exit Sub
-        End If
+        If fromAdmin = False AndAlso component.Record_Owned_By_Other("Vouchers", "VoucherID", component.Request("VoucherID", True)) Then Exit Sub
 
         If component.Request("NewRec", True) <> "Y" Then
             strVoucherID = component.Request("VoucherID", True)
