@@ -19,7 +19,7 @@ Public Class clsReferrer
 		Dim drReferrals As DataRow
 
 		If component.Request("ReferralFrom") <> "" Then
-			dsReferrals = control.ExecuteSQL(1, "SELECT * FROM ReferralAddresses WHERE ToEmailAddress='" & component.FixWord(component.Request("ReferralTo")) & "'")
+			dsReferrals = control.ExecuteSQL(1, "SELECT * FROM ReferralAddresses WHERE ToEmailAddress=@p0 AND FromEmailAddress=@p1", component.Request("ReferralTo"), component.Request("ReferralFrom"))
 			If dsReferrals.Tables(0).Rows.Count > 0 AndAlso Not component.openBoolean(dsReferrals.Tables(0).Rows(0)("Visited")) Then
 				dsVisitors = New DataSet
 				dsVisitors = control.ExecuteSQL(1, "SELECT * FROM ReferralStats WHERE FromEmailAddress='" & component.FixWord(component.Request("ReferralFrom")) & "'")
