@@ -415,16 +415,16 @@ Public Class clsReplace
                     myStringBlock.Send("<td align=""center"" valign=""top"">" & component.openNull(dr("Quantity"), False) & "</td>")
                     myStringBlock.Send("<td align=""center"" valign=""top"" id=""itemprice" & component.openNull(dr("InvoiceProductID"), False) & """>" & component.Format_Currency(dItemPrice) & "</td>")
                     myStringBlock.Send("</tr>")
-                    ds2 = New DataSet
-                    ds2 = control.ExecuteSQL(1, "SELECT FieldValue FROM CustomFieldUsers WHERE UniqueID='" & component.FixWord(CStr(Current.Session("InvoiceID"))) & "' AND ModuleID='41' AND PortalID='" & component.intPortalID & "'")
-                    For Each dr2 In ds2.Tables(0).Rows
-                        myStringBlock.Send("<tr id=""Product" & component.openNull(dr("ProductID"), False) & "2"">")
-                        myStringBlock.Send("<td valign=""top"" colspan=""4""><span style=""padding-left:20px"">" & System.Web.HttpUtility.HtmlEncode(component.openNull(dr2("FieldValue"), False)) & "</span></td>")
-                        myStringBlock.Send("</tr>")
-                    Next
-                    ds2.Dispose()
                     dTotal = dTotal + dItemPrice
                 Next
+                ds2 = New DataSet
+                ds2 = control.ExecuteSQL(1, "SELECT FieldValue FROM CustomFieldUsers WHERE UniqueID='" & component.FixWord(CStr(Current.Session("InvoiceID"))) & "' AND ModuleID='41' AND PortalID='" & component.intPortalID & "'")
+                For Each dr2 In ds2.Tables(0).Rows
+                    myStringBlock.Send("<tr id=""Product" & component.openNull(dr("ProductID"), False) & "2"">")
+                    myStringBlock.Send("<td valign=""top"" colspan=""4""><span style=""padding-left:20px"">" & System.Web.HttpUtility.HtmlEncode(component.openNull(dr2("FieldValue"), False)) & "</span></td>")
+                    myStringBlock.Send("</tr>")
+                Next
+                ds2.Dispose()
                 myStringBlock.Send("<tr>")
                 myStringBlock.Send("<td colspan=""4""><div id=""NewProductList"" style=""width:500px""></div></td>")
                 myStringBlock.Send("</tr><tr class=""FieldsetBoxTitle"">")
