@@ -13,7 +13,7 @@ Public Class clsReports
 		If (component.Request("DoAction", True) <> "Print") Then
 			HttpContext.Current.Response.Clear()
 			HttpContext.Current.Response.Buffer = True
-			HttpContext.Current.Response.AddHeader("ContentType", "text/plain")
+			HttpContext.Current.Response.ContentType = "text/plain"
 			HttpContext.Current.Response.AddHeader("content-disposition", "attachment;filename=export.csv")
 		End If
 
@@ -124,7 +124,7 @@ Public Class clsReports
 				sb.Append("<tr><td width=""200"">" & component.LangText("Total Records:", True) & "</td><td width=""50"">" & iCounter & "</td></tr>")
 
 				sHead = Split(sXML, Chr(13) & Chr(10))
-				For i = 1 To UBound(sHead)
+				For i = 0 To UBound(sHead)
 					sValue = ""
 					If (sHead(i) <> "") Then
 						If (InStr(sHead(i), "<VALUE>", CompareMethod.Text) = 0) And (InStr(sHead(i), "</", CompareMethod.Text) = 0) Then
@@ -307,7 +307,7 @@ Public Class clsReports
 			myConn.Send("document.getElementById('helpText').innerHTML='" & component.LangText("Hide Additional SQL Functions Help", True) & "';")
 			myConn.Send("}}")
 			myConn.Send("function ChangeOption(svalue){")
-			myConn.Send("window.open('/cwadmin/admreports.aspx?DoAction=SelectFields&SqlStatement='+document.frmReports.SqlStatement.value+'&FieldName='+svalue+'&TopMenu=False&PortalID=" & component.intPortalID & "','dropdown','top=0,left=0,scrollbars=yes,menubar=no,height=400,width=300,resizable=no,toolbar=no,location=no,status=no')")
+			myConn.Send("window.open('/cwadmin/admreports.aspx?DoAction=SelectFields&SqlStatement='+encodeURIComponent(document.frmReports.SqlStatement.value)+'&FieldName='+svalue+'&TopMenu=False&PortalID=" & component.intPortalID & "','dropdown','top=0,left=0,scrollbars=yes,menubar=no,height=400,width=300,resizable=no,toolbar=no,location=no,status=no')")
 			myConn.Send("}")
 			myConn.Send("function updatePredefined()")
 			myConn.Send("{")
@@ -520,7 +520,7 @@ Public Class clsReports
 					myConn.Send("<tr class=""TableBody2"" onmouseover=""this.className='TableBodyHighlight'"" onmouseout=""this.className='TableBody2'"">")
 				End If
 
-				myConn.Send("<td onclick=""window.opener.document.frmReports.Body" & component.Request("FieldName", True) & ".value='" & myData.Tables(0).Columns(i).ColumnName.ToString & "';window.opener.document.frmReports.Head" & component.Request("FieldName", True) & ".value='" & ADM_Replace_Select_Fields(myData.Tables(0).Columns(i).ColumnName.ToString) & "';window.close();"" style=""cursor:pointer"">&nbsp;&nbsp;" & ADM_Replace_Select_Fields(myData.Tables(0).Columns(i).ColumnName.ToString) & "</td>")
+				myConn.Send("<td onclick=""window.opener.document.frmReports.Body" & Val(component.Request("FieldName", True)) & ".value='" & myData.Tables(0).Columns(i).ColumnName.ToString & "';window.opener.document.frmReports.Head" & Val(component.Request("FieldName", True)) & ".value='" & ADM_Replace_Select_Fields(myData.Tables(0).Columns(i).ColumnName.ToString) & "';window.close();"" style=""cursor:pointer"">&nbsp;&nbsp;" & ADM_Replace_Select_Fields(myData.Tables(0).Columns(i).ColumnName.ToString) & "</td>")
 				myConn.Send("</tr>")
 			Next
 			myData.Dispose()
@@ -534,7 +534,7 @@ Public Class clsReports
 					myConn.Send("<tr class=""TableBody2"" onMouseOver=""this.className='TableBodyHighlight'"" onMouseOut=""this.className='TableBody2'"">")
 				End If
 
-				myConn.Send("<td onclick=""window.opener.document.frmReports.Body" & component.Request("FieldName", True) & ".value='" & sHead(i) & "';window.opener.document.frmReports.Head" & component.Request("FieldName", True) & ".value='" & Replace(Replace(sHead(i), "{", ""), "}", "") & "';window.close();"" style=""cursor:pointer"">&nbsp;&nbsp;" & sHead(i) & "</td>")
+				myConn.Send("<td onclick=""window.opener.document.frmReports.Body" & Val(component.Request("FieldName", True)) & ".value='" & sHead(i) & "';window.opener.document.frmReports.Head" & Val(component.Request("FieldName", True)) & ".value='" & Replace(Replace(sHead(i), "{", ""), "}", "") & "';window.close();"" style=""cursor:pointer"">&nbsp;&nbsp;" & sHead(i) & "</td>")
 				myConn.Send("</tr>")
 			Next
 			myConn.Send("</table>")
@@ -686,7 +686,11 @@ Public Class clsReports
 				sField = component.openNull(myData3(sFieldName), False)
 		End Select
 
-		If (component.Request("DoAction", True) = "Print") Then sField = Replace(sField, vbCrLf, "<br/>")
+		If (component.Request("DoAction", True) = "Print") Then
+			sField = Replace(HttpUtility.HtmlEncode(sField), vbCrLf, "<br/>")
+		ElseIf InStr(sField, ",") > 0 Or InStr(sField, """") > 0 Or InStr(sField, vbCr) > 0 Or InStr(sField, vbLf) > 0 Then
+			sField = """" & Replace(sField, """", """""") & """"
+		End If
 
 		If (component.ParseXML(sField, sXML) <> "") Then
 			sSpaceInField = "<" & UCase(sField) & ">" & vbCrLf
@@ -701,7 +705,7 @@ Public Class clsReports
 			sXML = Replace(sXML, sSpaceInField, sXMLTemplate)
 		Else
 			sXML = sXML & "<" & UCase(sField) & ">" & vbCrLf
-			sXML = sXML & "<VALUE>" & i & "</VALUE>" & vbCrLf
+			sXML = sXML & "<VALUE>1</VALUE>" & vbCrLf
 			sXML = sXML & "</" & UCase(sField) & ">" & vbCrLf
 		End If
 
