@@ -34,7 +34,7 @@ Public Class clsReviews
                 End If
             Next
             If component.Request("Custom", True) = "No" Then
-                control.ExecuteSQL(0, "DELETE FROM UserReviewCustomOptions WHERE QuestionID='" & component.FixWord(component.Request("QuestionID", True)) & "'")
+                control.ExecuteSQL(0, "DELETE FROM UserReviewCustomOptions WHERE QuestionID=@p0", formQuestionID)
             End If
             If component.Request("QuestionID", True) <> "" Then
                 component.Redirect("/cwadmin/admreviews.aspx?DoAction=ModifyQuestion&CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&QuestionID=" & clsEncoding.UrlEncode(component.Request("QuestionID", True)) & "&PortalID=" & component.intPortalID & "")
@@ -433,7 +433,7 @@ Public Class clsReviews
                 If rsData.Tables(0).Rows.Count = i Then
                     Exit For
                 End If
-                If intName < intPerPage Then
+                If intName <= intPerPage Then
                     '******************
                     '** START SCRAPE **
                     '******************
@@ -575,7 +575,7 @@ Public Class clsReviews
             Else
                 lngRating = 0
             End If
-            strQuestions = Split(component.RemoveHTML(component.Request("Question" & component.openNull(rsRow.Item("QuestionID")), True)), "Question")
+            strQuestions = New String() {component.RemoveHTML(component.Request("Question" & component.openNull(rsRow.Item("QuestionID")), True))}
             control.ExecuteSQL(0, "INSERT INTO UserReviewAnswers (ReviewID, AnswerID, CatID, QuestionID, Answer, Rating, UserID, PortalID) VALUES('" & component.FixWord(strReviewID) & "','" & GetIdentity() & "','" & component.FixWord(component.Request("CatID", True)) & "', '" & component.FixWord(component.openNull(rsRow.Item("QuestionID"))) & "', '" & component.FixWord(strQuestions(0)) & "', '" & lngRating & "','" & component.Session_User_ID & "','" & component.intPortalID & "')")
         Next
         rsData.Dispose()		
@@ -595,7 +595,7 @@ Public Class clsReviews
             strOutput.Send("<br/>&nbsp;&nbsp;&nbsp;<b>" & component.openNull(rsData.Tables(0).Rows(0).Item("Questions")) & "</b><br/><br/>")
         End If
         rsData.Dispose()
-        rsData = control.ExecuteSQL(1, "SELECT * FROM UserReviewAnswers WHERE QuestionID='" & component.FixWord(component.Request("QuestionID", True)) & "' ORDER BY AnswerID")
+        rsData = control.ExecuteSQL(1, "SELECT * FROM UserReviewAnswers WHERE QuestionID=@p0" & IIf(component.Request("CatID", True) <> "", " AND CatID=@p1", "").ToString() & " ORDER BY AnswerID", component.Request("QuestionID", True), component.Request("CatID", True))
         If rsData.Tables(0).Rows.Count <= 0 Then
             strOutput.Send("<p class=""errorMsg"">" & component.LangText("No one has wrote any reviews in this category.") & "</p>")
         Else
