@@ -136,6 +136,7 @@ Public Class clsRewriteURL
 					If dsURL2.Tables(0).Rows.Count = 0 Then
 						boolIsArticle = True
 					Else
+						boolIsArticle = False
 						' Articles match the plain ".aspx" name with no module suffix. The
 						' "_35.aspx" form is tried only when no article has this ID.
 						If currentURL = LCase(strISAPIURL & cFunctions.openNull(row("ISAPIURL")) & ".aspx") Then
