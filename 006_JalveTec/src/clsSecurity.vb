@@ -840,7 +840,7 @@ Public Class clsSecurity
                 If component.openBoolean(pRow("Activated")) = True Then
                     SecurityGroup = SecurityGroup & "<" & ArrayList(intCount) & ">" & clsEncoding.HTMLEncode(System.Web.HttpContext.Current.Request(ArrayList(intCount))) & "</" & ArrayList(intCount) & ">"
                 Else
-                    SecurityGroup = SecurityGroup & "<" & ArrayList(intCount) & ">" & clsEncoding.HTMLEncode(component.ParseXML(ArrayList(intCount), component.Security_Default_XML())) & "</" & ArrayList(intCount) & ">"
+                    SecurityGroup = SecurityGroup & "<" & ArrayList(intCount) & ">" & clsEncoding.HTMLEncode(component.Security(ArrayList(intCount))) & "</" & ArrayList(intCount) & ">"
                 End If
             Next
             SecurityGroup = SecurityGroup & "</MODULE" & ModuleID & ">"
