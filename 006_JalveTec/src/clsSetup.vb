@@ -435,7 +435,7 @@ Public Class clsSetup
             strX = Split(Settings_Array(lngModuleID, "ValueType"), "||")
 
 
-            strDFault = strDFault & "<ROOTLEVEL>" & vbCrLf
+            If strDFault = "" Then strDFault = "<ROOTLEVEL>" & vbCrLf
 
             strDFault = strDFault & "<MODULE" & lngModuleID & ">" & vbCrLf
             For i = 0 To UBound(strVariable)
