@@ -43,7 +43,7 @@ Public Class clsSiteLooks
                 FileSystemObject.CreateFolder(clsEncoding.UrlDecode(component.Request("CurrentDir", True)) & component.Request("DirectoryName", True))
             Else
                 tmpSource.Send("<script type=""text/javascript"" language=""JavaScript"">")
-                tmpSource.Send("alert('" & component.LangText("Error creating directory", True) & "\n\n" & clsEncoding.UrlDecode(component.Request("CurrentDir", True)) & component.Request("DirectoryName", True) & "');")
+                tmpSource.Send("alert('" & component.LangText("Error creating directory", True) & "\n\n'+unescape('" & clsEncoding.EscQuotes(clsEncoding.UrlDecode(component.Request("CurrentDir", True)) & component.Request("DirectoryName", True)) & "'));")
                 tmpSource.Send("</script>")
             End If
         Else
@@ -190,8 +190,8 @@ Public Class clsSiteLooks
         End If
 
         If component.Request("DoAction", True) = "OpenFolder" Then
-            portalDir = component.Request("Directory", True)
-            portalIndent = component.Request("sublevel", True) & "0"
+            If component.Request("Directory", True) = portalDir OrElse IsUnderLooksDir(component.Request("Directory", True)) Then portalDir = component.Request("Directory", True) Else portalDir = ""
+            portalIndent = CStr(Val(component.Request("sublevel", True)) * 10)
         End If
 
         If FileSystemObject.FolderExists(portalDir) Then
@@ -224,13 +224,13 @@ Public Class clsSiteLooks
                     subFolder = FileSystemObject.GetFolder(portalDir & folder.Name & "\", "", "")
                     iLoop += 1
                     If component.Request("parent", True) <> "" Then
-                        folderLink = CStr(component.Request("parent", True) & folder.Name & CStr(Val(Val(component.Request("sublevel", True)) + 1)) & CStr(iLoop))
+                        folderLink = CStr(System.Text.RegularExpressions.Regex.Replace(component.Request("parent", True), "['""\\<>&\r\n]", "") & folder.Name & CStr(Val(Val(component.Request("sublevel", True)) + 1)) & CStr(iLoop))
                     Else
                         folderLink = CStr(folder.Name & folder.Name & CStr(Val(Val(component.Request("sublevel", True)) + 1)) & CStr(iLoop))
                     End If
                     If portalIndent <> "0" Then tmpSource.Send("<img src=""/images/admin/spacer.gif"" border=""0"" style=""width:" & portalIndent & "px;height:15px;"" id=""indent" & iLoop & """/>")
                     If subFolder.SubFolders.Count > 0 Then
-                        tmpSource.Send(component.insImage("/images/admin/tree/fm_close.gif", "Close Folder", "", "", True, "subs" & folderLink, " onclick=""fm_uploadUpdate(unescape('" & clsEncoding.EscQuotes(portalDir & folder.Name & "\") & "'),'" & CStr(Val(Val(component.Request("sublevel", True)) + 1)) & "','" & folderLink & "');fm_expandTree('" & clsEncoding.UrlEncode(portalDir & folder.Name & "\") & "','" & CStr(iLoop) & "','" & CStr(Val(Val(component.Request("sublevel", True)) + 1)) & "','" & folderLink & "','" & folder.Name & "','no','" & clsEncoding.UrlEncode(portalDir & folder.Name & "\") & "','" & component.intPortalID & "')"" style=""cursor:pointer;"""))
+                        tmpSource.Send(component.insImage("/images/admin/tree/fm_close.gif", "Close Folder", "", "", True, "subs" & folderLink, " onclick=""fm_uploadUpdate(unescape('" & clsEncoding.EscQuotes(portalDir & folder.Name & "\") & "'),'" & CStr(Val(Val(component.Request("sublevel", True)) + 1)) & "','" & folderLink & "');fm_expandTree('" & clsEncoding.UrlEncode(portalDir & folder.Name & "\") & "','" & CStr(iLoop) & "','" & CStr(Val(Val(component.Request("sublevel", True)) + 1)) & "','" & folderLink & "','" & folder.Name & "','no','" & component.intPortalID & "')"" style=""cursor:pointer;"""))
                         tmpSource.Send("<span onclick=""fm_uploadUpdate(unescape('" & clsEncoding.EscQuotes(portalDir & folder.Name & "\") & "'),'" & CStr(Val(Val(component.Request("sublevel", True)) + 1)) & "','" & folderLink & "');fm_expandTree('" & clsEncoding.UrlEncode(portalDir & folder.Name & "\") & "','" & CStr(iLoop) & "','" & CStr(Val(Val(component.Request("sublevel", True)) + 1)) & "','" & folderLink & "','" & folder.Name & "','no','" & component.intPortalID & "');"" style=""cursor:pointer;"">")
                     Else
                         tmpSource.Send("<img src=""/images/admin/spacer.gif"" border=""0"" style=""width:10px;height:15px;"" id=""blank" & iLoop & """/>")
@@ -318,6 +318,7 @@ Public Class clsSiteLooks
         End If
 
         If component.Request("Directory", True) <> "" Then portalDir = clsEncoding.UrlDecode(component.Request("Directory", True))
+        If portalDir <> parentDir AndAlso Not IsUnderLooksDir(portalDir) Then portalDir = ""
 
         If FileSystemObject.FolderExists(portalDir) Then
             tmpSource.Send(component.startTable(0))
@@ -434,7 +435,7 @@ Public Class clsSiteLooks
         End If
 
         If FileSystemObject.FileExists(baseDir & "Predefined\" & sTemplate) And FileSystemObject.FileExists(baseDir & "Predefined\" & sTemplate & ".vb") Then
-            If FileSystemObject.FileExists(portalDir & "template.master") And FileSystemObject.FileExists(portalDir & "template.master.vb") Then
+            If FileSystemObject.FolderExists(portalDir) Then
 
                 If Not FileSystemObject.FolderExists(component.GetDirValue("SkinsDir", False) & "backups") Then
                     FileSystemObject.CreateFolder(component.GetDirValue("SkinsDir", False) & "backups")
