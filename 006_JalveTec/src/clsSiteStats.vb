@@ -38,12 +38,12 @@ Public Class clsSiteStats
         'display the monthly stats
         '**************************************************
         SBStats.Send("<table><tr><td valign=""top"">")
-        'get the page views of the past year
-        sSQL = "SELECT PageViews FROM PageStats " _
-        & "WHERE PortalID='" & component.intPortalID & "' " _
-        & "AND StatDate BETWEEN '" & component.Format_Date(CStr(DateAdd(DateInterval.Year, -1, Date.Today.Date)), 1, 0) & "' " _
-        & "AND '" & component.Format_Date(CStr(Date.Today.Date), 1, 0) & "'"
-        ' The sum of PageViews over the last year is the denominator for every monthly
+        'get the page views of every month in the latest year with stats for that month
+        sSQL = "SELECT PageViews FROM PageStats AS p " _
+        & "WHERE p.PortalID='" & component.intPortalID & "' " _
+        & "AND Year(p.StatDate)=(SELECT MAX(Year(q.StatDate)) FROM PageStats AS q " _
+        & "WHERE q.PortalID=p.PortalID AND Month(q.StatDate)=Month(p.StatDate))"
+        ' The sum of PageViews over all shown months is the denominator for every monthly
         ' percentage.
         ViewDataSet = control.ExecuteSQL(1, sSQL)
         For Each ViewRow As DataRow In ViewDataSet.Tables(0).Rows
@@ -129,7 +129,7 @@ Public Class clsSiteStats
             ViewDataSet.Dispose()
             If uniqueViews > 0 Then
                 idx += 1
-                ' The month's page views are a share of the past year's total, rounded to a
+                ' The month's page views are a share of the shown months' total, rounded to a
                 ' whole number by CLng. For example, 250 of 1000 gives 25.
                 valueNum = CLng((uniqueViews / pageViewTotal) * 100)
                 ' The current month's row is highlighted. The match is by month name only, so
@@ -190,7 +190,7 @@ Public Class clsSiteStats
             'get the total page views of the past days
             sSQL = "SELECT PageViews FROM PageStats " _
             & "WHERE PortalID='" & component.intPortalID & "' " _
-            & "AND (StatDate='" & component.Format_Date(CStr(Date.Today.Date.AddDays(-rDay)), 1, 0) & "' " _
+            & "AND (StatDate='" & component.Format_Date(CStr(Date.Today.Date.AddDays(-6)), 1, 0) & "' " _
             & "OR StatDate='" & component.Format_Date(CStr(Date.Today.Date.AddDays(-5)), 1, 0) & "' " _
             & "OR StatDate='" & component.Format_Date(CStr(Date.Today.Date.AddDays(-4)), 1, 0) & "' " _
             & "OR StatDate='" & component.Format_Date(CStr(Date.Today.Date.AddDays(-3)), 1, 0) & "' " _
