@@ -34,7 +34,7 @@ Public Class clsSitemap
             oResults = control.ExecuteSQL(1, "SELECT * FROM ModulesNPages WHERE MenuID <> 0 AND Enable=1 AND Activated=1 AND UserPageName <> '' ORDER BY MenuID, Weight, LinkText")
             If oResults.Tables(0).Rows.Count > 0 Then
                 ' A new heading opens whenever a row's MenuID differs from this value.
-                MenuID = 10
+                MenuID = 0
                 For Each oRow As DataRow In oResults.Tables(0).Rows
                     ' Builds the setting key from the menu number, e.g. MenuID 3 reads
                     ' "Menu3Sitemap".
@@ -70,7 +70,9 @@ Public Class clsSitemap
                     ' map.
                     MenuID = CLng(component.openNull(oRow.Item("MenuID"), False))
                 Next
-                response.Send("</ul>")
+                If count > 0 Then
+                    response.Send("</ul>")
+                End If
             End If
 
             oResults.Dispose()
@@ -80,7 +82,7 @@ Public Class clsSitemap
             ' (portal 7 matches "|3|7|"), or marked "|-1|" as shared.
             oResults = control.ExecuteSQL(1, "SELECT * FROM PortalPages WHERE MenuID <> 0 AND Enable='1' AND Activated='1' AND UserPageName <> '' AND (PortalID='" & component.intPortalID & "' OR PortalIDs LIKE '%|" & component.intPortalID & "|%' OR PortalIDs LIKE '%|-1|%') ORDER BY MenuID, Weight, LinkText")
             If oResults.Tables(0).Rows.Count > 0 Then
-                MenuID = 10
+                MenuID = 0
                 For Each oRow As DataRow In oResults.Tables(0).Rows
 
                     count += 1
