@@ -328,6 +328,10 @@ Public Class clsTeleconference
             strBodyHeight As String = "510"
         Dim strRoomName As String = "", dsRoom As DataSet
 
+        If Not CanAccessRoom() Then
+            USR_Chat_Load = "<p class=""errorMsg"">" & component.LangText("Sorry, you do not have access to enter this chat room", True) & "</p>"
+            Exit Function
+        End If
         If Val(component.Request("RoomID", True)) = 0 Then
             strRoomName = component.LangText("Main Chat Room", True)
         Else
@@ -443,6 +447,7 @@ Public Class clsTeleconference
 
     Public Sub USR_Chat_Message_Save()
         '<< SAVE THE MESSAGE >>
+        If Not CanAccessRoom() Then Exit Sub
         control.ExecuteSQL(0, "INSERT INTO ChatMessages (MessageID,RoomID,DatePosted,ToUserID,FromUserID,Message) VALUES('" & _
         GetIdentity() & "','" & component.FixWord(component.Request("RoomID", True)) & "',getDate(),'" &
         component.FixWord(component.Request("ToUserID", True)) & "','" & component.Session_User_ID() &
@@ -451,6 +456,10 @@ Public Class clsTeleconference
 
     Public Function USR_Chat_Frame_Window() As String
         Dim strHTML = New StringBlock(), dsMsgs As DataSet
+        If Not CanAccessRoom() Then
+            USR_Chat_Frame_Window = ""
+            Exit Function
+        End If
         control.ExecuteSQL(0, "UPDATE OnlineUsers SET isChatting='1',LastActive=getDate(),RoomID='" & _
         component.FixWord(component.Request("RoomID", True)) & "' WHERE UserID='" & _
         component.Session_User_ID() & "'")
@@ -496,6 +505,13 @@ Public Class clsTeleconference
         Next
         dsUsers.Dispose()
         USR_Chat_Frame_Users = strHTML.HTMLsource
+    End Function
+
+    Private Function CanAccessRoom() As Boolean
+        Dim dsRoom As DataSet = control.ExecuteSQL(1, "SELECT AccessKeys FROM ChatRooms WHERE RoomID=@p0", component.Request("RoomID", True))
+        CanAccessRoom = True
+        If dsRoom.Tables(0).Rows.Count > 0 Then CanAccessRoom = component.CompareKeys(component.openNull(dsRoom.Tables(0).Rows(0).Item("AccessKeys")), True)
+        dsRoom.Dispose()
     End Function
 #End Region
 End Class
