@@ -42,10 +42,10 @@ Public Class clsTopCMM
 			HttpContext.Current.Response.End()
 		End If
 
-		rs = control.ExecuteSQL(1, "SELECT UserID,Password,BirthDate,Male,State FROM Members WHERE Username='" & component.FixWord(uname) & "' AND Password='" & component.FixWord(pword) & "'")
+		rs = control.ExecuteSQL(1, "SELECT UserID,Password,BirthDate,Male,State,Active,Deleted FROM Members WHERE Username='" & component.FixWord(uname) & "' AND Password='" & component.FixWord(pword) & "'")
 
 		If rs.Tables(0).Rows.Count = 0 Then
-			sGetInfo = sAccountDeleted
+			sGetInfo = sLoginFailed
 		Else
 			Dim _password As Object = component.openNull(rs.Tables(0).Rows(0)("Password"), False)
 			If _password = pword Then
@@ -62,6 +62,11 @@ Public Class clsTopCMM
 				End If
 
 				sGetInfo = sLoginOK & "|a=" & sAge & "&s=" & sGender & "&l=" & component.openNull(rs.Tables(0).Rows(0)("State"), False)
+				If component.openBoolean(rs.Tables(0).Rows(0)("Deleted")) Then
+					sGetInfo = sAccountDeleted
+				ElseIf Not component.openBoolean(rs.Tables(0).Rows(0)("Active")) Then
+					sGetInfo = sAccountNotActive
+				End If
 			Else
 				sGetInfo = sLoginFailed
 			End If
@@ -78,7 +83,7 @@ Public Class clsTopCMM
 		Dim rsFriend As DataRow
 		Dim rsStranger As DataRow
 
-		HttpContext.Current.Response.AddHeader("ContentType", "text/xml")
+		HttpContext.Current.Response.ContentType = "text/xml"
 
 		component.send("<?xml version=""1.0"" encoding=""utf-8""?>")
 		component.send("<UD>")
@@ -94,7 +99,7 @@ Public Class clsTopCMM
 		component.send("</g>")
 		component.send("<g n=""stranger"">")
 
-		rs = control.ExecuteSQL(1, "SELECT M.Username FROM Members AS M WHERE M.UserID NOT IN (SELECT M.UserID FROM FriendsList AS FL,Members AS M WHERE M.UserID=FL.AddedUserID AND FL.UserID='" & component.FixWord(component.GetUserID(component.Request("username", True))) & "' AND M.Active='1' AND M.Deleted='0')")
+		rs = control.ExecuteSQL(1, "SELECT M.Username FROM Members AS M WHERE M.UserID NOT IN (SELECT M.UserID FROM FriendsList AS FL,Members AS M WHERE M.UserID=FL.AddedUserID AND FL.UserID='" & component.FixWord(component.GetUserID(component.Request("username", True))) & "') AND M.Active='1' AND M.Deleted='0'")
 		For Each rsStranger In rs.Tables(0).Rows
 			If component.Request("username", True) <> component.openNull(rsStranger("Username"), False) Then
 				component.send("<u n=""" & clsEncoding.HTMLEncode(component.openNull(rsStranger("Username"), False)) & """/>")
