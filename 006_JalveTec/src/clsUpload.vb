@@ -65,7 +65,7 @@ Public Class clsUpload
                 If index = 0 Then
                     oFile = context.Request.Files.Get(0)
                 Else
-                    oFile = context.Request.Files.Get(1)
+                    oFile = context.Request.Files.Get(index)
                 End If
 
                 If oFile.FileName <> "" Then
@@ -89,7 +89,7 @@ Public Class clsUpload
                         If oFile.ContentLength > (lMaxImageSize * 1024) And component.CompareKeys("2", False, "") = False And component.Request("FileType", True) <> "All" And component.Request("FileType", True) <> "Audio" Then
                             sb.Send(component.LangText("File is bigger than ~~" & lMaxImageSize & "~~ KB", True) & "<br/>")
                             bError = True
-                        End If
+                        Else
 
                         If component.Request("NoRename", True) = "True" Then
                             arrSPLIT = Split(oFile.FileName, "\")
@@ -99,6 +99,7 @@ Public Class clsUpload
                             sUploadFile = Path.GetFileName(Guid.NewGuid().ToString & sExtension)
                         End If
 
+                        Err.Clear()
                         oFile.SaveAs(sUploadDIR & sUploadFile)
 
                         If component.Request("FileType", True) <> "All" And component.Request("NoResize", True) <> "True" And component.Request("FileType", True) <> "Audio" Then
@@ -108,6 +109,13 @@ Public Class clsUpload
                         If component.Request("NoResize", True) = "True" And component.Request("FileType", True) <> "All" And component.Request("FileType", True) <> "Audio" Then
                             FileObject.CopyFile(sUploadDIR & sUploadFile, sUploadDIR & "thumb_" & sUploadFile)
                             FileObject.CopyFile(sUploadDIR & sUploadFile, sUploadDIR & "large_" & sUploadFile)
+                        End If
+
+                        If Err.Number <> 0 Then
+                            sb.Send(component.LangText("File could not be saved", True) & "<br/>")
+                            bError = True
+                            Err.Clear()
+                        End If
                         End If
 
                     End If
@@ -275,6 +283,8 @@ Public Class clsUpload
 
         End If
 
+        img.Dispose()
+
     End Sub
 
 
@@ -295,6 +305,9 @@ Public Class clsUpload
         objDS.Dispose()
 
         sLoadString = component.ParseXML("MODULE" & iModuleID & sVariable, sLoadString)
+
+        iWidth = 85
+        iHeight = 0
 
         If component.ParseXML("ENABLE", sLoadString) = "Yes" Then
             iWidth = Val(component.ParseXML("WIDTH", sLoadString))
