@@ -771,9 +771,10 @@ Public Class clsVAR
                 objStringBlock.Send("<br/>" & component.openNull(DR("Description")))
                 objStringBlock.Send("<br/>" & component.InsButton("Add to Cart", component.Add_Cart(component.openNull(DR("ProductID")), GetModuleID)))
                 objStringBlock.Send("</td>")
-                If intCount Mod 2 = 0 Then objStringBlock.Send("</tr>")
+                If intCount Mod 2 = 1 Then objStringBlock.Send("</tr>")
                 intCount = intCount + 1
             Next
+            If intCount Mod 2 = 1 Then objStringBlock.Send("</tr>")
             objStringBlock.Send("</table>")
             objStringBlock.Send("<br/>")
         End If
@@ -805,9 +806,10 @@ Public Class clsVAR
                 objStringBlock.Send("<br/>" & strDesc)
                 objStringBlock.Send("<br/>" & component.InsButton("Add to Cart", component.Add_Cart(component.openNull(DR("ProductID")), GetModuleID)))
                 objStringBlock.Send("</td>")
-                If intCount Mod 2 = 0 Then objStringBlock.Send("</tr>")
+                If intCount Mod 2 = 1 Then objStringBlock.Send("</tr>")
                 intCount = intCount + 1
             Next
+            If intCount Mod 2 = 1 Then objStringBlock.Send("</tr>")
             objStringBlock.Send("</table>")
             objStringBlock.Send("<br/>")
         End If
