@@ -64,6 +64,10 @@ Public Class clsVerification
   context.Response.ContentType = "image/jpeg"
   img.Save(context.Response.OutputStream, ImageFormat.Jpeg)
 
+  font.Dispose()
+  br.Dispose()
+  brush.Dispose()
+  g.Dispose()
   img.Dispose()
   GenerateVCodeImage = sText
  End Function
