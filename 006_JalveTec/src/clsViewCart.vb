@@ -110,7 +110,7 @@ Public Class clsViewCart
 
                 Else
 
-                    dblTax += component.Format_Double(component.openNull(DataRow("UnitPrice"), False)) + component.Format_Double(component.openNull(DataRow("RecurringPrice"), False))
+                    dblTax += (component.Format_Double(component.openNull(DataRow("UnitPrice"), False)) + component.Format_Double(component.openNull(DataRow("RecurringPrice"), False))) * Val(component.openNull(DataRow("Quantity"), False))
 
                 End If
 
@@ -413,7 +413,7 @@ Public Class clsViewCart
 
                 Else
 
-                    dblTax += component.Format_Double(component.openNull(DataRow("UnitPrice"), False)) + component.Format_Double(component.openNull(DataRow("RecurringPrice"), False))
+                    dblTax += (component.Format_Double(component.openNull(DataRow("UnitPrice"), False)) + component.Format_Double(component.openNull(DataRow("RecurringPrice"), False))) * Val(component.openNull(DataRow("Quantity"), False))
 
                 End If
 
@@ -508,7 +508,7 @@ Public Class clsViewCart
 
             'Buttons
             sTemp.Send("<p align=""center"" id=""cartButtons"">")
-            If component.Request("ContinueURL", True) <> "" Then
+            If component.Request("ContinueURL", True) <> "" AndAlso IsLocalURL(component.Request("ContinueURL", True)) Then
                 sTemp.Send(component.InsButton("Continue Shopping", component.Request("ContinueURL", True), "", "", "", "", ""))
             End If
             sTemp.Send(component.InsButton("View Cart", "javascript:jsViewCart()", "", "", "", "display:none", "shopcart_view"))
@@ -916,7 +916,7 @@ Public Class clsViewCart
             msp.Customer.Email = component.GetUserInformation("EmailAddress", "")
             msp.Transaction.Currency = "EUR"
             msp.Transaction.ID = GetInvoiceID
-            msp.Transaction.Amount = Replace(intSetup, ",", "")
+            msp.Transaction.Amount = Replace(intSetup + recurPrice, ",", "")
             msp.Transaction.Description = "Order #" & GetInvoiceID
             msp.Transaction.Items = "Order #" & GetInvoiceID
             Dim transactionUrl As String = msp.StartTransaction()
@@ -1059,7 +1059,7 @@ Public Class clsViewCart
 
             For Each DataRow As System.Data.DataRow In rst.Tables(0).Rows()
 
-                If component.Format_Double(HttpContext.Current.Request(component.openNull(DataRow("InvoiceProductID"), False))) = 0 Then
+                If component.Format_Double(HttpContext.Current.Request(component.openNull(DataRow("InvoiceProductID"), False))) <= 0 Then
 
                     If component.openNull(DataRow("ProductID"), False) <> "" Then
                         control.ExecuteSQL(0, "DELETE FROM CustomFieldUsers WHERE UniqueID='" & component.openNull(DataRow("ProductID"), True) & "' AND UserID='" & component.openNull(DataRow("InvoiceProductID"), True) & "'")
@@ -1128,7 +1128,7 @@ Public Class clsViewCart
 
         End If
 
-        rst = control.ExecuteSQL(1, "SELECT PriceType,PriceOff FROM DiscountSystem WHERE DiscountCode='" & component.FixWord(sDiscountCode) & "' AND Quantity > 0")
+        rst = control.ExecuteSQL(1, "SELECT PriceType,PriceOff FROM DiscountSystem WHERE DiscountCode=@p0" & IIf(doRedirect, " AND Quantity > 0", ""), sDiscountCode)
         If rst.Tables(0).Rows.Count = 0 Then
 
             If doRedirect Then component.Redirect("viewcart.aspx?Discount=Error&ContinueURL=" & clsEncoding.UrlEncode(component.Request("ContinueURL", True)))
@@ -1150,7 +1150,7 @@ Public Class clsViewCart
 
             End If
 
-            control.ExecuteSQL(0, "UPDATE DiscountSystem SET Quantity=Quantity-1 WHERE DiscountCode='" & component.FixWord(sDiscountCode) & "'")
+            If doRedirect Then control.ExecuteSQL(0, "UPDATE DiscountSystem SET Quantity=Quantity-1 WHERE DiscountCode='" & component.FixWord(sDiscountCode) & "'")
             control.ExecuteSQL(0, "INSERT INTO Invoices_Products (InvoiceProductID,InvoiceID,ProductID,ModuleID,ProductName,UnitPrice,RecurringPrice,RecurringCycle,isRecurring,Quantity,AffiliateUnitPrice,AffiliateRecurringPrice,ExcludeAffiliate,PortalID,Handling) VALUES ('" & GetIdentity() & "','" & component.FixWord(GetInvoiceID) & "','','5','" & component.FixWord(component.LangText("Discount Code (Code: ~~" & sDiscountCode & "~~)", True)) & "','-" & component.FixWord(NewPrice) & "','0','1m','0','1','" & component.FixWord(NewPrice) & "','0','0','" & component.FixWord(component.intPortalID) & "','0')")
             control.ExecuteSQL(0, "UPDATE Invoices SET DiscountCode='" & component.FixWord(sDiscountCode) & "' WHERE InvoiceID='" & component.FixWord(GetInvoiceID) & "' AND OrderStatus='0' AND inCart='1'")
             If doRedirect Then component.Redirect("viewcart.aspx?ContinueURL=" & clsEncoding.UrlEncode(component.Request("ContinueURL", True)))
@@ -1160,5 +1160,21 @@ Public Class clsViewCart
         rst.Dispose()
 
     End Sub
+
+    Private Function IsLocalURL(ByVal sURL As String) As Boolean
+
+        Dim sCheck As String = Trim(sURL).Replace("\", "/")
+        For Each c As Char In sCheck
+            If Char.IsControl(c) Then Return False
+        Next
+        If sCheck.StartsWith("//") Then Return False
+        Dim iColon As Integer = sCheck.IndexOfAny(New Char() {":"c, "&"c})
+        Dim iEnd As Integer = sCheck.IndexOfAny(New Char() {"/"c, "?"c, "#"c})
+        If iColon < 0 Or (iEnd >= 0 And iEnd < iColon) Then Return True
+        Dim oURL As Uri = Nothing
+        If Not Uri.TryCreate(sCheck, UriKind.Absolute, oURL) Then Return False
+        Return (oURL.Scheme = Uri.UriSchemeHttp Or oURL.Scheme = Uri.UriSchemeHttps) And String.Compare(oURL.Host, HttpContext.Current.Request.Url.Host, True) = 0
+
+    End Function
 
 End Class
