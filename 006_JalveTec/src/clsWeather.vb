@@ -107,6 +107,7 @@ Public Class clsWeather
         End If
 
         objXTR = New XmlTextReader(strURL)
+        Try
 
         objXTR.WhitespaceHandling = WhitespaceHandling.Significant
         objXTR.DtdProcessing = DtdProcessing.Ignore
@@ -119,7 +120,10 @@ Public Class clsWeather
                 objStringBlock.Send(Replace(Replace(objXTR.Value, "(provided by The Weather Channel)", ""), "Full Forecast at Yahoo! Weather", "") & "<br/>")
             End If
         Loop
-        objXTR.Close()
+
+        Finally
+            objXTR.Close()
+        End Try
 
         objStringBlock.Send("</p>")
 
