@@ -450,7 +450,7 @@ Public Class clsWebPages
                     End If
                 End If : DS.Dispose()
                 If strAction = "" Then
-                    strAction = component.Request("Sel2")
+                    strAction = component.Security("AdminEditPage")
                 End If
                 If strAction = "" Then
                     Call component.Redirect("/cwadmin/error.aspx?ErrorID=19519195") : Exit Sub
