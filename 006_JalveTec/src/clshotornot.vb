@@ -125,7 +125,7 @@ Public Class clsHotOrNot
     End Function
 
     Public Sub ADM_Hot_Reset()
-        control.ExecuteSQL(0, "UPDATE Uploads SET UserRates='0',TotalRates='0' WHERE ModuleID='63' AND Approved='1' AND isTemp='0'")
+        control.ExecuteSQL(0, "UPDATE Uploads SET UserRates='0',TotalRates='0' WHERE (ModuleID='63' OR ModuleID='40') AND Approved='1' AND isTemp='0'")
         control.ExecuteSQL(0, "DELETE FROM Activities WHERE ModuleID='" & GetModuleID & "' AND ActType='RATING'")
         Exit Sub
     End Sub
@@ -154,7 +154,7 @@ Public Class clsHotOrNot
         If component.Request("UploadID", True) <> "" And component.Request("DoAction", True) = "Rate" Then
             If Not component.Check_Rating(GetModuleID, component.Request("UploadID", True), "") Then
                 DS = control.ExecuteSQL(1, "SELECT UserRates,TotalRates FROM Uploads WHERE UploadID='" & component.FixWord(component.Request("UploadID", True)) & "' AND (ModuleID='63' OR ModuleID='40') AND Approved='1' AND isTemp='0'")
-                If DS.Tables(0).Rows.Count > 0 Then
+                If DS.Tables(0).Rows.Count > 0 AndAlso Val(component.Request("Rate", True)) >= 1 AndAlso Val(component.Request("Rate", True)) <= 10 Then
                     control.ExecuteSQL(0, "UPDATE Uploads SET UserRates=UserRates + " & Val(component.Request("Rate", True)) & ",TotalRates=TotalRates+1 WHERE UploadID='" & component.FixWord(component.Request("UploadID", True)) & "' AND (ModuleID='63' OR ModuleID='40') AND Approved='1' AND isTemp='0'")
                     component.Write_Rating(GetModuleID, component.Request("UploadID", True), "")
 
