@@ -128,6 +128,22 @@ Public Class SiteAdminTests
     End Sub
 
     <Fact>
+    Public Sub ReportTotalsCountEveryValueAndExportQuotesCommas()
+        SignUp("hal", "hal@example.com")
+        site.Scalar("UPDATE Members SET LastName='Smith, Jr', AccessKeys='|3|,|4|' WHERE Username='hal'")
+        Dim b As Browser = Admin()
+        Dim form As String = b.Follow(b.Get("cwadmin/admreports.aspx?PortalID=0"), "Add Report")
+        b.Submit(form, "frmReports", New Dictionary(Of String, String) From {{"ReportTitle", "Hal"}, {"SqlStatement", "SELECT Username,LastName,AccessKeys FROM Members WHERE Username='hal'"}, {"Head1", "Name"}, {"Body1", "Username"}, {"Body2", "LastName"}, {"Body3", "AccessKeys"}})
+        Dim report As String = CStr(site.Scalar("SELECT ID FROM Scripts WHERE Description='Hal'"))
+        ' Each value is counted once: the first one too, and a member's two keys once, not twice.
+        Dim html As String = b.Post("cwadmin/admreports.aspx", "DoAction=Print&ShowTotals=1&ScriptID=" & report)
+        Assert.Contains("<tr><td>HAL</td><td>1</td></tr>", html)
+        Assert.Contains("<tr><td>MODERATORS<BR/>MEMBERS<BR/></td><td>1</td></tr>", html)
+        ' A value with a comma stays one column of the export.
+        Assert.Contains(vbCrLf & "hal,""Smith, Jr"",", b.Post("cwadmin/admreports.aspx", "DoAction=Export&ScriptID=" & report))
+    End Sub
+
+    <Fact>
     Public Sub SiteStatsCountTheVisits()
         Call New Browser(site).Get("")
         Call New Browser(site).Get("")
