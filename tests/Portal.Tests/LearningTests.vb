@@ -305,6 +305,35 @@ Public Class LearningTests
     End Sub
 
     <Fact>
+    Public Sub ReviewAnswersAreKeptWholeAndEveryPageShowsItsShare()
+        Category(36102, 36, "Lenses")
+        Dim admin As Browser = Member("admin")
+        ' Options typed in while Custom is No leave no option rows behind, for a new question too.
+        admin.Post("cwadmin/admreviews.aspx?DoAction=SaveQuestion", "CatID=36102&QuestionID=&PortalID=0&Questions=Sharpness&Custom=No&Rating=No&TextareaBox=0&Required=1&SharedQuestion=0&Option1=Leftover")
+        Assert.Equal("0", Q("SELECT COUNT(*) FROM UserReviewCustomOptions WHERE OptionName='Leftover'"))
+        Dim question As String = Q("SELECT QuestionID FROM UserReviewQuestions WHERE Questions='Sharpness'")
+        Try
+            ' An answer holding the word Question is stored whole.
+            Member("kim").Post("reviews.aspx?DoAction=SaveReview", "CatID=36102&ListUnder=&ReviewTitle=Fine&Question" & question & "=Sharp.+Question+is+the+price")
+            Assert.Equal("Sharp. Question is the price", Q("SELECT Answer FROM UserReviewAnswers WHERE QuestionID='" & question & "'"))
+            ' 40 answers over the install's 20 a page: pages 1 and 2 show every one of them.
+            site.Scalar("DELETE FROM UserReviewAnswers WHERE CatID=36102")
+            For i As Integer = 1 To 40
+                site.Scalar("INSERT INTO UserReviewAnswers (ReviewID,AnswerID,CatID,QuestionID,Answer,Rating,UserID,PortalID) VALUES(" & (91000 + i) & "," & (91000 + i) & ",36102," & question & ",'Lens note " & i.ToString("00") & "',0,'',0)")
+            Next
+            Dim html As String = New Browser(site).Get("reviews.aspx?CatID=36102&ListUnder=0")
+            Assert.Contains("Page=2", html)
+            html &= New Browser(site).Get("reviews.aspx?CatID=36102&ListUnder=0&Page=2")
+            For i As Integer = 1 To 40
+                Assert.Contains("<td>Lens note " & i.ToString("00") & "</td>", html)
+            Next
+        Finally
+            ' The other review test reads the one question it adds.
+            site.Scalar("DELETE FROM UserReviewQuestions WHERE QuestionID='" & question & "'")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub LibraryFilesAreUploadedDownloadedRatedAndApproved()
         Category(10101, 10, "Manuals", "Document")
         Dim jo As Browser = Member("jo")
