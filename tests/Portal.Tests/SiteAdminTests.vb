@@ -154,6 +154,17 @@ Public Class SiteAdminTests
     End Sub
 
     <Fact>
+    Public Sub SiteStatsSharesStayWithinTheShownDays()
+        ' Portal 7 has stats from two years ago only; portal 8 from today and six days ago.
+        site.Scalar("INSERT INTO PageStats (PageViews,PortalID,StatDate,UniqueViews,TotalCount) VALUES(50,7,'" & Date.Today.AddYears(-2).ToString("yyyy-MM-dd") & "',5,50)")
+        site.Scalar("INSERT INTO PageStats (PageViews,PortalID,StatDate,UniqueViews,TotalCount) VALUES(30,8,'" & Date.Today.ToString("yyyy-MM-dd") & "',3,30)")
+        site.Scalar("INSERT INTO PageStats (PageViews,PortalID,StatDate,UniqueViews,TotalCount) VALUES(10,8,'" & Date.Today.AddDays(-6).ToString("yyyy-MM-dd") & "',1,10)")
+        Dim b As Browser = Admin()
+        Assert.Contains("Page Views</b> 50<br/><b>Unique Views</b> 5<br/><b>Percentage</b> 100%", b.Get("cwadmin/admsitestats.aspx?PortalID=7").Replace(vbCr, "").Replace(vbLf, ""))
+        Assert.Matches("day</b></td><td width=""200""><b>Page Views</b> 30<br/><b>Unique Views</b> 3<br/><b>Percentage</b> 75%", b.Get("cwadmin/admsitestats.aspx?PortalID=8").Replace(vbCr, "").Replace(vbLf, ""))
+    End Sub
+
+    <Fact>
     Public Sub ZonesAreAddedRenamedAndDeleted()
         Dim b As Browser = Admin()
         For Each name As String In {"Sidebar", "Footer"}
