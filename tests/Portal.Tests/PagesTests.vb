@@ -120,6 +120,7 @@ Public Class PagesTests
         Assert.True(302 = admin.Status, html)
         Assert.Contains("<WebSiteName>Walnut Portal</WebSiteName>", CStr(site.Scalar("SELECT ScriptText FROM Scripts WHERE ScriptType='SETUP'")))
         Assert.DoesNotContain("<>", CStr(site.Scalar("SELECT ScriptText FROM Scripts WHERE ScriptType='SETUP'")))
+        Assert.Single(Regex.Matches(CStr(site.Scalar("SELECT ScriptText FROM Scripts WHERE ScriptType='SETUP'")), "<ROOTLEVEL>"))
         html = New Browser(site).Get("")
         Assert.Contains("Walnut Portal</title>", html)
         ' The other settings, saved as the form showed them, keep every module of the install in the menu,
@@ -137,6 +138,19 @@ Public Class PagesTests
         Assert.Contains("<FAQAdmin>|2|,|4|</FAQAdmin>", CStr(site.Scalar("SELECT ScriptText FROM Scripts WHERE ScriptType='SECURITY'")))
         html = admin.Get("cwadmin/admsecurity.aspx?ModuleID=994")
         Assert.Matches("<select[^>]*name=""SelItemsFAQAdmin""[^>]*>(?:(?!</select>).)*value=""\|4\|"" selected", html.Replace(vbCr, "").Replace(vbLf, ""))
+    End Sub
+
+    <Fact>
+    Public Sub SecurityKeysOfAnInactiveModuleOutliveASave()
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
+        admin.Submit(admin.Get("cwadmin/admsecurity.aspx?ModuleID=14"), "frmSecurity", New Dictionary(Of String, String) From {{"GuestbookAccess", "|2|,|3|"}})
+        site.Scalar("UPDATE ModulesNPages SET Activated=0 WHERE ModuleID=14")
+        Try
+            admin.Submit(admin.Get("cwadmin/admsecurity.aspx?ModuleID=994"), "frmSecurity", New Dictionary(Of String, String))
+            Assert.Contains("<GuestbookAccess>|2|,|3|</GuestbookAccess>", CStr(site.Scalar("SELECT ScriptText FROM Scripts WHERE ScriptType='SECURITY'")))
+        Finally
+            site.Scalar("UPDATE ModulesNPages SET Activated=1 WHERE ModuleID=14")
+        End Try
     End Sub
 
     <Fact>
