@@ -17,6 +17,7 @@ Public Class clsSignup
     Dim control As New clsDBOpen
     Dim component As New clsFunctions
     Private Const GetModuleID As Long = 29
+    Private Shared ReadOnly AutoUserLock As New Object
 
     Public Function Signup_Load_Agreement() As String
         Signup_Load_Agreement = clsEncoding.HTMLDecode(component.Setup(997, "SignupAgreement"))
@@ -276,7 +277,9 @@ Public Class clsSignup
         End If
 
         If component.Request("UserClass", True) <> "" Then
-            StartupClass = Val(component.Request("UserClass", True))
+            ds = control.ExecuteSQL(1, "SELECT AC.ID FROM AccessClasses AS AC WHERE AC.ID=@p0 AND AC.PrivateClass=0 AND (AC.PortalIDs LIKE @p1 OR AC.PortalIDs LIKE '%|-1|%') AND ((@p2='Yes' AND AC.ID<>1 AND AC.ID<>2) OR EXISTS (SELECT ProductID FROM ShopProducts WHERE ModuleID='38' AND ModelNumber LIKE '%-'+CAST(AC.ID AS varchar)))", CLng(Val(component.Request("UserClass", True))), "%|" & component.intPortalID & "|%", Trim(component.Setup(997, "SignupSelMem")))
+            If ds.Tables(0).Rows.Count > 0 Then StartupClass = Val(component.openNull(ds.Tables(0).Rows(0)("ID")))
+            ds.Dispose()
         End If
 
         If PostBack <> "" Then
@@ -366,6 +369,7 @@ Public Class clsSignup
             ModuleName = component.LangText("Account successfully created", True) & vbNewLine
             component.Activity_Write("SIGNUP", ModuleName, GetModuleID, "", UserID, "")
             If Trim(component.Setup(997, "AutoUser")) <> "" Then
+                Threading.Monitor.Enter(AutoUserLock)
                 ds = control.ExecuteSQL(1, "SELECT ScriptText FROM Scripts WHERE ScriptType='SignupAutoUser'")
                 If ds.Tables(0).Rows.Count = 0 Then
                     control.ExecuteSQL(0, "INSERT INTO Scripts (ScriptType,Description,ScriptText,DatePosted,ModuleIDs,CatIDs,UserID,PortalIDs) VALUES('SignupAutoUser','Signup Auto-Generated User','1','" & Date.Now & "','0','0','0','0')")
@@ -377,12 +381,14 @@ Public Class clsSignup
                     If Len(strAutoUser) = 2 Then strAutoUser = "00" & strAutoUser
                     If Len(strAutoUser) = 3 Then strAutoUser = "0" & strAutoUser
                 End If
+                Threading.Monitor.Exit(AutoUserLock)
                 ds.Dispose()
                 sUsername = Trim(component.Setup(997, "AutoUser")) & Right(Year(Today.Date), 2) & strAutoUser
             Else
                 sUsername = Trim(Left(component.RemoveHTML(sUsername), 25))
             End If
 
+            Err.Clear()
             control.ExecuteSQL(0, "INSERT INTO Members " _
             & "(UserID, UserName, Password, EmailAddress, FirstName, LastName, StreetNumber, StreetAddress, City, State, ZipCode, Country, Male, BirthDate, PhoneNumber, AccessClass, AccessKeys, CreateDate, LastLogin, ClassChanged, Active, PortalID, PayPal, ApproveFriends, IPAddress, SkinFolder, Lang, AffiliateID, ReferralID, Deleted, UserPoints, Secret_Question, Secret_Answer) " _
             & "VALUES('" & component.FixWord(UserID) & "', '" & component.FixWord(sUsername) & "', '" _
@@ -417,6 +423,12 @@ Public Class clsSignup
         & component.FixWord(Left(component.RemoveHTML(IIf(component.Request("Secret_Question", True) <> "", component.Request("Secret_Question", True), component.LangText("What is your Email Address?", True))), 255)) & "', '" _
         & component.FixWord(Left(component.RemoveHTML(IIf(component.Request("Secret_Answer", True) <> "", component.Request("Secret_Answer", True), sEmail)), 100)) _
         & "')")
+            If Err.Number <> 0 Then
+                Sb.Send("<p class=""errorMsg"">" & component.LangText("Your account could not be created. Please try again later.", True) & "</p>")
+                PUB_Signup_Save = Sb.HTMLsource
+                Exit Function
+            End If
+            HttpContext.Current.Session("vcode") = ""
 
             If component.Setup(53, "vTigerEnable") = "Enable" And component.Setup(53, "vTigerAdmin") <> "" And component.Setup(53, "vTigerPass") <> "" And component.Setup(53, "vTigerSignup") = "Yes" Then
                 AlternateMail.PUB_CRM_Lead_Add(UserID)
