@@ -336,7 +336,7 @@ Public Class clsSiteLooks
                     If folder.Name <> "Public" Then
                         iLoop += 1
                         If component.Request("parent", True) <> "" Then
-                            folderLink = CStr(component.Request("parent", True) & folder.Name & CStr(Val(Val(component.Request("sublevel", True)) + 1)) & CStr(iLoop))
+                            folderLink = CStr(System.Text.RegularExpressions.Regex.Replace(component.Request("parent", True), "['""\\<>&\r\n]", "") & folder.Name & CStr(Val(Val(component.Request("sublevel", True)) + 1)) & CStr(iLoop))
                         Else
                             folderLink = CStr(folder.Name & folder.Name & CStr(Val(Val(component.Request("sublevel", True)) + 1)) & CStr(iLoop))
                         End If
