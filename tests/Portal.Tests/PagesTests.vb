@@ -74,6 +74,25 @@ Public Class PagesTests
     End Sub
 
     <Fact>
+    Public Sub SignupGivesOnlyAMembershipTheFormOffers()
+        ' The form offers no membership: a class named in the request leaves the new member in the start class (Members).
+        Call New Browser(site).Post("signup.aspx?DoAction=SaveSignup", "Username=uma&Password=Pass1&PasswordRe=Pass1&EmailAddress=uma@example.com&FirstName=Uma&LastName=Test&UserClass=3")
+        Assert.Equal(4, CInt(site.Scalar("SELECT AccessClass FROM Members WHERE Username='uma'")))
+        ' With free memberships on the form, the one the visitor picks there is given.
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
+        admin.Submit(admin.Get("cwadmin/admsetup.aspx?ModuleID=997"), "SetupForm", New Dictionary(Of String, String) From {{"SignupSelMem", "Yes"}})
+        Try
+            Dim guest As New Browser(site)
+            Dim html As String = guest.Get("signup.aspx")
+            Assert.Contains("name=""UserClass"" value=""3""", html)
+            guest.Submit(html, "frmAccount", New Dictionary(Of String, String) From {{"Username", "vic"}, {"Password", "Pass1"}, {"PasswordRe", "Pass1"}, {"EmailAddress", "vic@example.com"}, {"FirstName", "Vic"}, {"LastName", "Test"}, {"UserClass", "3"}})
+            Assert.Equal(3, CInt(site.Scalar("SELECT AccessClass FROM Members WHERE Username='vic'")))
+        Finally
+            admin.Submit(admin.Get("cwadmin/admsetup.aspx?ModuleID=997"), "SetupForm", New Dictionary(Of String, String) From {{"SignupSelMem", "No"}})
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub LoginPageFindsTheCookieItSet()
         ' The page sets a cookie and comes back to see it: a browser that returns it gets no warning.
         Dim b As New Browser(site)
