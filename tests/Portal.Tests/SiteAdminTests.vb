@@ -228,6 +228,9 @@ Public Class SiteAdminTests
         Assert.Contains("action=""/cwadmin/admlooks.aspx?DoAction=UploadFile""", upload)
         File.WriteAllText(Path.Combine(skins, "winter", "winter.css"), "body{}")
         Assert.Contains("winter.css", b.Get("cwadmin/admlooks.aspx?DoAction=OpenFiles&Directory=" & Uri.EscapeDataString(Uri.EscapeDataString(winter))))
+        ' A folder outside the skins is neither listed nor opened in the tree.
+        Assert.DoesNotContain("Current Folder", b.Get("cwadmin/admlooks.aspx?DoAction=OpenFiles&Directory=" & Uri.EscapeDataString(Uri.EscapeDataString(site.WorkDir & "\"))))
+        Assert.DoesNotMatch("\srun</span>", b.Get("cwadmin/admlooks.aspx?DoAction=OpenFolder&Directory=" & Uri.EscapeDataString(site.WorkDir & "\")))
         b.Get("cwadmin/admlooks.aspx?DoAction=DeleteFile&CurrentDir=" & Uri.EscapeDataString(winter) & "&FileName=winter.css")
         Assert.False(File.Exists(Path.Combine(skins, "winter", "winter.css")))
         b.Get("cwadmin/admlooks.aspx?DoAction=DeleteDirectory&CurrentDir=" & root & "&DirectoryName=summer")
