@@ -171,11 +171,13 @@ Public Class clsSpeakers
 
         message = ""
 
-        If component.Request("SpeakerEmail", True) <> "" Then
-            emailaddress = component.Request("SpeakerEmail", True)
+        Dim speakers As DataSet = control.ExecuteSQL(1, "SELECT EmailAddress FROM Speakers WHERE EmailAddress=@p0 AND PortalID=@p1", component.Request("SpeakerEmail", True), component.intPortalID)
+        If component.Request("SpeakerEmail", True) <> "" And speakers.Tables(0).Rows.Count > 0 Then
+            emailaddress = component.openNull(speakers.Tables(0).Rows(0)("EmailAddress"), False)
         Else
             emailaddress = component.Setup(GetModuleID, "AdminEmailAddress")
         End If
+        speakers.Dispose()
 
         message = "Speaker Name: " & component.Request("SpeakerName", True) & "<br/>"
         message = message & component.LangText("Subject", True) & " " & component.Request("Subject", True) & "<br/>"
@@ -230,10 +232,7 @@ Public Class clsSpeakers
             CurrentCounter = Val(component.Request("Page", True))
             RecPerAPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             TotalRec = Topic.Tables(0).Rows.Count
-            PageCount = If(RecPerAPage > 0, TotalRec / RecPerAPage, TotalRec)
-            If TotalRec Mod 20 <> 0 Then
-                PageCount = PageCount
-            End If
+            PageCount = If(RecPerAPage >= 0, (TotalRec + RecPerAPage) \ (RecPerAPage + 1), TotalRec)
 
 
             If CurrentCounter <= 1 Then
@@ -278,7 +277,7 @@ Public Class clsSpeakers
                     sOut.Send("</p>")
                 Next
 
-                sOut.Send(component.PageList(TotalRec, RecPerAPage, CurrentCounter, "speaker.aspx?Search=" & clsEncoding.UrlEncode(component.Request("Search", True)) & "&", ""))
+                sOut.Send(component.PageList(TotalRec, RecPerAPage, CurrentCounter, "speaker.aspx?DoAction=Search&SearchFor=" & clsEncoding.UrlEncode(component.Request("SearchFor", True)) & "&Search=" & clsEncoding.UrlEncode(component.Request("Search", True)) & "&", ""))
 
             Else
                 sOut.Send("<p class=""errorMsg"">" & component.LangText("Sorry, no matching record was found.", True) & "</p>")
