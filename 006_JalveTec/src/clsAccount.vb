@@ -1338,7 +1338,7 @@ Public Class clsAccount
       Dim rsData As DataSet
       Dim intDay As Integer
 
-      HttpContext.Current.Response.AddHeader("ContentType", "text/xml")
+      HttpContext.Current.Response.ContentType = "text/xml"
       component.send("<?xml version=""1.0"" encoding=""utf-8""?>")
 
       rsData = New DataSet
@@ -1381,7 +1381,7 @@ Public Class clsAccount
       Dim lngCurrent As Long
       Dim lngCash As Long
 
-      HttpContext.Current.Response.AddHeader("ContentType", "text/xml")
+      HttpContext.Current.Response.ContentType = "text/xml"
 
       rsData = New DataSet
       rsData = control.ExecuteSQL(1, "SELECT AffiliateID FROM Members WHERE UserID='" & component.Session_User_ID & "' AND Active='1' AND Deleted='0'")

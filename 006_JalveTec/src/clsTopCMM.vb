@@ -119,7 +119,7 @@ Public Class clsTopCMM
 
 		Debug_Log()
 
-		HttpContext.Current.Response.AddHeader("ContentType", "text/xml")
+		HttpContext.Current.Response.ContentType = "text/xml"
 
 		Dim sError As String = ""
 		Dim sEmailAddress As String = ""
@@ -163,7 +163,7 @@ FIN:
 
 		Debug_Log()
 
-		HttpContext.Current.Response.AddHeader("ContentType", "text/xml")
+		HttpContext.Current.Response.ContentType = "text/xml"
 
 		Dim sError As String = ""
 		Dim sEmailAddress As String = ""
