@@ -123,6 +123,22 @@ Public Class ServicesTests
     End Sub
 
     <Fact>
+    Public Sub UploadReportsAPictureItCannotReadAndKeepsNoneTooBig()
+        ' A picture file whose content is no picture: reported, not handed on.
+        Dim broken As String = Upload("upload.aspx?DoAction=SaveImage", "UploadDirectory=ImageDir&PageName=uploadimages.aspx&ModuleID=28", "FileName", "scan.png", "image/png", Text.Encoding.ASCII.GetBytes("not a picture"))
+        Assert.Contains("File could not be saved", broken)
+        Assert.DoesNotContain("document.frmUpload.submit()", broken)
+        ' A picture over the size limit (256 KB by default): refused, and nothing saved or handed on.
+        Dim before As Integer = Directory.GetFiles(SiteFile("images", "")).Length
+        Dim big As Byte() = New Byte(300 * 1024 - 1) {}
+        Picture.CopyTo(big, 0)
+        Dim refused As String = Upload("upload.aspx?DoAction=SaveImage", "UploadDirectory=ImageDir&PageName=uploadimages.aspx&ModuleID=28", "FileName", "huge.png", "image/png", big)
+        Assert.Contains("File is bigger than", refused)
+        Assert.Equal("", Regex.Match(refused, "name=""FileName"" value=""([^""]*)""").Groups(1).Value)
+        Assert.Equal(before, Directory.GetFiles(SiteFile("images", "")).Length)
+    End Sub
+
+    <Fact>
     Public Sub StoredUploadsAreServedAndLibraryUploadsResized()
         ' A picture saved through the pictures form downloads as it was sent.
         Dim ann As Browser = Member("getann")
@@ -226,12 +242,26 @@ Public Class ServicesTests
     End Sub
 
     <Fact>
+    Public Sub ChatServerRefusesDeletedAndInactiveMembers()
+        Call Member("chatcid") : Call Member("chatdee") : Call Member("chateve")
+        site.Scalar("UPDATE Members SET Deleted=1 WHERE Username='chatdee'")
+        site.Scalar("UPDATE Members SET Active=0 WHERE Username='chateve'")
+        Dim guest As New Browser(site)
+        Assert.Equal("4", guest.Get("topcmm_login.aspx?username=chatdee&password=" & CStr(site.Scalar("SELECT Password FROM Members WHERE Username='chatdee'"))))
+        Assert.Equal("3", guest.Get("topcmm_login.aspx?username=chateve&password=" & CStr(site.Scalar("SELECT Password FROM Members WHERE Username='chateve'"))))
+        Dim friends As String = guest.Get("topcmm_friends.aspx?username=chatcid")
+        Dim strangers As String = friends.Substring(friends.IndexOf("<g n=""stranger"">"))
+        Assert.DoesNotContain("chatdee", strangers)
+        Assert.DoesNotContain("chateve", strangers)
+    End Sub
+
+    <Fact>
     Public Sub ChatServerAndSyncClientGetTheirXml()
         Call Member("chatann") : Call Member("chatbob")
         Dim hash As String = CStr(site.Scalar("SELECT Password FROM Members WHERE Username='chatann'"))
         Dim guest As New Browser(site)
         Assert.StartsWith("0|a=", guest.Get("topcmm_login.aspx?username=chatann&password=" & hash))
-        Assert.Equal("4", guest.Get("topcmm_login.aspx?username=chatann&password=wrong"))
+        Assert.Equal("1", guest.Get("topcmm_login.aspx?username=chatann&password=wrong"))
         Assert.Contains("<FL r="" 0""/>", guest.Get("topcmm_friend_add.aspx?action=addfriend&username=chatann&destusername=chatbob"))
         Assert.Contains("<FL r="" 1""/>", guest.Get("topcmm_friend_add.aspx?action=addfriend&username=chatann&destusername=nobody"))
         Dim friends As String = guest.Get("topcmm_friends.aspx?username=chatann")
