@@ -186,6 +186,19 @@ Public Class LearningTests
     End Sub
 
     <Fact>
+    Public Sub SpeakerSearchOverTwoPagesCountsAndLinksThem()
+        ' 21 subjects found, 20 a page (the default).
+        For i As Integer = 1 To 21
+            site.Scalar("INSERT INTO SpeakSpeeches (PortalID,Subject,SpeakerID,SpeechID,TopicID) VALUES (0,'Orbit " & i.ToString("00") & "',0," & (50800 + i) & ",0)")
+        Next
+        Dim guest As New Browser(site)
+        Dim html As String = guest.Get("speaker.aspx?DoAction=Search&Search=Orbit&SearchFor=Subjects")
+        Assert.Contains("Page 1 of 2", html.Replace("</b>", "").Replace("<b>", ""))
+        Assert.DoesNotContain("Orbit 21", html)
+        Assert.Contains("Orbit 21", guest.Follow(html, "2"))
+    End Sub
+
+    <Fact>
     Public Sub SportsTeamGamesPlayersAndCoach()
         Dim admin As Browser = Member("admin")
         Dim html As String = admin.PostFile("cwadmin/upload.aspx?DoAction=SaveSport&PortalID=0", "UploadDirectory=ImageDir&PageName=/cwadmin/admsports.aspx&UploadVar=TEAM&ModuleID=45&SportID=&Page=&SportName=Soccer&TeamYear=2030&MenSport=1", "FileName", "", "")
@@ -423,6 +436,18 @@ Public Class LearningTests
         max.Get("teleconference_ajax.aspx?DoAction=Logoff&RoomID=" & room)
         Assert.Contains("max has left the chat.", lea.Get("teleconference_ajax.aspx?DoAction=Messages&RoomID=" & room))
         Assert.StartsWith("1 users online", lea.Get("teleconference_ajax.aspx?DoAction=UserCount&RoomID=" & room))
+    End Sub
+
+    <Fact>
+    Public Sub ChatRoomKeptForOtherKeysRefusesAMember()
+        Dim admin As Browser = Member("admin")
+        admin.Post("cwadmin/admchatrooms.aspx?DoAction=SaveRoom&PortalID=0", "RoomID=&RoomName=Boardroom&Description=Administrators+only&PortalIDs=|0|&Sel1=|2|")
+        Dim room As String = Q("SELECT RoomID FROM ChatRooms WHERE RoomName='Boardroom'")
+        Dim ivy As Browser = Member("ivy")
+        Assert.Contains("do not have access", ivy.Get("teleconference_ajax.aspx"))
+        Assert.Contains("do not have access", ivy.Get("teleconference_ajax.aspx?DoAction=EnterChat&RoomID=" & room))
+        ivy.Post("teleconference_ajax.aspx?DoAction=SaveMessage", "RoomID=" & room & "&ToUserID=ALL&Message=Hello")
+        Assert.Equal("0", Q("SELECT COUNT(*) FROM ChatMessages WHERE RoomID=" & room))
     End Sub
 
     <Fact>
