@@ -69,7 +69,7 @@ Public Class clsViewCart
         If rst.Tables(0).Rows.Count = 0 Then
 
             sTemp.Send("<p class=""errorMsg"">" & component.LangText("Your Cart is Empty", True) & "</p>")
-            If component.Request("ContinueURL", True) <> "" Then
+            If component.Request("ContinueURL", True) <> "" AndAlso IsLocalURL(component.Request("ContinueURL", True)) Then
                 sTemp.Send("<p align=""center"">" & component.InsButton("Continue Shopping", component.Request("ContinueURL", True), "", "", "", "", "") & "</p>")
             End If
 
@@ -358,7 +358,7 @@ Public Class clsViewCart
         If rsCheck.Tables(0).Rows.Count = 0 Then
 
             sTemp.Send("<p class=""errorMsg"">" & component.LangText("Your Cart is Empty", True) & "</p>")
-            If component.Request("ContinueURL", True) <> "" Then
+            If component.Request("ContinueURL", True) <> "" AndAlso IsLocalURL(component.Request("ContinueURL", True)) Then
                 sTemp.Send("<p align=""center"">" & component.InsButton("Continue Shopping", component.Request("ContinueURL", True), "", "", "", "", "") & "</p>")
             End If
 
