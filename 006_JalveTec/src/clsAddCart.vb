@@ -92,7 +92,7 @@ Public Class clsAddCart
             sHandling = "0"
         End If
 
-        If Val(component.Request("Quantity", True)) = 0 Then
+        If Val(component.Request("Quantity", True)) <= 0 Then
             dQuantity = 1
         Else
             dQuantity = Val(component.Request("Quantity", True))
