@@ -247,7 +247,7 @@ Public Class clsGallery
             dblNewVotes = CLng(component.openNull(dr.Tables(0).Rows(0).Item("RatingUsers"), False)) + 1
         End If
         dr.Dispose()
-        control.ExecuteSQL(0, "update GalleryPhotos set TotalRatings=TotalRatings+@p0,RatingUsers=RatingUsers+1 WHERE PhotoID='" & component.FixWord(component.Request("PhotoID", True)) & "'", CLng(Val(component.Request("Rating", True))))
+        If CLng(Val(component.Request("Rating", True))) >= 1 And CLng(Val(component.Request("Rating", True))) <= 5 Then control.ExecuteSQL(0, "update GalleryPhotos set TotalRatings=TotalRatings+@p0,RatingUsers=RatingUsers+1 WHERE PhotoID='" & component.FixWord(component.Request("PhotoID", True)) & "'", CLng(Val(component.Request("Rating", True))))
 
         dr = control.ExecuteSQL(1, "SELECT * FROM GalleryPhotos WHERE PhotoID='" & component.FixWord(component.Request("PhotoID", True)) & "'")
         component.Write_Rating(GetModuleID, component.Request("PhotoID", True), "")
