@@ -376,4 +376,40 @@ Public Class ShopTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub AnotherModulesItemIsTaxedOnItsQuantityAndANegativeQuantityTakesItOut()
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
+        admin.Post("cwadmin/admshopcart.aspx?DoAction=TaxSave", "TaxID=&TaxName=Maine+Tax&TaxPercent=10&State=Maine")
+        Dim buyer As Browser = Member("mona", "&State=Maine")
+        ' A library download's Purchase address (Add_Cart_Item), then 3 of it in the cart's Qty box.
+        buyer.Get("addcart.aspx?Item=Field+guide&Quantity=1&Price=10&RecurringPrice=0&RecurringCycle=1m&ModuleID=10")
+        Dim html As String = buyer.Get("viewcart.aspx")
+        Dim line As String = Regex.Match(html, "name=""(\d+)"" id=""Product\d+""").Groups(1).Value
+        buyer.Submit(html, "frmUpdate", New Dictionary(Of String, String) From {{line, "3"}})
+        ' 3 x 10 and 10% tax on it: $3.00 tax and $33.00 in the cart and the invoice list alike.
+        html = buyer.Get("viewcart.aspx")
+        Assert.Contains("$3.00", html)
+        Assert.Contains("$33.00", html)
+        Assert.Matches(Cart("mona") & "</td>(.|\n)*?\$33\.00", admin.Get("cwadmin/adminvoices.aspx"))
+        ' A negative quantity takes the line out, as 0 does.
+        buyer.Submit(html, "frmUpdate", New Dictionary(Of String, String) From {{line, "-2"}})
+        Assert.Equal(0, CInt(site.Scalar("SELECT COUNT(*) FROM Invoices_Products WHERE InvoiceProductID=" & line)))
+    End Sub
+
+    <Fact>
+    Public Sub CartUpdatesKeepTheDiscountOfACodeWhoseLastUseTheCartTook()
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
+        admin.Post("cwadmin/admdiscounts.aspx?DoAction=DiscountSave", "NewRec=Y&CatID=0&DiscountCode=ELM1&CompanyName=Elm&Quantity=1&PriceType=0&MarkOff=5&ExpireDate=2040-01-01&PortalID=0")
+        Dim guest As New Browser(site)
+        guest.Post("addcart.aspx", "ProductID=" & Product(admin, "Beechnut", "20", "0") & "&ModuleID=41&Quantity=1")
+        guest.Get("viewcart.aspx?Discount=Yes&DiscountCode=ELM1")
+        ' Two updates to 2 nuts: 2 x 20 less 5 each time, and the code's one use is taken once.
+        For i As Integer = 1 To 2
+            Dim html As String = guest.Get("viewcart.aspx")
+            guest.Submit(html, "frmUpdate", New Dictionary(Of String, String) From {{Regex.Match(html, "name=""(\d+)"" id=""Product\d+""").Groups(1).Value, "2"}})
+        Next
+        Assert.Contains("$35.00", guest.Get("viewcart.aspx"))
+        Assert.Equal(0, CInt(site.Scalar("SELECT Quantity FROM DiscountSystem WHERE DiscountCode='ELM1'")))
+    End Sub
+
 End Class
