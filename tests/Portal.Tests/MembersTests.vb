@@ -220,6 +220,20 @@ Public Class MembersTests
     End Sub
 
     <Fact>
+    Public Sub TheAdminsResetClearsTheHotOrNotRatings()
+        Dim alice As Browser = LoggedIn("alice")
+        Upload(alice, "DoAction=UploadImage&UploadDirectory=ImageDir&PageName=hotornot.aspx&ModuleID=40", "warm.gif")
+        Dim id As String = CStr(site.Scalar("SELECT MAX(UploadID) FROM Uploads WHERE ModuleID=40"))
+        Call New Browser(site).Get("hotornot.aspx?DoAction=Rate&Rate=8&UploadID=" & id)
+        Assert.Equal(8, CInt(site.Scalar("SELECT UserRates FROM Uploads WHERE UploadID=" & id)))
+        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        admin.Follow(admin.Get("cwadmin/admhotornot.aspx"), "Reset")
+        Assert.Equal(0, CInt(site.Scalar("SELECT UserRates FROM Uploads WHERE UploadID=" & id)))
+        Assert.Equal(0, CInt(site.Scalar("SELECT TotalRates FROM Uploads WHERE UploadID=" & id)))
+        alice.Get("hotornot.aspx?DoAction=DeletePic&UploadID=" & id)
+    End Sub
+
+    <Fact>
     Public Sub GalleryUploadFormSendsItsFile()
         ' A form sends the file of its file field only as multipart/form-data.
         Dim form As String = Regex.Match(LoggedIn("alice").Get("gallery.aspx?DoAction=Post&CatID=52001"), "<form[^>]*name=""frmGallery""[^>]*>").Value
