@@ -331,7 +331,7 @@ Public class clsUserPages
         If (component.Request("DoAction") = "SavePage") Then
 
             If (component.Request("SiteName") <> "" And component.Request("Description") <> "") Then
-                component.UpdateRecord("SiteName,Description,TemplateID,Guestbook", "UPagesSites", "UserID", component.Session_User_ID, "UserID|%|PortalID|$$|" & component.Session_User_ID & "|%|" & component.intPortalID, "SiteID|%|Visits|%|DateCreated|$$|" & modIdentity.GetIdentity & "|%|0|%|" & component.Format_Date(Date.Now, 2))
+                component.UpdateRecord("SiteName,Password,Description,TemplateID,Guestbook", "UPagesSites", "UserID", component.Session_User_ID, "UserID|%|PortalID|$$|" & component.Session_User_ID & "|%|" & component.intPortalID, "SiteID|%|Visits|%|DateCreated|$$|" & modIdentity.GetIdentity & "|%|0|%|" & component.Format_Date(Date.Now, 2))
                 If fsSO.FolderExists(component.GetDirValue("MemberDir") & component.Session_User_Name) Then
                     fsSO.DeleteFolder(component.GetDirValue("MemberDir") & component.Session_User_Name)
                     fsSO.CreateFolder(component.GetDirValue("MemberDir") & component.Session_User_Name)
@@ -421,6 +421,7 @@ Public class clsUserPages
             sTable.Send(component.startFieldset("userpages.aspx?DoAction=SavePage", strTitle, "CreatePage", True, False))
 
             sTable.Send(component.insHidden("SiteName", component.Request("SiteName")))
+            sTable.Send(component.insHidden("Password", component.Request("Password")))
             sTable.Send(component.insHidden("Description", component.Request("Description")))
             sTable.Send(component.insHidden("PageID", component.Request("PageID")))
             sTable.Send(component.insHidden("Guestbook", component.Request("Guestbook")))
@@ -620,7 +621,7 @@ Public class clsUserPages
         strCode &= "<!DOCTYPE html PUBLIC ""-//W3C//DTD XHTML 1.0 Transitional//EN"" ""http://www.w3.org/TR/xhtml1/DTD/xhtml1-transitional.dtd"">" & vbCrLf
         strCode &= "<html xmlns=""http://www.w3.org/1999/xhtml"" xml:lang=""en"">" & vbCrLf
         strCode &= "<head>" & vbCrLf
-        strCode &= "<title>" & strPageTitle & "</title>" & vbCrLf
+        strCode &= "<title>" & clsEncoding.HTMLEncode(strPageTitle) & "</title>" & vbCrLf
         strCode &= "</head>" & vbCrLf
         strCode &= "<body>" & vbCrLf
         strCode &= "<asp:Literal id=""lblcontent"" Runat=""server""></asp:Literal>" & vbCrLf
@@ -942,10 +943,10 @@ Public class clsUserPages
         iRecPerAPage = Val(component.Setup(992, "RecPerAPage")) - 1
         iTotalRecs = rsCheck.Tables(0).Rows.Count
 
-        iTotalPages = If(iRecPerAPage > 0, iTotalRecs / iRecPerAPage, iTotalRecs)
+        iTotalPages = If(iRecPerAPage >= 0, iTotalRecs \ (iRecPerAPage + 1), iTotalRecs)
 
-        If (iTotalRecs Mod 20) <> 0 Then
-            iTotalPages = iTotalPages
+        If iRecPerAPage >= 0 AndAlso (iTotalRecs Mod (iRecPerAPage + 1)) <> 0 Then
+            iTotalPages = iTotalPages + 1
         End If
 
         If iCurrentPage <= 1 Then
@@ -1148,10 +1149,10 @@ Public class clsUserPages
 
         If (component.Request("DoAction") = "SaveEntry") Then
             strTable = "EmailAddress,SiteURL,Message"
-            strWhere = component.Request("EntryID")
+            strWhere = component.Request("EntryID") & "," & component.Session_User_ID
             strValues = component.Session_User_ID
             strExtra = ""
-            component.UpdateRecord(strTable, "UPagesGuestbook", "ID,UserID", strWhere, strValues, strExtra)
+            component.UpdateRecord(strTable, "UPagesGuestbook", "EntryID,UserID", strWhere, strValues, strExtra)
             component.Redirect("userpages.aspx?DoAction=ManageGuestbook")
         End If
 
@@ -1246,7 +1247,7 @@ Public class clsUserPages
                 sTable.Send(component.startRow(sTableRow, "", ""))
                 sTable.Send(component.drawColumn(1, sTableRow, component.insCheckbox("UserID", component.openNull(rRow("UserID"), False), "", "", ""), False, "", 0, "", "", "", "", True))
                 sTable.Send(component.drawColumn(2, sTableRow, component.openNull(rRow("Username"), False), False, "", 0, strImageName, "", "", "", True))
-                sTable.Send(component.drawColumn(3, sTableRow, component.openNull(rRow("Description"), False), False, "", 0, strImageName, "", "", "", True))
+                sTable.Send(component.drawColumn(3, sTableRow, clsEncoding.HTMLEncode(component.openNull(rRow("Description"), False)), False, "", 0, strImageName, "", "", "", True))
                 sTable.Send(component.endRow)
             Next
 
