@@ -192,4 +192,17 @@ Public Class FunctionsDataTests
         Visit("events.aspx", "Date=2027-01-31")
         Assert.Contains(">31</div>", New clsEvents().USR_Draw_Calendar(210))
     End Sub
+
+    <Fact>
+    Public Sub MemberGuestbookLinksThePageItsLastEntriesAreOn()
+        db.Execute("DELETE FROM UPagesGuestbook")
+        db.Execute("DELETE FROM UPagesPages")
+        db.Execute("INSERT INTO UPagesPages (PageID, UserID, PageName, PageText) VALUES(61, '1002', 'guestbook', '')")
+        For i As Integer = 1 To 25
+            db.Execute("INSERT INTO UPagesGuestbook (EntryID, UserID, Message) VALUES(" & (700 + i) & ", '1002', 'Hello " & i & "')")
+        Next
+        ' 20 entries a page: the last five are on page 2.
+        Visit("members/ann/guestbook.aspx").Items("clsFunctions.SetupXML") = SetupXML.Replace("<SiteLang>", "<RecPerAPage>20</RecPerAPage><SiteLang>")
+        Assert.Contains("guestbook.aspx?Page=2", New clsUserPages().USR_UPages_Guestbook_Load("[[PAGETEXT]]", "1002"))
+    End Sub
 End Class
