@@ -385,6 +385,27 @@ Public Class MembersTests
     End Sub
 
     <Fact>
+    Public Sub UserSiteKeepsItsPasswordAndItsOwnerEditsGuestbookEntries()
+        Dim admin As Browser = LoggedIn("admin", "Secret1")
+        admin.Post("cwadmin/admuserpages.aspx?DoAction=SaveTemplate&PortalID=0", "TemplateID=&TemplateName=Simple&HTMLCode=%3Cb%3Esite%3C%2Fb%3E&Sel1=%7C1%7C")
+        admin.Submit(admin.Get("cwadmin/admsecurity.aspx?ModuleID=7"), "frmSecurity", New Dictionary(Of String, String) From {{"UPagesPassword", "|2|,|4|"}})
+        SignUp("ursula")
+        Dim ursula As Browser = LoggedIn("ursula")
+        ' The site form's password goes on, with the site, through the first page's form to the save.
+        Dim html As String = ursula.Follow(ursula.Get("userpages.aspx"), "Create Your Site")
+        html = ursula.Submit(ursula.Submit(html, "frmCreateSite", New Dictionary(Of String, String) From {{"SiteName", "Ursula Site"}, {"Description", "Breads"}, {"Password", "oven9"}, {"Guestbook", "1"}}), "frmCreateSite", New Dictionary(Of String, String))
+        ursula.Submit(html, "frmCreatePage", New Dictionary(Of String, String) From {{"PageTitle", "Fish & Chips"}, {"PageText", "Hello"}})
+        Assert.Equal("oven9", CStr(site.Scalar("SELECT Password FROM UPagesSites WHERE UserID='" & UserID("ursula") & "'")))
+        Assert.Contains("<title>Fish &amp; Chips</title>", File.ReadAllText(Path.Combine(site.WorkDir, "site", "members", "ursula", "default.aspx")))
+
+        ' The owner's edit of an entry of her guestbook is saved on that entry.
+        site.Scalar("INSERT INTO UPagesGuestbook (EntryID, UserID, EmailAddress, Message) VALUES (880001, '" & UserID("ursula") & "', 'pal@example.com', 'Nice breads')")
+        ursula.Submit(ursula.Get("userpages.aspx?DoAction=EditEntry&EntryID=880001"), "frmGuestbook", New Dictionary(Of String, String) From {{"Message", "Nice breads and cakes"}})
+        Assert.Equal("Nice breads and cakes", CStr(site.Scalar("SELECT Message FROM UPagesGuestbook WHERE EntryID=880001")))
+        Assert.Equal(1, CInt(site.Scalar("SELECT COUNT(*) FROM UPagesGuestbook WHERE UserID='" & UserID("ursula") & "'")))
+    End Sub
+
+    <Fact>
     Public Sub AdminFindsAndEditsMembers()
         Dim admin As Browser = LoggedIn("admin", "Secret1")
         Dim list As String = admin.Get("cwadmin/admmembers.aspx?DoAction=Main&Letter=B")
