@@ -268,6 +268,21 @@ Public Class ShopTests
     End Sub
 
     <Fact>
+    Public Sub ResellerPackagesAndEnterpriseOptionsSitTwoToARow()
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
+        For Each name As String In {"Ash", "Birch"}
+            admin.Post("cwadmin/admvar.aspx?DoAction=SavePackage&PortalID=0", "ProductID=&ProductName=" & name & "+Pack&UnitPrice=99&RecurringPrice=10&RecurringCycle=1m&PortalID=0")
+            admin.Post("cwadmin/admvar.aspx?DoAction=SaveEnterprise&PortalID=0", "ProductID=&ProductName=" & name & "+Source&UnitPrice=500&ProductDescription=All+of+it&PortalID=0")
+        Next
+        For Each page As String In {"Packages", "Enterprise"}
+            Dim html As String = New Browser(site).Get("var.aspx?DoAction=" & page)
+            Assert.Contains("Birch", html)
+            ' The second cell of a row follows the first, inside the row.
+            Assert.DoesNotMatch("</tr>\s*<td", html)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub TheAffiliateListShowsMembersOnceTheyHoldTheJoinKeys()
         Member("amy")
         Member("ben", "&AffiliateOptions=Username&ReferralID=amy")
