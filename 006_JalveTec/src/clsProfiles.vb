@@ -612,7 +612,7 @@ Public Class clsProfiles
         If arrRecord.Tables(0).Rows.Count > 0 Then
             arrAvg = New Data.DataSet
             For Each fRow As DataRow In arrRecord.Tables(0).Rows
-                If component.Request("Review" & component.openNull(fRow.Item("ReviewID"))) <> "" Then
+                If Val(component.Request("Review" & component.openNull(fRow.Item("ReviewID")))) >= 1 And Val(component.Request("Review" & component.openNull(fRow.Item("ReviewID")))) <= 5 Then
                     arrAvg = control.ExecuteSQL(1, "SELECT * FROM ReviewsUsers WHERE ReviewID='" & component.openNull(fRow.Item("ReviewID"), True) & "' AND UserID='" & component.FixWord(component.Request("UserID")) & "'")
                     If arrAvg.Tables(0).Rows.Count <= 0 Then
                         lngAvgStars = Val(component.Request("Review" & component.openNull(fRow.Item("ReviewID"))))
