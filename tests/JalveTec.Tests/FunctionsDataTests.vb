@@ -1,4 +1,4 @@
-''' <summary>The portal database for clsFunctions part 4, with an images folder of its own.</summary>
+''' <summary>The portal database for clsFunctions.RecordsCategoriesUploads.vb, with an images folder of its own.</summary>
 Public Class DataTestsDatabase
     Inherits PortalDatabase
 

@@ -39,7 +39,7 @@ Public Class PortalStubs
 End Class
 
 ''' <summary>
-''' clsFunctions part 5 (custom fields, filters, cart, ratings, activities, e-mail) through the
+''' clsFunctions.FieldsCartRatings.vb (custom fields, filters, cart, ratings, activities, e-mail) through the
 ''' module classes that call it, on the stand-in database.
 ''' </summary>
 Public Class FunctionsFieldsTests

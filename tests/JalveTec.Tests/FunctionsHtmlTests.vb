@@ -1,5 +1,5 @@
 ''' <summary>
-''' clsFunctions part 2 (the HTML builders) through the module classes that draw with them, and
+''' clsFunctions.Html.vb (the HTML builders) through the module classes that draw with them, and
 ''' the rules those pages rest on: paging by Page and RecPerAPage, row alternation, escaping and
 ''' the checked/selected branches of the inputs. Settings are handed to the request as Setup's
 ''' read of table Scripts would leave them, so no database is needed.

@@ -1,4 +1,4 @@
-''' <summary>The portal database shared by the tests of clsFunctions part 1 (login, keys, licence, points).</summary>
+''' <summary>The portal database shared by the tests of clsFunctions.vb (login, keys, licence, points).</summary>
 Public Class SecurityTestsDatabase
     Inherits PortalDatabase
 

@@ -1,5 +1,5 @@
 ''' <summary>
-''' clsFunctions part 3 (settings, language, formats) through the module classes that use it.
+''' clsFunctions.Settings.vb (settings, language, formats) through the module classes that use it.
 ''' The SETUP script is the one Setup reads from table Scripts once per request; these tests
 ''' hand it to the request as that read would leave it, so they need no database.
 ''' </summary>
