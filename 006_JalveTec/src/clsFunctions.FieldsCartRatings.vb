@@ -1,4 +1,4 @@
-' clsFunctions, part 5: custom fields, list filters, pricing plans, the cart, ratings, the
+' clsFunctions: custom fields, list filters, pricing plans, the cart, ratings, the
 ' activity log and e-mail. clsDBOpen has no way to pass parameters, so values in the SQL built
 ' here go through FixWord (or Val for numbers), as in the module classes.
 Partial Public Class clsFunctions

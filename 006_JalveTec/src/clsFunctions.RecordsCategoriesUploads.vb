@@ -1,5 +1,5 @@
 ''' <summary>
-''' clsFunctions, part 4: the newest-records readers, saving a record from the request, categories
+''' clsFunctions: the newest-records readers, saving a record from the request, categories
 ''' and uploads. Values in the SQL below go through FixWord or, in newer SQL, as parameters @p0, @p1.
 ''' </summary>
 Partial Public Class clsFunctions

@@ -1,4 +1,4 @@
-' clsFunctions, part 3: settings, text, formatting and site values.
+' clsFunctions: settings, text, formatting and site values.
 Partial Public Class clsFunctions
 
     ' This part's own connection (the module classes call theirs control).
