@@ -61,7 +61,7 @@ Public Class FunctionsFieldsTests
         Return ctx
     End Function
 
-    ''' <summary>Runs a module job that ends by redirecting (Response.Redirect ends the request).</summary>
+    ''' <summary>Runs a module function that ends by redirecting (Response.Redirect ends the request).</summary>
     Private Shared Sub RunUntilRedirect(ByVal job As Action)
         Try
             job()

@@ -1,4 +1,4 @@
-''' <summary>The site administration tools under /cwadmin/ (batch F) as the install's admin uses them.</summary>
+''' <summary>The site administration tools under /cwadmin/ as the install's admin uses them.</summary>
 Public Class AdminToolsTests
     Implements IClassFixture(Of PortalSite)
 

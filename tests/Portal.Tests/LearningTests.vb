@@ -1,5 +1,5 @@
 ''' <summary>
-''' Batch E modules through the running site: e-learning, events, speakers, sports, alumni, games,
+''' Modules through the running site: e-learning, events, speakers, sports, alumni, games,
 ''' forms, reviews, library, chat rooms and live support, as the admin and two members use them.
 ''' </summary>
 Public Class LearningTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Classifieds, auctions and directories (issue 19) as members and the admin use them on the
+''' Classifieds, auctions and directories as members and the admin use them on the
 ''' installed site: post, list, view, buy, bid, rate, approve.
 ''' </summary>
 Public Class ListingsTests

@@ -12,7 +12,7 @@ Public Class ShopTests
     Private Function Member(ByVal user As String, Optional ByVal extra As String = "") As Browser
         Dim guest As New Browser(site)
         guest.Post("signup.aspx?DoAction=SaveSignup", "Username=" & user & "&Password=Pass1&PasswordRe=Pass1&EmailAddress=" & user & "@example.com&FirstName=" & user & "&LastName=Shopper" & extra)
-        ' The plan step after signing up; the site asks for the e-mailed link (not this batch's job), so the account is switched on here.
+        ' The plan step after signing up; the site asks for the e-mailed link, so the account is switched on here.
         Assert.Contains("Thank you for signing up", guest.Get("memberships.aspx?DoAction=SelectPlan&UserID=" & CStr(site.Scalar("SELECT UserID FROM Members WHERE Username='" & user & "'"))))
         site.Scalar("UPDATE Members SET Active=1 WHERE Username='" & user & "'")
         Return site.LoggedIn(user, "Pass1")
