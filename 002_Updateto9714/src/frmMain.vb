@@ -111,9 +111,9 @@ TriState.False)
 
         Dim arrKeys() As String = Nothing
 
-        Dim args As String = ""
-        Dim lranks As String = ""
-        Dim pranks As String = ""
+        Dim sAccessKeys As String = ""
+        Dim sWriteKeys As String = ""
+        Dim sManageKeys As String = ""
 
         ' Only categories where at least one key column lacks a pipe are picked up. Each
         ' comma-separated key is stripped of pipes and re-wrapped, so "1,5" and "|1|,5" both
@@ -121,31 +121,31 @@ TriState.False)
         ' empty key and becomes "||".
         RDS = control.ExecuteSQL(1, "SELECT CatID,AccessKeys,WriteKeys,ManageKeys FROM Categories WHERE AccessKeys NOT LIKE '%|%' OR WriteKeys NOT LIKE '%|%' OR ManageKeys NOT LIKE '%|%' ORDER BY CategoryName", sConn)
         For Each oRow In RDS.Tables(0).Rows
-            args = ""
+            sAccessKeys = ""
 
             arrKeys = Split(openNull(oRow("AccessKeys")), ",")
             For x = 0 To UBound(arrKeys)
-                If x > 0 Then args = args & ","
-                args = args & "|" & Replace(arrKeys(x), "|", "") & "|"
+                If x > 0 Then sAccessKeys = sAccessKeys & ","
+                sAccessKeys = sAccessKeys & "|" & Replace(arrKeys(x), "|", "") & "|"
             Next x
 
-            lranks = ""
+            sWriteKeys = ""
             arrKeys = Split(openNull(oRow("WriteKeys")), ",")
             For y = 0 To UBound(arrKeys)
-                If y > 0 Then lranks = lranks & ","
-                lranks = lranks & "|" & Replace(arrKeys(y), "|", "") & "|"
+                If y > 0 Then sWriteKeys = sWriteKeys & ","
+                sWriteKeys = sWriteKeys & "|" & Replace(arrKeys(y), "|", "") & "|"
             Next y
 
-            pranks = ""
+            sManageKeys = ""
             arrKeys = Split(openNull(oRow("ManageKeys")), ",")
             For z = 0 To UBound(arrKeys)
-                If z > 0 Then pranks = pranks & ","
-                pranks = pranks & "|" & Replace(arrKeys(z), "|", "") & "|"
+                If z > 0 Then sManageKeys = sManageKeys & ","
+                sManageKeys = sManageKeys & "|" & Replace(arrKeys(z), "|", "") & "|"
             Next z
 
             ' Every value, including CatID, goes through FixWord because it is placed inside
             ' single quotes in the statement.
-            control.ExecuteSQL(0, "UPDATE Categories SET AccessKeys='" & FixWord(args) & "',WriteKeys='" & FixWord(lranks) & "',ManageKeys='" & FixWord(pranks) & "' WHERE CatID='" & FixWord(openNull(oRow("CatID"))) & "'", sConn)
+            control.ExecuteSQL(0, "UPDATE Categories SET AccessKeys='" & FixWord(sAccessKeys) & "',WriteKeys='" & FixWord(sWriteKeys) & "',ManageKeys='" & FixWord(sManageKeys) & "' WHERE CatID='" & FixWord(openNull(oRow("CatID"))) & "'", sConn)
         Next
         RDS.Dispose()
 
