@@ -408,7 +408,6 @@ TriState.False)
         Dim sLine As String = ""
         Dim nContainer As String = ""
         Dim FTemplate As String = ""
-        Dim nText As String = ""
         Dim iCnt As Long = 0
         Dim RDS As New DataSet
         Dim oRow As DataRow
@@ -638,12 +637,10 @@ TriState.False)
             nContainer = nContainer & sLine & vbCrLf
         Next
 
-        nText = FTemplate
-
         If fromMasterASPX = True Then
             Replace_Functions = nContainer
         Else
-            Replace_Functions = nText
+            Replace_Functions = FTemplate
         End If
     End Function
 
