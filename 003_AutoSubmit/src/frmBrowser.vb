@@ -1,7 +1,7 @@
 Public Class frmBrowser
     Dim component As New clsFunctions
 
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmBrowser_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' lblCurrent is hidden because it only holds the index of the current site, which
         ' Next_Website reads back through Val. Non-numeric text reads as 0.
         lblCurrent.Visible = False
