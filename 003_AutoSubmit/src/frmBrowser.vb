@@ -245,7 +245,7 @@ Public Class frmBrowser
         Dim txtStream As FSOScript.TextStream
         Dim txtElements As HtmlElementCollection = WebBrowser1.Document.GetElementsByTagName("Input")
         Dim strContents As String = ""
-        Dim byeString As String
+        Dim strFieldName As String
         Dim txtElement As HtmlElement
         Dim txtElement1 As HtmlElement
         Dim txtElement2 As HtmlElement
@@ -320,8 +320,8 @@ Public Class frmBrowser
             txtElements = WebBrowser1.Document.GetElementsByTagName("textarea")
 
             For Each txtElement In txtElements
-                byeString = txtElement.GetAttribute("name").ToString
-                If byeString = "DESCRIPTION" Or byeString = "linkdecription" Or byeString = "description" Or byeString = "descr" Then
+                strFieldName = txtElement.GetAttribute("name").ToString
+                If strFieldName = "DESCRIPTION" Or strFieldName = "linkdecription" Or strFieldName = "description" Or strFieldName = "descr" Then
                     txtElement.SetAttribute("Value", component.ParseXML("DESCRIPTION", strContents))
                 End If
             Next
@@ -329,8 +329,8 @@ Public Class frmBrowser
             txtElements = WebBrowser1.Document.GetElementsByTagName("textarea")
 
             For Each txtElement1 In txtElements
-                byeString = txtElement1.GetAttribute("name").ToString
-                If byeString = "META_KEYWORDS" Then
+                strFieldName = txtElement1.GetAttribute("name").ToString
+                If strFieldName = "META_KEYWORDS" Then
                     txtElement1.SetAttribute("Value", component.ParseXML("METAKEYWORDS", strContents))
                 End If
             Next
@@ -338,8 +338,8 @@ Public Class frmBrowser
             txtElements = WebBrowser1.Document.GetElementsByTagName("textarea")
 
             For Each txtElement2 In txtElements
-                byeString = txtElement2.GetAttribute("name").ToString
-                If byeString = "META_DESCRIPTION" Then
+                strFieldName = txtElement2.GetAttribute("name").ToString
+                If strFieldName = "META_DESCRIPTION" Then
                     txtElement2.SetAttribute("Value", component.ParseXML("METADESCRIPTION", strContents))
                 End If
             Next
