@@ -114,12 +114,12 @@ Public Class clsFunctions
 
     Public Function Get_Version()
         Dim instFilesystemObject As New AutoSubmit.FSOScript.FileSystemObject
-        Dim straryThing() As String = Nothing
+        Dim straryLines() As String = Nothing
         Dim strCurrentVersion As String = ""
 
         Dim instTextStream As AutoSubmit.FSOScript.TextStream = instFilesystemObject.OpenTextFile(Application.StartupPath & "\directories.csv", AutoSubmit.FSOScript.IOMode.ForReading, False, TriState.False)
-        straryThing = Split(instTextStream.ReadAll, vbCrLf)
-        strCurrentVersion = straryThing(0)
+        straryLines = Split(instTextStream.ReadAll, vbCrLf)
+        strCurrentVersion = straryLines(0)
         instTextStream.Close()
         instTextStream = Nothing
         instFilesystemObject = Nothing
@@ -131,13 +131,13 @@ Public Class clsFunctions
     Public Sub Check_Updates(ByVal fromMain As Boolean)
         Dim instFilesystemObject As New AutoSubmit.FSOScript.FileSystemObject
         Dim result As DialogResult
-        Dim straryThing() As String = Nothing
+        Dim straryLines() As String = Nothing
         Dim strVersionNumber As String = ""
         Dim new_directory_file As String = ""
 
         new_directory_file = Send("http://www.updates.example/skins/autosubmit_directory.csv", , clsFunctions.HTTPMethod.HTTP_GET, "text/plain")
-        straryThing = Split(new_directory_file, vbCrLf)
-        strVersionNumber = straryThing(0)
+        straryLines = Split(new_directory_file, vbCrLf)
+        strVersionNumber = straryLines(0)
 
         Dim instTextStream As AutoSubmit.FSOScript.TextStream
         If Val(Get_Version) < Val(strVersionNumber) Then
