@@ -418,7 +418,7 @@ Public Class frmMain
         lblTotalFailed.Text = CStr(f2)
         ' Drops one from the count for the version number on the first line, which has no URL and
         ' is read in demo mode too. For example, 3 deleted sites plus that line give d = 4, and 3 is shown.
-        lblTotalDeleted.Text = Val(Val(d) - 1)
+        lblTotalDeleted.Text = CStr(d - 1)
 
         dgts.AlternatingBackColor = Color.LightGoldenrodYellow
 
