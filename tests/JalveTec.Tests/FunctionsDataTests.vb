@@ -2,7 +2,7 @@
 Public Class DataTestsDatabase
     Inherits PortalDatabase
 
-    Public ReadOnly ImageDir As String = Path.Combine(Path.GetTempPath(), "f13images-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+    Public ReadOnly ImageDir As String = Path.Combine(Path.GetTempPath(), "portal-images-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
 
     Public Sub New()
         MyBase.New("db-create.sql")
