@@ -129,12 +129,12 @@ Public Class clsMatchMaker
         Dim sUserID As String
         Dim dateLastLogin As Date
         Dim sGender As String
-        Dim sRadius As String
+        Dim sZipCode As String
         Dim Block As New StringBlock
         sUserID = ""
         sGender = ""
         sLocation = ""
-        sRadius = ""
+        sZipCode = ""
         sAge = ""
         dateLastLogin = Now
         Dim iMainline As Integer = 0
@@ -180,7 +180,7 @@ Public Class clsMatchMaker
                 sUserID = component.openNull(dstMatchMaker.Tables(0).Rows(iCounter).Item("UserID"), False)
                 sAge = component.GetUserAge(sUserID)
                 dateLastLogin = CDate(component.openNull(dstMatchMaker.Tables(0).Rows(iCounter).Item("LastLogin"), False))
-                sRadius = component.openNull(dstMatchMaker.Tables(0).Rows(iCounter).Item("ZipCode"), False)
+                sZipCode = component.openNull(dstMatchMaker.Tables(0).Rows(iCounter).Item("ZipCode"), False)
                 If component.OffSetRows(iStart) Then
                     Block.Send("<tr class=""TableBody1"">")
                 Else
@@ -195,7 +195,7 @@ Public Class clsMatchMaker
                 Block.Send(component.LangText("Gender", True) & ": " & sGender & "<br/>")
                 Block.Send(component.LangText("Location", True) & ": " & sLocation & "<br/>")
                 If component.GetUserInformation("ZipCode", "") <> "" And component.Setup(3, "SearchRadius") <> "No" Then
-                    Block.Send(component.LangText("Distance", True) & ": " & component.Radius_findZipDistance(component.GetUserInformation("ZipCode", ""), sRadius) & " " & component.LangText("Miles", True))
+                    Block.Send(component.LangText("Distance", True) & ": " & component.Radius_findZipDistance(component.GetUserInformation("ZipCode", ""), sZipCode) & " " & component.LangText("Miles", True))
                 End If
                 Block.Send("</td></tr></table></td></tr>")
             Next
@@ -285,14 +285,14 @@ Public Class clsMatchMaker
     Public Function PUB_Match_Save(ByVal fromAdmin As Boolean) As String
         Dim sUserID As String
         Dim sProfileID As String
-        Dim sSQL As String
+        Dim sActivity As String
         Dim dstMember As DataSet
         Dim approval As clsApproval
         Dim Block As New StringBlock
         approval = New clsApproval
         sProfileID = ""
         sUserID = ""
-        sSQL = ""
+        sActivity = ""
         component.RequireLogin("2", False, "", False)
         If fromAdmin = True Then
             sUserID = component.Request("UserID", True)
@@ -303,13 +303,13 @@ Public Class clsMatchMaker
         dstMember = control.ExecuteSQL(1, "SELECT ProfileID FROM MatchMaker WHERE UserID='" & component.FixWord(sUserID) & "'" & IIf(component.Setup(60, "PortalProfiles") = "Yes", "", " AND PortalID='" & component.intPortalID & "'"))
         If dstMember.Tables(0).Rows.Count = 0 Then
             sProfileID = modIdentity.GetIdentity()
-            sSQL = component.LangText("MatchMaker profile successfully created.", True) & vbCrLf
-            component.Activity_Write("ADDMATCHPROFILE", sSQL, GetModuleID, "", "", "")
+            sActivity = component.LangText("MatchMaker profile successfully created.", True) & vbCrLf
+            component.Activity_Write("ADDMATCHPROFILE", sActivity, GetModuleID, "", "", "")
             control.ExecuteSQL(0, "INSERT MatchMaker (ProfileID,UserID,EnableComment,EnableMatch,AboutMe,AboutMyMatch,PortalID,Views,Approved,DatePosted) values('" & sProfileID & "','" & component.FixWord(sUserID) & "','" & Val(component.Request("EnableComment", True)) & "','" & Val(component.Request("EnableMatch", True)) & "','" & component.FixWord(component.Request("AboutMe", True)) & "','" & component.FixWord(component.Request("AboutMyMatch", True)) & "','" & component.intPortalID & "',0,'0',getDate())")
         Else
             sProfileID = component.openNull(dstMember.Tables(0).Rows(0).Item("ProfileID"), False)
-            sSQL = component.LangText("MatchMaker profile successfully edited.", True) & vbCrLf
-            component.Activity_Write("ADDMATCHPROFILE", sSQL, GetModuleID, "", "", "")
+            sActivity = component.LangText("MatchMaker profile successfully edited.", True) & vbCrLf
+            component.Activity_Write("ADDMATCHPROFILE", sActivity, GetModuleID, "", "", "")
             control.ExecuteSQL(0, "UPDATE MatchMaker SET EnableComment='" & Val(component.Request("EnableComment", True)) & "',EnableMatch='" & Val(component.Request("EnableMatch", True)) & "',AboutMe='" & component.FixWord(component.Request("AboutMe", True)) & "',AboutMyMatch='" & component.FixWord(component.Request("AboutMyMatch", True)) & "' WHERE UserID='" & component.FixWord(sUserID) & "'" & IIf(component.Setup(60, "PortalProfiles") = "Yes", "", " AND PortalID='" & component.intPortalID & "'"))
         End If
         dstMember.Dispose()
@@ -355,7 +355,7 @@ Public Class clsMatchMaker
         Dim score As Double = 0.0
         iCurrent = 0
         Dim iCount As Long = 0
-        Dim needs_rating As Boolean = False
+        Dim bolAlreadyReviewed As Boolean = False
         dstMatchMaker = New DataSet
         dstMatchMaker = control.ExecuteSQL(1, "SELECT MM.UserID,MM.AboutMe,MM.EnableMatch,MM.AboutMyMatch,MM.Views," & component.Upload_SQL_Select("", GetModuleID, "1", "FileName", "MM.UserID") & " FROM MatchMaker AS MM WHERE MM.UserID='" & component.FixWord(component.Request("UserID", True)) & "'" & IIf(component.Setup(60, "PortalProfiles") = "Yes", "", " AND MM.PortalID='" & component.intPortalID & "'"))
         If dstMatchMaker.Tables(0).Rows.Count = 0 Then
@@ -457,7 +457,7 @@ Public Class clsMatchMaker
                     ds2.Dispose()
                     Block.Send("<td valign=""top"">")
                     If component.Check_Rating(GetModuleID, component.openNull(dRow.Item("ReviewID"), False), component.Request("UserID", True)) = False Then
-                        needs_rating = False
+                        bolAlreadyReviewed = False
                         Block.Send("<select name=""Review" & component.openNull(dRow.Item("ReviewID"), False) & """ class=""Dropdown"">")
                         Block.Send("<option value=""5"">" & component.LangText("5 Stars", True) & "</option>")
                         Block.Send("<option value=""4"">" & component.LangText("4 Stars", True) & "</option>")
@@ -466,7 +466,7 @@ Public Class clsMatchMaker
                         Block.Send("<option value=""1"">" & component.LangText("1 Stars", True) & "</option>")
                         Block.Send("</select>")
                     Else
-                        needs_rating = True
+                        bolAlreadyReviewed = True
                     End If
                     Block.Send("</td>")
                     Block.Send("</tr>")
@@ -477,7 +477,7 @@ Public Class clsMatchMaker
                     End If
                     ds2.Dispose()
                 Next
-                If needs_rating = False Then
+                If bolAlreadyReviewed = False Then
                     Block.Send("<tr class=""TableBody1"">")
                     Block.Send("<td colspan=""2""></td>")
                     Block.Send("<td>" & component.InsButton("Save", "javascript:document.frmReview.submit()", "", "", "", "", "") & "</td>")
