@@ -177,7 +177,7 @@ Public Class clsMemberErrors
 
             ' The form posts back to this page with DoAction=MemberErrorsDelete, which triggers
             ' ADM_Members_Delete at the top of ADM_Member_Errors.
-            html.Send(component.startForm("/cwadmin/admmembererrors.aspx?DoAction=MemberErrorsDelete&PortalID=" & CType(component.intPortalID, String), "frmMembers", "post"))
+            html.Send(component.startForm("/cwadmin/admmembererrors.aspx?DoAction=MemberErrorsDelete&PortalID=" & component.intPortalID, "frmMembers", "post"))
             html.Send(component.startTable(0) )
 
             ' A section, with its title bar and header row, is drawn only when it has rows.
@@ -270,7 +270,7 @@ Public Class clsMemberErrors
         Dim sSubLink As String = ""
 
         ' The ID is URL-encoded because it is placed in a query string.
-        sSubLink = "/cwadmin/admmembers.aspx?DoAction=ModifyMember&UserID=" & clsEncoding.UrlEncode(sUserID) & "&PortalID=" & CType(component.intPortalID, String)
+        sSubLink = "/cwadmin/admmembers.aspx?DoAction=ModifyMember&UserID=" & clsEncoding.UrlEncode(sUserID) & "&PortalID=" & component.intPortalID
 
         html.Send(component.startRow(CType(intRecordCount, Integer)))
         html.Send(component.drawColumn(1, CType(intRecordCount, Integer), component.insCheckbox("UserID", sUserID)))
