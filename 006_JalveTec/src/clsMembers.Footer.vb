@@ -72,7 +72,7 @@ Partial Public Class clsMembers
         ' "members.aspx?portalid=3&" counts as already holding PortalID, so the parameter is
         ' not added twice.
         If InStr(strPageName, "PortalID=", CompareMethod.Text) = 0 Then
-            strBaseHref += "&PortalID=" & CStr(component.intPortalID)
+            strBaseHref += "&PortalID=" & component.intPortalID
         End If
 
         ' Only one branch runs, so at most one cell gets the highlight colour. Anything other
