@@ -27,7 +27,7 @@ Partial Public Class clsMembers
         Dim strZipCode As String = ""
         Dim strGender1 As String = ""
         Dim strGender0 As String = ""
-        Dim strBirthMonth As String = ""
+        Dim strBirthDate As String = ""
         Dim strPhone As String = ""
         Dim strPayPal As String = ""
         Dim strFriends1 As String = ""
@@ -38,15 +38,15 @@ Partial Public Class clsMembers
         Dim strReferralID As String = ""
         Dim strAffiliateOptions As String = ""
         Dim strLang As String = ""
-        Dim lngWebSkinID As Long = 0D
+        Dim lngStartupClass As Long = 0D
 
-        lngWebSkinID = Val(component.Setup(997, "StartupClass"))
+        lngStartupClass = Val(component.Setup(997, "StartupClass"))
 
         Dim x As Integer = 0
-        Dim strAOL As String = ""
+        Dim strRequired As String = ""
 
         If component.intPortalID > 0 Then
-            If Val(component.PortalSetup("StartClass")) > 0 Then lngWebSkinID = Val(component.PortalSetup("StartClass"))
+            If Val(component.PortalSetup("StartClass")) > 0 Then lngStartupClass = Val(component.PortalSetup("StartClass"))
         End If
 
 
@@ -60,7 +60,7 @@ Partial Public Class clsMembers
             strUsername = component.Request("Username", True)
             strPayPal = component.Request("PayPal", True)
             strState = component.Request("State", True)
-            strBirthMonth = component.Request("BirthYear", True) & "-" & component.Request("BirthMonth", True) & "-" & component.Request("BirthDay", True)
+            strBirthDate = component.Request("BirthYear", True) & "-" & component.Request("BirthMonth", True) & "-" & component.Request("BirthDay", True)
             strPassword = component.Request("Password", True)
             strSecret_Question = component.Request("Secret_Question", True)
             strSecret_Answer = component.Request("Secret_Answer", True)
@@ -125,7 +125,7 @@ Partial Public Class clsMembers
 
         If Not component.Request("DoAction", True) = "Membership" Then
 
-            objInfo = control.ExecuteSQL(1, "SELECT * FROM ShopProducts WHERE ModelNumber='1-" & component.FixWord(lngWebSkinID) & "' AND ModuleID='38'")
+            objInfo = control.ExecuteSQL(1, "SELECT * FROM ShopProducts WHERE ModelNumber='1-" & component.FixWord(lngStartupClass) & "' AND ModuleID='38'")
             If objInfo.Tables(0).Rows.Count > 0 Then
                 If Not Val(component.openNull(objInfo.Tables(0).Rows(0).Item("UnitPrice"), False)) = 0 Or Not Val(component.openNull(objInfo.Tables(0).Rows(0).Item("RecurringPrice"), False)) = 0 Then
                     Dim objAccount As New clsAccount
@@ -183,15 +183,15 @@ Partial Public Class clsMembers
 
 
         Dim lngMemID As Long = 0D
-        Dim strMemID As String = ""
+        Dim strMemChecked As String = ""
         Dim objLink As New DataSet
-        Dim strMEMbrAR As String()
+        Dim strModelParts As String()
         Dim strMemVal As String = ""
         Dim lngMemModNumb As Long = 0D
         Dim lngMemdModNumb1 As Long = 0D
-        Dim strMemdRCycle As String = ""
+        Dim strMemClassID As String = ""
         Dim strMemClassName As String = ""
-        Dim strMemResult As String = ""
+        Dim strMemDescription As String = ""
 
         If Trim(component.Setup(997, "SignupSelMem")) = "Yes" Then
             objInfo = control.ExecuteSQL(1, "SELECT ID,ClassName,Description FROM AccessClasses WHERE ID <> '1' AND ID <> '2' AND PrivateClass='0' AND (PortalIDs LIKE '%|" & component.intPortalID & "|%' OR PortalIDs LIKE '%|-1|%') ORDER BY ClassName")
@@ -203,9 +203,9 @@ Partial Public Class clsMembers
                 For Each R As DataRow In objInfo.Tables(0).Rows
                     lngMemID += 1
                     If lngMemID = 1 Then
-                        strMemID = " checked=""checked"""
+                        strMemChecked = " checked=""checked"""
                     Else
-                        strMemID = ""
+                        strMemChecked = ""
                     End If
 
                     objInfo2 = control.ExecuteSQL(1, "SELECT UnitPrice,RecurringPrice,RecurringCycle FROM ShopProducts WHERE ModuleID='38' AND ModelNumber LIKE '%-" & component.FixWord(Val(component.openNull(R.Item("ID"), False))) & "' ORDER BY UnitPrice")
@@ -213,7 +213,7 @@ Partial Public Class clsMembers
 
                         sb.Send("<tr>")
 
-                        sb.Send("<td>" & component.insRadio("UserClass", component.openNull(R.Item("ID"), False), strMemID, "") & "</td>")
+                        sb.Send("<td>" & component.insRadio("UserClass", component.openNull(R.Item("ID"), False), strMemChecked, "") & "</td>")
 
                         If Not component.openNull(R.Item("Description"), False) = "" Then
                             sb.Send("<td>" & component.insHref("#", component.openNull(R.Item("ClassName"), False), "", False, "", component.Verify_Alert_Box(component.openNull(R.Item("ClassName"), False), component.openNull(R.Item("Description"), False), False, False, False, True, "600", "400"), "", "", "", True, "") & "</td>")
@@ -242,26 +242,26 @@ Partial Public Class clsMembers
                 sb.Send("<table>")
 
                 'First grab current product
-                objInfo2 = control.ExecuteSQL(1, "SELECT ID,ClassName,Description FROM AccessClasses WHERE ID='" & Val(lngWebSkinID) & "' AND (PortalIDs LIKE '%|" & component.intPortalID & "|%' OR PortalIDs LIKE '%|-1|%')")
+                objInfo2 = control.ExecuteSQL(1, "SELECT ID,ClassName,Description FROM AccessClasses WHERE ID='" & Val(lngStartupClass) & "' AND (PortalIDs LIKE '%|" & component.intPortalID & "|%' OR PortalIDs LIKE '%|-1|%')")
                 If objInfo2.Tables(0).Rows.Count > 0 Then
-                    strMemdRCycle = component.openNull(objInfo2.Tables(0).Rows(0).Item("ID"), False)
+                    strMemClassID = component.openNull(objInfo2.Tables(0).Rows(0).Item("ID"), False)
                     strMemClassName = component.openNull(objInfo2.Tables(0).Rows(0).Item("ClassName"), False)
-                    strMemResult = component.openNull(objInfo2.Tables(0).Rows(0).Item("Description"), False)
+                    strMemDescription = component.openNull(objInfo2.Tables(0).Rows(0).Item("Description"), False)
                 End If
                 objInfo2.Dispose()
-                objInfo2 = control.ExecuteSQL(1, "SELECT AC.ID FROM AccessClasses AS AC,ShopProducts AS SP WHERE SP.ModuleID='38' AND SP.ModelNumber LIKE '%-'+Cast(AC.ID AS varchar) AND SP.ProductName LIKE 'Class Name%' AND AC.ID='" & Val(lngWebSkinID) & "' AND (AC.PortalIDs LIKE '%|" & component.intPortalID & "|%' OR AC.PortalIDs LIKE '%|-1|%')")
+                objInfo2 = control.ExecuteSQL(1, "SELECT AC.ID FROM AccessClasses AS AC,ShopProducts AS SP WHERE SP.ModuleID='38' AND SP.ModelNumber LIKE '%-'+Cast(AC.ID AS varchar) AND SP.ProductName LIKE 'Class Name%' AND AC.ID='" & Val(lngStartupClass) & "' AND (AC.PortalIDs LIKE '%|" & component.intPortalID & "|%' OR AC.PortalIDs LIKE '%|-1|%')")
                 If objInfo2.Tables(0).Rows.Count = 0 Then
                     lngMemID += 1
                     If lngMemID = 1 Then
-                        strMemID = " checked=""checked"""
+                        strMemChecked = " checked=""checked"""
                     Else
-                        strMemID = ""
+                        strMemChecked = ""
                     End If
                     sb.Send("<tr>")
 
-                    sb.Send("<td>" & component.insRadio("UserClass", strMemdRCycle, strMemID, "") & "</td>")
-                    If strMemResult <> "" Then
-                        sb.Send("<td>" & component.insHref("#", strMemClassName, "", False, "", component.Verify_Alert_Box(strMemClassName, strMemResult, False, False, False, True, "600", "400"), "", "", "", True, "") & "</td>")
+                    sb.Send("<td>" & component.insRadio("UserClass", strMemClassID, strMemChecked, "") & "</td>")
+                    If strMemDescription <> "" Then
+                        sb.Send("<td>" & component.insHref("#", strMemClassName, "", False, "", component.Verify_Alert_Box(strMemClassName, strMemDescription, False, False, False, True, "600", "400"), "", "", "", True, "") & "</td>")
                     Else
                         sb.Send("<td>" & strMemClassName & "</td>")
                     End If
@@ -273,21 +273,21 @@ Partial Public Class clsMembers
                 objInfo2.Dispose()
 
                 For Each R As DataRow In objInfo.Tables(0).Rows
-                    strMEMbrAR = Split(component.openNull(R.Item("ModelNumber"), False), "-", -1, CompareMethod.Binary)
-                    ReDim Preserve strMEMbrAR(1)
-                    If Not strMemVal = strMEMbrAR(1) Then
-                        objInfo2 = control.ExecuteSQL(1, "SELECT ID,ClassName,Description FROM AccessClasses WHERE ID='" & component.FixWord(strMEMbrAR(1)) & "' AND PrivateClass='0'")
+                    strModelParts = Split(component.openNull(R.Item("ModelNumber"), False), "-", -1, CompareMethod.Binary)
+                    ReDim Preserve strModelParts(1)
+                    If Not strMemVal = strModelParts(1) Then
+                        objInfo2 = control.ExecuteSQL(1, "SELECT ID,ClassName,Description FROM AccessClasses WHERE ID='" & component.FixWord(strModelParts(1)) & "' AND PrivateClass='0'")
                         If objInfo2.Tables(0).Rows.Count > 0 Then
                             lngMemID += 1
                             If lngMemID = 1 Then
-                                strMemID = " checked=""checked"""
+                                strMemChecked = " checked=""checked"""
                             Else
-                                strMemID = ""
+                                strMemChecked = ""
                             End If
 
                             sb.Send("<tr>")
 
-                            sb.Send("<td>" & component.insRadio("UserClass", component.openNull(objInfo2.Tables(0).Rows(0).Item("ID"), False), strMemID, "") & "</td>")
+                            sb.Send("<td>" & component.insRadio("UserClass", component.openNull(objInfo2.Tables(0).Rows(0).Item("ID"), False), strMemChecked, "") & "</td>")
 
                             If Not component.openNull(objInfo2.Tables(0).Rows(0).Item("Description"), False) = "" Then
                                 sb.Send("<td>" & component.insHref("#", component.openNull(objInfo2.Tables(0).Rows(0).Item("ClassName"), False), "", False, "", component.Verify_Alert_Box(component.openNull(objInfo2.Tables(0).Rows(0).Item("ClassName"), False), component.openNull(objInfo2.Tables(0).Rows(0).Item("Description"), False), False, False, False, True, "600", "400"), "", "", "", True, "") & "</td>")
@@ -301,7 +301,7 @@ Partial Public Class clsMembers
                         End If
                         objInfo2.Dispose()
                     End If
-                    strMemVal = strMEMbrAR(1)
+                    strMemVal = strModelParts(1)
                 Next
 
                 sb.Send("</table>")
@@ -389,7 +389,7 @@ Partial Public Class clsMembers
         End If
         If component.Setup(994, "AskBirthDate") = "Yes" Then
             sb.Send(component.makeLabel("Birth Date", IIf(component.Setup(994, "ReqBirthDate") = "Yes", True, False), True, False, False, "", "", ""))
-            sb.Send(component.insAgeSelect(strBirthMonth, 0) & "<br/>")
+            sb.Send(component.insAgeSelect(strBirthDate, 0) & "<br/>")
         Else
             sb.Send(component.insHidden("BirthMonth", Month(Today()).ToString, ""))
             sb.Send(component.insHidden("BirthDay", Day(Today()).ToString, ""))
@@ -417,16 +417,16 @@ Partial Public Class clsMembers
             sb.Send("function updateAffiliate(objField){")
             sb.Send("var objText = document.getElementById('idReferralUser');")
             If component.Setup(39, "AffiliateSignup") = "Yes" And component.Setup(39, "AffiliateIDReq") = "Yes" And component.Setup(39, "AffiliateEnable") = "Enable" And strReferralID = "" Then
-                strAOL = "*"
+                strRequired = "*"
             End If
             sb.Send("if(objField == 'AffiliateID'){")
-            sb.Send("objText.innerHTML = '" & strAOL & " " & component.LangText("Referral ID Number", True) & "';")
+            sb.Send("objText.innerHTML = '" & strRequired & " " & component.LangText("Referral ID Number", True) & "';")
             sb.Send("}else{")
             sb.Send("if(objField == 'Username'){")
-            sb.Send("objText.innerHTML = '" & strAOL & " " & component.LangText("Referral Username", True) & "';")
+            sb.Send("objText.innerHTML = '" & strRequired & " " & component.LangText("Referral Username", True) & "';")
             sb.Send("}else{")
             sb.Send("if(objField == 'EmailAddress'){")
-            sb.Send("objText.innerHTML = '" & strAOL & " " & component.LangText("Referral Email Address", True) & "';")
+            sb.Send("objText.innerHTML = '" & strRequired & " " & component.LangText("Referral Email Address", True) & "';")
             sb.Send("}else{")
             sb.Send("}}}")
             sb.Send("}</script>")

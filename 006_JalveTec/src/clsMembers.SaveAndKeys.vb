@@ -50,36 +50,36 @@ Partial Public Class clsMembers
 	Public Sub ADM_Members_Save_RKey()
 		
 		Dim strKeyName As String
-		Dim varSplit2 As String()
-		Dim varSplit As String()
+		Dim strAccessKeyNames As String()
+		Dim strUserIDs As String()
 		Dim var As Integer
 		Dim objDS As New System.Data.DataSet
 		Dim intAccessKey As Long
 		
 		var = 0
-		varSplit = Nothing
-		varSplit2 = Nothing
+		strUserIDs = Nothing
+		strAccessKeyNames = Nothing
 		strKeyName = ""
 		intAccessKey = 0
 		
-		varSplit = Split(component.Request("UserID", True), ",")
+		strUserIDs = Split(component.Request("UserID", True), ",")
 		
 		Dim t As Integer
-		For t = 0 To UBound(varSplit)
-			objDS = control.ExecuteSQL(1, "SELECT ID, AccessKeys FROM Members WHERE UserID='" & component.FixWord(varSplit(t)) & "'")
+		For t = 0 To UBound(strUserIDs)
+			objDS = control.ExecuteSQL(1, "SELECT ID, AccessKeys FROM Members WHERE UserID='" & component.FixWord(strUserIDs(t)) & "'")
 			If objDS.Tables(0).Rows.Count > 0 Then
 				strKeyName = ""
-				varSplit2 = Split(component.openNull(objDS.Tables(0).Rows(0).Item("AccessKeys"), False), ",")
-				For var = 0 To UBound(varSplit2)
-					If varSplit2(var) <> component.Request("KeyName", True) Then
-						strKeyName = strKeyName & varSplit2(var)
+				strAccessKeyNames = Split(component.openNull(objDS.Tables(0).Rows(0).Item("AccessKeys"), False), ",")
+				For var = 0 To UBound(strAccessKeyNames)
+					If strAccessKeyNames(var) <> component.Request("KeyName", True) Then
+						strKeyName = strKeyName & strAccessKeyNames(var)
 						strKeyName = strKeyName & ","
 					End If
 				Next 
 				If Len(strKeyName) > 0 Then
 					strKeyName = Left(strKeyName, Len(strKeyName) - 1)
 				End If
-				control.ExecuteSQL(0, "UPDATE Members SET AccessKeys='" & component.FixWord(strKeyName) & "' WHERE UserID='" & component.FixWord(varSplit(t)) & "'")
+				control.ExecuteSQL(0, "UPDATE Members SET AccessKeys='" & component.FixWord(strKeyName) & "' WHERE UserID='" & component.FixWord(strUserIDs(t)) & "'")
 			End If
 		Next 
 	End Sub
@@ -132,22 +132,22 @@ Partial Public Class clsMembers
 		Dim objDR As System.Data.DataRow
 		Dim strAccessKeys As String
 		Dim strOldClassName As String
-		Dim strNewClassName As String
+		Dim strActivity As String
 		Dim strAffiliateInfo As String
-		Dim strJoinDate As String
+		Dim strBirthDate As String
 		Dim objWHMCS As clsWHMCS
 		
 		strAccessKeys = ""
 		strSQLQuery = ""
-		strNewClassName = ""
+		strActivity = ""
 		strOldClassName = ""
-		strJoinDate = ""
+		strBirthDate = ""
 		strAffiliateInfo = ""
 		
 		If IsDate(component.Request("BirthMonth", True) & "/" & component.Request("BirthDay", True) & "/" & component.Request("BirthYear", True)) Then
-			strJoinDate = component.Request("BirthMonth", True) & "/" & component.Request("BirthDay", True) & "/" & component.Request("BirthYear", True)
+			strBirthDate = component.Request("BirthMonth", True) & "/" & component.Request("BirthDay", True) & "/" & component.Request("BirthYear", True)
 		Else
-			strJoinDate = DateAdd(DateInterval.Year, -21, Today.Date)
+			strBirthDate = DateAdd(DateInterval.Year, -21, Today.Date)
 		End If
 		If component.Request("Referral", True) <> "" Then
 			objDS = control.ExecuteSQL(1, "SELECT AffiliateID FROM Members WHERE Username='" & component.FixWord(component.Request("Referral", True)) & "'")
@@ -157,7 +157,7 @@ Partial Public Class clsMembers
 			objDS.Dispose()
 		End If
 		
-		control.ExecuteSQL(0, "UPDATE Members SET Username='" & component.FixWord(component.Request("Username", True)) & "'" & IIf(Trim(component.Request("Password", True)) <> "", ", Password='" & component.FixWord(component.MD5Hash_Encrypt(component.Request("Password", True))) & "'", "") & ", EmailAddress='" & component.FixWord(component.Request("EmailAddress", True)) & "', FirstName='" & component.FixWord(component.Request("FirstName", True)) & "', LastName='" & component.FixWord(component.Request("LastName", True)) & "', Male='" & component.FixWord(component.Request("Gender", True)) & "', BirthDate='" & component.FixWord(strJoinDate) & "', StreetAddress='" & component.FixWord(component.Request("StreetAddress", True)) & "', City='" & component.FixWord(component.Request("City", True)) & "', State='" & component.FixWord(component.Request("State", True)) & "', ZipCode='" & component.FixWord(component.Request("ZipCode", True)) & "', Country='" & component.FixWord(component.Request("Country", True)) & "', PhoneNumber='" & component.FixWord(component.Request("PhoneNumber", True)) & "', AccessKeys='" & component.FixWord(Replace(component.Request("Sel1", True), "|", "")) & "', Accessclass='" & component.FixWord(component.Request("AccessClass", True)) & "', PortalID='" & component.intPortalID & "', SkinFolder='" & component.FixWord(component.Request("SkinFolder", True)) & "', Lang='" & component.FixWord(component.Request("Lang", True)) & "', PayPal='" & component.FixWord(component.Request("PayPal", True)) & "', UserPoints='" & Val(component.Request("UserPoints", True)) & "', AsteriskExt='" & Val(component.Request("AsteriskExt", True)) & "'" & strAffiliateInfo & " WHERE UserID='" & component.FixWord(component.Request("UserID", True)) & "'")
+		control.ExecuteSQL(0, "UPDATE Members SET Username='" & component.FixWord(component.Request("Username", True)) & "'" & IIf(Trim(component.Request("Password", True)) <> "", ", Password='" & component.FixWord(component.MD5Hash_Encrypt(component.Request("Password", True))) & "'", "") & ", EmailAddress='" & component.FixWord(component.Request("EmailAddress", True)) & "', FirstName='" & component.FixWord(component.Request("FirstName", True)) & "', LastName='" & component.FixWord(component.Request("LastName", True)) & "', Male='" & component.FixWord(component.Request("Gender", True)) & "', BirthDate='" & component.FixWord(strBirthDate) & "', StreetAddress='" & component.FixWord(component.Request("StreetAddress", True)) & "', City='" & component.FixWord(component.Request("City", True)) & "', State='" & component.FixWord(component.Request("State", True)) & "', ZipCode='" & component.FixWord(component.Request("ZipCode", True)) & "', Country='" & component.FixWord(component.Request("Country", True)) & "', PhoneNumber='" & component.FixWord(component.Request("PhoneNumber", True)) & "', AccessKeys='" & component.FixWord(Replace(component.Request("Sel1", True), "|", "")) & "', Accessclass='" & component.FixWord(component.Request("AccessClass", True)) & "', PortalID='" & component.intPortalID & "', SkinFolder='" & component.FixWord(component.Request("SkinFolder", True)) & "', Lang='" & component.FixWord(component.Request("Lang", True)) & "', PayPal='" & component.FixWord(component.Request("PayPal", True)) & "', UserPoints='" & Val(component.Request("UserPoints", True)) & "', AsteriskExt='" & Val(component.Request("AsteriskExt", True)) & "'" & strAffiliateInfo & " WHERE UserID='" & component.FixWord(component.Request("UserID", True)) & "'")
 		
 		If component.Serial_Information(0, clsFunctions.enSerialReturn.isEvbeZo, "") = "True" Then
 			objWHMCS = New clsWHMCS
@@ -194,12 +194,12 @@ Partial Public Class clsMembers
 			strSQLQuery = "SELECT * FROM AccessClasses WHERE ID='" & component.FixWord(component.Request("AccessClass", True)) & "'"
 			objDS = control.ExecuteSQL(1, strSQLQuery)
 			If objDS.Tables(0).Rows.Count > 0 Then
-				strNewClassName = strNewClassName & component.LangText("[[Username]] access class has been changed", True) & vbNewLine
-				strNewClassName = strNewClassName & component.LangText("From Class: ~~" & strOldClassName & "~~", True) & vbNewLine
-				strNewClassName = strNewClassName & component.LangText("To Class: ~~" & component.openNull(objDS.Tables(0).Rows(0).Item("ClassName"), False) & "~~", True) & vbNewLine
+				strActivity = strActivity & component.LangText("[[Username]] access class has been changed", True) & vbNewLine
+				strActivity = strActivity & component.LangText("From Class: ~~" & strOldClassName & "~~", True) & vbNewLine
+				strActivity = strActivity & component.LangText("To Class: ~~" & component.openNull(objDS.Tables(0).Rows(0).Item("ClassName"), False) & "~~", True) & vbNewLine
 				
 				'Save Activity Log
-				component.Activity_Write("CHANGECLASS", strNewClassName, 989, "", component.Request("UserID", True), "")
+				component.Activity_Write("CHANGECLASS", strActivity, 989, "", component.Request("UserID", True), "")
 				strAccessKeys = component.openNull(objDS.Tables(0).Rows(0).Item("KeyIDs"), False)
 				'CHANGE ACCESS KEYS BECAUSE NEW CLASS
 				control.ExecuteSQL(0, "UPDATE Members SET AccessKeys='" & component.FixWord(strAccessKeys) & "' WHERE UserID='" & component.FixWord(component.Request("UserID", True)) & "'")

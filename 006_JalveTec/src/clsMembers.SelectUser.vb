@@ -22,7 +22,7 @@ Partial Public Class clsMembers
         Dim dsData As DataSet       'Data Sets
         Dim intPage As Integer
         Dim intTotalRows As Integer     '     Amount of rows in the dataset
-        Dim intColumn As Integer        '     Makes the amount of columns specified
+        Dim intRecPerPage As Integer        '     Records per page, less one
         Dim intRow As Integer       ' Makes the amount of rows required
         Dim intStart As Integer     ' Starting value for the table
         Dim intEnd As Integer       ' End value for the table
@@ -32,7 +32,7 @@ Partial Public Class clsMembers
         dsData = New DataSet()     '   Make the DataSet, prevents incorrect call
 
         intPage = 0     '   Prevent incorrect call
-        intColumn = 0       'Prevent incorrect call
+        intRecPerPage = 0       'Prevent incorrect call
         intRow = 0      'Prevent incorrect call
         intEnd = 0      'Prevent incorrect call
 
@@ -92,12 +92,12 @@ Partial Public Class clsMembers
             ' Number of total records - bottom
             intPage = Val(component.Request("Page", True))
 
-            intColumn = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
+            intRecPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
 
 
             intTotalRows = dsData.Tables(0).Rows.Count      '   Gives total rows (amount of members)
 
-            intNavigator = If(intColumn > 0, Math.Round(intTotalRows / intColumn), 0)
+            intNavigator = If(intRecPerPage > 0, Math.Round(intTotalRows / intRecPerPage), 0)
 
             If intTotalRows Mod 20 <> 0 Then
                 intNavigator = intNavigator
@@ -108,9 +108,9 @@ Partial Public Class clsMembers
                 intStart = 0
                 intPage = 1
             Else
-                intStart = intPage * intColumn - intColumn + intPage - 1
+                intStart = intPage * intRecPerPage - intRecPerPage + intPage - 1
             End If
-            intEnd = intStart + intColumn
+            intEnd = intStart + intRecPerPage
 
             If intTotalRows < intEnd Then
                 intEnd = intTotalRows - 1
@@ -130,7 +130,7 @@ Partial Public Class clsMembers
                 oData.Send(component.endRow())
             Next
             oData.Send(component.endTable())
-            oData.Send(component.PageList(intTotalRows, intColumn, intPage, "/cwadmin/admmembers.aspx?DoAction=SelectUser&PortalID=" & component.intPortalID & "&", ""))
+            oData.Send(component.PageList(intTotalRows, intRecPerPage, intPage, "/cwadmin/admmembers.aspx?DoAction=SelectUser&PortalID=" & component.intPortalID & "&", ""))
 
         End If
         ' get rid of the objects

@@ -158,10 +158,10 @@ Partial Public Class clsMembers
     End Function
     Public Sub ADM_Members_Save_Class()
         Dim dsData As New DataSet
-        Dim strKeyIDs() As String
+        Dim strUserIDs() As String
         Dim strCurrentKeySetup As String
         Dim intLoop As Integer
-        strKeyIDs = Nothing
+        strUserIDs = Nothing
         strCurrentKeySetup = ""
         dsData = control.ExecuteSQL(DB.Read, "SELECT * FROM AccessClasses WHERE ID='" & component.FixWord(component.Request("ClassName")) & "'")
         If dsData.Tables(0).Rows.Count > 0 Then
@@ -169,10 +169,10 @@ Partial Public Class clsMembers
         End If
         dsData.Dispose()
 
-        strKeyIDs = Split(component.Request("UserID"), ",")
-        For intLoop = 0 To UBound(strKeyIDs)
-            If Val(strKeyIDs(intLoop)) <> 1 Then
-                control.ExecuteSQL(DB.Write, "UPDATE Members SET Accessclass='" & component.FixWord(component.Request("ClassName")) & "', AccessKeys='" & component.FixWord(strCurrentKeySetup) & "' WHERE UserID='" & component.FixWord(strKeyIDs(intLoop)) & "'")
+        strUserIDs = Split(component.Request("UserID"), ",")
+        For intLoop = 0 To UBound(strUserIDs)
+            If Val(strUserIDs(intLoop)) <> 1 Then
+                control.ExecuteSQL(DB.Write, "UPDATE Members SET Accessclass='" & component.FixWord(component.Request("ClassName")) & "', AccessKeys='" & component.FixWord(strCurrentKeySetup) & "' WHERE UserID='" & component.FixWord(strUserIDs(intLoop)) & "'")
             End If
         Next
     End Sub
