@@ -136,14 +136,14 @@ Public Class clsModuleStats
     ' ------------------
     Function ADM_Referral_Visits() As Long
         Dim i As Integer
-        Dim strVisits As Long = 0
+        Dim lngVisits As Long = 0
         ' Rows with Visitors of 0 or less are left out before summing, and the ORDER BY has no
         ' effect on the sum. For example, rows of 5 and 12 visitors return 17.
         RS = control.ExecuteSQL(1, "SELECT Visitors FROM ReferralStats WHERE Visitors > 0 ORDER BY ID")
         For i = 0 To RS.Tables(0).Rows.Count - 1
-            strVisits = strVisits + component.openNull(RS.Tables(0).Rows(i)("Visitors"))
+            lngVisits = lngVisits + component.openNull(RS.Tables(0).Rows(i)("Visitors"))
         Next
-        Return strVisits
+        Return lngVisits
     End Function
 
     ' ------------------
