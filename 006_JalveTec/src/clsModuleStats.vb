@@ -1086,7 +1086,7 @@ Public Class clsModuleStats
         ' RS is disposed before any box is built. Each box helper assigns RS afresh for its own
         ' queries.
         RS.Dispose()
-        StrBlock.Send(component.startTable2(0, "Table", "", "center", "", "", "idTable"))
+        StrBlock.Send(component.startTable2(GetModuleID, "Table", "", "center", "", "", "idTable"))
         ' VB's Or evaluates every operand, so this test calls ADM_Get_Main_Totals for all five
         ' slots, and each filled slot is then called again in its If and again to draw it. Each
         ' box's queries therefore run three times per page view. With the eight-slot default
