@@ -55,9 +55,9 @@ Public Class clsNewsletters
 	'Send a newsletter
 	Function ADM_Newsletters_Send() As String
 		Dim items As New StringBlock
-		Dim db As DataSet, EmailArray As String(), EmailBody As String = "", strMsg As String = ""
+		Dim db As DataSet, EmailArray As String(), EmailBody As String = "", EmailSubject As String = ""
 		EmailArray = Nothing
-		strMsg = ""
+		EmailSubject = ""
 		EmailBody = ""
 		items.Send("<script type=""text/javascript"" language=""JavaScript"">")
 		items.Send("function changeTemplate()")
@@ -75,7 +75,7 @@ Public Class clsNewsletters
 		If component.Request("EmailTemplate", True) <> "" And component.Request("DoAction", True) = "ChangeTemplate" Then
 			db = control.ExecuteSQL(1, "SELECT EmailSubject,EmailBody FROM EmailTemplates WHERE TemplateID='" & component.FixWord(component.Request("EmailTemplate", True)) & "'")
 			If db.Tables(0).Rows.Count > 0 Then
-				strMsg = component.openNull(db.Tables(0).Rows(0)("EmailSubject"), False)
+				EmailSubject = component.openNull(db.Tables(0).Rows(0)("EmailSubject"), False)
 				EmailBody = component.openNull(db.Tables(0).Rows(0)("EmailBody"), False)
 			End If
 			db.Dispose()
@@ -156,7 +156,7 @@ Public Class clsNewsletters
 		End If
 		' Newsletter information
 		items.Send(component.makeLabel("Email Subject", True, True, False, False, "", "", ""))
-		items.Send(component.insTextbox("Subject", "200", "40", strMsg, "Textbox", "", "", "", "", "") & "<br/>")
+		items.Send(component.insTextbox("Subject", "200", "40", EmailSubject, "Textbox", "", "", "", "", "") & "<br/>")
 		items.Send(component.insWYSIWYG("NewsletBody", "540", "300", "Newsletter", EmailBody, True, "", "1", True, False, False) & "<br/>")
 		items.Send(component.makeLabel("Attachment", False, True, False, False, "", "", ""))
 		items.Send(component.insFileUpload("200", "FileName") & "<br/>")
