@@ -119,8 +119,8 @@ Partial Public Class clsOodleClassifieds
             lookupData = New DataSet
             lookupData = control.ExecuteSQL(1, "SELECT * FROM ClassifiedsFeedback WHERE ToUserID='" & component.openNull(scripts.Tables(0).Rows(0).Item("UserID"), True) & "'")
             If lookupData.Tables(0).Rows.Count > 0 Then
-                For Each script As DataRow In lookupData.Tables(0).Rows
-                    Total = Total + CLng(component.openNull(script.Item("Rating"), False))
+                For Each feedback As DataRow In lookupData.Tables(0).Rows
+                    Total = Total + CLng(component.openNull(feedback.Item("Rating"), False))
                     RatingCount = RatingCount + 1
                 Next
             End If

@@ -93,7 +93,7 @@ Partial Public Class clsOodleClassifieds
         Dim PortalID As String = ""
         Dim Title As String = ""
         Dim CatID As String = ""
-        Dim QuantSQL As Long = 1
+        Dim lngQuantity As Long = 1
         Dim Price As String = ""
         Dim Description As String = ""
         Dim UserID As String = ""
@@ -150,9 +150,9 @@ Partial Public Class clsOodleClassifieds
                 ' to 1.
                 ds1 = control.ExecuteSQL(1, "SELECT Count(AdID) As Quantity FROM ClassifiedsAds WHERE LinkID='" & component.FixWord(component.Request("AdID", True)) & "'")
                 If ds1.Tables(0).Rows.Count = 0 Then
-                    QuantSQL = 1
+                    lngQuantity = 1
                 Else
-                    QuantSQL = component.openNull(ds1.Tables(0).Rows(0)("Quantity"), False)
+                    lngQuantity = component.openNull(ds1.Tables(0).Rows(0)("Quantity"), False)
                 End If
 
                 ds1.Dispose()
@@ -216,7 +216,7 @@ Partial Public Class clsOodleClassifieds
                component.ParseXML("QUANTITY" & component.Request("CatID", True), CustomClass) <> "No" Then
                 If component.ParseXML("QUANTITY" & component.Request("CatID", True), CustomClass) <> "No" Then
                     block.Send(component.makeLabel("Quantity", True, True))
-                    block.Send(component.insTextbox("Quantity", "40", "3", CStr(QuantSQL), "Textbox") & "<br/>")
+                    block.Send(component.insTextbox("Quantity", "40", "3", CStr(lngQuantity), "Textbox") & "<br/>")
                 Else
                     ' Hidden defaults keep Quantity and Price in the posted form when their inputs
                     ' are not shown.
