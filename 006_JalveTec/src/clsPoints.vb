@@ -42,11 +42,11 @@ Public Class clsPoints
 		Dim ModuleArrapa() As String
 		Dim VarArray() As String
 		Dim QuestArray() As String
-		Dim ArrayOfIDs() As String
+		Dim ModuleNames() As String
 		Dim GetVariable As String = ""
 		Dim PostVariable As String = "" 
 		Dim onChange As String = ""
-		Dim ModuleID As String = ""
+		Dim ModuleName As String = ""
 		Dim x As Integer = 0
 
         Dim Pointing_Option_XML As String = ""
@@ -65,16 +65,16 @@ Public Class clsPoints
         dsIDs.Dispose()
 
         ' The argument 1 converts to True and returns the module IDs, and 0 converts to False and
-        ' returns the display names. So ModuleArrapa holds IDs and ArrayOfIDs holds names, and the
+        ' returns the display names. So ModuleArrapa holds IDs and ModuleNames holds names, and the
         ' two are matched by index.
         ModuleArrapa = Split(Pointing_Module_Array(1), "||")
-        ArrayOfIDs = Split(Pointing_Module_Array(0), "||")
+        ModuleNames = Split(Pointing_Module_Array(0), "||")
 
 
         sSource.Send(component.startForm("/cwadmin/admpoints.aspx?DoAction=SavePoints&PortalID=" & component.intPortalID, "frmPoints", "post"))
         For x = 0 To UBound(ModuleArrapa)
-            ' ModuleID holds the module's display name, and the title bar shows it.
-            ModuleID = ArrayOfIDs(x)
+            ' ModuleName holds the module's display name, and the title bar shows it.
+            ModuleName = ModuleNames(x)
             sSource.Send(component.insHidden("ModuleID", ModuleArrapa(x)))
             ' This bolds the module's entry in the side menu (span CModule<id>, built in
             ' ADM_Show_Contents) once any value changes. The try/catch stops a missing span from
@@ -87,7 +87,7 @@ Public Class clsPoints
             Else
                 sSource.Send("<table class=""Table"" width=""100%"" id=""Module" & ModuleArrapa(x) & """ style=""Display:none"">")
             End If
-            sSource.Send(component.drawTitleBar(("Setup Points for ~~" & ModuleID & "~~"), , , , , True))
+            sSource.Send(component.drawTitleBar(("Setup Points for ~~" & ModuleName & "~~"), , , , , True))
             sSource.Send("<tr class=""TableHeader"">")
             sSource.Send("<td width=""100%"" valign=""top"">" & component.LangText("Option to receive points or cost points.", True) & "</td>")
             sSource.Send("<td valign=""top"">" & component.LangText("Cost", True) & "</td>")
@@ -186,14 +186,14 @@ Public Class clsPoints
 	Function ADM_Show_Contents() As String
 		Dim sSource As New StringBlock
 		Dim ModuleArrapa() As String
-		Dim PointArray() As String
+		Dim ModuleNames() As String
 		Dim x2 As Integer = 0
 
 		ModuleArrapa = Nothing
-		PointArray = Nothing
+		ModuleNames = Nothing
 
 		ModuleArrapa = Split(Pointing_Module_Array(1), "||")
-		PointArray = Split(Pointing_Module_Array(0), "||")
+		ModuleNames = Split(Pointing_Module_Array(0), "||")
 
 		sSource.Send("<script type=""text/javascript"" language=""JavaScript"">")
 		sSource.Send("function showHelp(modid)")
@@ -211,7 +211,7 @@ Public Class clsPoints
 		For x As Integer = 0 To UBound(ModuleArrapa)
 			x2 = x2 + 1
 			sSource.Send(component.startRow(x2))
-			sSource.Send(component.drawColumn(0, x2, "<span id=""CModule" & ModuleArrapa(x) & """>" & PointArray(x) & "</span>", , , , "javascript:showHelp('Module" & ModuleArrapa(x) & "')", , , , True))
+			sSource.Send(component.drawColumn(0, x2, "<span id=""CModule" & ModuleArrapa(x) & """>" & ModuleNames(x) & "</span>", , , , "javascript:showHelp('Module" & ModuleArrapa(x) & "')", , , , True))
 			sSource.Send(component.endRow)
 		Next
 
