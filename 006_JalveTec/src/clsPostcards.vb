@@ -457,16 +457,16 @@ Public Class clsPostcards
     Public Function ADM_Postcards_Category_Delete() As String
 
         Dim sb As New StringBlock
-        Dim TaxID() As String = Nothing
+        Dim CatIDs() As String = Nothing
         ' Checked boxes in the category list all share the name CatID, so several ids arrive as
         ' one comma-separated value. An empty value splits into a single empty element, so the
         ' loop still runs once.
-        TaxID = Split(component.Request("CatID", True), ",")
-        For taxes As Integer = 0 To UBound(TaxID)
-            control.ExecuteSQL(0, "DELETE FROM PostcardsCat WHERE CatID='" & component.FixWord(TaxID(taxes)) & "'")
+        CatIDs = Split(component.Request("CatID", True), ",")
+        For catIndex As Integer = 0 To UBound(CatIDs)
+            control.ExecuteSQL(0, "DELETE FROM PostcardsCat WHERE CatID='" & component.FixWord(CatIDs(catIndex)) & "'")
             ' Postcards that belong to the category are removed together with it, one category at
             ' a time.
-            component.Module_Delete_Associated("Postcards", "CatID", TaxID(taxes), GetModuleID)
+            component.Module_Delete_Associated("Postcards", "CatID", CatIDs(catIndex), GetModuleID)
         Next
 
         Return sb.HTMLsource
