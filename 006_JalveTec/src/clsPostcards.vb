@@ -309,8 +309,8 @@ Public Class clsPostcards
 
         Dim sb As New StringBlock
         Dim action As String
-        Dim pageID As Integer = 0
-        Dim SearchType As Integer = 0
+        Dim recPerPage As Integer = 0
+        Dim pageCount As Integer = 0
         Dim pagenum As Integer = 0
         Dim start As Integer
         Dim finish As Integer
@@ -344,24 +344,24 @@ Public Class clsPostcards
             sb.Send(component.endRow)
 
             pagenum = Val(component.Request("Page", True))
-            ' pageID is one less than the configured records per page, so it is the offset of the
-            ' last row on a page. Example: RecPerAPage 10 gives pageID 9.
-            pageID = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
+            ' recPerPage is one less than the configured records per page, so it is the offset of the
+            ' last row on a page. Example: RecPerAPage 10 gives recPerPage 9.
+            recPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             rs_count = rs.Tables(0).Rows.Count
-            SearchType = If(pageID > 0, CInt(rs_count / pageID), 0)
+            pageCount = If(recPerPage > 0, CInt(rs_count / recPerPage), 0)
 
             ' A missing or non-numeric Page gives Val = 0, which is treated as page 1.
             If pagenum <= 1 Then
                 start = 0
                 pagenum = 1
             Else
-                ' This works out to (pagenum - 1) * (pageID + 1). Example: page 3 with pageID 9
+                ' This works out to (pagenum - 1) * (recPerPage + 1). Example: page 3 with recPerPage 9
                 ' gives 27 - 9 + 2 = 20, so the page starts at row 20.
-                start = (pagenum * pageID) - pageID + (pagenum - 1)
+                start = (pagenum * recPerPage) - recPerPage + (pagenum - 1)
             End If
 
             ' The range is inclusive, so start 20 and ending 29 cover ten rows.
-            ending = start + pageID
+            ending = start + recPerPage
             ' With 25 rows, page 3 is trimmed to rows 20..24. When rs_count equals ending exactly,
             ' it is not trimmed, and the Exit For below stops at the missing row.
             If rs_count < ending Then ending = rs_count - 1
@@ -384,8 +384,8 @@ Public Class clsPostcards
             sb.Send(component.endTable)
             sb.Send(component.endForm)
 
-            ' PageList receives the reduced pageID, not the raw RecPerAPage value.
-            sb.Send(component.PageList(rs_count, pageID, pagenum, "/cwadmin/admpostcards.aspx?PortalID=" & component.intPortalID & "&"))
+            ' PageList receives the reduced recPerPage, not the raw RecPerAPage value.
+            sb.Send(component.PageList(rs_count, recPerPage, pagenum, "/cwadmin/admpostcards.aspx?PortalID=" & component.intPortalID & "&"))
         End If
         rs.Dispose()
 
@@ -526,8 +526,8 @@ Public Class clsPostcards
 
         Dim sb As New StringBlock
         Dim action As String
-        Dim pageID As Integer = 0
-        Dim SearchType As Integer = 0
+        Dim recPerPage As Integer = 0
+        Dim pageCount As Integer = 0
         Dim pagenum As Integer = 0
         Dim start As Integer
         Dim finish As Integer
@@ -565,19 +565,19 @@ Public Class clsPostcards
             sb.Send(component.endRow)
 
             pagenum = Val(component.Request("Page", True))
-            pageID = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
+            recPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             rs_count = rs.Tables(0).Rows.Count
-            SearchType = If(pageID > 0, CInt(rs_count / pageID), 0)
+            pageCount = If(recPerPage > 0, CInt(rs_count / recPerPage), 0)
 
             If pagenum <= 1 Then
                 start = 0
                 pagenum = 1
             Else
-                ' Same start formula as the category list: (pagenum - 1) * (pageID + 1).
-                start = (pagenum * pageID) - pageID + (pagenum - 1)
+                ' Same start formula as the category list: (pagenum - 1) * (recPerPage + 1).
+                start = (pagenum * recPerPage) - recPerPage + (pagenum - 1)
             End If
 
-            ending = start + pageID
+            ending = start + recPerPage
             ' Same inclusive trim as the category list. When rs_count equals ending, the Exit For
             ' guard below ends the loop.
             If rs_count < ending Then ending = rs_count - 1
@@ -599,7 +599,7 @@ Public Class clsPostcards
             sb.Send(component.endTable)
             sb.Send(component.endForm)
 
-            sb.Send(component.PageList(rs_count, pageID, pagenum, "/cwadmin/admpostcards.aspx?PortalID=" & component.intPortalID & "&"))
+            sb.Send(component.PageList(rs_count, recPerPage, pagenum, "/cwadmin/admpostcards.aspx?PortalID=" & component.intPortalID & "&"))
         End If
         rs.Dispose()
 
