@@ -36,7 +36,7 @@ Partial Public Class clsRealEstate
             dsPTR.Dispose()
             Return output.HTMLsource
         Else
-            output.Send(component.startForm("/cwadmin/admrealestate.aspx?PortalID=" & CStr(component.intPortalID), "frmAgents"))
+            output.Send(component.startForm("/cwadmin/admrealestate.aspx?PortalID=" & component.intPortalID, "frmAgents"))
             ' Sends the current page number back with the bulk-delete post.
             output.Send(component.insHidden("Page", component.Request("Page", True)))
             'Draw main table holding all objects
@@ -132,7 +132,7 @@ Partial Public Class clsRealEstate
             dsPTR.Dispose()
             Return output.HTMLsource
         Else
-            output.Send(component.startForm("/cwadmin/admrealestate.aspx?PortalID=" & CStr(component.intPortalID), "frmBrokers"))
+            output.Send(component.startForm("/cwadmin/admrealestate.aspx?PortalID=" & component.intPortalID, "frmBrokers"))
             output.Send(component.insHidden("Page", component.Request("Page", True)))
             'Draw main table holding all objects
             txt.Add("Delete brokers")
