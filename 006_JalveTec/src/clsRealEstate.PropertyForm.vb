@@ -28,8 +28,8 @@ Partial Public Class clsRealEstate
         Dim strID As String = ""
         Dim strNewRec As String = ""
         Dim strNumber As String
-        Dim strNotAvailable As String = ""
-        Dim tempBool As Boolean = True
+        Dim strStatus As String = ""
+        Dim bolForSale As Boolean = True
         Dim strPrice As String = ""
         Dim DSRowsEditFields As DataSet
         Dim strFileType As String = ""
@@ -90,10 +90,10 @@ Partial Public Class clsRealEstate
             FilesUploadedCount = component.openNull(DSRowsEditFields.Tables(0).Rows(0)("FileCount"), False)
             strPropertyTitle = component.openNull(DSRowsEditFields.Tables(0).Rows(0)("Title"), False)
             strPrice = component.openNull(DSRowsEditFields.Tables(0).Rows(0)("Price"), False)
-            tempBool = component.openBoolean(DSRowsEditFields.Tables(0).Rows(0)("ForSale"))
+            bolForSale = component.openBoolean(DSRowsEditFields.Tables(0).Rows(0)("ForSale"))
             strPropertyDesc = component.openNull(DSRowsEditFields.Tables(0).Rows(0)("Description"), False)
             strPropertyType = component.openNull(DSRowsEditFields.Tables(0).Rows(0)("PropertyType"), False)
-            strNotAvailable = component.openNull(DSRowsEditFields.Tables(0).Rows(0)("Status"), False)
+            strStatus = component.openNull(DSRowsEditFields.Tables(0).Rows(0)("Status"), False)
             strAddress = component.openNull(DSRowsEditFields.Tables(0).Rows(0)("StreetAddress"), False)
             strCity = component.openNull(DSRowsEditFields.Tables(0).Rows(0)("City"), False)
             strState = component.openNull(DSRowsEditFields.Tables(0).Rows(0)("State"), False)
@@ -153,8 +153,8 @@ Partial Public Class clsRealEstate
         SB.Send(component.makeLabel("Price", False, True, False, False, "", "", ""))
         SB.Send(component.insTextbox("Price", "100", "70", strPrice, "Textbox", "", "", "", "", "") & " ")
         SB.Send("<select name=""ForSale"">")
-        SB.Send("<option value=""0""" & IIf(tempBool = False, " selected=""selected""", "") & ">" & component.LangText("For Rent", True) & "</option>")
-        SB.Send("<option value=""1""" & IIf(tempBool = True, " selected=""selected""", "") & ">" & component.LangText("For Sale", True) & "</option>")
+        SB.Send("<option value=""0""" & IIf(bolForSale = False, " selected=""selected""", "") & ">" & component.LangText("For Rent", True) & "</option>")
+        SB.Send("<option value=""1""" & IIf(bolForSale = True, " selected=""selected""", "") & ">" & component.LangText("For Sale", True) & "</option>")
         SB.Send("</select>")
         SB.Send("<br/>")
 
@@ -206,9 +206,9 @@ Partial Public Class clsRealEstate
         '---------------------------------------------------------------- Status
         SB.Send(component.makeLabel("Status", False, True, False, False, "", "", ""))
         SB.Send("<select name=""Status"">")
-        SB.Send("<option value=""1""" & IIf(Val(strNotAvailable) = 1, " selected=""selected""", "") & ">" & component.LangText("Available", True) & "</option>")
-        SB.Send("<option value=""2""" & IIf(Val(strNotAvailable) = 2, " selected=""selected""", "") & ">" & component.LangText("Not Available", True) & "</option>")
-        SB.Send("<option value=""3""" & IIf(Val(strNotAvailable) = 3, " selected=""selected""", "") & ">" & component.LangText("Available (Show on Site)", True) & "</option>")
+        SB.Send("<option value=""1""" & IIf(Val(strStatus) = 1, " selected=""selected""", "") & ">" & component.LangText("Available", True) & "</option>")
+        SB.Send("<option value=""2""" & IIf(Val(strStatus) = 2, " selected=""selected""", "") & ">" & component.LangText("Not Available", True) & "</option>")
+        SB.Send("<option value=""3""" & IIf(Val(strStatus) = 3, " selected=""selected""", "") & ">" & component.LangText("Available (Show on Site)", True) & "</option>")
         SB.Send("</select><br/>")
         '------------------------------------------------------------ Street Address
         SB.Send(component.makeLabel("Street Address", False, True, False, False, "", "", ""))
