@@ -198,7 +198,7 @@ Public Class clsSearch
     oStream.Send("</tr></table>")
     oStream.Send(ps.endForm)
 
-    If ps.Setup(3, "SearchModules") <> "No" Then
+    If ps.Setup(GetModuleID, "SearchModules") <> "No" Then
       oStream.Send("<p align=""center"">")
       oStream.Send(" | " & IIf(strSearchType = "", ps.LangText("Web Pages"), " " & ps.insHref("search.aspx?Keywords=" & clsEncoding.UrlEncode(ps.Request("Keywords", True)), "Web Pages")))
       If ps.Setup(35, "ArticlesEnable") = "Enable" Then lngLinks = lngLinks + 1 : oStream.Send(" | " & IIf(strSearchType = "articles", ps.LangText("Articles"), " " & ps.insHref("search.aspx?Keywords=" & clsEncoding.UrlEncode(ps.Request("Keywords", True)) & "&Search=articles", "Articles"))) : If lngLinks = 6 Then oStream.Send(" |<br/>")
