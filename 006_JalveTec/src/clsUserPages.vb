@@ -231,7 +231,7 @@ Public class clsUserPages
         rsCheck = control.ExecuteSQL(1, "SELECT * FROM UPagesSites WHERE UserID='" & component.Session_User_ID & "'")
 
         If rsCheck.Tables(0).Rows.Count = 0 Then
-            component.Points_Check_Redirect(7, "PostCreateSite")
+            component.Points_Check_Redirect(GetModuleID, "PostCreateSite")
             strTitle = "Create Your Site"
         Else
             strTitle = "Configuration"
@@ -353,7 +353,7 @@ Public class clsUserPages
                 rsCheck.Dispose()
             End If
 
-            component.Custom_Fields_Answers_Save(7, strLastID, component.Session_User_ID)
+            component.Custom_Fields_Answers_Save(GetModuleID, strLastID, component.Session_User_ID)
 
             USR_UPages_Save_Page(component.Request("PageName"), component.Request("PageTitle"))
 
@@ -450,7 +450,7 @@ Public class clsUserPages
             sTable.Send(component.insTextbox("PageTitle", "250", "100", strPageTitle) & "<br/>")
             sTable.Send(component.insWYSIWYG("PageText", "540", "300", "CreatePage", strPageText, False, "?UserAction=Members", "1", False, False, IIf(component.CompareKeys(component.Security("UPagesPayPal"), True), True, False)) & "<br/>")
 
-            sTable.Send(component.Custom_Fields_User_List("frmCreatePage", 7, component.Request("PageID"), component.Session_User_ID))
+            sTable.Send(component.Custom_Fields_User_List("frmCreatePage", GetModuleID, component.Request("PageID"), component.Session_User_ID))
 
             sTable.Send(component.FieldsetButtons("javascript:Verify()", True, "Save Page"))
             sTable.Send(component.endFieldset)
