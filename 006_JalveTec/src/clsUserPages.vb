@@ -19,7 +19,7 @@ Public class clsUserPages
         Dim iCurrentPage, sTableRow, iStartRec, iEndRec, iRecPerAPage, iTotalPages, iTotalRecs, iEndCounter, iCounter As Integer
         Dim sImageName As String = ""
         Dim rsCheck As DataSet
-        Dim rTable As clsComments
+        Dim objComments As clsComments
         Dim strRating As String
 
         strRating = ""
@@ -31,7 +31,7 @@ Public class clsUserPages
         iEndCounter = 0
         iCounter = 0
 
-        rTable = New clsComments
+        objComments = New clsComments
 
         rsCheck = New DataSet
         rsCheck = control.ExecuteSQL(1, "SELECT M.UserName,U.Description,U.SiteName,U.SiteID,U.Visits " & _
@@ -107,7 +107,7 @@ Public class clsUserPages
 
                 'Comments
                 If (component.Setup(8, "CNRCEnable") = "Yes") Then
-                    sTable.Send("<td width=""50%"" align=""left"">" & component.LangText("Member Comments") & " (" & rTable.PUB_Comments_Total(GetModuleID, component.openNull(rsCheck.Tables(0).Rows(iCounter).Item("SiteID"), False)) & ")</td>")
+                    sTable.Send("<td width=""50%"" align=""left"">" & component.LangText("Member Comments") & " (" & objComments.PUB_Comments_Total(GetModuleID, component.openNull(rsCheck.Tables(0).Rows(iCounter).Item("SiteID"), False)) & ")</td>")
                 End If
 
                 'Rating
@@ -1044,7 +1044,7 @@ Public class clsUserPages
     Public Function USR_UPages_Guestbook_Manage() As String
 
         Dim iCurrentPage, sTableRow, iStartRec, iEndRec, iRecPerAPage, iTotalPages, iTotalRecs, iEndCounter, iCounter As Integer
-        Dim strImageName, strPath, strSQL As String
+        Dim strLink, strPath, strSQL As String
         Dim strEntryNames() As String = Nothing
         Dim arrContent, arrData As ArrayList
         Dim rsCheck As DataSet
@@ -1118,12 +1118,12 @@ Public class clsUserPages
                 If rsCheck.Tables(0).Rows.Count = iCounter Then Exit For
 
                 iEndCounter = iEndCounter + 1
-                strImageName = "userpages.aspx?DoAction=EditEntry&EntryID=" & component.openNull(rsCheck.Tables(0).Rows(iCounter).Item("EntryID"), False)
+                strLink = "userpages.aspx?DoAction=EditEntry&EntryID=" & component.openNull(rsCheck.Tables(0).Rows(iCounter).Item("EntryID"), False)
 
                 sTable.Send(component.startRow(iEndCounter, "", ""))
                 sTable.Send(component.drawColumn(1, iEndCounter, component.insCheckbox("EntryID", component.openNull(rsCheck.Tables(0).Rows(iCounter).Item("EntryID"), False), "", "", ""), False, "", 0, "", "", "", "", True))
-                sTable.Send(component.drawColumn(2, iEndCounter, clsEncoding.HTMLEncode(component.openNull(rsCheck.Tables(0).Rows(iCounter).Item("Message"), False)), False, "", 0, strImageName, "", "", "", True))
-                sTable.Send(component.drawColumn(3, iEndCounter, component.openNull(rsCheck.Tables(0).Rows(iCounter).Item("DatePosted"), False), False, "", 0, strImageName, "", "", "", True))
+                sTable.Send(component.drawColumn(2, iEndCounter, clsEncoding.HTMLEncode(component.openNull(rsCheck.Tables(0).Rows(iCounter).Item("Message"), False)), False, "", 0, strLink, "", "", "", True))
+                sTable.Send(component.drawColumn(3, iEndCounter, component.openNull(rsCheck.Tables(0).Rows(iCounter).Item("DatePosted"), False), False, "", 0, strLink, "", "", "", True))
                 sTable.Send(component.endRow)
 
             Next
@@ -1204,13 +1204,13 @@ Public class clsUserPages
     Public Function ADM_UPages_Users_Manage() As String
 
         Dim sTableRow As Integer
-        Dim strImageName As String
+        Dim strLink As String
         Dim arrContent, arrData As ArrayList
         Dim rsCheck As DataSet
         Dim sTable As New StringBlock
 
         sTableRow = 0
-        strImageName = ""
+        strLink = ""
 
         arrContent = New ArrayList
         arrData = New ArrayList
@@ -1243,11 +1243,11 @@ Public class clsUserPages
 
             For Each rRow As DataRow In rsCheck.Tables(0).Rows
                 sTableRow = sTableRow + 1
-                strImageName = "/cwadmin/admuserpages.aspx?DoAction=ModifyUser&UserID=" & component.openNull(rRow("UserID"), False) & "&PortalID=" & component.intPortalID
+                strLink = "/cwadmin/admuserpages.aspx?DoAction=ModifyUser&UserID=" & component.openNull(rRow("UserID"), False) & "&PortalID=" & component.intPortalID
                 sTable.Send(component.startRow(sTableRow, "", ""))
                 sTable.Send(component.drawColumn(1, sTableRow, component.insCheckbox("UserID", component.openNull(rRow("UserID"), False), "", "", ""), False, "", 0, "", "", "", "", True))
-                sTable.Send(component.drawColumn(2, sTableRow, component.openNull(rRow("Username"), False), False, "", 0, strImageName, "", "", "", True))
-                sTable.Send(component.drawColumn(3, sTableRow, clsEncoding.HTMLEncode(component.openNull(rRow("Description"), False)), False, "", 0, strImageName, "", "", "", True))
+                sTable.Send(component.drawColumn(2, sTableRow, component.openNull(rRow("Username"), False), False, "", 0, strLink, "", "", "", True))
+                sTable.Send(component.drawColumn(3, sTableRow, clsEncoding.HTMLEncode(component.openNull(rRow("Description"), False)), False, "", 0, strLink, "", "", "", True))
                 sTable.Send(component.endRow)
             Next
 
@@ -1266,13 +1266,13 @@ Public class clsUserPages
     Public Function ADM_UPages_Templates() As String
 
         Dim sTableRow As Integer
-        Dim strImageName As String
+        Dim strLink As String
         Dim arrContent, arrData As ArrayList
         Dim rsCheck As DataSet
         Dim sTable As New StringBlock
 
         sTableRow = 0
-        strImageName = ""
+        strLink = ""
 
         arrContent = New ArrayList
         arrData = New ArrayList
@@ -1302,11 +1302,11 @@ Public class clsUserPages
 
             For Each rRow As DataRow In rsCheck.Tables(0).Rows
                 sTableRow = sTableRow + 1
-                strImageName = "/cwadmin/admuserpages.aspx?DoAction=ModifyTemplate&TemplateID=" & component.openNull(rRow("TemplateID"), False) & "&PortalID=" & component.intPortalID
+                strLink = "/cwadmin/admuserpages.aspx?DoAction=ModifyTemplate&TemplateID=" & component.openNull(rRow("TemplateID"), False) & "&PortalID=" & component.intPortalID
                 sTable.Send(component.startRow(sTableRow, "", ""))
                 sTable.Send(component.drawColumn(1, sTableRow, component.insCheckbox("TemplateID", component.openNull(rRow("TemplateID"), False), "", "", ""), False, "", 0, "", "", "", "", True))
-                sTable.Send(component.drawColumn(2, sTableRow, component.openNull(rRow("TemplateName"), False), False, "", 0, strImageName, "", "", "", True))
-                sTable.Send(component.drawColumn(3, sTableRow, component.insHref("/cwadmin/admuserpages.aspx?DoAction=SetActive&Active=" & component.openNull(rRow("Active"), False) & "&TemplateID=" & component.openNull(rRow("TemplateID"), False), component.openNull(rRow("Active"), False)), False, "", 0, strImageName, "", "", "", True))
+                sTable.Send(component.drawColumn(2, sTableRow, component.openNull(rRow("TemplateName"), False), False, "", 0, strLink, "", "", "", True))
+                sTable.Send(component.drawColumn(3, sTableRow, component.insHref("/cwadmin/admuserpages.aspx?DoAction=SetActive&Active=" & component.openNull(rRow("Active"), False) & "&TemplateID=" & component.openNull(rRow("TemplateID"), False), component.openNull(rRow("Active"), False)), False, "", 0, strLink, "", "", "", True))
                 sTable.Send(component.endRow)
             Next
 
@@ -1527,14 +1527,14 @@ Public class clsUserPages
     Public Function PUB_Newest_Sites(ByRef intTop As Long, ByVal fromHome As Boolean) As String
 
         Dim sTable As New StringBlock
-        Dim rTable As clsComments
+        Dim objComments As clsComments
         Dim rsCheck As DataSet
-        Dim strImageName, strRating As String
+        Dim strRowClass, strRating As String
         Dim iCounter As Long
 
-        strImageName = ""
+        strRowClass = ""
         strRating = ""
-        rTable = New clsComments
+        objComments = New clsComments
 
         iCounter = 0
 
@@ -1548,9 +1548,9 @@ Public class clsUserPages
                 iCounter = iCounter + 1
 
                 If (component.OffSetRows(iCounter)) Then
-                    strImageName = "TableBody2"
+                    strRowClass = "TableBody2"
                 Else
-                    strImageName = "TableBody1"
+                    strRowClass = "TableBody1"
                 End If
 
                 strRating = ""
@@ -1573,7 +1573,7 @@ Public class clsUserPages
                 sTable.Send("<tr class=""TableHeader"">")
                 sTable.Send("<td>" & component.insHref(component.GetMasterDomain & "/members/" & component.openNull(rRow("Username"), False) & "/", component.openNull(rRow("SiteName"), False), "_blank", False) & "</td>")
                 sTable.Send("<td align=""right"">" & component.LangText("Hits:") & " " & component.openNull(rRow("Visits"), False) & "</td>")
-                sTable.Send("</tr><tr class=""" & strImageName & """>")
+                sTable.Send("</tr><tr class=""" & strRowClass & """>")
                 sTable.Send("<td valign=""top"" width=""100%"">" & clsEncoding.HTMLEncode(component.openNull(rRow("Description"), False)) & "</td>")
                 sTable.Send("<td align=""right"" valign=""top"" width=""130"">" & strRating & "</td>")
                 sTable.Send("</tr><tr class=""TableHeader"">")
@@ -1583,7 +1583,7 @@ Public class clsUserPages
 
                 'Comments
                 If (component.Setup(8, "CNRCEnable") = "Yes") Then
-                    sTable.Send("<td width=""50%"" align=""left"">" & component.LangText("Member Comments") & " (" & rTable.PUB_Comments_Total(GetModuleID, component.openNull(rRow.Item("SiteID"), False)) & ")</td>")
+                    sTable.Send("<td width=""50%"" align=""left"">" & component.LangText("Member Comments") & " (" & objComments.PUB_Comments_Total(GetModuleID, component.openNull(rRow.Item("SiteID"), False)) & ")</td>")
                 End If
 
                 'Rating
