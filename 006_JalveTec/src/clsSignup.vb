@@ -223,7 +223,7 @@ Public Class clsSignup
         Dim objReplace As New clsReplace
         Dim ds As New DataSet
         Dim ds2 As New DataSet
-        Dim UserExists As String = ""
+        Dim AccessClass As String = ""
         Dim PurchaseProduct As Boolean = False
         Dim ProductID As String = ""
 
@@ -231,8 +231,8 @@ Public Class clsSignup
         Dim BirthDateNew As Date = Now
         Dim PortalID As String = ""
         Dim ApprovedUser As Long = 0
-        Dim PayPalFee As Long = 0
-        Dim ModuleName As String = ""
+        Dim UserPoints As Long = 0
+        Dim ActivityLog As String = ""
         Dim useEmailSend As String
         Dim EmailAdmin As String = ""
         Dim EmailAdminS As String = ""
@@ -247,7 +247,7 @@ Public Class clsSignup
         Dim AccessKeys As String = ""
         Dim QuestionID As String = ""
         Dim AffiliateID As String = ""
-        Dim AlternateMail As clsVTiger
+        Dim objVTiger As clsVTiger
         Dim objMembers As clsMembers
         Dim PostBack As String
         Dim StartupClass As Long
@@ -256,14 +256,14 @@ Public Class clsSignup
         Dim sSQL As String
 
         objMembers = New clsMembers
-        AlternateMail = New clsVTiger
+        objVTiger = New clsVTiger
         PostBack = Replace(PUB_Verify_Signup(sUsername, sEmail, fromFacebook), vbNewLine, "<br/>")
 
         StartupClass = Val(component.Setup(997, "StartupClass"))
         StartClass = ""
         PaymentLink = ""
 
-        PayPalFee = Val(component.Points_Setup("GetCreateAccount"))
+        UserPoints = Val(component.Points_Setup("GetCreateAccount"))
 
         If UCase(Left(sGender, 1)) = "M" Then sGender = "1"
         If UCase(Left(sGender, 1)) = "F" Then sGender = "0"
@@ -302,8 +302,8 @@ Public Class clsSignup
                 Exit Function
             End If
             AffiliateID = component.openNull(ds.Tables(0).Rows(0)("AffiliateID"))
-            ModuleName = component.LangText("~~" & component.openNull(ds.Tables(0).Rows(0)("Username")) & "~~ has referred user to your web site.", True) & vbNewLine
-            component.Activity_Write("AFFILIATEREFERRAL", ModuleName, GetModuleID, AffiliateID, component.openNull(ds.Tables(0).Rows(0)("UserID")), "")
+            ActivityLog = component.LangText("~~" & component.openNull(ds.Tables(0).Rows(0)("Username")) & "~~ has referred user to your web site.", True) & vbNewLine
+            component.Activity_Write("AFFILIATEREFERRAL", ActivityLog, GetModuleID, AffiliateID, component.openNull(ds.Tables(0).Rows(0)("UserID")), "")
             ds.Dispose()
         End If
 
@@ -318,7 +318,7 @@ Public Class clsSignup
         If PurchaseProduct Then
             ApprovedUser = 0
             AccessKeys = "1"
-            UserExists = "1"
+            AccessClass = "1"
         Else
             ApprovedUser = 1
             ds = control.ExecuteSQL(1, "SELECT KeyIDs FROM AccessClasses WHERE ID='" & component.FixWord(StartupClass) & "'")
@@ -330,9 +330,9 @@ Public Class clsSignup
             ds.Dispose()
 
             If StartupClass = 2 Then
-                UserExists = "1"
+                AccessClass = "1"
             Else
-                UserExists = StartupClass
+                AccessClass = StartupClass
             End If
         End If
 
@@ -366,8 +366,8 @@ Public Class clsSignup
         End If
 
         If UserCheck = False Then
-            ModuleName = component.LangText("Account successfully created", True) & vbNewLine
-            component.Activity_Write("SIGNUP", ModuleName, GetModuleID, "", UserID, "")
+            ActivityLog = component.LangText("Account successfully created", True) & vbNewLine
+            component.Activity_Write("SIGNUP", ActivityLog, GetModuleID, "", UserID, "")
             If Trim(component.Setup(997, "AutoUser")) <> "" Then
                 Threading.Monitor.Enter(AutoUserLock)
                 ds = control.ExecuteSQL(1, "SELECT ScriptText FROM Scripts WHERE ScriptType='SignupAutoUser'")
@@ -405,7 +405,7 @@ Public Class clsSignup
         & Val(sGender) & "', '" _
         & component.Format_Date(BirthDateNew, 2) & "', '" _
         & component.FixWord(Left(component.RemoveHTML(sPhoneNumber), 30)) & "', '" _
-        & UserExists & "', '" _
+        & AccessClass & "', '" _
         & AccessKeys & "', '" _
         & component.Format_Date(Now, 2) & "', '" _
         & component.Format_Date(Now, 2) & "', '" _
@@ -419,7 +419,7 @@ Public Class clsSignup
         & component.FixWord(IIf(component.Request("Lang", True) <> "", component.Request("Lang", True), "EN")) & "','" _
         & GetIdentity() & "','" _
         & AffiliateID & "', '0', '" _
-        & component.FixWord(PayPalFee) & "', '" _
+        & component.FixWord(UserPoints) & "', '" _
         & component.FixWord(Left(component.RemoveHTML(IIf(component.Request("Secret_Question", True) <> "", component.Request("Secret_Question", True), component.LangText("What is your Email Address?", True))), 255)) & "', '" _
         & component.FixWord(Left(component.RemoveHTML(IIf(component.Request("Secret_Answer", True) <> "", component.Request("Secret_Answer", True), sEmail)), 100)) _
         & "')")
@@ -431,7 +431,7 @@ Public Class clsSignup
             HttpContext.Current.Session("vcode") = ""
 
             If component.Setup(53, "vTigerEnable") = "Enable" And component.Setup(53, "vTigerAdmin") <> "" And component.Setup(53, "vTigerPass") <> "" And component.Setup(53, "vTigerSignup") = "Yes" Then
-                AlternateMail.PUB_CRM_Lead_Add(UserID)
+                objVTiger.PUB_CRM_Lead_Add(UserID)
             End If
             component.Custom_Fields_Answers_Save(GetModuleID, "29", UserID, "")
 
