@@ -19,11 +19,11 @@ Public Class clsSiteStats
         Dim totalViews As Long = 0
         Dim pageViewTotal As Long = 0
         Dim pageViewCount As Long = 0
-        Dim avgLoad As Long = 0
+        Dim uniqueViewCount As Long = 0
         Dim valueNum As Long = 0
         Dim fileName As String = ""
-        Dim uniqueViews As Long = 0
         Dim pageViews As Long = 0
+        Dim uniqueViews As Long = 0
         Dim LowestYear As Long = 0
         Dim thisYear As Long = 0
         Dim thisMonth As Long = 0
@@ -113,25 +113,22 @@ Public Class clsSiteStats
                 & "AND Year(StatDate)='" & thisYear & "' " _
                 & "ORDER BY StatDate"
             ViewDataSet = control.ExecuteSQL(1, sSQL)
-            uniqueViews = 0
             pageViews = 0
+            uniqueViews = 0
             valueNum = 0
-            ' The PageViews column is summed into uniqueViews and the UniqueViews column into
-            ' pageViews. The labels at the output swap them back, so any rename must keep that
-            ' pairing.
             For Each ViewRow As DataRow In ViewDataSet.Tables(0).Rows
-                uniqueViews += CLng(component.openNull(ViewRow.Item("PageViews"), False))
-                pageViews += CLng(component.openNull(ViewRow.Item("UniqueViews"), False))
+                pageViews += CLng(component.openNull(ViewRow.Item("PageViews"), False))
+                uniqueViews += CLng(component.openNull(ViewRow.Item("UniqueViews"), False))
                 ' Every row here shares thisYear, so LowestYear ends as that year and labels
                 ' the month.
                 LowestYear = Year(CDate(component.openNull(ViewRow.Item("StatDate"), False)))
             Next
             ViewDataSet.Dispose()
-            If uniqueViews > 0 Then
+            If pageViews > 0 Then
                 idx += 1
                 ' The month's page views are a share of the shown months' total, rounded to a
                 ' whole number by CLng. For example, 250 of 1000 gives 25.
-                valueNum = CLng((uniqueViews / pageViewTotal) * 100)
+                valueNum = CLng((pageViews / pageViewTotal) * 100)
                 ' The current month's row is highlighted. The match is by month name only, so
                 ' the year does not affect it.
                 If MonthName(thisMonth, False) = MonthName(Month(Date.Today.Date)) Then
@@ -148,8 +145,8 @@ Public Class clsSiteStats
                 ' quote is written before them.
                 SBStats.Send(MonthName(thisMonth, False) & " """ & Right(LowestYear, 2))
                 SBStats.Send("</b></td>")
-                SBStats.Send("<td width=""200""><b>" & component.LangText("Page Views", True) & "</b> " & uniqueViews & "<br/>")
-                SBStats.Send("<b>" & component.LangText("Unique Views", True) & "</b> " & pageViews & "<br/>")
+                SBStats.Send("<td width=""200""><b>" & component.LangText("Page Views", True) & "</b> " & pageViews & "<br/>")
+                SBStats.Send("<b>" & component.LangText("Unique Views", True) & "</b> " & uniqueViews & "<br/>")
                 SBStats.Send("<b>" & component.LangText("Percentage", True) & "</b> " & valueNum & "%<br/>")
                 ' The bar width is the percentage of the cell width, so 25 draws a bar a
                 ' quarter wide.
@@ -227,10 +224,10 @@ Public Class clsSiteStats
 
             Else
                 pageViewCount = 0
-                avgLoad = 0
+                uniqueViewCount = 0
                 For Each ViewRow As DataRow In ViewDataSet.Tables(0).Rows
                     pageViewCount += Val(component.openNull(ViewRow.Item("PageViews"), False))
-                    avgLoad += Val(component.openNull(ViewRow.Item("UniqueViews"), False))
+                    uniqueViewCount += Val(component.openNull(ViewRow.Item("UniqueViews"), False))
                 Next
                 ' valueNum is a Long, so the day's share is rounded to a whole percent. For
                 ' example, 30 of 120 gives 25.
@@ -250,7 +247,7 @@ Public Class clsSiteStats
 
                 SBStats.Send("<td width=""100"" valign=""top""><b>" & WeekdayName(Weekday(DateAdd(DateInterval.Day, -rDay, Date.Today.Date), FirstDayOfWeek.Sunday), False, FirstDayOfWeek.Sunday) & "</b></td>")
                 SBStats.Send("<td width=""200""><b>" & component.LangText("Page Views", True) & "</b> " & pageViewCount & "<br/>")
-                SBStats.Send("<b>" & component.LangText("Unique Views", True) & "</b> " & avgLoad & "<br/>")
+                SBStats.Send("<b>" & component.LangText("Unique Views", True) & "</b> " & uniqueViewCount & "<br/>")
                 SBStats.Send("<b>" & component.LangText("Percentage", True) & "</b> " & valueNum & "%<br/>")
                 SBStats.Send("<img src=""" & component.GetDirValue("ImageDir", True) & "admin/" & fileName & """ height=""5"" width=""" & valueNum & "%"" alt=""" & component.LangText("Statistic Bar", True) & """/></td>")
                 SBStats.Send("</tr>")
