@@ -33,9 +33,9 @@ Public Class clsViewCart
         Dim NumberCount As Integer = 0
         Dim ProdTotal As Double = 0
         Dim dblTotal As Double = 0
-        Dim Ftemp As Double = 0
+        Dim dblTaxAmount As Double = 0
         Dim dblTax As Double = 0
-        Dim Ttemp As Double = 0
+        Dim dblTaxTotal As Double = 0
         Dim dblTotalHandling As Double
         Dim rst As System.Data.DataSet
         Dim rstTax As System.Data.DataSet
@@ -49,7 +49,7 @@ Public Class clsViewCart
         Dim DoMSP As String = ""
 
         Dim loadScript As String = component.Load_Script("GATEWAYS")
-        Dim Ffind As String = component.ParseXML("AuthorizeNet", loadScript)
+        Dim AuthorizeSource As String = component.ParseXML("AuthorizeNet", loadScript)
         Dim PaypalSource As String = component.ParseXML("PayPal", loadScript)
         Dim eSelectSource As String = component.ParseXML("eSelect", loadScript)
         Dim GoogleSource As String = component.ParseXML("Google", loadScript)
@@ -136,13 +136,13 @@ Public Class clsViewCart
 
                 For Each DataRowTax As System.Data.DataRow In rstTax.Tables(0).Rows()
 
-                    Ftemp = component.Format_Double(component.openNull(DataRowTax("TaxPercent"), False)) * (dblTax / 100)
-                    Ttemp += Ftemp
+                    dblTaxAmount = component.Format_Double(component.openNull(DataRowTax("TaxPercent"), False)) * (dblTax / 100)
+                    dblTaxTotal += dblTaxAmount
                     NumberCount = NumberCount + 1
-                    If component.Format_Double(Ftemp) <> 0 Then
+                    If component.Format_Double(dblTaxAmount) <> 0 Then
                         sTemp.Send(component.startRow(0, "", ""))
                         sTemp.Send(component.drawColumn(1, NumberCount, component.openNull(DataRowTax("TaxName"), False), False, "", 3, "", "", "", "", True, "", "", ""))
-                        sTemp.Send(component.drawColumn(2, NumberCount, component.Format_Currency(Ftemp), False, "", 0, "", "", "", "", True, "", "", ""))
+                        sTemp.Send(component.drawColumn(2, NumberCount, component.Format_Currency(dblTaxAmount), False, "", 0, "", "", "", "", True, "", "", ""))
                         sTemp.Send(component.endRow())
                     End If
 
@@ -151,9 +151,9 @@ Public Class clsViewCart
             End If
             rstTax.Dispose()
             ' The invoice keeps the tax the cart charges, for the invoice list and form.
-            control.ExecuteSQL(0, "UPDATE Invoices SET Tax=@p0 WHERE InvoiceID=@p1", Ttemp, GetInvoiceID)
+            control.ExecuteSQL(0, "UPDATE Invoices SET Tax=@p0 WHERE InvoiceID=@p1", dblTaxTotal, GetInvoiceID)
 
-            If dblTotal <> 0 Then dblTotal = dblTotal + Ttemp + dblTotalHandling
+            If dblTotal <> 0 Then dblTotal = dblTotal + dblTaxTotal + dblTotalHandling
 
             'Handling
             If dblTotalHandling > 0 Then
@@ -240,7 +240,7 @@ Public Class clsViewCart
 
         Else
 
-            If component.ParseXML("Login", Ffind) <> "" And component.ParseXML("TransactionKey", Ffind) <> "" Then sTemp.Send("<li>" & component.insHref("#", "Pay by Credit Card", "", True, "", DoAuthorize, "", "", "", True, "") & "</li>")
+            If component.ParseXML("Login", AuthorizeSource) <> "" And component.ParseXML("TransactionKey", AuthorizeSource) <> "" Then sTemp.Send("<li>" & component.insHref("#", "Pay by Credit Card", "", True, "", DoAuthorize, "", "", "", True, "") & "</li>")
             If component.ParseXML("APIToken", eSelectSource) <> "" And component.ParseXML("StoreID", eSelectSource) <> "" Then sTemp.Send("<li>" & component.insHref("#", "Pay by Credit Card", "", True, "", DoeSelect, "", "", "", True, "") & "</li>")
             If component.ParseXML("MerchantId", GoogleSource) <> "" Then sTemp.Send("<li>" & component.insHref("#", "Pay with Google Checkout", "", True, "", DoGoogle, "", "", "", True, "") & "</li>")
             If component.ParseXML("EmailTo", CheckSource) <> "" And component.ParseXML("Address", CheckSource) <> "" Then sTemp.Send("<li>" & component.insHref("#", "Pay by Check / Money Order", "", True, "", DoCheck, "", "", "", True, "") & "</li>")
@@ -264,20 +264,20 @@ Public Class clsViewCart
         Dim NumberCount As Integer = 0
         Dim ProdTotal As Double = 0
         Dim dblTotal As Double = 0
-        Dim Ftemp As Double = 0
+        Dim dblTaxAmount As Double = 0
         Dim dblTax As Double = 0
-        Dim Ttemp As Double = 0
+        Dim dblTaxTotal As Double = 0
         Dim dblOneYear As Double
         Dim dblSixMonths As Double
         Dim dblThreeMonths As Double
         Dim dblOneMonth As Double
         Dim OneTime As Double
-        Dim doQty As String
+        Dim strRecurringCycle As String
         Dim dblTotalHandling As Double
         Dim isMembership As Boolean
         Dim CustomProduct As String
         Dim loadScript As String = component.Load_Script("GATEWAYS")
-        Dim Ffind As String = component.ParseXML("AuthorizeNet", loadScript)
+        Dim AuthorizeSource As String = component.ParseXML("AuthorizeNet", loadScript)
         Dim PaypalSource As String = component.ParseXML("PayPal", loadScript)
 
         dblOneMonth = 0
@@ -418,14 +418,14 @@ Public Class clsViewCart
                 End If
 
                 If component.Format_Double(component.openNull(DataRow("RecurringPrice"), False)) > 0 Then
-                    doQty = component.openNull(DataRow("RecurringCycle"), False)
-                    If doQty = "1m" Then
+                    strRecurringCycle = component.openNull(DataRow("RecurringCycle"), False)
+                    If strRecurringCycle = "1m" Then
                         dblOneMonth = dblOneMonth + (component.Format_Double(component.openNull(DataRow("RecurringPrice"), False)) * Val(component.openNull(DataRow("Quantity"), False)))
-                    ElseIf doQty = "3m" Then
+                    ElseIf strRecurringCycle = "3m" Then
                         dblThreeMonths = dblThreeMonths + (component.Format_Double(component.openNull(DataRow("RecurringPrice"), False)) * Val(component.openNull(DataRow("Quantity"), False)))
-                    ElseIf doQty = "6m" Then
+                    ElseIf strRecurringCycle = "6m" Then
                         dblSixMonths = dblSixMonths + (component.Format_Double(component.openNull(DataRow("RecurringPrice"), False)) * Val(component.openNull(DataRow("Quantity"), False)))
-                    ElseIf doQty = "1y" Then
+                    ElseIf strRecurringCycle = "1y" Then
                         dblOneYear = dblOneYear + (component.Format_Double(component.openNull(DataRow("RecurringPrice"), False)) * Val(component.openNull(DataRow("Quantity"), False)))
                     End If
                 End If
@@ -469,13 +469,13 @@ Public Class clsViewCart
 
                 For Each DataRowTax As System.Data.DataRow In rsCalc.Tables(0).Rows()
 
-                    Ftemp = component.Format_Double(component.openNull(DataRowTax("TaxPercent"), False)) * (dblTax / 100)
-                    Ttemp += Ftemp
+                    dblTaxAmount = component.Format_Double(component.openNull(DataRowTax("TaxPercent"), False)) * (dblTax / 100)
+                    dblTaxTotal += dblTaxAmount
                     NumberCount = NumberCount + 1
-                    If component.Format_Double(Ftemp) <> 0 Then
+                    If component.Format_Double(dblTaxAmount) <> 0 Then
                         sTemp.Send(component.startRow(0, "", ""))
                         sTemp.Send(component.drawColumn(1, NumberCount, component.openNull(DataRowTax("TaxName"), False) & " (" & component.openNull(DataRowTax("TaxPercent"), False) & "%)", False, "", 3, "", "", "", "", True, "", "", ""))
-                        sTemp.Send(component.drawColumn(2, NumberCount, component.Format_Currency(Ftemp), False, "", 0, "", "", "", "", True, "", "", ""))
+                        sTemp.Send(component.drawColumn(2, NumberCount, component.Format_Currency(dblTaxAmount), False, "", 0, "", "", "", "", True, "", "", ""))
                         sTemp.Send(component.endRow())
                     End If
 
@@ -483,10 +483,10 @@ Public Class clsViewCart
 
             End If
             rsCalc.Dispose()
-            control.ExecuteSQL(0, "UPDATE Invoices SET Tax=@p0 WHERE InvoiceID=@p1", Ttemp, GetInvoiceID)
+            control.ExecuteSQL(0, "UPDATE Invoices SET Tax=@p0 WHERE InvoiceID=@p1", dblTaxTotal, GetInvoiceID)
 
             If dblTotal <> 0 Then
-                dblTotal = dblTotal + Ttemp + dblTotalHandling
+                dblTotal = dblTotal + dblTaxTotal + dblTotalHandling
             End If
 
             'Total Sale
@@ -501,7 +501,7 @@ Public Class clsViewCart
         End If
 
         rsCheck.Dispose()
-        sTemp.Send(USR_Payment_Forms(dblOneMonth, dblThreeMonths, dblSixMonths, dblOneYear, OneTime + Ttemp + dblTotalHandling))
+        sTemp.Send(USR_Payment_Forms(dblOneMonth, dblThreeMonths, dblSixMonths, dblOneYear, OneTime + dblTaxTotal + dblTotalHandling))
 
         'Continue/Submit Buttons
         If ShowCheckoutButtons = True Then
