@@ -22,7 +22,7 @@ Public Class clsSecurity
 
     Public Function ADM_Security_Main() As String
         Dim Send As New StringBlock
-        Dim ContentPO As clsTemplate
+        Dim objTemplate As clsTemplate
         Dim DoAction As String = component.Request("DoAction", True)
 
         If DoAction = "SaveSecurity" Then
@@ -31,8 +31,8 @@ Public Class clsSecurity
         Else
             Send.send("<a id=""formtop""></a>")
             If component.Request("ModuleID", True) <> "" And component.Request("ModuleID", True) <> "994" Then
-                ContentPO = New clsTemplate
-                Send.send(ContentPO.Menu_Admin_Top_Menu(Val(component.Request("ModuleID", True)), ""))
+                objTemplate = New clsTemplate
+                Send.send(objTemplate.Menu_Admin_Top_Menu(Val(component.Request("ModuleID", True)), ""))
                 Send.send(Security_Main("admsecurity.aspx"))
             Else
                 Send.send("<table width=""100%"" cellpadding=""0"" cellspacing=""0"">")
@@ -55,7 +55,7 @@ Public Class clsSecurity
         Dim Send As New StringBlock
         Dim rstRecords As DataSet
         Dim ArrayList() As String, ArrayList2() As String, ArrayList3() As String
-        Dim ModuleName As String = "", LangText As String = ""
+        Dim ModuleName As String = "", strOnChange As String = ""
         Dim SecurityGroup As String = ""
 
         ArrayList = Nothing
@@ -116,7 +116,7 @@ Public Class clsSecurity
             For Each pRow As DataRow In rstRecords.Tables(0).Rows
                 ModuleName = component.openNull(pRow("LinkText"))
                 Send.send(component.insHidden("ModuleID", component.openNull(pRow("ModuleID")), ""))
-                LangText = "try{document.getElementById('CModule" & component.openNull(pRow("ModuleID")) & "').style.fontWeight='bold';}catch(e){}"
+                strOnChange = "try{document.getElementById('CModule" & component.openNull(pRow("ModuleID")) & "').style.fontWeight='bold';}catch(e){}"
                 If Val(component.Request("ModuleID", True)) = Val(component.openNull(pRow("ModuleID"))) Then
                     Send.send("<table class=""Table"" width=""100%"" id=""Module" & component.openNull(pRow("ModuleID")) & """>")
                 Else
@@ -133,9 +133,9 @@ Public Class clsSecurity
                     Send.send("</tr><tr class=""TableBody1"">")
                     Send.send("<td valign=""top"">")
                     If ArrayList(intCount) = "True" Then
-                        Send.send(component.GetAccessKeyList(ArrayList2(intCount), component.ParseXML(ArrayList2(intCount), SecurityGroup), "frmSecurity", False, LangText))
+                        Send.send(component.GetAccessKeyList(ArrayList2(intCount), component.ParseXML(ArrayList2(intCount), SecurityGroup), "frmSecurity", False, strOnChange))
                     Else
-                        Send.send(component.GetAccessKeyList(ArrayList2(intCount), component.ParseXML(ArrayList2(intCount), SecurityGroup), "frmSecurity", True, LangText))
+                        Send.send(component.GetAccessKeyList(ArrayList2(intCount), component.ParseXML(ArrayList2(intCount), SecurityGroup), "frmSecurity", True, strOnChange))
                     End If
                 Next
                 Send.send("</table>")
