@@ -224,9 +224,9 @@ Public Class clsSiteLooks
                     subFolder = FileSystemObject.GetFolder(portalDir & folder.Name & "\", "", "")
                     iLoop += 1
                     If component.Request("parent", True) <> "" Then
-                        folderLink = CStr(System.Text.RegularExpressions.Regex.Replace(component.Request("parent", True), "['""\\<>&\r\n]", "") & folder.Name & CStr(Val(Val(component.Request("sublevel", True)) + 1)) & CStr(iLoop))
+                        folderLink = System.Text.RegularExpressions.Regex.Replace(component.Request("parent", True), "['""\\<>&\r\n]", "") & folder.Name & Val(Val(component.Request("sublevel", True)) + 1) & iLoop
                     Else
-                        folderLink = CStr(folder.Name & folder.Name & CStr(Val(Val(component.Request("sublevel", True)) + 1)) & CStr(iLoop))
+                        folderLink = folder.Name & folder.Name & Val(Val(component.Request("sublevel", True)) + 1) & iLoop
                     End If
                     If portalIndent <> "0" Then tmpSource.Send("<img src=""/images/admin/spacer.gif"" border=""0"" style=""width:" & portalIndent & "px;height:15px;"" id=""indent" & iLoop & """/>")
                     If subFolder.SubFolders.Count > 0 Then
@@ -336,9 +336,9 @@ Public Class clsSiteLooks
                     If folder.Name <> "Public" Then
                         iLoop += 1
                         If component.Request("parent", True) <> "" Then
-                            folderLink = CStr(System.Text.RegularExpressions.Regex.Replace(component.Request("parent", True), "['""\\<>&\r\n]", "") & folder.Name & CStr(Val(Val(component.Request("sublevel", True)) + 1)) & CStr(iLoop))
+                            folderLink = System.Text.RegularExpressions.Regex.Replace(component.Request("parent", True), "['""\\<>&\r\n]", "") & folder.Name & Val(Val(component.Request("sublevel", True)) + 1) & iLoop
                         Else
-                            folderLink = CStr(folder.Name & folder.Name & CStr(Val(Val(component.Request("sublevel", True)) + 1)) & CStr(iLoop))
+                            folderLink = folder.Name & folder.Name & Val(Val(component.Request("sublevel", True)) + 1) & iLoop
                         End If
                         folderName = "javascript:fm_uploadUpdate(unescape('" & clsEncoding.EscQuotes(portalDir & folder.Name & "\") & "'),'" & CStr(Val(Val(component.Request("sublevel", True)) + 1)) & "','" & folderLink & "');fm_expandTree('" & clsEncoding.UrlEncode(portalDir & folder.Name & "\") & "','" & CStr(iLoop) & "','" & CStr(Val(Val(component.Request("sublevel", True)) + 1)) & "','" & folderLink & "','" & folder.Name & "','yes','" & component.intPortalID & "');"
                         tmpSource.Send(component.startRow(iLoop, "", ""))
