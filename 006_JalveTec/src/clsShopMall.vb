@@ -959,7 +959,7 @@ Public Class clsShopMall
         Dim objData As DataSet
         Dim sSearch As String
         Dim curCost, curCostSetup, price, dSavePercentFinal, dTotalSetup As Double
-        Dim sDescription As String
+        Dim sRecurringCycle As String
 
         Dim topMenu As New ArrayList
         Dim topMenuLink As New ArrayList
@@ -970,7 +970,7 @@ Public Class clsShopMall
         curCost = 0
         price = 0
         curCostSetup = 0
-        sDescription = ""
+        sRecurringCycle = ""
         dTotalSetup = 0
         dSavePercentFinal = 0
 
@@ -1042,19 +1042,19 @@ Public Class clsShopMall
                 curCost = component.Format_Double(component.openNull(objData.Tables(0).Rows(iCount).Item("SalePrice")))
                 price = component.Format_Double(component.openNull(objData.Tables(0).Rows(iCount).Item("UnitPrice")))
                 curCostSetup = component.Format_Double(component.openNull(objData.Tables(0).Rows(iCount).Item("RecurringPrice")))
-                sDescription = component.openNull(objData.Tables(0).Rows(iCount).Item("RecurringCycle"))
+                sRecurringCycle = component.openNull(objData.Tables(0).Rows(iCount).Item("RecurringCycle"))
                 dTotalSetup = 0
                 dSavePercentFinal = 0
                 strProduct.Length = 0
 
                 strProduct.Append(component.LangText("Price:", True) & " ")
                 If (curCost < price) And (curCost > 0) Then strProduct.Append("<s>")
-                strProduct.Append(component.Pricing_Long_Price(price, curCostSetup, sDescription))
+                strProduct.Append(component.Pricing_Long_Price(price, curCostSetup, sRecurringCycle))
                 If (curCost < price) And (curCost > 0) Then strProduct.Append("</s>")
 
                 If (curCost < price) And (curCost > 0) Then
                     strProduct.Append(" " & component.LangText("Sale Price:", True) & " ")
-                    strProduct.Append(component.Pricing_Long_Price(curCost, curCostSetup, sDescription))
+                    strProduct.Append(component.Pricing_Long_Price(curCost, curCostSetup, sRecurringCycle))
                     dTotalSetup = price - curCost
                     dSavePercentFinal = component.Format_Double(FormatNumber(100 - (((curCost / price) * 100)), 0))
                     strProduct.Append(" (-" & component.Format_Currency(dTotalSetup) & "), " & dSavePercentFinal & "% " & component.LangText("Off", True))
