@@ -169,14 +169,14 @@ Public Class clsWebPages
     Public Function ADM_Page_Modify() As String
         Dim IP As New StringBlock, MenuLinks As Boolean, MenuID As Long, DSlinks As DataSet
         Dim strLabel As String, Title As String, PID As String, Security As String, PageTitle As String, RewriteURL As String
-        Dim SpecURL As String, AccessKeys As String, PageKeys As String, PageName As String, Keywords As String
+        Dim strPageText As String, AccessKeys As String, PageKeys As String, PageName As String, Keywords As String
         Dim Description As String, ModuleID As Long, AddEdit As String, PageID As Long, PageSQL As String
         Dim KeyList As String, x As Long
         Security = ""
         AccessKeys = ""
         PageKeys = ""
         PageID = 0
-        SpecURL = ""
+        strPageText = ""
         PageName = ""
         PID = ""
         Title = ""
@@ -201,7 +201,7 @@ Public Class clsWebPages
             Security = component.Security("AdminEditPage")
             DSlinks = control.ExecuteSQL(1, "SELECT PageText FROM CategoriesPages WHERE CatID='" & component.FixWord(component.Request("CatID")) & "' AND ModuleID='" & component.FixWord(component.Request("ModuleID")) & "' AND PortalID='" & component.intPortalID & "'")
             If DSlinks.Tables(0).Rows.Count > 0 Then
-                SpecURL = component.openNull(DSlinks.Tables(0).Rows(0)("PageText"))
+                strPageText = component.openNull(DSlinks.Tables(0).Rows(0)("PageText"))
             End If : DSlinks.Dispose()
             AddEdit = "Edit"
         Else
@@ -259,7 +259,7 @@ Public Class clsWebPages
                     PageKeys = component.openNull(DSp.Tables(0).Rows(0)("EditKeys"))
                 End If
                 PageID = CLng(component.openNull(DSp.Tables(0).Rows(0)("PageID"), False))
-                SpecURL = component.openNull(DSp.Tables(0).Rows(0)("PageText"))
+                strPageText = component.openNull(DSp.Tables(0).Rows(0)("PageText"))
                 MenuID = CLng(component.openNull(DSp.Tables(0).Rows(0)("MenuID"), False))
                 MenuLinks = component.openBoolean(DSp.Tables(0).Rows(0)("Enable"))
                 strLabel = component.openNull(DSp.Tables(0).Rows(0)("LinkText"))
@@ -406,7 +406,7 @@ Public Class clsWebPages
         End If
         IP.Send("</div>")
 
-        IP.Send("<div id=""idEditor"">" & component.insWYSIWYG("txtContent", "540", "350", "WebPages", SpecURL, True, , "1", True) & "</div><br/>")
+        IP.Send("<div id=""idEditor"">" & component.insWYSIWYG("txtContent", "540", "350", "WebPages", strPageText, True, , "1", True) & "</div><br/>")
         IP.Send("</div>")
         IP.Send(component.FieldsetButtons("javascript:Verify()"))
         IP.Send(component.endFieldset())
@@ -425,7 +425,7 @@ Public Class clsWebPages
     Public Sub ADM_Page_Save()
         Dim mt As New clsApproval
         Dim DS As DataSet, NextWeight As Long
-        Dim strAction As String = "", AddEditID As String, EnableOption As String
+        Dim strEditKeys As String = "", AddEditID As String, EnableOption As String
         EnableOption = "" : NextWeight = 0 : AddEditID = ""
         DS = New DataSet
         If component.Request("CatID") <> "" And component.Request("ModuleID") <> "" Then
@@ -441,22 +441,22 @@ Public Class clsWebPages
             If component.intPortalID = 0 Then
                 DS = control.ExecuteSQL(1, "SELECT PageID,EditKeys FROM ModulesNPages WHERE ID='" & component.FixWord(component.Request("ID")) & "'")
                 If DS.Tables(0).Rows.Count = 0 Then
-                    strAction = component.Security("AdminEditPage")
+                    strEditKeys = component.Security("AdminEditPage")
                 Else
                     If Val(component.openNull(DS.Tables(0).Rows(0)("PageID"), False)) = 200 Then
-                        strAction = component.openNull(DS.Tables(0).Rows(0)("EditKeys"), False)
+                        strEditKeys = component.openNull(DS.Tables(0).Rows(0)("EditKeys"), False)
                     Else
-                        strAction = component.Security("AdminEditPage")
+                        strEditKeys = component.Security("AdminEditPage")
                     End If
                 End If : DS.Dispose()
-                If strAction = "" Then
-                    strAction = component.Security("AdminEditPage")
+                If strEditKeys = "" Then
+                    strEditKeys = component.Security("AdminEditPage")
                 End If
-                If strAction = "" Then
+                If strEditKeys = "" Then
                     Call component.Redirect("/cwadmin/error.aspx?ErrorID=19519195") : Exit Sub
                 Else
-                    component.RequireLogin(strAction)
-                    If component.CompareKeys(strAction) = False Then
+                    component.RequireLogin(strEditKeys)
+                    If component.CompareKeys(strEditKeys) = False Then
                         Call component.Redirect("/cwadmin/error.aspx?ErrorID=19519195") : Exit Sub
                     End If
                 End If
