@@ -909,7 +909,7 @@ Public Class clsSportsMan
         Dim rsList As DataRow
         Dim FetchBoards, FetchCheck As DataSet
         Dim strHold As String
-        Dim intHold As Date = Today.Date
+        Dim dtPlayDate As Date = Today.Date
 
         FetchBoards = New DataSet
         FetchBoards = control.ExecuteSQL(1, "SELECT * FROM SportsGames WHERE PortalID='" & component.intPortalID & "' ORDER BY PlayDate")
@@ -933,9 +933,9 @@ Public Class clsSportsMan
                 If FetchCheck.Tables(0).Rows.Count > 0 Then
                     'Determine if this game date is within the next 7 days
                     If IsDate(component.openNull(rsList("PlayDate"))) Then
-                        intHold = component.openNull(rsList("PlayDate"))
+                        dtPlayDate = component.openNull(rsList("PlayDate"))
                     End If
-                    If intHold = Today.Date Or intHold = Date.FromOADate(Today.ToOADate + 1) Or intHold = Date.FromOADate(Today.ToOADate + 2) Or intHold = Date.FromOADate(Today.ToOADate + 3) Or intHold = Date.FromOADate(Today.ToOADate + 4) Or intHold = Date.FromOADate(Today.ToOADate + 5) Or intHold = Date.FromOADate(Today.ToOADate + 6) Or intHold = Date.FromOADate(Today.ToOADate + 7) Then
+                    If dtPlayDate = Today.Date Or dtPlayDate = Date.FromOADate(Today.ToOADate + 1) Or dtPlayDate = Date.FromOADate(Today.ToOADate + 2) Or dtPlayDate = Date.FromOADate(Today.ToOADate + 3) Or dtPlayDate = Date.FromOADate(Today.ToOADate + 4) Or dtPlayDate = Date.FromOADate(Today.ToOADate + 5) Or dtPlayDate = Date.FromOADate(Today.ToOADate + 6) Or dtPlayDate = Date.FromOADate(Today.ToOADate + 7) Then
                         count += 1
 
                         'offsetrows routine
