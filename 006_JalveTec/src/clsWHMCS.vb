@@ -33,7 +33,7 @@ Public Class clsWHMCS
 		pvNV.Add("password2", Password)
 		pvNV.Add("responsetype", "xml")
 		Dim pby As Byte() = wB.UploadValues(sWHMCSURL, pvNV)
-		Dim psResponse As String = String.Format("{0}", Encoding.ASCII.GetString(pby))
+		Dim psResponse As String = Encoding.ASCII.GetString(pby)
 
 		' response
 		If component.ParseXML("result", psResponse) = "success" Then
@@ -64,7 +64,7 @@ Public Class clsWHMCS
 		If Password <> "" Then pvNV.Add("password2", Password)
 		pvNV.Add("responsetype", "xml")
 		Dim pby As Byte() = wB.UploadValues(sWHMCSURL, pvNV)
-		Dim psResponse As String = String.Format("{0}", Encoding.ASCII.GetString(pby))
+		Dim psResponse As String = Encoding.ASCII.GetString(pby)
 
 	End Sub
 
