@@ -29,7 +29,7 @@ Public Class clsShopCart
         If data.Tables(0).Rows.Count = 0 Then
             blockHTML.Send("<p class=""errorMsg"">" & component.LangText("No taxes have been added.", True) & "</p>")
         Else
-            blockHTML.Send(component.startForm("/cwadmin/admshopcart.aspx?PortalID=" & CStr(component.intPortalID), "ShopMallList"))
+            blockHTML.Send(component.startForm("/cwadmin/admshopcart.aspx?PortalID=" & component.intPortalID, "ShopMallList"))
             colSearches.Add("Delete taxes")
             colSearchesKey.Add("DeleteTaxes")
             ' "DeleteTaxes" is the action key this filter table submits with the ShopMallList
@@ -49,7 +49,7 @@ Public Class clsShopCart
                 ' Data rows are numbered from 1, while the header row uses 0.
                 intCount = intCount + 1
                 ' Every cell in the row links to the modify view for that tax's ID.
-                strHREF = "/cwadmin/admshopcart.aspx?DoAction=TaxModify&TaxID=" & component.openNull(drow("ID")) & "&PortalID=" & CStr(component.intPortalID)
+                strHREF = "/cwadmin/admshopcart.aspx?DoAction=TaxModify&TaxID=" & component.openNull(drow("ID")) & "&PortalID=" & component.intPortalID
                 blockHTML.Send(component.startRow(intCount))
                 ' Each checkbox's value is the row's ID, and all of them are named "TaxID" so the
                 ' delete can read them as one list.
@@ -189,7 +189,7 @@ Public Class clsShopCart
             ' button calls Verify(), so this must be emitted before the form.
             blockHTML.Send(component.Verify_Form("frmTaxes", "TaxName", "Tax Name", "String", "START", "", "", "Verify", False))
             blockHTML.Send(component.Verify_Form("frmTaxes", "TaxPercent", "Percentage", "Integer", "END", "", "", "Verify", False))
-            blockHTML.Send(component.startForm("/cwadmin/admshopcart.aspx?DoAction=TaxSave&PortalID=" & CStr(component.intPortalID), "frmTaxes"))
+            blockHTML.Send(component.startForm("/cwadmin/admshopcart.aspx?DoAction=TaxSave&PortalID=" & component.intPortalID, "frmTaxes"))
             ' The hidden TaxID carries the record's ID into the save request; the save branch
             ' passes it to UpdateRecord as the ID.
             blockHTML.Send(component.insHidden("TaxID", component.Request("TaxID", True)))
