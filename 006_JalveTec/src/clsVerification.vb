@@ -11,16 +11,14 @@ Public Class clsVerification
  Dim context As HttpContext = HttpContext.Current
 
  Public Function generateVCode (ByVal CodeLength As Integer) As String
-  Dim emptyString As String
   Dim rng As New RNGCryptoServiceProvider()
   Dim bytes(3) As Byte
   rng.GetBytes(bytes)
-  emptyString = Left(CStr(1000000 + (BitConverter.ToUInt32(bytes, 0) Mod 8999999UI)), CodeLength)
-  Return (emptyString)
+  Return Left(CStr(1000000 + (BitConverter.ToUInt32(bytes, 0) Mod 8999999UI)), CodeLength)
  End Function
 
  Public Function generateHatchStyle () As HatchStyle
-  Dim validWidth As Integer
+  Dim styleIndex As Integer
   Dim rnd As Random
   Dim list  As New ArrayList
 
@@ -29,8 +27,8 @@ Public Class clsVerification
    list.Add(style)
   Next
   rnd = New Random()
-  validWidth = rnd.Next(list.Count - 1)
-  Return(CType(list.Item(validWidth),HatchStyle))
+  styleIndex = rnd.Next(list.Count - 1)
+  Return(CType(list.Item(styleIndex),HatchStyle))
  End Function
 
  Public Function GenerateVCodeImage(ByRef sText As String) As String
