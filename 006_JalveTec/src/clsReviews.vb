@@ -146,7 +146,7 @@ Public Class clsReviews
     
     Public Function ADM_Reviews_Question_Manage() As String
         Dim strOutput As New StringBlock
-        Dim filText As String = ""
+        Dim strLink As String = ""
         Dim rstPage As Integer = 0
         Dim rstRecPerPage As Integer = Nothing
         Dim rstPageCount As Integer
@@ -198,12 +198,12 @@ Public Class clsReviews
                     Exit For
                 End If
                 color1 += 1
-                filText = "/cwadmin/admreviews.aspx?DoAction=ModifyQuestion&QuestionID=" & component.openNull(rsData.Tables(0).Rows(i).Item("QuestionID")) & "&CatID=" & component.openNull(rsData.Tables(0).Rows(i).Item("CatID")) & "&PortalID=" & component.intPortalID
+                strLink = "/cwadmin/admreviews.aspx?DoAction=ModifyQuestion&QuestionID=" & component.openNull(rsData.Tables(0).Rows(i).Item("QuestionID")) & "&CatID=" & component.openNull(rsData.Tables(0).Rows(i).Item("CatID")) & "&PortalID=" & component.intPortalID
                 strOutput.Send(component.startRow(color1))
                 strOutput.Send(component.drawColumn(1, color1, component.insCheckbox("QuestionID", component.openNull(rsData.Tables(0).Rows(i).Item("QuestionID"))), False))
-                strOutput.Send(component.drawColumn(2, color1, component.openNull(rsData.Tables(0).Rows(i).Item("Questions")), False,,, filText))
-                strOutput.Send(component.drawColumn(3, color1, component.openNull(rsData.Tables(0).Rows(i).Item("Custom")), False,,, filText))
-                strOutput.Send(component.drawColumn(4, color1, component.openNull(rsData.Tables(0).Rows(i).Item("Rating")), False,,, filText))
+                strOutput.Send(component.drawColumn(2, color1, component.openNull(rsData.Tables(0).Rows(i).Item("Questions")), False,,, strLink))
+                strOutput.Send(component.drawColumn(3, color1, component.openNull(rsData.Tables(0).Rows(i).Item("Custom")), False,,, strLink))
+                strOutput.Send(component.drawColumn(4, color1, component.openNull(rsData.Tables(0).Rows(i).Item("Rating")), False,,, strLink))
                 strOutput.Send(component.endRow)
             Next
             strOutput.Send(component.endTable)
@@ -216,7 +216,7 @@ Public Class clsReviews
     
     Public Function ADM_Reviews_User_Manage() As String
         Dim strOutput As New StringBlock
-        Dim filText As String = ""
+        Dim strLink As String = ""
         Dim rstPage As Integer = 0
         Dim rstRecPerPage As Integer = Nothing
         Dim rstPageCount As Integer
@@ -275,11 +275,11 @@ Public Class clsReviews
                     rsData2 = control.ExecuteSQL(1, "SELECT *,(SELECT Username FROM Members WHERE UserID=UserReviewAnswers.UserID) AS Username FROM UserReviewAnswers WHERE AnswerID='" & component.openNull(rsData.Tables(0).Rows(i).Item("AnswerID"), True) & "'")
                     If rsData2.Tables(0).Rows.Count > 0 Then
                         color1 += 1
-                        filText = "/cwadmin/admreviews.aspx?DoAction=ModifyReview&ReviewID=" & component.openNull(rsData2.Tables(0).Rows(0).Item("ReviewID")) & "&CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&ListUnder=" & clsEncoding.UrlEncode(component.Request("ListUnder", True)) & "&PortalID=" & component.intPortalID
+                        strLink = "/cwadmin/admreviews.aspx?DoAction=ModifyReview&ReviewID=" & component.openNull(rsData2.Tables(0).Rows(0).Item("ReviewID")) & "&CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&ListUnder=" & clsEncoding.UrlEncode(component.Request("ListUnder", True)) & "&PortalID=" & component.intPortalID
                         strOutput.Send(component.startRow(color1))
                         strOutput.Send(component.drawColumn(1, color1, component.insCheckbox("ReviewID", component.openNull(rsData2.Tables(0).Rows(0).Item("ReviewID"))), False))
-                        strOutput.Send(component.drawColumn(2, color1, component.openNull(rsData2.Tables(0).Rows(0).Item("Answer")), False,,, filText))
-                        strOutput.Send(component.drawColumn(3, color1, component.openNull(rsData2.Tables(0).Rows(0).Item("Username")), False,,, filText))
+                        strOutput.Send(component.drawColumn(2, color1, component.openNull(rsData2.Tables(0).Rows(0).Item("Answer")), False,,, strLink))
+                        strOutput.Send(component.drawColumn(3, color1, component.openNull(rsData2.Tables(0).Rows(0).Item("Username")), False,,, strLink))
                         strOutput.Send(component.endRow)
                     End If
                     rsData2.Dispose()
