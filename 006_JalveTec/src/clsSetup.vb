@@ -492,15 +492,15 @@ Public Class clsSetup
         Dim objModule As DataRow
         Dim intCount As Integer = 0
         Dim strCode As String = ""
-        Dim strPage As String = ""
+        Dim strSQL As String = ""
 
         S.Send("<script type=""text/javascript"" language=""JavaScript"">")
         S.Send("function showHelp(modid)")
         S.Send("{")
 
-        strPage = "SELECT ModuleID FROM ModulesNPages WHERE Activated=1 AND ModuleID <> '0' AND ModuleID <> '996' AND ModuleID <> '34' ORDER BY LinkText"
+        strSQL = "SELECT ModuleID FROM ModulesNPages WHERE Activated=1 AND ModuleID <> '0' AND ModuleID <> '996' AND ModuleID <> '34' ORDER BY LinkText"
 
-        objSQLData = control.ExecuteSQL(1, strPage)
+        objSQLData = control.ExecuteSQL(1, strSQL)
 
         For Each objModule In objSQLData.Tables(0).Rows
             S.Send("document.getElementById('Module" & component.openNull(objModule("ModuleID"), False) & "').style.display='none';")
@@ -516,9 +516,9 @@ Public Class clsSetup
 
         S.Send(component.startTable(0))
 
-        strPage = "SELECT ModuleID,LinkText,Enable FROM ModulesNPages WHERE Activated=1 AND ModuleID <> '0' AND ModuleID <> '996' AND ModuleID <> '34' ORDER BY LinkText"
+        strSQL = "SELECT ModuleID,LinkText,Enable FROM ModulesNPages WHERE Activated=1 AND ModuleID <> '0' AND ModuleID <> '996' AND ModuleID <> '34' ORDER BY LinkText"
 
-        objSQLData = control.ExecuteSQL(1, strPage)
+        objSQLData = control.ExecuteSQL(1, strSQL)
 
         For Each objModule In objSQLData.Tables(0).Rows
             intCount = intCount + 1
