@@ -16,22 +16,22 @@ Public Class clsActivities
         Dim total As Integer = 0
         Dim pagecount As Integer = 0
         Dim count As Integer = 0
-        Dim neqstring As String = ""
-        neqstring = component.Filter_Where_Clause(GetModuleID, True, "")
+        Dim strWhereClause As String = ""
+        strWhereClause = component.Filter_Where_Clause(GetModuleID, True, "")
         results.Send(component.Filter_Effect(GetModuleID))
 
         If sUserID <> "" Then
-            If neqstring = "" Then
-                neqstring = " WHERE UserID='" & component.FixWord(sUserID) & "'"
+            If strWhereClause = "" Then
+                strWhereClause = " WHERE UserID='" & component.FixWord(sUserID) & "'"
             Else
-                neqstring = neqstring & " AND UserID='" & component.FixWord(sUserID) & "'"
+                strWhereClause = strWhereClause & " AND UserID='" & component.FixWord(sUserID) & "'"
             End If
         End If
 
         Dim sdrActivities As New Data.DataSet
         Dim sdrBody As New Data.DataSet
 
-        sdrActivities = control.ExecuteSQL(1, "SELECT ActivityID FROM Activities" & neqstring & " ORDER BY DatePosted DESC")
+        sdrActivities = control.ExecuteSQL(1, "SELECT ActivityID FROM Activities" & strWhereClause & " ORDER BY DatePosted DESC")
         If sdrActivities.Tables(0).Rows.Count = 0 Then
             results.Send("<p class=""errorMsg"">" & component.LangText("Sorry, there currently isn't any actitiies to list.", True) & "</p>")
         Else
