@@ -381,7 +381,7 @@ Public Class clsAdvertising
         Dim sTargetCat As String
         Dim sTargetPortal As String
         Dim sZone As String
-        Dim iUseHTML As String
+        Dim sAdType As String
         Dim sDetails As String
         Dim rstAdInfo As DataSet
         Dim BodyBlock As New StringBlock
@@ -396,7 +396,7 @@ Public Class clsAdvertising
         sTargetPage = ""
         sTargetCat = ""
         sTargetPortal = ""
-        iUseHTML = ""
+        sAdType = ""
         rstAdInfo = New DataSet
 
         '// Lookup Ad Plan
@@ -436,16 +436,16 @@ Public Class clsAdvertising
                 End If
 
                 sAdSiteURL = Replace(Replace(Replace(sAdSite, "https://", "", 1, -1, CompareMethod.Text), "http://", "", 1, -1, CompareMethod.Text), "www.", "")
-                ' iUseHTML carries the zone name chosen on the order form. The INSERT writes it into
+                ' sAdType carries the zone name chosen on the order form. The INSERT writes it into
                 ' the AdType column, while UseHTML is written as 0.
-                iUseHTML = component.Request("ZoneID", True)
+                sAdType = component.Request("ZoneID", True)
 
                 ' The upload is stored under this module and the new AdID. ADM_Ads_Modify finds it
                 ' again through Uploads.UniqueID = AdID, so the id must exist before this call.
                 component.Upload_SaveToDB(GetModuleID, sAdID)
 
                 '// Add ad space to database
-                control.ExecuteSQL(0, "INSERT INTO Advertisements (AdID,SiteURL,MaxClicks,MaxExposures,TotalClicks,TotalExposures,HTMLCode,AdType,CatIDs,PortalIDs,StartDate,EndDate,Description,UseHTML,PageIDs,UserID,Status,DatePosted) VALUES('" & component.FixWord(sAdID) & "','" & component.FixWord(sAdSite) & "','" & component.FixWord(sMaxClicks) & "','" & component.FixWord(sMaxExposures) & "','0','0','','" & component.FixWord(iUseHTML) & "','" & component.FixWord(sTargetCat) & "','" & component.FixWord(sTargetPortal) & "','" & component.FixWord(component.Format_Date(dCreateDate, 1, 0)) & "','" & component.FixWord(component.Format_Date(dExpireDate, 1, 0)) & "','" & component.FixWord(sAdSiteURL) & "','0','" & component.FixWord(sTargetPage) & "','" & component.FixWord(component.Session_User_ID) & "','0','" & component.Format_Date(Date.Now, 2, 0) & "')")
+                control.ExecuteSQL(0, "INSERT INTO Advertisements (AdID,SiteURL,MaxClicks,MaxExposures,TotalClicks,TotalExposures,HTMLCode,AdType,CatIDs,PortalIDs,StartDate,EndDate,Description,UseHTML,PageIDs,UserID,Status,DatePosted) VALUES('" & component.FixWord(sAdID) & "','" & component.FixWord(sAdSite) & "','" & component.FixWord(sMaxClicks) & "','" & component.FixWord(sMaxExposures) & "','0','0','','" & component.FixWord(sAdType) & "','" & component.FixWord(sTargetCat) & "','" & component.FixWord(sTargetPortal) & "','" & component.FixWord(component.Format_Date(dCreateDate, 1, 0)) & "','" & component.FixWord(component.Format_Date(dExpireDate, 1, 0)) & "','" & component.FixWord(sAdSiteURL) & "','0','" & component.FixWord(sTargetPage) & "','" & component.FixWord(component.Session_User_ID) & "','0','" & component.Format_Date(Date.Now, 2, 0) & "')")
             End If
         End If
 
