@@ -113,14 +113,14 @@ Public Class clsCAuction
     End Function
 
     Public Sub ADM_Auctions_Approve()
-        Dim aryArticleIDs As String() = Nothing
-        aryArticleIDs = Split(component.Request("AuctionID"), ",")
+        Dim aryAuctionIDs As String() = Nothing
+        aryAuctionIDs = Split(component.Request("AuctionID"), ",")
 
-        For intCounter = 0 To UBound(aryArticleIDs)
+        For intCounter = 0 To UBound(aryAuctionIDs)
             If component.Request("DoAction") = "ApproveAuction" Then
-                control.ExecuteSQL(0, "UPDATE CAuction SET Approved='1' WHERE AuctionID='" & component.FixWord(aryArticleIDs(intCounter)) & "'")
+                control.ExecuteSQL(0, "UPDATE CAuction SET Approved='1' WHERE AuctionID='" & component.FixWord(aryAuctionIDs(intCounter)) & "'")
             Else
-                control.ExecuteSQL(0, "UPDATE CAuction SET Approved='0' WHERE AuctionID='" & component.FixWord(aryArticleIDs(intCounter)) & "'")
+                control.ExecuteSQL(0, "UPDATE CAuction SET Approved='0' WHERE AuctionID='" & component.FixWord(aryAuctionIDs(intCounter)) & "'")
             End If
         Next
     End Sub
