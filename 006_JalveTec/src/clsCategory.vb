@@ -136,7 +136,7 @@ Public Class clsCategory
 
     Public Sub ADM_Category_Delete(ByVal iModuleID As Long)
         Dim sCatID() As String = Nothing
-        Dim Collection As New FileSystemObject
+        Dim fso As New FileSystemObject
         Dim blnDelete2 As Boolean = False
         Dim X As DataSet
         Dim Y As Integer
@@ -165,7 +165,7 @@ Public Class clsCategory
                 X = control.ExecuteSQL(1, "SELECT FileName FROM Uploads WHERE UniqueID='" & component.FixWord(sCatID(Y)) & "' AND ModuleID='0'")
                 If X.Tables(0).Rows.Count > 0 Then
                     If FileSystemObject.FileExists(component.GetDirValue("ImageDir") & component.openNull(X.Tables(0).Rows(0).Item("FileName"))) Then FileSystemObject.DeleteFile(component.GetDirValue("ImageDir") & component.openNull(X.Tables(0).Rows(0).Item("FileName")))
-                    Collection = Nothing
+                    fso = Nothing
                     control.ExecuteSQL(0, "DELETE FROM Uploads WHERE UniqueID='" & component.FixWord(sCatID(Y)) & "' AND ModuleID='0'")
                 End If
                 X.Dispose()
