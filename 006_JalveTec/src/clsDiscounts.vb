@@ -470,7 +470,7 @@ Public Class clsDiscounts
     End Sub
 
     Public Function PUB_Discounts_Modify(ByVal fromAdmin As Boolean) As String
-        Dim Functions As New FSOScript.FileSystemObject
+        Dim fso As New FSOScript.FileSystemObject
         Dim StringBlock As New StringBlock
         Dim ActionText, ExpireDate, FileName1, FileName2, ShowWeb, strSql, strID, strDiscountCode, strCompanyName, strQuantity, strLabelText, strDisclaimer, PriceOff, PriceTypeDollar, PriceTypePercent, PriceTypeFixed, NewRec, strCity, strCatID, strState, strZip, strCountry, ErrorMsg, strPortalID As String
         Dim ModuleData As DataSet
@@ -818,7 +818,7 @@ Public Class clsDiscounts
         Dim Price As String = ""
 
         'Find out if module is enabled
-        If component.Setup(5, "DiscountsEnable") = "Enable" Then
+        If component.Setup(GetModuleID, "DiscountsEnable") = "Enable" Then
             Dim ModuleData As New DataSet
             ModuleData = control.ExecuteSQL(1, "SELECT TOP " & intTop & " DS.DiscountID,DS.CatID,DS.PriceType,DS.CompanyName,DS.DiscountCode,DS.ExpireDate,DS.Quantity,DS.PriceOff,DS.LabelText,DS.Disclaimer," & component.Upload_SQL_Select("DS.DiscountID", GetModuleID, 1, "FileName1") & "," & component.Upload_SQL_Select("DS.DiscountID", GetModuleID, 2, "FileName2") & " FROM DiscountSystem AS DS, Categories AS CAT WHERE DS.ShowWeb='1' AND CAT.CatID=DS.CatID AND ExpireDate > getDate() AND Quantity > '0' AND (CAT.CatID IN (SELECT CatID FROM CategoriesPortals WHERE (PortalID='" & CStr(component.intPortalID) & "' OR PortalID='-1') AND CatID=CAT.CatID) AND CAT.Sharing='1' OR DS.PortalID='" & CStr(component.intPortalID) & "' AND CAT.Sharing='0') ORDER BY DS.DatePosted DESC")
 
