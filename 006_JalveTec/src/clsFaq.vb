@@ -303,7 +303,7 @@ Public Class clsFaq
         Dim intCounter As Integer = 0
 
         ' Nothing is output when the module is disabled or has no rows.
-        If component.Setup(9, "FAQEnable") = "Enable" Then
+        If component.Setup(GetModuleID, "FAQEnable") = "Enable" Then
             Dim objData As New DataSet
             objData = control.ExecuteSQL(1, component.Data_Table_Reader(clsFunctions.enTable.FAQs, intTop))
             If objData.Tables(0).Rows.Count > 0 Then
@@ -335,7 +335,7 @@ Public Class clsFaq
     End Function
     Public Function PUB_FAQ_Newest_Simple(ByRef intTop As Long, ByVal fromHome As Boolean) As String
         Dim strHTML As New StringBlock
-        If component.Setup(9, "FAQEnable") = "Enable" Then
+        If component.Setup(GetModuleID, "FAQEnable") = "Enable" Then
             Dim objData As New DataSet
             objData = control.ExecuteSQL(1, component.Data_Table_Reader(clsFunctions.enTable.FAQs, intTop))
             If objData.Tables(0).Rows.Count > 0 Then
