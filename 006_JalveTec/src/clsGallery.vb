@@ -210,7 +210,7 @@ Public Class clsGallery
     End Function
 
     Public Sub USR_Gallery_Save()
-        Dim BEST As New clsApproval
+        Dim objApproval As New clsApproval
         Dim strCategoryName As String = ""
         Dim dr As DataSet
         Dim strName, strWhat As String
@@ -230,7 +230,7 @@ Public Class clsGallery
         control.ExecuteSQL(1, "INSERT INTO GalleryPhotos (PhotoID,CatID,Caption,PortalID,UserID,DatePosted,TotalRatings,RatingUsers,Approved) VALUES('" & component.FixWord(strPhotoID) & "','" & component.FixWord(component.Request("CatID", True)) & "', '" & component.FixWord(component.Request("Caption", True)) & "', '" & component.intPortalID & "', '" & component.Session_User_ID & "', '" & component.Format_Date(Now(), 2, 0) & "', '0', '0', '0')")
         component.Upload_Save_Record(GetModuleID, strPhotoID, "ImageDir", "", "", "", "")
 
-        BEST.USR_Approval_Check(GetModuleID, strPhotoID, False)
+        objApproval.USR_Approval_Check(GetModuleID, strPhotoID, False)
 
         component.Redirect("gallery.aspx?CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&Posted=Y")
     End Sub
