@@ -8,7 +8,6 @@ Public Class clsGuestbook
 	Public Function USR_Guestbook_Main() As String
 		Dim RowColor As Integer = 0
 		Dim CurrentPage, CurrentPageStart, CurrentPageEnd, k, TotalPages, TotalRecords As Integer
-		Dim tmpStr As String
 		Dim objRS As DataSet
 		Dim StringBlock As New StringBlock
 
@@ -73,12 +72,10 @@ Public Class clsGuestbook
 			StringBlock.Send("]</p>")
 		End If
 
-		tmpStr = StringBlock.HTMLsource
-		Return tmpStr
+		Return StringBlock.HTMLsource
 	End Function
 
 	Public Function ADM_Guestbook_Manage() As String
-		Dim permStr As String
 		Dim link As String
 		Dim count As Integer
 		Dim result As DataSet
@@ -131,8 +128,7 @@ Public Class clsGuestbook
 
 		result.Dispose()
 
-		permStr = StringBlock.HTMLsource
-		Return permStr
+		Return StringBlock.HTMLsource
 	End Function
 
 	Public Sub PUB_Guestbook_Save(ByVal fromAdmin As Boolean)
@@ -169,7 +165,6 @@ Public Class clsGuestbook
 	End Sub
 
 	Public Function PUB_Guestbook_Modify(ByVal fromAdmin As Boolean) As String
-		Dim tmpStr As String
 		Dim Title As String
 		Dim btnlabel As String
 		Dim Msg As String
@@ -239,9 +234,7 @@ Public Class clsGuestbook
 
 		StringBlock.Send(component.endFieldset)
 
-		tmpStr = StringBlock.HTMLsource
-
-		Return tmpStr
+		Return StringBlock.HTMLsource
 	End Function
 
 	Public Sub ADM_Guestbook_Delete()
