@@ -6,7 +6,6 @@ Public Class clsHoroscopes
 	Private Const GetModuleID As Long = 57
 
 	Public Function USR_Horoscopes_Main() As String
-		Dim tmpStr As String
 		Dim StringBlock As New StringBlock
 
 		If component.Setup(GetModuleID, "HoroscopesEnable") = "Enable" Then
@@ -15,9 +14,7 @@ Public Class clsHoroscopes
 			StringBlock.Send(component.Error_Show(200))
 		End If
 
-		tmpStr = StringBlock.HTMLsource
-
-		Return tmpStr
+		Return StringBlock.HTMLsource
 	End Function
 
 End Class
