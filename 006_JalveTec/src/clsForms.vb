@@ -356,7 +356,7 @@ Public Class clsForms
     End Sub
     Public Function ADM_Forms_Modify() As String
         Dim display As New StringBlock
-        Dim formTitle, formArray, formCaption, formEmail, formDescription, formCompletion, formPortal As String
+        Dim formTitle, formCaption, formEmail, formDescription, formCompletion, formPortal As String
         Dim formData As New DataSet
 
         formTitle = ""
@@ -422,8 +422,7 @@ Public Class clsForms
 
         display.Send(component.endForm())
 
-        formArray = display.HTMLsource
-        Return formArray
+        Return display.HTMLsource
     End Function
     Public Function ADM_Forms_Questions() As String
 
