@@ -119,14 +119,14 @@ Partial Public Class clsClassifieds
         Dim rstRead2 As New DataSet
         Dim strBody As String
         Dim strBody2 As String
-        Dim intCompany As String
-        Dim CompanyTitle As String
+        Dim strPayPal As String
+        Dim strItemName As String
         Dim strUserID As String
         Dim dblTotal As Double = 0
         strBody = ""
         strBody2 = ""
-        intCompany = ""
-        CompanyTitle = ""
+        strPayPal = ""
+        strItemName = ""
         strUserID = ""
         '
         rstRead = New DataSet
@@ -136,14 +136,14 @@ Partial Public Class clsClassifieds
             strUserID = component.openNull(rstRead.Tables(0).Rows(0).Item("UserID"), False)
             rstRead2 = control.ExecuteSQL(1, "SELECT PayPal,EmailAddress FROM Members WHERE UserID='" & component.FixWord(strUserID) & "'")
             If rstRead2.Tables(0).Rows.Count > 0 Then
-                intCompany = component.openNull(rstRead2.Tables(0).Rows(0).Item("PayPal"), False)
-                CompanyTitle = component.openNull(rstRead.Tables(0).Rows(0).Item("Title"), False)
+                strPayPal = component.openNull(rstRead2.Tables(0).Rows(0).Item("PayPal"), False)
+                strItemName = component.openNull(rstRead.Tables(0).Rows(0).Item("Title"), False)
                 dblTotal = Val(component.openNull(rstRead.Tables(0).Rows(0).Item("Price"), False)) * Val(component.Request("Quantity", True))
                 '
                 strBody = component.LangText("Someone has bought your product at ~~" & component.GetSiteName & "~~", True)
                 '
                 strBody2 = component.LangText("The following user has bought your product on our web site.", True)
-                strBody2 = strBody2 & "<br/><b>" & component.LangText("Item Name", True) & "</b> " & CompanyTitle
+                strBody2 = strBody2 & "<br/><b>" & component.LangText("Item Name", True) & "</b> " & strItemName
                 strBody2 = strBody2 & "<br/><b>" & component.LangText("Quantity", True) & "</b> " & Val(component.Request("Quantity", True))
                 strBody2 = strBody2 & "<br/><b>" & component.LangText("Grand Total", True) & "</b> " & component.Format_Currency(component.Request("GrandTotal", True))
                 strBody2 = strBody2 & "<br/><br/>" & component.LangText("You and the buyer should contact each other within 5 business days from now, the buyers email address is", True) & " " & component.GetUserInformation("EmailAddress", "")
@@ -157,8 +157,8 @@ Partial Public Class clsClassifieds
         strHTML.Send("<p align=""center"">" & component.LangText("You have successfully bought an Item from one of our sellers.", True) & "</p>")
         strHTML.Send("<p align=""center""><a href=""messenger.aspx?DoAction=Compose&ToUsername=" & clsEncoding.UrlEncode(component.UserIDRead(strUserID)) & """>" & component.LangText("Contact the Seller", True) & "</a></p>")
         '
-        If intCompany <> "" Then
-            strHTML.Send("<p align=""center"">" & component.insHref("https://www.paypal.com/cgi-bin/webscr?cmd=_xclick&business=" & intCompany & "&item_name=" & clsEncoding.UrlEncode(CompanyTitle) & "&item_number=" & clsEncoding.UrlEncode(component.Request("AdID", True)) & "&amount=" & dblTotal & "&no_shipping=0&no_note=1", "Pay seller via PayPal", "_blank", True, "", "", "", "", "", True, "") & "</p>")
+        If strPayPal <> "" Then
+            strHTML.Send("<p align=""center"">" & component.insHref("https://www.paypal.com/cgi-bin/webscr?cmd=_xclick&business=" & strPayPal & "&item_name=" & clsEncoding.UrlEncode(strItemName) & "&item_number=" & clsEncoding.UrlEncode(component.Request("AdID", True)) & "&amount=" & dblTotal & "&no_shipping=0&no_note=1", "Pay seller via PayPal", "_blank", True, "", "", "", "", "", True, "") & "</p>")
         End If
         '
         Return strHTML.HTMLsource
