@@ -87,9 +87,9 @@ Public Class clsEvents
             'Parse and load Month
         ElseIf Val(component.Request("Month", True)) > 0 And Val(component.Request("Year", True)) > 0 Then
             If blnEuro Then
-                dateSession = CStr("1" & "-" & Val(component.Request("Month", True)) & "-" & Val(component.Request("Year", True)))
+                dateSession = "1" & "-" & Val(component.Request("Month", True)) & "-" & Val(component.Request("Year", True))
             Else
-                dateSession = CStr(Val(component.Request("Month", True)) & "/" & "1" & "/" & Val(component.Request("Year", True)))
+                dateSession = Val(component.Request("Month", True)) & "/" & "1" & "/" & Val(component.Request("Year", True))
             End If
 
         End If
@@ -117,7 +117,7 @@ Public Class clsEvents
         End If
 
         Dim dsTable As New DataSet
-        Dim MTD As New DataSet
+        Dim dsEventTypes As New DataSet
 
         For intLoops = 0 To intChangeType
             strWhere = ""
@@ -140,8 +140,8 @@ Public Class clsEvents
                 sbEventsList.Send("<td><b>" & component.LangText("Events for", True) & " " & MonthName(Microsoft.VisualBasic.DateAndTime.Month(DateAdd(DateInterval.Month, intLoops, dateSession)), False) & ", " & Microsoft.VisualBasic.DateAndTime.Year(DateAdd(DateInterval.Month, intLoops, dateSession)) & "</b></td>")
 
                 If intLoops = 0 Then
-                    MTD = control.ExecuteSQL(1, "SELECT * FROM EventTypes WHERE PortalID='" & component.intPortalID & "' ORDER BY TypeName")
-                    If MTD.Tables(0).Rows.Count > 0 Then
+                    dsEventTypes = control.ExecuteSQL(1, "SELECT * FROM EventTypes WHERE PortalID='" & component.intPortalID & "' ORDER BY TypeName")
+                    If dsEventTypes.Tables(0).Rows.Count > 0 Then
                         sbEventsList.Send(component.insHidden("Date", component.Request("Date", True), ""))
                         sbEventsList.Send(component.insHidden("Month", component.Request("Month", True), ""))
                         sbEventsList.Send(component.insHidden("Year", component.Request("Year", True), ""))
@@ -150,7 +150,7 @@ Public Class clsEvents
 
                         sbEventsList.Send("<option value="""">" & component.LangText("All Event Types", True) & "</option>")
 
-                        For Each objType As DataRow In MTD.Tables(0).Rows
+                        For Each objType As DataRow In dsEventTypes.Tables(0).Rows
                             If component.CompareKeys(component.openNull(objType.Item("AccessKeys"), False), True, "") Then
                                 sbEventsList.Send("<option value=""" & component.openNull(objType.Item("TypeID"), False) & """" & IIf(component.Request("EventType", True) = component.openNull(objType.Item("TypeID"), False), " selected=""selected""", "") & ">" & component.openNull(objType.Item("TypeName"), False) & "</option>")
                             End If
@@ -161,7 +161,7 @@ Public Class clsEvents
                         sbEventsList.Send("<td></td>")
                     End If
 
-                    MTD.Dispose()
+                    dsEventTypes.Dispose()
                 End If
 
                 sbEventsList.Send("</tr>")
@@ -210,17 +210,17 @@ Public Class clsEvents
                     If component.openBoolean(dsTable.Tables(0).Rows(intIterator).Item("Shared")) = True Or component.openNull(dsTable.Tables(0).Rows(intIterator).Item("UserID"), False) = component.Session_User_ID() Then
                         blnValid = True
 
-                        MTD = control.ExecuteSQL(1, "SELECT * FROM EventTypes WHERE TypeID='" & component.openNull(dsTable.Tables(0).Rows(intIterator).Item("TypeID"), True) & "' AND PortalID='" & component.intPortalID & "'")
-                        If MTD.Tables(0).Rows.Count = 0 Then
+                        dsEventTypes = control.ExecuteSQL(1, "SELECT * FROM EventTypes WHERE TypeID='" & component.openNull(dsTable.Tables(0).Rows(intIterator).Item("TypeID"), True) & "' AND PortalID='" & component.intPortalID & "'")
+                        If dsEventTypes.Tables(0).Rows.Count = 0 Then
                             strEventType = component.LangText("N/A", True)
                         Else
-                            If component.CompareKeys(component.openNull(MTD.Tables(0).Rows(0).Item("AccessKeys"), False), True, "") Then
-                                strEventType = component.openNull(MTD.Tables(0).Rows(0).Item("TypeName"), False)
+                            If component.CompareKeys(component.openNull(dsEventTypes.Tables(0).Rows(0).Item("AccessKeys"), False), True, "") Then
+                                strEventType = component.openNull(dsEventTypes.Tables(0).Rows(0).Item("TypeName"), False)
                             Else
                                 blnValid = False
                             End If
                         End If
-                        MTD.Dispose()
+                        dsEventTypes.Dispose()
 
                         If blnValid Then
                             intEventsCounter = intEventsCounter + 1
@@ -290,9 +290,9 @@ Public Class clsEvents
             'Parse and load Month
         ElseIf Val(component.Request("Month", True)) > 0 And Val(component.Request("Year", True)) > 0 Then
             If blnEuro Then
-                datInput = CStr("1" & "-" & Val(component.Request("Month", True)) & "-" & Val(component.Request("Year", True)))
+                datInput = "1" & "-" & Val(component.Request("Month", True)) & "-" & Val(component.Request("Year", True))
             Else
-                datInput = CStr(Val(component.Request("Month", True)) & "/" & "1" & "/" & Val(component.Request("Year", True)))
+                datInput = Val(component.Request("Month", True)) & "/" & "1" & "/" & Val(component.Request("Year", True))
             End If
         End If
 
@@ -794,8 +794,8 @@ Public Class clsEvents
                 strDate = CStr(Date.Today.Date)
             End If
         Else
-            If IsDate(component.Request("EventDate", True)) AndAlso IsDate(CStr(Microsoft.VisualBasic.DateAndTime.Day(component.Request("EventDate", True)) & "-" & Microsoft.VisualBasic.DateAndTime.Month(component.Request("EventDate", True)) & "-" & Microsoft.VisualBasic.DateAndTime.Year(component.Request("EventDate", True)))) Then
-                strDate = CStr(Microsoft.VisualBasic.DateAndTime.Day(component.Request("EventDate", True)) & "-" & Microsoft.VisualBasic.DateAndTime.Month(component.Request("EventDate", True)) & "-" & Microsoft.VisualBasic.DateAndTime.Year(component.Request("EventDate", True)))
+            If IsDate(component.Request("EventDate", True)) AndAlso IsDate(Microsoft.VisualBasic.DateAndTime.Day(component.Request("EventDate", True)) & "-" & Microsoft.VisualBasic.DateAndTime.Month(component.Request("EventDate", True)) & "-" & Microsoft.VisualBasic.DateAndTime.Year(component.Request("EventDate", True))) Then
+                strDate = Microsoft.VisualBasic.DateAndTime.Day(component.Request("EventDate", True)) & "-" & Microsoft.VisualBasic.DateAndTime.Month(component.Request("EventDate", True)) & "-" & Microsoft.VisualBasic.DateAndTime.Year(component.Request("EventDate", True))
             Else
                 strDate = CStr(Date.Today.Date)
             End If
