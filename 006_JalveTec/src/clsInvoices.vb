@@ -396,12 +396,12 @@ Public Class clsInvoices
         Dim r As DataRow
         Dim actionArray As New ArrayList
         Dim actionValueArray As New ArrayList
-        Dim CheckboxFunctions As String
+        Dim strWhereClause As String
         Dim DsSQL2 As DataSet
         Dim DsSQL3 As DataSet
         Dim vrow As DataRow
 
-        CheckboxFunctions = ""
+        strWhereClause = ""
         ordertotal = 0
         listid = ""
         display = ""
@@ -417,15 +417,15 @@ Public Class clsInvoices
         q = 0
 
         'CHEKCBOX FUNCTIONS IN THE TOP OF THE PAGE
-        CheckboxFunctions = component.Filter_Where_Clause(GetModuleID, False, "INV.")
+        strWhereClause = component.Filter_Where_Clause(GetModuleID, False, "INV.")
 
         sContent.Send(component.Filter_Effect(GetModuleID))
 
         If sUserID <> "" Then
-            sql = "SELECT INV.InvoiceID,INV.OrderStatus,INV.OrderDate,INV.Tax,M.UserID,M.UserName,M.FirstName,M.LastName FROM Invoices AS INV,Members AS M WHERE INV.UserID=M.UserID AND INV.UserID='" & component.FixWord(sUserID) & "' AND INV.PortalID='" & component.intPortalID & "'" & CheckboxFunctions & " ORDER BY INV.OrderDate DESC"
+            sql = "SELECT INV.InvoiceID,INV.OrderStatus,INV.OrderDate,INV.Tax,M.UserID,M.UserName,M.FirstName,M.LastName FROM Invoices AS INV,Members AS M WHERE INV.UserID=M.UserID AND INV.UserID='" & component.FixWord(sUserID) & "' AND INV.PortalID='" & component.intPortalID & "'" & strWhereClause & " ORDER BY INV.OrderDate DESC"
             display = "Invoices for ~~" & component.UserIDRead(sUserID) & "~~"
         Else
-            sql = "SELECT INV.InvoiceID,INV.OrderStatus,INV.OrderDate,INV.Tax,M.UserID,M.UserName,M.FirstName,M.LastName FROM Invoices AS INV,Members AS M WHERE INV.UserID=M.UserID AND INV.PortalID='" & component.intPortalID & "'" & CheckboxFunctions & " ORDER BY INV.OrderDate DESC"
+            sql = "SELECT INV.InvoiceID,INV.OrderStatus,INV.OrderDate,INV.Tax,M.UserID,M.UserName,M.FirstName,M.LastName FROM Invoices AS INV,Members AS M WHERE INV.UserID=M.UserID AND INV.PortalID='" & component.intPortalID & "'" & strWhereClause & " ORDER BY INV.OrderDate DESC"
             display = "Invoices"
         End If
 
