@@ -149,9 +149,7 @@ Namespace FSOScript
 
         Public Function ReadLine() As String
 
-            Dim tmpstr As String
-            tmpstr = m_streamreader.ReadLine
-            Return tmpstr
+            Return m_streamreader.ReadLine
 
         End Function
 

@@ -87,11 +87,11 @@ Namespace FSOScript
 
         Public ReadOnly Property ParentFolder() As Folder
             Get
-                Dim i As String = ""
+                Dim parentpath As String = ""
 
                 ' GetParent returns Nothing for a root path, which makes this line throw.
-                i = Directory.GetParent(m_path).FullName
-                Return FileSystemObject.GetFolder(i, "", "")
+                parentpath = Directory.GetParent(m_path).FullName
+                Return FileSystemObject.GetFolder(parentpath, "", "")
             End Get
         End Property
 

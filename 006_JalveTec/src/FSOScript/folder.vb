@@ -167,11 +167,11 @@ Namespace FSOScript
 
                 Dim i As Integer
                 For i = LBound(alltff) To UBound(alltff)
-                    Dim tmpfile As New Folder()
+                    Dim tmpfolder As New Folder()
                     ' Child folders get no wildcards, so this folder's filters do not carry down.
-                    tmpfile = FileSystemObject.GetFolder(alltff(i), "", "")
+                    tmpfolder = FileSystemObject.GetFolder(alltff(i), "", "")
 
-                    foldersobject.Add(tmpfile)
+                    foldersobject.Add(tmpfolder)
                 Next
 
                 Return foldersobject
