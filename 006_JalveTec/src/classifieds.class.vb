@@ -88,9 +88,9 @@ Partial Public Class clsOodleClassifieds
     Function PUB_Classifieds_Search(strPageName As String) As String
         Dim inRange As Boolean = False
         Dim strCriteria As String = ""
-        Dim intCount As Integer = 0
-        Dim intStart As Integer = 0
         Dim intPage As Integer = 0
+        Dim intStart As Integer = 0
+        Dim intPerPage As Integer = 0
         Dim intPageMax As Integer = 0
         Dim intEnd As Integer = 0
         Dim intShown As Integer = 0
@@ -125,20 +125,20 @@ Partial Public Class clsOodleClassifieds
                     If Not (Val(component.Radius_findZipDistance(component.Request("PostalCode", True), component.GetUserZip(component.openNull(dsCA.Tables(0).Rows(i)("UserID"), False)))) < Val(component.Request("Miles", True))) Then dsCA.Tables(0).Rows.RemoveAt(i)
                 Next
             End If
-            intCount = Val(component.Request("Page", True))
-            intPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
+            intPage = Val(component.Request("Page", True))
+            intPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             Dim intTotal As Integer = dsCA.Tables(0).Rows.Count
-            intPageMax = intTotal / Math.Max(intPage, 1)
+            intPageMax = intTotal / Math.Max(intPerPage, 1)
             If intTotal Mod 20 <> 0 Then
                 intPageMax = intPageMax
             End If
-            If intCount <= 1 Then
+            If intPage <= 1 Then
                 intStart = 0
-                intCount = 1
+                intPage = 1
             Else
-                intStart = (intCount * intPage) - intPage + intCount - 1
+                intStart = (intPage * intPerPage) - intPerPage + intPage - 1
             End If
-            intEnd = intStart + intPage
+            intEnd = intStart + intPerPage
             If intTotal <= intEnd Then
                 intEnd = intTotal - 1
             End If
@@ -167,7 +167,7 @@ Partial Public Class clsOodleClassifieds
                         intShown += 1
                     End If
                 Next
-                MyValue.Send(component.PageList(intTotal, intPage, intCount, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&State=" & clsEncoding.UrlEncode(component.Request("State", True)) & "&PostalCode=" & clsEncoding.UrlEncode(component.Request("PostalCode", True)) & "&Miles=" & clsEncoding.UrlEncode(component.Request("Miles", True)) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)) & "&", ""))
+                MyValue.Send(component.PageList(intTotal, intPerPage, intPage, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&State=" & clsEncoding.UrlEncode(component.Request("State", True)) & "&PostalCode=" & clsEncoding.UrlEncode(component.Request("PostalCode", True)) & "&Miles=" & clsEncoding.UrlEncode(component.Request("Miles", True)) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)) & "&", ""))
             Else
                 MyValue.Send("<p class=""errorMsg"">" & component.LangText("Sorry, no matching record was found.", True) & "</p>")
             End If
