@@ -771,9 +771,9 @@ Public Class clsAccount
 
       Dim strHTML As New StringBlock
       Dim intPage As Integer = 0
-      Dim intStartRec As Integer = 0
+      Dim intPerPage As Integer = 0
       Dim intMaxPage As Integer = 0
-      Dim intEndRec As Integer = 0
+      Dim intStartRec As Integer = 0
       Dim intLastRec As Integer = 0
       Dim intTotalRec As Integer = 0
       Dim intCounter As Integer = 0
@@ -815,22 +815,22 @@ Public Class clsAccount
       rsUserInfo = control.ExecuteSQL(1, "SELECT FL.ID,FL.AddedUserID,M.Username,M.BirthDate,M.Male,FL.Approved," & component.Upload_SQL_Select("", 63, "1", "FileName", "M.UserID") & " FROM FriendsList AS FL,Members AS M WHERE M.UserID=FL.AddedUserID AND FL.UserID='" & component.Session_User_ID & "' AND M.Active='1' AND M.Deleted='0' ORDER BY M.Username")
 
       intPage = CInt(Val(component.Request("Page", True)))
-      intStartRec = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
+      intPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
       intTotalRec = rsUserInfo.Tables(0).Rows.Count
-      intMaxPage = If(intStartRec > 0, CInt(intTotalRec / intStartRec), 0)
+      intMaxPage = If(intPerPage > 0, CInt(intTotalRec / intPerPage), 0)
 
       If intTotalRec Mod 20 <> 0 Then
          intMaxPage = intMaxPage
       End If
 
       If intPage <= 1 Then
-         intEndRec = 0
+         intStartRec = 0
          intPage = 1
       Else
-         intEndRec = intPage * intStartRec - intStartRec + intPage - 1
+         intStartRec = intPage * intPerPage - intPerPage + intPage - 1
       End If
 
-      intLastRec = intEndRec + intStartRec
+      intLastRec = intStartRec + intPerPage
 
       If intTotalRec < intLastRec Then
          intLastRec = intTotalRec - 1
@@ -856,7 +856,7 @@ Public Class clsAccount
          strHTML.Send(component.drawColumn(4, 0, "Delete", True, "", 0, "", "", "", "", True, "", "", ""))
          strHTML.Send(component.endRow())
 
-         For intCount = intEndRec To intLastRec
+         For intCount = intStartRec To intLastRec
             If rsUserInfo.Tables(0).Rows.Count = intCount Then
                Exit For
             End If
@@ -898,7 +898,7 @@ Public Class clsAccount
 
          strHTML.Send(component.endTable() & "<br/>")
 
-         strHTML.Send(component.PageList(intTotalRec, intStartRec, intPage, "account.aspx?", ""))
+         strHTML.Send(component.PageList(intTotalRec, intPerPage, intPage, "account.aspx?", ""))
       End If
       rsUserInfo.Dispose()
 
