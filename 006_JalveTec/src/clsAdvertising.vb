@@ -769,7 +769,7 @@ Public Class clsAdvertising
     Public Function ADM_Ads_Manage() As String
         Dim arrTasks, arrValue As ArrayList
         Dim sDBSQL As String
-        Dim StartPos As Integer
+        Dim PageNum As Integer
         Dim ctr As Integer
         Dim NumPerPage As Integer
         Dim NumStart As Integer
@@ -781,7 +781,7 @@ Public Class clsAdvertising
         Dim rstAdlist As DataSet
         Dim BodyBlock As New StringBlock
 
-        StartPos = 0
+        PageNum = 0
         NumStart = 0
         ctr = 0
         NumPerPage = 0
@@ -831,7 +831,7 @@ Public Class clsAdvertising
 
             BodyBlock.Send(component.endRow)
 
-            StartPos = Val(component.Request("Page", True))
+            PageNum = Val(component.Request("Page", True))
             ' One is taken off the setting because the loop from NumStart to LastPos includes both
             ' ends, so a page still shows RecPerAPage rows.
             NumPerPage = Val(component.Setup(992, "RecPerAPage")) - 1
@@ -843,14 +843,14 @@ Public Class clsAdvertising
             End If
 
             ' A missing, zero or negative Page value is treated as page 1.
-            If StartPos <= 1 Then
+            If PageNum <= 1 Then
                 NumStart = 0
-                StartPos = 1
+                PageNum = 1
             Else
-                ' NumStart is (StartPos - 1) * (NumPerPage + 1). With RecPerAPage 20, NumPerPage
+                ' NumStart is (PageNum - 1) * (NumPerPage + 1). With RecPerAPage 20, NumPerPage
                 ' is 19, so page 3 starts at row 40 and the loop below runs from 40 to 59. Both
                 ' ends are inclusive, so that is 20 rows.
-                NumStart = (StartPos * NumPerPage) - NumPerPage + (StartPos - 1)
+                NumStart = (PageNum * NumPerPage) - NumPerPage + (PageNum - 1)
             End If
 
             LastPos = (NumStart + NumPerPage)
@@ -909,7 +909,7 @@ Public Class clsAdvertising
 
             BodyBlock.Send(component.endForm)
 
-            BodyBlock.Send(component.PageList(RecordCount, NumPerPage, StartPos, "/cwadmin/admadvertising.aspx?PortalID=" & component.intPortalID & component.Filter_QueryString(GetModuleID, False) & "&", ""))
+            BodyBlock.Send(component.PageList(RecordCount, NumPerPage, PageNum, "/cwadmin/admadvertising.aspx?PortalID=" & component.intPortalID & component.Filter_QueryString(GetModuleID, False) & "&", ""))
         End If
         rstAdlist.Dispose()
 
