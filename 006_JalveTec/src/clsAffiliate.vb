@@ -19,13 +19,13 @@ Public Class clsAffiliate
         Dim strTotal As String
         Dim dblAffiliatePayout As Double = 0.0
         Dim dblAffiliateTotal As Double = 0.0
-        Dim intTopCount As Integer = 0
         Dim intFirstRec As Integer = 0
+        Dim intPage As Integer = 0
         Dim intTotalRecs As Integer = 0
         Dim intFlip As Integer = 0
         Dim intLastRec As Integer = 0
         Dim intTotalPages As Integer = 0
-        Dim intPage As Integer = 0
+        Dim intPerPage As Integer = 0
         Dim strAffPage As String = "" 'AffiliatePage
         Dim strFilterKeys As String = ""
         'Vars
@@ -66,25 +66,25 @@ Public Class clsAffiliate
             sBackToMain.Send(component.drawColumn(8, 0, "Downline"))
             sBackToMain.Send(component.drawColumn(9, 0, "Payments"))
             sBackToMain.Send(component.endRow)
-            intFirstRec = Val(component.Request("Page", True))
-            intPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
+            intPage = Val(component.Request("Page", True))
+            intPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             intTotalRecs = DS.Tables(0).Rows.Count
-            If intPage <> 0 Then intTotalPages = CInt(intTotalRecs / intPage)
+            If intPerPage <> 0 Then intTotalPages = CInt(intTotalRecs / intPerPage)
             If (intTotalRecs Mod CInt(20)) <> 0 Then
                 intTotalPages = intTotalPages
             End If
-            If intFirstRec <= 1 Then
-                intTopCount = 0
-                intFirstRec = 1
+            If intPage <= 1 Then
+                intFirstRec = 0
+                intPage = 1
             Else
-                intTopCount = (intFirstRec * intPage) - intPage + (intFirstRec - 1)
+                intFirstRec = (intPage * intPerPage) - intPerPage + (intPage - 1)
             End If
-            intLastRec = intTopCount + intPage
+            intLastRec = intFirstRec + intPerPage
             If intTotalRecs < intLastRec Then
                 intLastRec = intTotalRecs - 1
             End If
             intFlip = 1
-            For x = intTopCount To intLastRec
+            For x = intFirstRec To intLastRec
                 If DS.Tables(0).Rows.Count() = x Then Exit For
                 intFlip = intFlip + 1
                 intCounter = 0
@@ -132,7 +132,7 @@ Public Class clsAffiliate
             Next
             sBackToMain.Send(component.endTable())
             sBackToMain.Send(component.endForm())
-            sBackToMain.Send(component.PageList(intTotalRecs, intPage, intFirstRec, "/cwadmin/admaffiliate.aspx?DoAction=Members&PortalID=" & clsEncoding.UrlEncode(component.Request("PortalID", True)) & component.Filter_QueryString(GetModuleID) & "&"))
+            sBackToMain.Send(component.PageList(intTotalRecs, intPerPage, intPage, "/cwadmin/admaffiliate.aspx?DoAction=Members&PortalID=" & clsEncoding.UrlEncode(component.Request("PortalID", True)) & component.Filter_QueryString(GetModuleID) & "&"))
         End If
         DS.Dispose()
         strTotal = sBackToMain.HTMLsource
