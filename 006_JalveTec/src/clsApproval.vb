@@ -12,7 +12,7 @@ Public Class clsApproval
         Dim PageCount As Integer = 0
         Dim LastRec As Integer = 0
         Dim Counter As Integer = 0
-        Dim PageHandler As String = ""
+        Dim strEditLink As String = ""
 
         Dim arrFilters As New ArrayList
         Dim arrFilterVals As New ArrayList
@@ -74,10 +74,10 @@ Public Class clsApproval
                     Exit For
                 End If
                 Counter += 1
-                PageHandler = "/cwadmin/admapproval.aspx?DoAction=WaitingModify&ModuleID=" & component.openNull(ds.Tables(0).Rows(i).Item("ModuleID"), False) & "&XMLID=" & component.openNull(ds.Tables(0).Rows(i).Item("XMLID"), False) & "&Page=" & clsEncoding.UrlEncode(component.Request("Page", True)) & "&PortalID=" & component.intPortalID
+                strEditLink = "/cwadmin/admapproval.aspx?DoAction=WaitingModify&ModuleID=" & component.openNull(ds.Tables(0).Rows(i).Item("ModuleID"), False) & "&XMLID=" & component.openNull(ds.Tables(0).Rows(i).Item("XMLID"), False) & "&Page=" & clsEncoding.UrlEncode(component.Request("Page", True)) & "&PortalID=" & component.intPortalID
                 sb.Send(component.startRow(Counter))
                 sb.Send(component.drawColumn(1, Counter, IIf(Not fromDashboard, component.insCheckbox("XMLID", component.openNull(ds.Tables(0).Rows(i).Item("XMLID"), False)), ""), False))
-                sb.Send(component.drawColumn(2, Counter, component.openNull(ds.Tables(0).Rows(i).Item("ChainName"), False), False, , , PageHandler))
+                sb.Send(component.drawColumn(2, Counter, component.openNull(ds.Tables(0).Rows(i).Item("ChainName"), False), False, , , strEditLink))
                 sb.Send(component.drawColumn(3, Counter, component.openNull(ds.Tables(0).Rows(i).Item("ModuleID"), False), False))
                 If fromDashboard Then
                     sb.Send(component.drawColumn(4, Counter, component.insHref("/cwadmin/dashboard.aspx?DoAction=WaitingApproval&Resend=Yes&ModuleID=" & component.openNull(ds.Tables(0).Rows(i).Item("ModuleID"), False) & "&UniqueID=" & component.openNull(ds.Tables(0).Rows(i).Item("UniqueID"), False) & "&PortalID=" & component.intPortalID, "Resend Email"), False))
@@ -106,7 +106,7 @@ Public Class clsApproval
         Dim PageCount As Integer = 0
         Dim LastRec As Integer = 0
         Dim Counter As Integer = 0
-        Dim PageHandler As String = ""
+        Dim strEditLink As String = ""
 
         Dim arrFilters As New ArrayList
         Dim arrFilterVals As New ArrayList
@@ -162,11 +162,11 @@ Public Class clsApproval
                     Exit For
                 End If
                 Counter += 1
-                PageHandler = "/cwadmin/admapproval.aspx?DoAction=ApprovalModify&ApproveID=" & component.openNull(ds.Tables(0).Rows(i).Item("ApproveID"), False) & "&Page=" & clsEncoding.UrlEncode(component.Request("Page", True)) & "&PortalID=" & component.intPortalID
+                strEditLink = "/cwadmin/admapproval.aspx?DoAction=ApprovalModify&ApproveID=" & component.openNull(ds.Tables(0).Rows(i).Item("ApproveID"), False) & "&Page=" & clsEncoding.UrlEncode(component.Request("Page", True)) & "&PortalID=" & component.intPortalID
                 sb.Send(component.startRow(Counter))
                 sb.Send(component.drawColumn(1, Counter, component.insCheckbox("ApproveID", component.openNull(ds.Tables(0).Rows(i).Item("ApproveID"), False)), False))
-                sb.Send(component.drawColumn(2, Counter, component.openNull(ds.Tables(0).Rows(i).Item("ChainName"), False), False, , , PageHandler))
-                sb.Send(component.drawColumn(3, Counter, component.openNull(ds.Tables(0).Rows(i).Item("DatePosted"), False), False, , , PageHandler))
+                sb.Send(component.drawColumn(2, Counter, component.openNull(ds.Tables(0).Rows(i).Item("ChainName"), False), False, , , strEditLink))
+                sb.Send(component.drawColumn(3, Counter, component.openNull(ds.Tables(0).Rows(i).Item("DatePosted"), False), False, , , strEditLink))
                 sb.Send(component.endRow)
                 '----- end drawing records -------
             Next
