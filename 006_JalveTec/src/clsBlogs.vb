@@ -11,12 +11,12 @@ Public Class clsBlogs
 		Dim lngPoints As Long = 0
 		Dim lngTotal As Long = 0
 		Dim intRowCounter As Integer = 0
-		Dim intTotalRows As Integer = 0
+		Dim intEndRow As Integer = 0
 		Dim intCurrentPageNo As Integer = 0
 		Dim intTotalPages As Integer = 0
 		Dim intCurrentRow As Integer = 0
 		Dim intTotalRecords As Integer = 0
-		Dim intEndPage As Integer = 0
+		Dim intRowsPerPage As Integer = 0
 		Dim intCounter As Integer
 		Dim strPagingString As String = ""
 		Dim strURL As String = ""
@@ -57,9 +57,9 @@ Public Class clsBlogs
 			strOutput.Send(component.endRow())
 
 			intCurrentPageNo = Val(component.Request("Page", True))
-			intEndPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
+			intRowsPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
 			intTotalRecords = objResults.Tables(0).Rows.Count
-			If intEndPage <> 0 Then intTotalPages = intTotalRecords / intEndPage
+			If intRowsPerPage <> 0 Then intTotalPages = intTotalRecords / intRowsPerPage
 			If intTotalRecords Mod 20 <> 0 Then
 				intTotalPages = intTotalPages
 			End If
@@ -67,12 +67,12 @@ Public Class clsBlogs
 				intCurrentRow = 0
 				intCurrentPageNo = 1
 			Else
-				intCurrentRow = (intCurrentPageNo * intEndPage) - intEndPage + intCurrentPageNo - 1
+				intCurrentRow = (intCurrentPageNo * intRowsPerPage) - intRowsPerPage + intCurrentPageNo - 1
 			End If
 
-			intTotalRows = intCurrentRow + intEndPage
-			If intTotalRecords < intTotalRows Then
-				intTotalRows = intTotalRecords - 1
+			intEndRow = intCurrentRow + intRowsPerPage
+			If intTotalRecords < intEndRow Then
+				intEndRow = intTotalRecords - 1
 			End If
 
 			intRowCounter = 1
@@ -80,7 +80,7 @@ Public Class clsBlogs
 			objResults2 = New DataSet
 			Dim objResults3 As New DataSet
 
-			For intCounter = intCurrentRow To intTotalRows
+			For intCounter = intCurrentRow To intEndRow
 				If objResults.Tables(0).Rows.Count = intCounter Then
 					Exit For
 				End If
@@ -126,7 +126,7 @@ Public Class clsBlogs
 
 			strOutput.Send(component.endTable())
 			strOutput.Send(component.endForm())
-			strOutput.Send(component.PageList(intTotalRecords, intEndPage, intCurrentPageNo, "/cwadmin/admblogs.aspx?PortalID=" & component.intPortalID & component.Filter_QueryString(GetModuleID, False) & "&"))
+			strOutput.Send(component.PageList(intTotalRecords, intRowsPerPage, intCurrentPageNo, "/cwadmin/admblogs.aspx?PortalID=" & component.intPortalID & component.Filter_QueryString(GetModuleID, False) & "&"))
 		End If
 		objResults.Dispose()
 
@@ -226,13 +226,13 @@ Public Class clsBlogs
 		Dim strOutput As New StringBlock
 		Dim strURL As String = ""
 		Dim intCurrentPageNo As Integer = 0
-		Dim intEndPage As Integer = 0
+		Dim intRowsPerPage As Integer = 0
 		Dim intTotalPages As Integer = 0
 		Dim intCounter As Integer
 		Dim intColCount As Integer = 0
 		Dim intCurrentRow As Integer = 0
 		Dim intTotalRecords As Integer = 0
-		Dim intTotalRows As Integer = 0
+		Dim intEndRow As Integer = 0
 		Dim objResults As New DataSet
 
 		objResults = control.ExecuteSQL(1, "SELECT B.*,M.Username FROM Blog AS B,Members AS M WHERE B.UserID=M.UserID AND B.PortalID='" & component.intPortalID & "' ORDER BY DatePosted DESC")
@@ -240,9 +240,9 @@ Public Class clsBlogs
 			strOutput.Send("<p align=""center"">" & component.LangText("There hasn't been any blogs posted.", True) & "</p>")
 		Else
 			intCurrentPageNo = Val(component.Request("Page", True))
-			intEndPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
+			intRowsPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
 			intTotalRecords = objResults.Tables(0).Rows.Count
-			If intEndPage <> 0 Then intTotalPages = intTotalRecords / intEndPage
+			If intRowsPerPage <> 0 Then intTotalPages = intTotalRecords / intRowsPerPage
 			If intTotalRecords Mod 20 <> 0 Then
 				intTotalPages = intTotalPages
 			End If
@@ -251,19 +251,19 @@ Public Class clsBlogs
 				intCurrentRow = 0
 				intCurrentPageNo = 1
 			Else
-				intCurrentRow = (intCurrentPageNo * intEndPage) - intEndPage + intCurrentPageNo - 1
+				intCurrentRow = (intCurrentPageNo * intRowsPerPage) - intRowsPerPage + intCurrentPageNo - 1
 			End If
 
-			intTotalRows = intCurrentRow + intEndPage
-			If intTotalRecords < intTotalRows Then
-				intTotalRows = intTotalRecords - 1
+			intEndRow = intCurrentRow + intRowsPerPage
+			If intTotalRecords < intEndRow Then
+				intEndRow = intTotalRecords - 1
 			End If
 
 			If objResults.Tables(0).Rows.Count > 0 Then
 				strOutput.Send(component.startTable(GetModuleID))
 				strOutput.Send(component.drawTitleBar("Blog Posts", "1", "", True))
 
-				For intCounter = intCurrentRow To intTotalRows
+				For intCounter = intCurrentRow To intEndRow
 					If objResults.Tables(0).Rows.Count = intCounter Then
 						Exit For
 					End If
@@ -280,7 +280,7 @@ Public Class clsBlogs
 				Next
 
 				strOutput.Send(component.endTable())
-				strOutput.Send(component.PageList(intTotalRecords, intEndPage, intCurrentPageNo, "blogs.aspx?"))
+				strOutput.Send(component.PageList(intTotalRecords, intRowsPerPage, intCurrentPageNo, "blogs.aspx?"))
 			End If
 		End If
 		objResults.Dispose()
@@ -311,11 +311,11 @@ Public Class clsBlogs
 		Dim strURL As String = ""
 		Dim intCurrentPageNo As Integer = 0
 		Dim intCurrentRow As Integer = 0
-		Dim intEndPage As Integer = 0
+		Dim intRowsPerPage As Integer = 0
 		Dim intTotalPages As Integer = 0
 		Dim intCounter As Integer = 0
 		Dim intTotalRecords As Integer = 0
-		Dim intTotalRows As Integer = 0
+		Dim intEndRow As Integer = 0
 		Dim intRowCounter As Integer = 0
 		Dim strArray As New ArrayList
 		Dim strSQL As String = ""
@@ -331,9 +331,9 @@ Public Class clsBlogs
 			objResults = control.ExecuteSQL(1, strSQL)
 
 			intCurrentPageNo = Val(component.Request("Page", True))
-			intEndPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
+			intRowsPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
 			intTotalRecords = objResults.Tables(0).Rows.Count
-			If intEndPage <> 0 Then intTotalPages = intTotalRecords / intEndPage
+			If intRowsPerPage <> 0 Then intTotalPages = intTotalRecords / intRowsPerPage
 			If intTotalRecords Mod 20 <> 0 Then
 				intTotalPages = intTotalPages
 			End If
@@ -341,17 +341,17 @@ Public Class clsBlogs
 				intCurrentRow = 0
 				intCurrentPageNo = 1
 			Else
-				intCurrentRow = (intCurrentPageNo * intEndPage) - intEndPage + intCurrentPageNo - 1
+				intCurrentRow = (intCurrentPageNo * intRowsPerPage) - intRowsPerPage + intCurrentPageNo - 1
 			End If
 
-			intTotalRows = intCurrentRow + intEndPage
-			If intTotalRecords <= intTotalRows Then
-				intTotalRows = intTotalRecords - 1
+			intEndRow = intCurrentRow + intRowsPerPage
+			If intTotalRecords <= intEndRow Then
+				intEndRow = intTotalRecords - 1
 			End If
 
 			If objResults.Tables(0).Rows.Count > 0 Then
-				strOutput.Send("<div style=""width:100%"" class=""TableTitle"">" & component.LangText("Search Results", True) & " " & intCurrentRow + 1 & " - " & intTotalRows + 1 & " " & component.LangText("of about", True) & " " & intTotalRecords & "</div><br/>")
-				For intCounter = intCurrentRow To intTotalRows
+				strOutput.Send("<div style=""width:100%"" class=""TableTitle"">" & component.LangText("Search Results", True) & " " & intCurrentRow + 1 & " - " & intEndRow + 1 & " " & component.LangText("of about", True) & " " & intTotalRecords & "</div><br/>")
+				For intCounter = intCurrentRow To intEndRow
 					If objResults.Tables(0).Rows.Count = intCounter Then
 						Exit For
 					End If
@@ -375,7 +375,7 @@ Public Class clsBlogs
 					strOutput.Send("<br/><br/>")
 					intRowCounter = intRowCounter + 1
 				Next
-				strOutput.Send(component.PageList(intTotalRecords, intEndPage, intCurrentPageNo, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)) & "&"))
+				strOutput.Send(component.PageList(intTotalRecords, intRowsPerPage, intCurrentPageNo, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)) & "&"))
 			Else
 				strOutput.Send("<p class=""errorMsg"">" & component.LangText("Sorry, no matching record was found.", True) & "</p>")
 			End If
