@@ -47,8 +47,8 @@ Public Class clsBusiness
         Dim intPage As Integer = 0
         Dim i As Integer = 0
         Dim intRecordCount As Integer = 0
+        Dim intPerPage As Integer = 0
         Dim intPageCount As Integer = 0
-        Dim BusNumber As Integer = 0
         Dim intStart As Integer = 0
         Dim intEnd As Integer = 0
         Dim intCount As Integer = 0
@@ -61,21 +61,21 @@ Public Class clsBusiness
         RS = control.ExecuteSQL(1, "SELECT " & component.Pricing_Select_Tables_SQL("BL.LinkID", GetModuleID, True) & ",BL.BusinessID,BL.DatePosted,BL.BusinessName,BL.Description,BL.CatID,BL.SiteURL,BL.PhoneNumber,BL.FaxNumber,BL.ContactEmail,BL.Visits,BL.City,BL.State,BL.ZipCode,BL.ContactEmail,BL.Country,BL.Address,CAT.ListUnder,(SELECT TOP 1 Username FROM Members WHERE UserID=BL.UserID)," & component.Upload_SQL_Select("BL.LinkID", GetModuleID, "1", "FileName", "") & " FROM BusinessListings AS BL, Categories AS CAT WHERE BL.CatID=CAT.CatID AND BL.Approved='1' AND (CAT.CatID='" & component.FixWord(component.Request("CatID", True)) & "' AND CAT.Sharing='1' OR CAT.CatID='" & component.FixWord(component.Request("CatID", True)) & "' AND CAT.Sharing='0' AND BL.PortalID='" & component.intPortalID & "') ORDER BY Featured DESC,BL.BusinessName")
 
         intPage = Val(component.Request("Page", True))
-        intPageCount = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
+        intPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
         intRecordCount = RS.Tables(0).Rows.Count
-        BusNumber = If(intPageCount > 0, intRecordCount / intPageCount, 0)
+        intPageCount = If(intPerPage > 0, intRecordCount / intPerPage, 0)
         If intRecordCount Mod 20 <> 0 Then
-            BusNumber = BusNumber
+            intPageCount = intPageCount
         End If
 
         If intPage <= 1 Then
             intStart = 0
             intPage = 1
         Else
-            intStart = intPage * intPageCount - intPageCount + intPage - 1
+            intStart = intPage * intPerPage - intPerPage + intPage - 1
         End If
 
-        intEnd = intStart + intPageCount
+        intEnd = intStart + intPerPage
 
         If intRecordCount < intEnd Then
             intEnd = intRecordCount - 1
@@ -120,7 +120,7 @@ Public Class clsBusiness
         End If
 
         RS.Dispose()
-        sb.Send(component.PageList(intRecordCount, intPageCount, intPage, "businesses.aspx?CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&", ""))
+        sb.Send(component.PageList(intRecordCount, intPerPage, intPage, "businesses.aspx?CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&", ""))
 
         Return sb.HTMLsource
 
@@ -129,10 +129,10 @@ Public Class clsBusiness
     ''' <summary>
     ''' BUSINESS : VIEW LAYOUT>returns the layout for the business
     ''' </summary>
-    ''' <param name="intRecordCount">Loop index</param>
+    ''' <param name="intRow">Loop index</param>
     ''' <param name="RS">the business dataset to use</param>
     ''' <returns>layout for the business</returns>
-    Function USR_Business_List(ByVal intRecordCount As Integer, ByVal RS As DataSet) As String
+    Function USR_Business_List(ByVal intRow As Integer, ByVal RS As DataSet) As String
 
         Dim sb As New StringBlock
         Dim strHRef As String = ""
@@ -140,7 +140,7 @@ Public Class clsBusiness
         Dim strClass As String = ""
         Dim Comment As New clsComments
 
-        If component.OffSetRows(intRecordCount) Then
+        If component.OffSetRows(intRow) Then
 
             strClass = "TableBody2"
 
@@ -150,59 +150,59 @@ Public Class clsBusiness
 
         End If
 
-        strHRef = "businesses.aspx?DoAction=Display&CatID=" & component.openNull(RS.Tables(0).Rows(intRecordCount).Item("CatID")) & "&ListUnder=" & component.openNull(RS.Tables(0).Rows(intRecordCount).Item("ListUnder")) & "&BusinessID=" & component.openNull(RS.Tables(0).Rows(intRecordCount).Item("BusinessID"))
+        strHRef = "businesses.aspx?DoAction=Display&CatID=" & component.openNull(RS.Tables(0).Rows(intRow).Item("CatID")) & "&ListUnder=" & component.openNull(RS.Tables(0).Rows(intRow).Item("ListUnder")) & "&BusinessID=" & component.openNull(RS.Tables(0).Rows(intRow).Item("BusinessID"))
 
         Select Case component.Setup(GetModuleID, "BusinessLayout")
             Case "2"
 
                 sb.Send("<table class=""Table"" width=""100%"" cellpadding=""5"">")
-                sb.Send("<tr class=""" & IIf(component.openBoolean(RS.Tables(0).Rows(intRecordCount).Item("Highlight")), "PHighlight", strClass) & """>")
-                sb.Send("<td>" & component.insHref(strHRef, component.Pricing_Bold_Title(component.openNull(RS.Tables(0).Rows(intRecordCount).Item("BusinessName")), component.openBoolean(RS.Tables(0).Rows(intRecordCount).Item("BoldTitle"))), "", False, "BusinessTitle") & "<br/>")
+                sb.Send("<tr class=""" & IIf(component.openBoolean(RS.Tables(0).Rows(intRow).Item("Highlight")), "PHighlight", strClass) & """>")
+                sb.Send("<td>" & component.insHref(strHRef, component.Pricing_Bold_Title(component.openNull(RS.Tables(0).Rows(intRow).Item("BusinessName")), component.openBoolean(RS.Tables(0).Rows(intRow).Item("BoldTitle"))), "", False, "BusinessTitle") & "<br/>")
 
-                If (component.openNull(RS.Tables(0).Rows(intRecordCount).Item("Address")) <> "") Then
-                    sb.Send(component.openNull(RS.Tables(0).Rows(intRecordCount).Item("Address")) & ", ")
+                If (component.openNull(RS.Tables(0).Rows(intRow).Item("Address")) <> "") Then
+                    sb.Send(component.openNull(RS.Tables(0).Rows(intRow).Item("Address")) & ", ")
                 End If
 
-                If (component.openNull(RS.Tables(0).Rows(intRecordCount).Item("City")) <> "") Then
-                    sb.Send(component.openNull(RS.Tables(0).Rows(intRecordCount).Item("City")) & ", ")
+                If (component.openNull(RS.Tables(0).Rows(intRow).Item("City")) <> "") Then
+                    sb.Send(component.openNull(RS.Tables(0).Rows(intRow).Item("City")) & ", ")
                 End If
 
-                If (component.openNull(RS.Tables(0).Rows(intRecordCount).Item("State")) <> "") Then
-                    sb.Send(component.openNull(RS.Tables(0).Rows(intRecordCount).Item("State")) & " ")
+                If (component.openNull(RS.Tables(0).Rows(intRow).Item("State")) <> "") Then
+                    sb.Send(component.openNull(RS.Tables(0).Rows(intRow).Item("State")) & " ")
                 End If
 
-                sb.Send(component.openNull(RS.Tables(0).Rows(intRecordCount).Item("ZipCode")))
+                sb.Send(component.openNull(RS.Tables(0).Rows(intRow).Item("ZipCode")))
 
-                If component.openNull(RS.Tables(0).Rows(intRecordCount).Item("PhoneNumber")) <> "" Or component.openNull(RS.Tables(0).Rows(intRecordCount).Item("FaxNumber")) <> "" Then
+                If component.openNull(RS.Tables(0).Rows(intRow).Item("PhoneNumber")) <> "" Or component.openNull(RS.Tables(0).Rows(intRow).Item("FaxNumber")) <> "" Then
                     sb.Send("<br/>")
                 End If
 
-                If (component.openNull(RS.Tables(0).Rows(intRecordCount).Item("PhoneNumber")) <> "") Then
-                    sb.Send(component.LangText("Phone:") & " " & component.openNull(RS.Tables(0).Rows(intRecordCount).Item("PhoneNumber")))
+                If (component.openNull(RS.Tables(0).Rows(intRow).Item("PhoneNumber")) <> "") Then
+                    sb.Send(component.LangText("Phone:") & " " & component.openNull(RS.Tables(0).Rows(intRow).Item("PhoneNumber")))
                 End If
 
-                If (component.openNull(RS.Tables(0).Rows(intRecordCount).Item("FaxNumber")) <> "") Then
-                    sb.Send(" | " & component.LangText("Fax:") & " " & component.openNull(RS.Tables(0).Rows(intRecordCount).Item("FaxNumber")))
+                If (component.openNull(RS.Tables(0).Rows(intRow).Item("FaxNumber")) <> "") Then
+                    sb.Send(" | " & component.LangText("Fax:") & " " & component.openNull(RS.Tables(0).Rows(intRow).Item("FaxNumber")))
                 End If
 
-                If component.openNull(RS.Tables(0).Rows(intRecordCount).Item("ContactEmail")) <> "" Or component.openNull(RS.Tables(0).Rows(intRecordCount).Item("SiteURL")) <> "" Then
+                If component.openNull(RS.Tables(0).Rows(intRow).Item("ContactEmail")) <> "" Or component.openNull(RS.Tables(0).Rows(intRow).Item("SiteURL")) <> "" Then
                     sb.Send("<br/>")
                 End If
 
-                If (component.openNull(RS.Tables(0).Rows(intRecordCount).Item("ContactEmail")) <> "") Then
-                    sb.Send(component.LangText("Email:") & " <a href=""mailto:" & component.openNull(RS.Tables(0).Rows(intRecordCount).Item("ContactEmail")) & """>" & component.openNull(RS.Tables(0).Rows(intRecordCount).Item("ContactEmail")) & "</a>")
+                If (component.openNull(RS.Tables(0).Rows(intRow).Item("ContactEmail")) <> "") Then
+                    sb.Send(component.LangText("Email:") & " <a href=""mailto:" & component.openNull(RS.Tables(0).Rows(intRow).Item("ContactEmail")) & """>" & component.openNull(RS.Tables(0).Rows(intRow).Item("ContactEmail")) & "</a>")
                 End If
 
-                If component.openNull(RS.Tables(0).Rows(intRecordCount).Item("SiteURL")) <> "" And component.openNull(RS.Tables(0).Rows(intRecordCount).Item("SiteURL")) <> "http://" Then
-                    sb.Send(" | " & component.LangText("Website:") & " <a href=""" & component.openNull(RS.Tables(0).Rows(intRecordCount).Item("SiteURL")) & """ target=""_blank"">" & component.openNull(RS.Tables(0).Rows(intRecordCount).Item("SiteURL")) & "</a>")
+                If component.openNull(RS.Tables(0).Rows(intRow).Item("SiteURL")) <> "" And component.openNull(RS.Tables(0).Rows(intRow).Item("SiteURL")) <> "http://" Then
+                    sb.Send(" | " & component.LangText("Website:") & " <a href=""" & component.openNull(RS.Tables(0).Rows(intRow).Item("SiteURL")) & """ target=""_blank"">" & component.openNull(RS.Tables(0).Rows(intRow).Item("SiteURL")) & "</a>")
                 End If
 
-                If component.openNull(RS.Tables(0).Rows(intRecordCount).Item("Description")) <> "" Then sb.Send("<br/>")
+                If component.openNull(RS.Tables(0).Rows(intRow).Item("Description")) <> "" Then sb.Send("<br/>")
 
-                If Len(component.openNull(RS.Tables(0).Rows(intRecordCount).Item("Description"))) > 300 Then
-                    sb.Send(Left(component.openNull(RS.Tables(0).Rows(intRecordCount).Item("Description")), 300) & " ...")
+                If Len(component.openNull(RS.Tables(0).Rows(intRow).Item("Description"))) > 300 Then
+                    sb.Send(Left(component.openNull(RS.Tables(0).Rows(intRow).Item("Description")), 300) & " ...")
                 Else
-                    sb.Send(component.openNull(RS.Tables(0).Rows(intRecordCount).Item("Description")))
+                    sb.Send(component.openNull(RS.Tables(0).Rows(intRow).Item("Description")))
                 End If
 
                 sb.Send("</td>")
@@ -214,31 +214,31 @@ Public Class clsBusiness
 
                 strDetails = component.InsButton("Details", strHRef, "details.png", "", "", "width:90px")
 
-                If component.openNull(RS.Tables(0).Rows(intRecordCount).Item("SiteURL")) <> "" And component.openNull(RS.Tables(0).Rows(intRecordCount).Item("SiteURL")) <> "http://" Then
-                    strDetails = strDetails & component.InsButton("Visit", "#", "visit.png", "window.open('businesses.aspx?DoAction=Redirect&BusinessID=" & component.openNull(RS.Tables(0).Rows(intRecordCount).Item("BusinessID")) & "')", "", "width:90px")
+                If component.openNull(RS.Tables(0).Rows(intRow).Item("SiteURL")) <> "" And component.openNull(RS.Tables(0).Rows(intRow).Item("SiteURL")) <> "http://" Then
+                    strDetails = strDetails & component.InsButton("Visit", "#", "visit.png", "window.open('businesses.aspx?DoAction=Redirect&BusinessID=" & component.openNull(RS.Tables(0).Rows(intRow).Item("BusinessID")) & "')", "", "width:90px")
                 End If
 
-                strDetails = strDetails & component.InsButton("Refer", "refer.aspx?URL=" & clsEncoding.UrlEncode("/businesses.aspx?DoAction=Display&CatID=" & component.openNull(RS.Tables(0).Rows(intRecordCount).Item("CatID")) & "&ListUnder=" & component.openNull(RS.Tables(0).Rows(intRecordCount).Item("ListUnder")) & "&BusinessID=" & component.openNull(RS.Tables(0).Rows(intRecordCount).Item("BusinessID"))), "refer.png", "", "", "width:90px")
+                strDetails = strDetails & component.InsButton("Refer", "refer.aspx?URL=" & clsEncoding.UrlEncode("/businesses.aspx?DoAction=Display&CatID=" & component.openNull(RS.Tables(0).Rows(intRow).Item("CatID")) & "&ListUnder=" & component.openNull(RS.Tables(0).Rows(intRow).Item("ListUnder")) & "&BusinessID=" & component.openNull(RS.Tables(0).Rows(intRow).Item("BusinessID"))), "refer.png", "", "", "width:90px")
 
                 sb.Send("<table class=""Table"" width=""100%"">")
                 sb.Send("<tr class=""TableHeader"">")
-                sb.Send("<td width=""100%"">" & component.insHref(strHRef, component.Pricing_Bold_Title(component.openNull(RS.Tables(0).Rows(intRecordCount).Item("BusinessName")), component.openBoolean(RS.Tables(0).Rows(intRecordCount).Item("BoldTitle"))), "", False, "BusinessTitle") & "</td>")
-                sb.Send("<td align=""right""><span class=""businessHits"">" & component.LangText("Hits:") & " " & Val(component.openNull(RS.Tables(0).Rows(intRecordCount).Item("Visits"))) & "</span></td>")
-                sb.Send("</tr><tr class=""" & IIf(component.openBoolean(RS.Tables(0).Rows(intRecordCount).Item("Highlight")), "PHighlight", strClass) & """>")
-                sb.Send("<td valign=""top"" width=""100%"">" & component.LoadImage(component.openNull(RS.Tables(0).Rows(intRecordCount).Item("FileName")), GetModuleID, 1, False, "left") & clsEncoding.HTMLEncode(component.openNull(RS.Tables(0).Rows(intRecordCount).Item("Description"))) & "</td>")
+                sb.Send("<td width=""100%"">" & component.insHref(strHRef, component.Pricing_Bold_Title(component.openNull(RS.Tables(0).Rows(intRow).Item("BusinessName")), component.openBoolean(RS.Tables(0).Rows(intRow).Item("BoldTitle"))), "", False, "BusinessTitle") & "</td>")
+                sb.Send("<td align=""right""><span class=""businessHits"">" & component.LangText("Hits:") & " " & Val(component.openNull(RS.Tables(0).Rows(intRow).Item("Visits"))) & "</span></td>")
+                sb.Send("</tr><tr class=""" & IIf(component.openBoolean(RS.Tables(0).Rows(intRow).Item("Highlight")), "PHighlight", strClass) & """>")
+                sb.Send("<td valign=""top"" width=""100%"">" & component.LoadImage(component.openNull(RS.Tables(0).Rows(intRow).Item("FileName")), GetModuleID, 1, False, "left") & clsEncoding.HTMLEncode(component.openNull(RS.Tables(0).Rows(intRow).Item("Description"))) & "</td>")
                 sb.Send("<td align=""right"" valign=""top"">" & strDetails & "</td>")
                 sb.Send("</tr><tr class=""TableHeader"">")
                 sb.Send("<td colspan=""2"">")
                 sb.Send("<table width=""98%"">")
                 sb.Send("<tr class=""TableHeader"">")
-                sb.Send("<td width=""33%"">" & IIf(component.Setup(8, "CNRCEnable") = "Yes", component.InsButton("Add Comment", "comment.aspx?CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&ListUnder=" & clsEncoding.UrlEncode(component.Request("ListUnder", True)) & "&BusinessID=" & component.openNull(RS.Tables(0).Rows(intRecordCount).Item("BusinessID")), "comment.png", ""), "") & " " & IIf(component.Setup(8, "CNRREnable") = "Yes", component.InsButton("Rate It", "rating.aspx?CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&ListUnder=" & clsEncoding.UrlEncode(component.Request("ListUnder", True)) & "&BusinessID=" & component.openNull(RS.Tables(0).Rows(intRecordCount).Item("BusinessID")), "rating.png", ""), "") & "</td>")
+                sb.Send("<td width=""33%"">" & IIf(component.Setup(8, "CNRCEnable") = "Yes", component.InsButton("Add Comment", "comment.aspx?CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&ListUnder=" & clsEncoding.UrlEncode(component.Request("ListUnder", True)) & "&BusinessID=" & component.openNull(RS.Tables(0).Rows(intRow).Item("BusinessID")), "comment.png", ""), "") & " " & IIf(component.Setup(8, "CNRREnable") = "Yes", component.InsButton("Rate It", "rating.aspx?CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&ListUnder=" & clsEncoding.UrlEncode(component.Request("ListUnder", True)) & "&BusinessID=" & component.openNull(RS.Tables(0).Rows(intRow).Item("BusinessID")), "rating.png", ""), "") & "</td>")
 
                 If component.Setup(8, "CNRCEnable") = "Yes" Then
-                    sb.Send("<td width=""33%"" align=""center"">" & component.LangText("Member Comments") & " (" & Comment.PUB_Comments_Total(GetModuleID, component.openNull(RS.Tables(0).Rows(intRecordCount).Item("BusinessID"))) & ")</td>")
+                    sb.Send("<td width=""33%"" align=""center"">" & component.LangText("Member Comments") & " (" & Comment.PUB_Comments_Total(GetModuleID, component.openNull(RS.Tables(0).Rows(intRow).Item("BusinessID"))) & ")</td>")
                 End If
 
                 If component.Setup(8, "CNRREnable") = "Yes" Then
-                    sb.Send("<td width=""33%"" align=""right"">" & component.LangText("Rating:") & " " & component.Rating_Stars(GetModuleID, component.openNull(RS.Tables(0).Rows(intRecordCount).Item("BusinessID"))) & "</td>")
+                    sb.Send("<td width=""33%"" align=""right"">" & component.LangText("Rating:") & " " & component.Rating_Stars(GetModuleID, component.openNull(RS.Tables(0).Rows(intRow).Item("BusinessID"))) & "</td>")
                 End If
 
                 sb.Send("</tr>")
@@ -1695,7 +1695,7 @@ Public Class clsBusiness
         Dim LinkID As Long = 0
         Dim blnFound As Boolean = False
         Dim sqlSearch, strHRef, strQuery As String
-        Dim i, PageNumber, intStart, intEnd, PageCount, RecordCount, intPageCount As Integer
+        Dim i, PageNumber, intStart, intEnd, PageCount, RecordCount, intPerPage As Integer
         Dim intLoop As Integer = 0
         Dim RS As DataSet
 
@@ -1727,9 +1727,9 @@ Public Class clsBusiness
             RS = control.ExecuteSQL(1, strQuery)
 
             PageNumber = Val(component.Request("Page", True))
-            intPageCount = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
+            intPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             RecordCount = RS.Tables(0).Rows.Count
-            PageCount = If(intPageCount > 0, RecordCount / intPageCount, 0)
+            PageCount = If(intPerPage > 0, RecordCount / intPerPage, 0)
             If RecordCount Mod 20 <> 0 Then
                 PageCount = PageCount
             End If
@@ -1738,10 +1738,10 @@ Public Class clsBusiness
                 intStart = 0
                 PageNumber = 1
             Else
-                intStart = PageNumber * intPageCount - intPageCount + PageNumber - 1
+                intStart = PageNumber * intPerPage - intPerPage + PageNumber - 1
             End If
 
-            intEnd = intStart + intPageCount
+            intEnd = intStart + intPerPage
 
             If RecordCount <= intEnd Then
                 intEnd = RecordCount - 1
@@ -1784,7 +1784,7 @@ Public Class clsBusiness
 
                 Next
 
-                sb.Send(component.PageList(RecordCount, intPageCount, PageNumber, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&State=" & clsEncoding.UrlEncode(component.Request("State", True)) & "&PostalCode=" & clsEncoding.UrlEncode(component.Request("PostalCode", True)) & "&Miles=" & clsEncoding.UrlEncode(component.Request("Miles", True)) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)) & "&"))
+                sb.Send(component.PageList(RecordCount, intPerPage, PageNumber, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&State=" & clsEncoding.UrlEncode(component.Request("State", True)) & "&PostalCode=" & clsEncoding.UrlEncode(component.Request("PostalCode", True)) & "&Miles=" & clsEncoding.UrlEncode(component.Request("Miles", True)) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)) & "&"))
 
             Else
 
