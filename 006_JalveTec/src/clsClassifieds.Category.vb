@@ -6,13 +6,13 @@ Partial Public Class clsClassifieds
         Dim strString As New StringBlock
         Dim strLinkURL As String = ""
         Dim lngCatID As Long = 0
-        Dim lngOpener As Integer = 0
         Dim lngNavCurRecord As Integer = 0
+        Dim lngNavPageNumber As Integer = 0
         Dim strDoNavList As String = ""
         Dim lngRecordCount As Integer = 0
-        Dim lngNavPageNumber As Integer = 0
+        Dim lngNavPageCount As Integer = 0
         Dim lngNavMaxSet As Integer = 0
-        Dim strTempX As Integer = 0
+        Dim lngNavLastRecord As Integer = 0
         Dim strTempURL As String = ""
 
         Dim strOrderBy As String = "Featured DESC,CA.DatePosted DESC"
@@ -77,30 +77,30 @@ Partial Public Class clsClassifieds
 
         rstData = control.ExecuteSQL(1, strSQL)
 
-        lngNavCurRecord = Val(component.Request("Page", True))
+        lngNavPageNumber = Val(component.Request("Page", True))
         ' This holds the per-page count minus one, so it works as the offset from a page's first
         ' zero-based row to its last.
         lngNavMaxSet = Val(component.Setup(992, "RecPerAPage")) - 1
         lngRecordCount = rstData.Tables(0).Rows.Count
-        If lngNavMaxSet <> 0 Then lngNavPageNumber = lngRecordCount / lngNavMaxSet
+        If lngNavMaxSet <> 0 Then lngNavPageCount = lngRecordCount / lngNavMaxSet
         If lngRecordCount Mod 20 <> 0 Then
-            lngNavPageNumber = lngNavPageNumber
+            lngNavPageCount = lngNavPageCount
         End If
         ' A missing, zero or negative page falls back to page 1, which is also what is passed on
         ' to the page list.
-        If lngNavCurRecord <= 1 Then
-            lngOpener = 0
-            lngNavCurRecord = 1
+        If lngNavPageNumber <= 1 Then
+            lngNavCurRecord = 0
+            lngNavPageNumber = 1
         Else
             ' This works out to (page - 1) * per-page count. With 10 per page and page 3: 3*9 - 9
             ' + 3 - 1 = 20, so the first row shown is index 20.
-            lngOpener = (lngNavCurRecord * lngNavMaxSet - lngNavMaxSet) + lngNavCurRecord - 1
+            lngNavCurRecord = (lngNavPageNumber * lngNavMaxSet - lngNavMaxSet) + lngNavPageNumber - 1
         End If
         ' This is the inclusive last index. For example, 20 + 9 = 29 covers rows 20 to 29. A short
         ' result clamps it to the last row, and a page past the end leaves it below the opener, so
         ' no data rows print.
-        strTempX = lngOpener + lngNavMaxSet
-        If lngRecordCount < strTempX Then strTempX = lngRecordCount - 1
+        lngNavLastRecord = lngNavCurRecord + lngNavMaxSet
+        If lngRecordCount < lngNavLastRecord Then lngNavLastRecord = lngRecordCount - 1
 
 
         If rstData.Tables(0).Rows.Count > 0 Then
@@ -112,7 +112,7 @@ Partial Public Class clsClassifieds
 
             Dim intCounter As Integer
             Dim intRowCounter As Integer = 0
-            For intCounter = lngOpener To strTempX
+            For intCounter = lngNavCurRecord To lngNavLastRecord
                 ' This stops the loop when the clamp at the end does not apply, such as when the
                 ' count equals the computed last index exactly.
                 If rstData.Tables(0).Rows.Count = intCounter Then Exit For
@@ -171,7 +171,7 @@ Partial Public Class clsClassifieds
         End If
         rstData.Dispose()
 
-        strString.Send(component.PageList(lngRecordCount, lngNavMaxSet, lngNavCurRecord, "classifieds.aspx?CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&DoAction=" & clsEncoding.UrlEncode(component.Request("DoAction", True)) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)) & "&OrderBy=" & clsEncoding.UrlEncode(component.Request("OrderBy", True)) & "&View=" & clsEncoding.UrlEncode(component.Request("View", True)) & "&"))
+        strString.Send(component.PageList(lngRecordCount, lngNavMaxSet, lngNavPageNumber, "classifieds.aspx?CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&DoAction=" & clsEncoding.UrlEncode(component.Request("DoAction", True)) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)) & "&OrderBy=" & clsEncoding.UrlEncode(component.Request("OrderBy", True)) & "&View=" & clsEncoding.UrlEncode(component.Request("View", True)) & "&"))
 
         Return strString.HTMLsource
     End Function

@@ -10,10 +10,10 @@ Partial Public Class clsClassifieds
         Dim ListUnder As String
         Dim AllowCustOnModule As Long
         Dim PageNum As Integer
-        Dim KeepCount As Integer
+        Dim PageSize As Integer
         Dim StartRecord As Integer
         Dim EndRecord As Integer
-        Dim ColCount As Integer
+        Dim PageCount As Integer
         Dim RowCount As Integer
         Dim RecCount As Integer
         Dim OrderByVal As String
@@ -36,10 +36,10 @@ Partial Public Class clsClassifieds
         PageNum = 0
         EndRecord = 0
         StartRecord = 0
-        KeepCount = 0
+        PageSize = 0
         RowCount = 0
         RecCount = 0
-        ColCount = 0
+        PageCount = 0
 
         ' By default featured ads come first, then the newest ads.
         OrderByVal = "Featured DESC,CA.DatePosted DESC"
@@ -137,26 +137,26 @@ Partial Public Class clsClassifieds
 
         ' The page size comes from module 992's RecPerAPage setting. One is taken off because
         ' EndRecord is inclusive, so 12 gives records 0 to 11 on page 1.
-        KeepCount = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
+        PageSize = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
 
         RecCount = DS.Tables(0).Rows.Count
-        ColCount = CInt(RecCount / Math.Max(KeepCount, 1))
+        PageCount = CInt(RecCount / Math.Max(PageSize, 1))
 
         If RecCount Mod 20 <> 0 Then
-            ColCount = ColCount
+            PageCount = PageCount
         End If
 
         If PageNum <= 1 Then
             StartRecord = 0
             PageNum = 1
         Else
-            ' This reduces to (PageNum - 1) * (KeepCount + 1). With RecPerAPage 12, KeepCount
+            ' This reduces to (PageNum - 1) * (PageSize + 1). With RecPerAPage 12, PageSize
             ' is 11 and page 3 starts at record 24.
-            StartRecord = (PageNum * KeepCount) - KeepCount + PageNum - 1
+            StartRecord = (PageNum * PageSize) - PageSize + PageNum - 1
 
         End If
 
-        EndRecord = StartRecord + KeepCount
+        EndRecord = StartRecord + PageSize
         ' The last page stops at the final record. When RecCount equals EndRecord it is left
         ' alone, and the exit at the loop top handles it.
         If RecCount < EndRecord Then EndRecord = RecCount - 1
@@ -310,9 +310,9 @@ Partial Public Class clsClassifieds
 
         DS.Dispose()
 
-        ' The page list receives the same KeepCount and the corrected PageNum that the paging
+        ' The page list receives the same PageSize and the corrected PageNum that the paging
         ' math used.
-        TempStructure.Send(component.PageList(RecCount, KeepCount, PageNum, "classifieds.aspx?CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&DoAction=" & clsEncoding.UrlEncode(component.Request("DoAction", True)) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)) & "&OrderBy=" & clsEncoding.UrlEncode(component.Request("OrderBy", True)) & "&View=" & clsEncoding.UrlEncode(component.Request("View", True)) & "&", ""))
+        TempStructure.Send(component.PageList(RecCount, PageSize, PageNum, "classifieds.aspx?CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&DoAction=" & clsEncoding.UrlEncode(component.Request("DoAction", True)) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)) & "&OrderBy=" & clsEncoding.UrlEncode(component.Request("OrderBy", True)) & "&View=" & clsEncoding.UrlEncode(component.Request("View", True)) & "&", ""))
 
         USR_Classifieds_Category_Gallery_View = TempStructure.HTMLsource
 

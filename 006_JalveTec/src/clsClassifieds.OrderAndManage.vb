@@ -235,21 +235,21 @@ Partial Public Class clsClassifieds
         CatIDs = New ArrayList
         CatNames = New ArrayList
         Dim Items As Integer
-        Dim Ups As Integer
-        Dim Count As Integer
         Dim Pages As Integer
+        Dim Count As Integer
+        Dim CurrentPage As Integer
         Dim StartAt As Integer
-        Dim StartPage As Integer
-        Dim Down As Integer
+        Dim PerPage As Integer
+        Dim EndAt As Integer
         Dim ItemLink As String
         Dim strResult As String
         Dim strDescription As String
         Dim strWhere As String
         Dim rstRead As DataSet
-        Ups = 0
-        Items = 0
         Pages = 0
-        Down = 0
+        Items = 0
+        CurrentPage = 0
+        EndAt = 0
         ItemLink = ""
         strResult = ""
         strDescription = ""
@@ -289,23 +289,23 @@ Partial Public Class clsClassifieds
             strHTML.Send(component.drawColumn(4, 0, "Description", True, "", 0, "", "", "", "", True, "", "", ""))
             strHTML.Send(component.drawColumn(5, 0, "Approved", True, "", 0, "", "", "", "", True, "", "", ""))
             strHTML.Send(component.endRow())
-            Pages = Val(component.Request("Page", True))
-            StartPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
+            CurrentPage = Val(component.Request("Page", True))
+            PerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             Items = rstRead.Tables(0).Rows.Count
-            Ups = Items / Math.Max(StartPage, 1)
-            If Items Mod 20 <> 0 Then Ups = Ups
-            If Pages <= 1 Then
+            Pages = Items / Math.Max(PerPage, 1)
+            If Items Mod 20 <> 0 Then Pages = Pages
+            If CurrentPage <= 1 Then
                 StartAt = 0
-                Pages = 1
+                CurrentPage = 1
             Else
-                StartAt = ((Pages * StartPage) - StartPage) + Pages - 1
+                StartAt = ((CurrentPage * PerPage) - PerPage) + CurrentPage - 1
             End If
-            Down = StartAt + StartPage
-            If Items < Down Then
-                Down = Items - 1
+            EndAt = StartAt + PerPage
+            If Items < EndAt Then
+                EndAt = Items - 1
             End If
             Count = 1
-            For loop1 = StartAt To Down
+            For loop1 = StartAt To EndAt
                 If rstRead.Tables(0).Rows.Count = loop1 Then
                     Exit For
                 End If
@@ -325,7 +325,7 @@ Partial Public Class clsClassifieds
             Next
             strHTML.Send(component.endTable())
             strHTML.Send(component.endForm())
-            strHTML.Send(component.PageList(Items, StartPage, Pages, "/cwadmin/admclassifieds.aspx?DoAction=ManageAds&CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & component.Filter_QueryString(GetModuleID, False) & "&PortalID=" & component.intPortalID & "&", ""))
+            strHTML.Send(component.PageList(Items, PerPage, CurrentPage, "/cwadmin/admclassifieds.aspx?DoAction=ManageAds&CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & component.Filter_QueryString(GetModuleID, False) & "&PortalID=" & component.intPortalID & "&", ""))
         End If
         strResult = strHTML.HTMLsource
 
