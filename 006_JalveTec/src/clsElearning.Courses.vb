@@ -127,12 +127,12 @@ Partial Public Class clsElearning
         Dim galCheckBoxes As ArrayList
         Dim galCBValues As ArrayList
         Dim strPath As String
-        Dim i As Integer
-        Dim j As Integer
-        Dim k As Integer
+        Dim lngPageCount As Integer
+        Dim lngFirstRec As Integer
+        Dim lngLastRec As Integer
         Dim lngMaxRecords As Integer
         Dim lngRecNum As Integer
-        Dim lngLastRec As Integer
+        Dim lngPageNum As Integer
         Dim lngRowNum As Integer
         Dim intLoop As Integer
         Dim dsCourses As DataSet
@@ -144,12 +144,12 @@ Partial Public Class clsElearning
         '-- Configure variables
         strFilterWhere = ""
         strSQL = ""
-        i = 0
-        j = 0
-        k = 0
+        lngPageCount = 0
+        lngFirstRec = 0
+        lngLastRec = 0
         lngMaxRecords = 0
         lngRecNum = 0
-        lngLastRec = 0
+        lngPageNum = 0
         strPath = ""
         lngRowNum = 0
 
@@ -203,37 +203,37 @@ Partial Public Class clsElearning
             strOutput.Send(component.endRow())
 
             '-- Get the passed parameters
-            lngLastRec = Val(component.Request("Page", True))
+            lngPageNum = Val(component.Request("Page", True))
 
             '-- Set RecordNumber Start Point
             lngMaxRecords = Val(component.Setup(992, "RecPerAPage")) - 1
 
             '-- Get PageCount
             lngRecNum = dsCourses.Tables(0).Rows.Count
-            If lngMaxRecords <> 0 Then i = lngRecNum / lngMaxRecords
+            If lngMaxRecords <> 0 Then lngPageCount = lngRecNum / lngMaxRecords
             If (lngRecNum Mod 20) <> 0 Then
-                i = i
+                lngPageCount = lngPageCount
             End If
 
             '-- Assign Last Record
-            If lngLastRec <= 1 Then
-                j = 0
-                lngLastRec = 1
+            If lngPageNum <= 1 Then
+                lngFirstRec = 0
+                lngPageNum = 1
             Else
-                j = (lngLastRec * lngMaxRecords) - lngMaxRecords + lngLastRec - 1
+                lngFirstRec = (lngPageNum * lngMaxRecords) - lngMaxRecords + lngPageNum - 1
             End If
 
             '-- Get Last Record
-            k = j + lngMaxRecords
+            lngLastRec = lngFirstRec + lngMaxRecords
 
             '-- Check for Last Page
-            If lngRecNum < k Then
-                k = lngRecNum - 1
+            If lngRecNum < lngLastRec Then
+                lngLastRec = lngRecNum - 1
             End If
 
             '-- Display Records
             lngRowNum = 1
-            For intLoop = j To k
+            For intLoop = lngFirstRec To lngLastRec
                 If dsCourses.Tables(0).Rows.Count = intLoop Then Exit For
                 lngRowNum = lngRowNum + 1
 
@@ -259,7 +259,7 @@ Partial Public Class clsElearning
             strOutput.Send(component.endTable())
 
             '-- Send these recordsets to be Paged
-            strOutput.Send(component.PageList(lngRecNum, lngMaxRecords, lngLastRec, "/cwadmin/admelearning.aspx?DoAction=ManageCourses&PortalID=" _
+            strOutput.Send(component.PageList(lngRecNum, lngMaxRecords, lngPageNum, "/cwadmin/admelearning.aspx?DoAction=ManageCourses&PortalID=" _
                 & component.intPortalID & component.Filter_QueryString(GetModuleID, False) & "&", ""))
         End If
         dsCourses.Dispose()
