@@ -11,7 +11,7 @@ Public Class clsEmailTemplates
         Dim strDBName As String
         Dim alSubmitNames As ArrayList
         Dim alSubmitAction As ArrayList
-        Dim intArg, intLoop, intCurrent, intNoItems As Integer
+        Dim intPerPage, intLoop, intCurrent, intNoItems As Integer
         Dim NoOfPages As Integer
         Dim first As Integer
         Dim last As Integer
@@ -21,7 +21,7 @@ Public Class clsEmailTemplates
 
         intCurrent = 0
         intLoop = 0
-        intArg = 0
+        intPerPage = 0
         intNoItems = 0
         last = 0
         NoOfPages = 0
@@ -67,12 +67,12 @@ Public Class clsEmailTemplates
             strRecords.Send(component.endRow())
 
             intCurrent = Val(component.Request("Page", True))
-            ' intArg is one less than the configured records per page and is the offset of the
-            ' last row within a page, so each page shows intArg + 1 rows. For example, RecPerAPage
-            ' 10 gives intArg 9.
-            intArg = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
+            ' intPerPage is one less than the configured records per page and is the offset of the
+            ' last row within a page, so each page shows intPerPage + 1 rows. For example, RecPerAPage
+            ' 10 gives intPerPage 9.
+            intPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             intNoItems = rsCommon.Tables(0).Rows.Count
-            If intArg <> 0 Then NoOfPages = intNoItems / intArg
+            If intPerPage <> 0 Then NoOfPages = intNoItems / intPerPage
             If intNoItems Mod 20 Then
                 NoOfPages = NoOfPages
             End If
@@ -82,12 +82,12 @@ Public Class clsEmailTemplates
                 intLoop = 0
                 intCurrent = 1
             Else
-                ' This works out to (intCurrent - 1) * (intArg + 1). With intArg 9, page 3 starts
+                ' This works out to (intCurrent - 1) * (intPerPage + 1). With intPerPage 9, page 3 starts
                 ' at 27 - 9 + 2 = 20 and page 2 starts at 10.
-                intLoop = (intCurrent * intArg) - intArg + (intCurrent - 1)
+                intLoop = (intCurrent * intPerPage) - intPerPage + (intCurrent - 1)
             End If
             ' Make sure last do not not go over limit
-            last = intLoop + intArg
+            last = intLoop + intPerPage
             ' Check to see if it goes over the limit
             If intNoItems < last Then
                 ' This caps last at the final row index when the page runs past the end. With 25
@@ -118,7 +118,7 @@ Public Class clsEmailTemplates
             Next
             strRecords.Send(component.endTable())
             strRecords.Send(component.endForm())
-            strRecords.Send(component.PageList(intNoItems, intArg, intCurrent, "/cwadmin/admemailtemp.aspx?DoAction=DisplayTemplates&PortalID=" & CStr(component.intPortalID) & "&", ""))
+            strRecords.Send(component.PageList(intNoItems, intPerPage, intCurrent, "/cwadmin/admemailtemp.aspx?DoAction=DisplayTemplates&PortalID=" & CStr(component.intPortalID) & "&", ""))
         End If
         rsCommon.Dispose()
         rsCommon = Nothing
