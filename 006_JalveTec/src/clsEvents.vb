@@ -836,7 +836,7 @@ Public Class clsEvents
 #Region "Admin Events"
 #Region "Manage Events"
     Public Function ADM_Events_Manage() As String
-        Dim intPage, intIterator, intTotalPages, intTotalRecs, intPerPage, intCounter, intValue1, intFirstRows As Integer
+        Dim intPage, intIterator, intTotalPages, intTotalRecs, intPerPage, intCounter, intBeg, intEnd As Integer
         Dim sbEvents As New StringBlock
         Dim strResults, strBeg, strEnd, strWhere As String
         Dim strBef() As String = Nothing, strAft() As String = Nothing
@@ -845,8 +845,8 @@ Public Class clsEvents
         Dim dsEvents As System.Data.DataSet
 
         intPage = 0
-        intFirstRows = 0
-        intValue1 = 0
+        intEnd = 0
+        intBeg = 0
         intTotalPages = 0
         intTotalRecs = 0
         intPerPage = 0
@@ -890,16 +890,16 @@ Public Class clsEvents
             If intPerPage <> 0 Then intTotalPages = intTotalRecs / intPerPage
             If intTotalRecs Mod 20 <> 0 Then intTotalPages = intTotalPages
             If intPage <= 1 Then
-                intValue1 = 0
+                intBeg = 0
                 intPage = 1
             Else
-                intValue1 = (intPage * intPerPage) - intPerPage + intPage - 1
+                intBeg = (intPage * intPerPage) - intPerPage + intPage - 1
             End If
-            intFirstRows = intValue1 + intPerPage
-            If intTotalRecs < intFirstRows Then intFirstRows = intTotalRecs - 1
+            intEnd = intBeg + intPerPage
+            If intTotalRecs < intEnd Then intEnd = intTotalRecs - 1
 
             intCounter = 1
-            For intIterator = intValue1 To intFirstRows
+            For intIterator = intBeg To intEnd
                 If dsEvents.Tables(0).Rows.Count = intIterator Then Exit For
 
                 intCounter = intCounter + 1
@@ -944,19 +944,19 @@ Public Class clsEvents
 #Region "Manage Types"
     Public Function ADM_Events_Type_Manage() As String
         Dim sbEvents As New StringBlock
-        Dim intPage, intValue1, intTotalPages, intTotalRecs, intPerPage, intCounter, intFirstRows, intIterator As Integer
+        Dim intPage, intBeg, intTotalPages, intTotalRecs, intPerPage, intCounter, intEnd, intIterator As Integer
         Dim strResults As String = ""
         Dim arrNames As New ArrayList
         Dim arrValues As New ArrayList
         Dim dsCategory As System.Data.DataSet
 
         intPage = 0
-        intValue1 = 0
+        intBeg = 0
         intTotalPages = 0
         intTotalRecs = 0
         intPerPage = 0
         intCounter = 0
-        intFirstRows = 0
+        intEnd = 0
 
         dsCategory = New DataSet
         dsCategory = control.ExecuteSQL(1, "SELECT * FROM EventTypes WHERE PortalID='" & component.intPortalID & "' ORDER BY TypeName")
@@ -988,16 +988,16 @@ Public Class clsEvents
             If intPerPage <> 0 Then intTotalPages = intTotalRecs / intPerPage
             If intTotalRecs Mod 20 <> 0 Then intTotalPages = intTotalPages
             If intPage <= 1 Then
-                intValue1 = 0
+                intBeg = 0
                 intPage = 1
             Else
-                intValue1 = (intPage * intPerPage) - intPerPage + intPage - 1
+                intBeg = (intPage * intPerPage) - intPerPage + intPage - 1
             End If
-            intFirstRows = intValue1 + intPerPage
-            If intTotalRecs < intFirstRows Then intFirstRows = intTotalRecs - 1
+            intEnd = intBeg + intPerPage
+            If intTotalRecs < intEnd Then intEnd = intTotalRecs - 1
 
             intCounter = 1
-            For intIterator = intValue1 To intFirstRows
+            For intIterator = intBeg To intEnd
                 If dsCategory.Tables(0).Rows.Count = intIterator Then Exit For
                 intCounter = intCounter + 1
                 strResults = "/cwadmin/admevents.aspx?DoAction=ModifyType&TypeID=" & component.openNull(dsCategory.Tables(0).Rows(intIterator).Item("TypeID"), False) & "&PortalID=" & component.intPortalID
@@ -1174,16 +1174,16 @@ Public Class clsEvents
     End Function
     Public Function PUB_Events_Search(ByVal strPageName As String) As String
         Dim sbEvents As New StringBlock
-        Dim intIterator1, intIterator, intPage, intValue1, intTotalPages, intTotalRecs, intPerPage, intFirstRecord As Integer
+        Dim intIterator1, intIterator, intPage, intBeg, intTotalPages, intTotalRecs, intPerPage, intEnd As Integer
         Dim dsResults As System.Data.DataSet
 
         intIterator1 = 0
         intPage = 0
-        intValue1 = 0
+        intBeg = 0
         intTotalPages = 0
         intTotalRecs = 0
         intPerPage = 0
-        intFirstRecord = 0
+        intEnd = 0
 
         If component.Request("Keywords", True) <> "" Or component.Request("UserID", True) <> "" Then
             dsResults = New DataSet
@@ -1200,18 +1200,18 @@ Public Class clsEvents
             If intPerPage <> 0 Then intTotalPages = intTotalRecs / intPerPage
             If intTotalRecs Mod 20 <> 0 Then intTotalPages = intTotalPages
             If intPage <= 1 Then
-                intValue1 = 0
+                intBeg = 0
                 intPage = 1
             Else
-                intValue1 = (intPage * intPerPage) - intPerPage + intPage - 1
+                intBeg = (intPage * intPerPage) - intPerPage + intPage - 1
             End If
-            intFirstRecord = intValue1 + intPerPage
-            If intTotalRecs < intFirstRecord Then intFirstRecord = intTotalRecs - 1
+            intEnd = intBeg + intPerPage
+            If intTotalRecs < intEnd Then intEnd = intTotalRecs - 1
 
             If dsResults.Tables(0).Rows.Count > 0 Then
-                sbEvents.Send("<div style=""width:100%"" class=""TableTitle"">" & component.LangText("Search Results", True) & " " & intValue1 + 1 & " - " & intFirstRecord + 1 & " " & component.LangText("of about", True) & " " & intTotalRecs & "</div><br/>")
+                sbEvents.Send("<div style=""width:100%"" class=""TableTitle"">" & component.LangText("Search Results", True) & " " & intBeg + 1 & " - " & intEnd + 1 & " " & component.LangText("of about", True) & " " & intTotalRecs & "</div><br/>")
 
-                For intIterator = intValue1 To intFirstRecord
+                For intIterator = intBeg To intEnd
                     If dsResults.Tables(0).Rows.Count = intIterator Then Exit For
                     sbEvents.Send("<b>" & component.insHref("events.aspx?DoAction=ViewEvent&EventID=" & component.openNull(dsResults.Tables(0).Rows(intIterator).Item("EventID"), False), component.openNull(dsResults.Tables(0).Rows(intIterator).Item("Subject"), False), "", False, "SearchTitle", "", "", "", "", True, "") & "</b><br/>")
                     If component.openNull(dsResults.Tables(0).Rows(intIterator).Item("Notes"), False) <> "" Then
