@@ -239,12 +239,12 @@ Public Class clsForms
         Dim display As New StringBlock
         Dim displayString As String
         Dim formCount As Integer = 0
-        Dim loopCount As Integer = 0
-        Dim pageLimit As Integer = 0
         Dim pageStart As Integer = 0
+        Dim pageLimit As Integer = 0
+        Dim pageNumber As Integer = 0
         Dim pageEnd As Integer = 0
         Dim recordCount As Integer = 0
-        Dim pageStyle As Integer = 0
+        Dim pageCount As Integer = 0
         Dim filterWhereClause As String = ""
         Dim filterArray As New ArrayList
         Dim actionArray As New ArrayList
@@ -282,23 +282,23 @@ Public Class clsForms
             display.Send(component.drawColumn(4, 0, "Availability", True))
             display.Send(component.endRow)
 
-            pageStart = Val(component.Request("Page", True))
+            pageNumber = Val(component.Request("Page", True))
             pageLimit = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             recordCount = formData.Tables(0).Rows.Count
-            If pageLimit <> 0 Then pageStyle = recordCount / pageLimit
+            If pageLimit <> 0 Then pageCount = recordCount / pageLimit
             If recordCount Mod 20 <> 0 Then
-                pageStyle = pageStyle
+                pageCount = pageCount
             End If
-            If pageStart <= 1 Then
-                loopCount = 0
-                pageStart = 1
+            If pageNumber <= 1 Then
+                pageStart = 0
+                pageNumber = 1
             Else
-                loopCount = (pageStart * pageLimit) - pageLimit + pageStart - 1
+                pageStart = (pageNumber * pageLimit) - pageLimit + pageNumber - 1
             End If
-            pageEnd = loopCount + pageLimit
+            pageEnd = pageStart + pageLimit
             If recordCount < pageEnd Then pageEnd = recordCount - 1
             formCount = 1
-            For counter As Integer = loopCount To pageEnd
+            For counter As Integer = pageStart To pageEnd
                 If formData.Tables(0).Rows.Count = counter Then Exit For
                 formCount = formCount + 1
                 displayString = "/cwadmin/admforms.aspx?DoAction=ModifyForm&FormID=" & component.openNull(formData.Tables(0).Rows(counter).Item("FormID"), False) & component.Filter_QueryString(GetModuleID) & "&PortalID=" & component.intPortalID
@@ -313,7 +313,7 @@ Public Class clsForms
 
             display.Send(component.endForm)
 
-            display.Send(component.PageList(recordCount, pageLimit, pageStart, "/cwadmin/admforms.aspx?PortalID=" & component.intPortalID & component.Filter_QueryString(GetModuleID, False) & "&"))
+            display.Send(component.PageList(recordCount, pageLimit, pageNumber, "/cwadmin/admforms.aspx?PortalID=" & component.intPortalID & component.Filter_QueryString(GetModuleID, False) & "&"))
 
         End If
 
