@@ -63,11 +63,11 @@ Public Class clsForums
         Dim returnValue As StringBlock = New StringBlock
         Dim rowColor As Integer = 0
         Dim rowIteration As Integer = 0
-        Dim rowTally As Integer = 0
         Dim rowStart As Integer = 0
+        Dim intEnd As Integer = 0
+        Dim intPerPage As Integer = 0
         Dim numberOfPages As Integer = 0
-        Dim intCount As Integer = 0
-        Dim intEnd As Integer
+        Dim rowTally As Integer
         Dim linkUrl As String = ""
         Dim dstForum As DataSet
         Dim intPage As Integer
@@ -117,31 +117,31 @@ Public Class clsForums
             intPage = Val(component.Request("Page", True))
 
             'Records per page
-            numberOfPages = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
+            intPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
 
             'Determine total numbers of pages
-            intEnd = dstForum.Tables(0).Rows.Count()
-            If numberOfPages <> 0 Then intCount = CInt(intEnd / numberOfPages)
-            If intEnd Mod 20 <> 0 Then
-                intCount = intCount
+            rowTally = dstForum.Tables(0).Rows.Count()
+            If intPerPage <> 0 Then numberOfPages = CInt(rowTally / intPerPage)
+            If rowTally Mod 20 <> 0 Then
+                numberOfPages = numberOfPages
             End If
 
             'User specifies Start Page ( (1) vs (>1) )
             If intPage <= 1 Then
-                rowTally = 0
+                rowStart = 0
                 intPage = 1
             Else
-                rowTally = (intPage * numberOfPages) - numberOfPages + (intPage - 1)
+                rowStart = (intPage * intPerPage) - intPerPage + (intPage - 1)
             End If
 
-            rowStart = rowTally + numberOfPages
-            If intEnd < rowStart Then
-                rowStart = intEnd - 1
+            intEnd = rowStart + intPerPage
+            If rowTally < intEnd Then
+                intEnd = rowTally - 1
             End If
 
             rowIteration = 1
 
-            For GetCounter As Integer = rowTally To rowStart
+            For GetCounter As Integer = rowStart To intEnd
                 If dstForum.Tables(0).Rows.Count = GetCounter Then
                     Exit For
                 Else
@@ -167,7 +167,7 @@ Public Class clsForums
 
             returnValue.Send(component.endForm)
 
-            returnValue.Send(component.PageList(intEnd, numberOfPages, intPage, "/cwadmin/admforums.aspx?DoAction=DisplayForums&CatID=" _
+            returnValue.Send(component.PageList(rowTally, intPerPage, intPage, "/cwadmin/admforums.aspx?DoAction=DisplayForums&CatID=" _
              & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&PortalID=" & component.intPortalID & component.Filter_QueryString(GetModuleID, False) & "&"))
 
         End If
@@ -203,7 +203,7 @@ Public Class clsForums
 
         Dim returnValue As StringBlock = New StringBlock
         Dim rowColor As Long = 0
-        Dim rowIteration, intPage, numberOfPages, rowTally, rowStart, intEnd, rowCounts As Integer
+        Dim rowIteration, intPage, intPerPage, rowStart, intEnd, numberOfPages, rowCounts As Integer
         Dim lngCounter As Long
         Dim dstForum, dstAuthor, dstReplies As DataSet
         Dim strPostRights, strListUnder, strHideForumPost As String
@@ -261,29 +261,29 @@ Public Class clsForums
          & component.intPortalID & "') ORDER BY F.DatePosted DESC,Subject")
 
         intPage = Val(component.Request("Page", True))
-        numberOfPages = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
+        intPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
         rowCounts = dstForum.Tables(0).Rows.Count()
-        If numberOfPages <> 0 Then intEnd = CInt(rowCounts / numberOfPages)
+        If intPerPage <> 0 Then numberOfPages = CInt(rowCounts / intPerPage)
         If rowCounts Mod 20 <> 0 Then
-            intEnd = intEnd
+            numberOfPages = numberOfPages
         End If
         If intPage <= 1 Then
-            rowTally = 0
+            rowStart = 0
             intPage = 1
         Else
-            rowTally = (intPage * numberOfPages) - numberOfPages + (intPage - 1)
+            rowStart = (intPage * intPerPage) - intPerPage + (intPage - 1)
         End If
 
-        rowStart = rowTally + numberOfPages
-        If rowCounts < rowStart Then
-            rowStart = rowCounts - 1
+        intEnd = rowStart + intPerPage
+        If rowCounts < intEnd Then
+            intEnd = rowCounts - 1
         End If
 
         If dstForum.Tables(0).Rows.Count > 0 Then
 
             dstReplies = New DataSet
 
-            For GetCounter As Integer = rowTally To rowStart
+            For GetCounter As Integer = rowStart To intEnd
 
                 If dstForum.Tables(0).Rows.Count = GetCounter Then
                     Exit For
@@ -317,7 +317,7 @@ Public Class clsForums
         dstForum.Dispose()
         dstForum = Nothing
 
-        returnValue.Send(component.PageList(rowCounts, numberOfPages, intPage, "forums.aspx?CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&ListUnder=" & clsEncoding.UrlEncode(component.Request("ListUnder", True)) & "&"))
+        returnValue.Send(component.PageList(rowCounts, intPerPage, intPage, "forums.aspx?CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&ListUnder=" & clsEncoding.UrlEncode(component.Request("ListUnder", True)) & "&"))
 
         USR_Forums_Category = returnValue.HTMLsource
 
@@ -333,17 +333,17 @@ Public Class clsForums
         Dim bolWriteHide As Boolean = False
         Dim lngNumber As Long = 0, lngCounter As Long = 0
         Dim intCount As Integer = 0
-        Dim rowTally As Integer = 0
+        Dim rowStart As Integer = 0
         Dim rowCategory As Integer = 0
         Dim rowIteration As Integer
         Dim checkReply As Boolean = False
         Dim startRow As Integer = 0
-        Dim numberOfPages As Integer = 0
+        Dim intPerPage As Integer = 0
         Dim intPage As Integer
-        Dim intEnd As Integer
+        Dim rowTally As Integer
         Dim cntRow As Integer
         Dim rowColor As Integer = 0
-        Dim rowStart As Integer
+        Dim intEnd As Integer
         Dim strMessengerEnable As String = component.Setup(17, "MessengerEnable")
         Dim strProfilesEnable As String = component.Setup(63, "ProfilesEnable")
         Dim IsMainError As Boolean = False
@@ -487,27 +487,27 @@ Public Class clsForums
              & " FROM ForumsMessages AS F,Members AS M WHERE F.UserID=M.UserID AND F.ReplyID='" _
              & component.FixWord(component.Request("TopicID", True)) & "' ORDER BY F.DatePosted")
             intPage = Val(component.Request("Page", True))
-            numberOfPages = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
-            intEnd = dstForum.Tables(0).Rows.Count()
-            If numberOfPages <> 0 Then intCount = CInt(intEnd / numberOfPages)
-            If intEnd Mod 20 <> 0 Then
+            intPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
+            rowTally = dstForum.Tables(0).Rows.Count()
+            If intPerPage <> 0 Then intCount = CInt(rowTally / intPerPage)
+            If rowTally Mod 20 <> 0 Then
                 intCount = intCount
             End If
             If intPage <= 1 Then
-                rowTally = 0
+                rowStart = 0
                 intPage = 1
             Else
-                rowTally = (intPage * numberOfPages) - numberOfPages + (intPage - 1)
+                rowStart = (intPage * intPerPage) - intPerPage + (intPage - 1)
             End If
 
-            rowStart = rowTally + numberOfPages
-            If intEnd < rowStart Then
-                rowStart = intEnd - 1
+            intEnd = rowStart + intPerPage
+            If rowTally < intEnd Then
+                intEnd = rowTally - 1
             End If
 
             If dstForum.Tables(0).Rows.Count > 0 Then
 
-                For GetCounter As Integer = rowTally To rowStart
+                For GetCounter As Integer = rowStart To intEnd
 
                     If dstForum.Tables(0).Rows.Count = GetCounter Then
                         Exit For
@@ -581,7 +581,7 @@ Public Class clsForums
             dstForum = Nothing
             returnValue.Send("</table>")
 
-            returnValue.Send(component.PageList(intEnd, numberOfPages, intPage, "forums.aspx?DoAction=Display&TopicID=" & clsEncoding.UrlEncode(component.Request("TopicID", True)) & "&CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&ListUnder=" & clsEncoding.UrlEncode(component.Request("ListUnder", True)) & "&"))
+            returnValue.Send(component.PageList(rowTally, intPerPage, intPage, "forums.aspx?DoAction=Display&TopicID=" & clsEncoding.UrlEncode(component.Request("TopicID", True)) & "&CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&ListUnder=" & clsEncoding.UrlEncode(component.Request("ListUnder", True)) & "&"))
 
             If component.Session_User_Name() <> "" Then
                 If component.Points_Check_Return(GetModuleID, "PostReplyTopic") = False Then
@@ -1146,7 +1146,7 @@ Public Class clsForums
         Dim strProfileCat As Integer
         Dim strSearchUrl As String = ""
         Dim rowColor As Integer = 0
-        Dim rowIteration, intPage, numberOfPages, rowTally, rowStart, intEnd, rowCount As Integer
+        Dim rowIteration, intPage, intPerPage, rowStart, intEnd, numberOfPages, rowCount As Integer
         Dim dstSearch, dstForum As DataSet
         Dim strQuery As String = ""
 
@@ -1167,25 +1167,25 @@ Public Class clsForums
             dstSearch = control.ExecuteSQL(1, strQuery)
 
             intPage = Val(component.Request("Page", True))
-            numberOfPages = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
+            intPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             rowCount = dstSearch.Tables(0).Rows.Count
-            If numberOfPages <> 0 Then intEnd = CInt(rowCount / numberOfPages)
+            If intPerPage <> 0 Then numberOfPages = CInt(rowCount / intPerPage)
 
             If rowCount Mod 20 <> 0 Then
-                intEnd = intEnd
+                numberOfPages = numberOfPages
             End If
 
             If intPage <= 1 Then
-                rowTally = 0
+                rowStart = 0
                 intPage = 1
             Else
-                rowTally = (intPage * numberOfPages) - numberOfPages + (intPage - 1)
+                rowStart = (intPage * intPerPage) - intPerPage + (intPage - 1)
             End If
 
-            rowStart = rowTally + numberOfPages
+            intEnd = rowStart + intPerPage
 
-            If rowCount <= rowStart Then
-                rowStart = rowCount - 1
+            If rowCount <= intEnd Then
+                intEnd = rowCount - 1
             End If
 
             If dstSearch.Tables(0).Rows.Count > 0 Then
@@ -1193,11 +1193,11 @@ Public Class clsForums
                 dstForum = New DataSet
 
                 returnValue.Send("<div style=""width:100%"" class=""TableTitle"">" _
-                 & component.LangText("Search Results") & " " & rowTally + 1 & " - " & rowStart + 1 & " " _
+                 & component.LangText("Search Results") & " " & rowStart + 1 & " - " & intEnd + 1 & " " _
                  & component.LangText("of about") & " " & rowCount & "</div><br/>")
 
 
-                For GetCounter As Integer = rowTally To rowStart
+                For GetCounter As Integer = rowStart To intEnd
 
                     If dstSearch.Tables(0).Rows.Count = GetCounter Then
                         Exit For
@@ -1237,7 +1237,7 @@ Public Class clsForums
 
                 Next
 
-                returnValue.Send(component.PageList(rowCount, numberOfPages, intPage, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)) & "&"))
+                returnValue.Send(component.PageList(rowCount, intPerPage, intPage, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)) & "&"))
 
             Else
                 returnValue.Send("<p class=""errorMsg"">" & component.LangText("Sorry, no matching record was found.") & "</p>")
