@@ -42,21 +42,21 @@ Public Class clsGallery
     Public Function USR_Gallery_Category() As String
         Dim strTB As StringBlock = New StringBlock
         Dim ds As DataSet
-        Dim I, Y As Integer
-        Dim intRecords, intStart, intMaxDisplay As Integer
-        Dim intCheckNumber, intCheckStart As Integer
+        Dim I, intEnd As Integer
+        Dim intStart, intPage, intMaxDisplay As Integer
+        Dim intRecords, intPages As Integer
         Dim intFormNumber As Integer
         Dim dblRate As Double = 0
         Dim strContent As String = ""
         Dim strCategoryName As String
 
         Dim RateEnable As String = component.Setup(GetModuleID, "GalleryRating")
-        intStart = 0
+        intPage = 0
         intMaxDisplay = 0
-        Y = 0
-        intCheckStart = 0
+        intEnd = 0
+        intPages = 0
+        intStart = 0
         intRecords = 0
-        intCheckNumber = 0
         intFormNumber = 0
         strContent = ""
 
@@ -68,32 +68,32 @@ Public Class clsGallery
         ds = New DataSet()
         ds = control.ExecuteSQL(1, "SELECT GL.PhotoID,GL.DatePosted,GL.Caption,GL.RatingUsers,GL.TotalRatings,GL.CatID," & component.Upload_SQL_Select("GL.PhotoID", GetModuleID, "1", "FileName", "") & " FROM GalleryPhotos AS GL, Categories AS CAT WHERE GL.CatID=CAT.CatID AND GL.Approved='1' AND (CAT.CatID='" & component.FixWord(component.Request("CatID", True)) & "' AND CAT.Sharing='1' OR CAT.CatID='" & component.FixWord(component.Request("CatID", True)) & "' AND CAT.Sharing='0' AND GL.PortalID='" & component.intPortalID & "') ORDER BY GL.DatePosted DESC")
 
-        intStart = CInt(Val(component.Request("Page", True)))
+        intPage = CInt(Val(component.Request("Page", True)))
         intMaxDisplay = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
-        intCheckNumber = ds.Tables(0).Rows.Count
-        intCheckStart = CInt(Math.Ceiling(intCheckNumber / (intMaxDisplay + 1)))
+        intRecords = ds.Tables(0).Rows.Count
+        intPages = CInt(Math.Ceiling(intRecords / (intMaxDisplay + 1)))
 
-        If intCheckNumber Mod 20 = 0 Then
-            intCheckStart = intCheckStart
+        If intRecords Mod 20 = 0 Then
+            intPages = intPages
         Else
-            intCheckStart = intCheckStart
+            intPages = intPages
         End If
 
-        If intStart <= 1 Then
-            intRecords = 0
-            intStart = 1
+        If intPage <= 1 Then
+            intStart = 0
+            intPage = 1
         Else
-            intRecords = (intStart * intMaxDisplay - intMaxDisplay) + intStart - 1
+            intStart = (intPage * intMaxDisplay - intMaxDisplay) + intPage - 1
         End If
 
-        Y = intRecords + intMaxDisplay
-        If intCheckNumber < Y Then
-            Y = intCheckNumber - 1
+        intEnd = intStart + intMaxDisplay
+        If intRecords < intEnd Then
+            intEnd = intRecords - 1
         End If
 
         If ds.Tables(0).Rows.Count > 0 Then
             strTB.Send(component.startTable2(GetModuleID, "", "100%", "center", "", "", "idTable", ""))
-            For I = intRecords To Y
+            For I = intStart To intEnd
                 If ds.Tables(0).Rows.Count = I Then
                     Exit For
                 End If
@@ -125,7 +125,7 @@ Public Class clsGallery
                 strTB.Send(component.drawColumn(1, I, strContent, False, "", 0, "", "", "33%", "center", False, "", "", ""))
                 intFormNumber = intFormNumber + 1
 
-                If intCheckNumber - 1 = I Or I >= Y Then
+                If intRecords - 1 = I Or I >= intEnd Then
                     strTB.Send(component.drawColumn(2, I, "", False, "", 0, "", "", "", "", False, "", "", ""))
                     strTB.Send(component.drawColumn(3, I, "", False, "", 0, "", "", "", "", False, "", "", ""))
                     strTB.Send(component.endRow())
@@ -157,7 +157,7 @@ Public Class clsGallery
                     intFormNumber = intFormNumber + 1
                 End If
 
-                If intCheckNumber - 1 = I Or I >= Y Then
+                If intRecords - 1 = I Or I >= intEnd Then
                     strTB.Send(component.drawColumn(3, I, "", False, "", 0, "", "", "", "", False, "", "", ""))
                     strTB.Send(component.endRow())
                 Else
@@ -192,13 +192,13 @@ Public Class clsGallery
             strTB.Send(component.endTable())
             strTB.Send("<br/>")
 
-            If intCheckNumber > intMaxDisplay Then
+            If intRecords > intMaxDisplay Then
                 strTB.Send("<p align=""center"">" & component.LangText("Pages", True) & " [")
-                For intStart = 1 To intCheckStart
-                    If intStart = Val(component.Request("Page", True)) Then
-                        strTB.Send(" <b>" & intStart & "</b> ")
+                For intPage = 1 To intPages
+                    If intPage = Val(component.Request("Page", True)) Then
+                        strTB.Send(" <b>" & intPage & "</b> ")
                     Else
-                        strTB.Send(" " & component.insHref("gallery.aspx?Page=" & CStr(intStart) & "&CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&ListUnder=" & clsEncoding.UrlEncode(component.Request("ListUnder", True)), CStr(intStart), "", False, "", "", "", "", "", True, "") & " ")
+                        strTB.Send(" " & component.insHref("gallery.aspx?Page=" & CStr(intPage) & "&CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&ListUnder=" & clsEncoding.UrlEncode(component.Request("ListUnder", True)), CStr(intPage), "", False, "", "", "", "", "", True, "") & " ")
                     End If
                 Next
                 strTB.Send("]</p>")
@@ -375,21 +375,21 @@ Public Class clsGallery
         Dim strName, strLink, strWhereClause As String
         Dim strControlName, strControlValue As ArrayList
         Dim ds As DataSet
-        Dim PAG, X As Integer
-        Dim I, VALUE As Integer
+        Dim intPage, X As Integer
+        Dim intEnd, intPerPage As Integer
         Dim intRow As Integer
-        Dim NumOfRecs, Y As Integer
+        Dim NumOfRecs, intPages As Integer
         Dim dayStamp As Long
         Dim maxStamp As Long
         Dim TB As StringBlock = New StringBlock
 
         X = 0
-        PAG = 0
-        VALUE = 0
+        intPage = 0
+        intPerPage = 0
         intRow = 0
-        Y = 0
+        intPages = 0
         NumOfRecs = 0
-        I = 0
+        intEnd = 0
         dayStamp = 0
         maxStamp = 0
         strLink = ""
@@ -438,32 +438,32 @@ Public Class clsGallery
             TB.Send(component.drawColumn(4, 0, "Caption", True, "", 0, "", "", "", "", True, "", "", ""))
             TB.Send(component.drawColumn(5, 0, "Approved", True, "", 0, "", "", "", "", True, "", "", ""))
             TB.Send(component.endRow())
-            PAG = CInt(Val(component.Request("Page", True)))
+            intPage = CInt(Val(component.Request("Page", True)))
 
-            VALUE = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
+            intPerPage = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             NumOfRecs = ds.Tables(0).Rows.Count
-            If VALUE <> 0 Then Y = CInt(NumOfRecs / VALUE)
+            If intPerPage <> 0 Then intPages = CInt(NumOfRecs / intPerPage)
 
             If NumOfRecs Mod 20 = 0 Then
-                Y = Y
+                intPages = intPages
             Else
-                Y = Y
+                intPages = intPages
             End If
 
-            If PAG <= 1 Then
+            If intPage <= 1 Then
                 X = 0
-                PAG = 1
+                intPage = 1
             Else
-                X = (PAG * VALUE - VALUE) + PAG - 1
+                X = (intPage * intPerPage - intPerPage) + intPage - 1
             End If
 
-            I = X + VALUE
-            If NumOfRecs < I Then
-                I = NumOfRecs - 1
+            intEnd = X + intPerPage
+            If NumOfRecs < intEnd Then
+                intEnd = NumOfRecs - 1
             End If
 
             intRow = 1
-            For X = X To I
+            For X = X To intEnd
                 If ds.Tables(0).Rows.Count = X Then
                     Exit For
                 End If
@@ -480,7 +480,7 @@ Public Class clsGallery
             TB.Send(component.endTable())
             TB.Send(component.endForm())
 
-            TB.Send(component.PageList(NumOfRecs, VALUE, PAG, "/cwadmin/admgallery.aspx?DoAction=DisplayGallery&CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&PortalID=" & component.intPortalID & "&", ""))
+            TB.Send(component.PageList(NumOfRecs, intPerPage, intPage, "/cwadmin/admgallery.aspx?DoAction=DisplayGallery&CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&PortalID=" & component.intPortalID & "&", ""))
         End If
         ds.Dispose()
 
