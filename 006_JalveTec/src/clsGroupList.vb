@@ -18,7 +18,7 @@ Public Class clsGroupList
            Dim iRecPerAPage As Integer = 0
            Dim iRecordCount As Integer = 0
            Dim iPageCount As Integer = 0
-           Dim iCurrentRecord As Integer = 0
+           Dim iCurrentPage As Integer = 0
            Dim strLink As String = ""
            Dim strWhereClause As String = ""
            Dim arrCustom As New ArrayList
@@ -71,7 +71,7 @@ Public Class clsGroupList
                myView.Send(component.endRow())
 
                'Set record number atrribues
-               iCurrentRecord = Val(component.Request("Page"))
+               iCurrentPage = Val(component.Request("Page"))
                ' One less than the configured page size, because the display loop includes both
                ' iStart and iEnd. A setting of 20 gives iRecPerAPage 19, and rows 0 to 19 make 20
                ' rows.
@@ -80,13 +80,13 @@ Public Class clsGroupList
                iPageCount = If(iRecPerAPage > 0, iRecordCount / iRecPerAPage, 0)
                If (iRecordCount Mod 20) <> 0 Then iPageCount = iPageCount
                ' A missing or non-numeric Page becomes 0 through Val, so it is treated as page 1.
-               If iCurrentRecord <= 1 Then
+               If iCurrentPage <= 1 Then
                    iStart = 0
-                   iCurrentRecord = 1
+                   iCurrentPage = 1
                Else
                    ' Gives the first row index of a page. With RecPerAPage = 20 (iRecPerAPage
                    ' 19), page 2 starts at (2*19 - 19) + 2 - 1 = 20 and page 3 starts at 40.
-                   iStart = ((iCurrentRecord * iRecPerAPage) - iRecPerAPage) + iCurrentRecord - 1
+                   iStart = ((iCurrentPage * iRecPerAPage) - iRecPerAPage) + iCurrentPage - 1
                End If
 
                iEnd = iStart + iRecPerAPage
@@ -118,7 +118,7 @@ Public Class clsGroupList
                myView.Send(component.endForm())
 
                'Page Nav
-               myView.Send(component.PageList(iRecordCount, iRecPerAPage, iCurrentRecord, "/cwadmin/admgrouplist.aspx?PortalID=" & component.intPortalID & component.Filter_QueryString(GetModuleID, False) & "&", ""))
+               myView.Send(component.PageList(iRecordCount, iRecPerAPage, iCurrentPage, "/cwadmin/admgrouplist.aspx?PortalID=" & component.intPortalID & component.Filter_QueryString(GetModuleID, False) & "&", ""))
            End If
            myData.Dispose()
 
@@ -322,7 +322,7 @@ Public Class clsGroupList
            Dim iRecPerAPage As Integer = 0
            Dim iRecordCount As Integer = 0
            Dim iPageCount As Integer = 0
-           Dim iCurrentRecord As Integer = 0
+           Dim iCurrentPage As Integer = 0
            Dim strLink As String = ""
            Dim arrCustomList As New ArrayList
            Dim arrCustomFuncType As New ArrayList
@@ -384,7 +384,7 @@ Public Class clsGroupList
                myView.Send(component.endRow())
 
                'Set record number atrribues
-               iCurrentRecord = Val(component.Request("Page"))
+               iCurrentPage = Val(component.Request("Page"))
                ' Uses the same paging rule as ADM_Groups_Manage: one less than the setting, with
                ' both ends of the loop included. The two copies must stay in step with each other
                ' and with PageList.
@@ -392,11 +392,11 @@ Public Class clsGroupList
                iRecordCount = myData.Tables(0).Rows.Count
                iPageCount = If(iRecPerAPage > 0, iRecordCount / iRecPerAPage, 0)
                If (iRecordCount Mod 20) <> 0 Then iPageCount = iPageCount
-               If iCurrentRecord <= 1 Then
+               If iCurrentPage <= 1 Then
                    iStart = 0
-                   iCurrentRecord = 1
+                   iCurrentPage = 1
                Else
-                   iStart = ((iCurrentRecord * iRecPerAPage) - iRecPerAPage) + iCurrentRecord - 1
+                   iStart = ((iCurrentPage * iRecPerAPage) - iRecPerAPage) + iCurrentPage - 1
                End If
 
                iEnd = iStart + iRecPerAPage
@@ -430,7 +430,7 @@ Public Class clsGroupList
                myView.Send(component.endForm())
 
                'Page Nav
-               myView.Send(component.PageList(iRecordCount, iRecPerAPage, iCurrentRecord, "/cwadmin/admgrouplist.aspx?DoAction=ViewList&ListID=" & clsEncoding.UrlEncode(component.Request("ListID")) & "&PortalID=" & component.intPortalID & "&", ""))
+               myView.Send(component.PageList(iRecordCount, iRecPerAPage, iCurrentPage, "/cwadmin/admgrouplist.aspx?DoAction=ViewList&ListID=" & clsEncoding.UrlEncode(component.Request("ListID")) & "&PortalID=" & component.intPortalID & "&", ""))
            End If
            myData.Dispose()
 
