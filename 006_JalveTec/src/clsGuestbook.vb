@@ -7,15 +7,15 @@ Public Class clsGuestbook
 
 	Public Function USR_Guestbook_Main() As String
 		Dim RowColor As Integer = 0
-		Dim CurrentPage, CurrentPageStart, CurrentPageEnd, k, TotalPages, TotalRecords As Integer
+		Dim CurrentPage, CurrentPageStart, PageSize, CurrentPageEnd, TotalPages, TotalRecords As Integer
 		Dim objRS As DataSet
 		Dim StringBlock As New StringBlock
 
 		CurrentPage = 0
 		RowColor = 0
 		CurrentPageStart = 0
-		k = 0
 		CurrentPageEnd = 0
+		PageSize = 0
 		TotalRecords = 0
 		TotalPages = 0
 
@@ -27,23 +27,23 @@ Public Class clsGuestbook
 		objRS = control.ExecuteSQL(1, "SELECT G.*,M.Username FROM Guestbook AS G,Members AS M WHERE G.UserID=M.UserID AND G.PortalID='" & component.intPortalID & "' ORDER BY G.DatePosted DESC")
 
 		CurrentPage = Val(component.Request("Page", True))
-		CurrentPageEnd = Val(component.Setup(992, "RecPerAPage")) - 1
+		PageSize = Val(component.Setup(992, "RecPerAPage")) - 1
 		TotalRecords = objRS.Tables(0).Rows.Count
-		TotalPages = TotalRecords \ (CurrentPageEnd + 1)
-		If TotalRecords Mod (CurrentPageEnd + 1) <> 0 Then TotalPages = TotalPages + 1
+		TotalPages = TotalRecords \ (PageSize + 1)
+		If TotalRecords Mod (PageSize + 1) <> 0 Then TotalPages = TotalPages + 1
 
 		If CurrentPage <= 1 Then
 			CurrentPageStart = 0
 			CurrentPage = 1
 		Else
-			CurrentPageStart = CurrentPage * CurrentPageEnd - CurrentPageEnd + CurrentPage - 1
+			CurrentPageStart = CurrentPage * PageSize - PageSize + CurrentPage - 1
 		End If
 
-		k = CurrentPageStart + CurrentPageEnd
-		If TotalRecords < k Then k = TotalRecords - 1
+		CurrentPageEnd = CurrentPageStart + PageSize
+		If TotalRecords < CurrentPageEnd Then CurrentPageEnd = TotalRecords - 1
 
 		If objRS.Tables(0).Rows.Count > 0 Then
-			For count = CurrentPageStart To k
+			For count = CurrentPageStart To CurrentPageEnd
 				If objRS.Tables(0).Rows.Count = count Then Exit For
 				RowColor = RowColor + 1
 				StringBlock.Send("<table width=""100%"" align=""center"" class=""Table"">")
@@ -60,7 +60,7 @@ Public Class clsGuestbook
 		End If
 		objRS.Dispose()
 
-		If TotalRecords > CurrentPageEnd Then
+		If TotalRecords > PageSize Then
 			StringBlock.Send("<p align=""center"">" & component.LangText("Pages") & " [")
 			For CurrentPage = 1 To TotalPages
 				If CurrentPage = Val(component.Request("Page", True)) Then
