@@ -388,7 +388,7 @@ Public Class clsInvoices
         Dim total As Integer
         Dim display As String
         Dim sql As String
-        Dim multipage As Integer
+        Dim currentpage As Integer
         Dim pages As Integer
         Dim rpp As Integer
         Dim start As Integer
@@ -411,7 +411,7 @@ Public Class clsInvoices
         rpp = 0
         start = 0
         ending = 0
-        multipage = 0
+        currentpage = 0
         total = 0
         i = 0
         q = 0
@@ -468,16 +468,16 @@ Public Class clsInvoices
             sContent.Send(component.endRow())
 
             ' PAGING
-            multipage = Val(component.Request("Page", True))
+            currentpage = Val(component.Request("Page", True))
             rpp = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             total = DsSQL.Tables(0).Rows.Count
             pages = If(rpp > 0, CInt(total / rpp), 0)
             If total Mod 20 <> 0 Then pages = pages + 0
-            If (multipage <= 1) Then
+            If (currentpage <= 1) Then
                 start = 0
-                multipage = 1
+                currentpage = 1
             Else
-                start = ((multipage * rpp) - rpp) + (multipage - 1)
+                start = ((currentpage * rpp) - rpp) + (currentpage - 1)
             End If
 
             ending = start + rpp
@@ -524,7 +524,7 @@ Public Class clsInvoices
 
             sContent.Send(component.endForm)
 
-            sContent.Send(component.PageList(total, rpp, multipage, sPageName & "?" & IIf(component.Request("DoAction", True) <> "", "DoAction=" & component.Request("DoAction", True) & "&", "") & IIf(component.Request("UserID", True) <> "", "UserID=" & component.Request("UserID", True) & "&", "") & "PortalID=" & component.intPortalID & component.Filter_QueryString(GetModuleID, False) & "&"))
+            sContent.Send(component.PageList(total, rpp, currentpage, sPageName & "?" & IIf(component.Request("DoAction", True) <> "", "DoAction=" & component.Request("DoAction", True) & "&", "") & IIf(component.Request("UserID", True) <> "", "UserID=" & component.Request("UserID", True) & "&", "") & "PortalID=" & component.intPortalID & component.Filter_QueryString(GetModuleID, False) & "&"))
 
         End If
         DsSQL.Dispose()
