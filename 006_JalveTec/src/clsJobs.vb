@@ -1283,9 +1283,9 @@ Public Class clsJobs
 
     Public Function PUB_Jobs_Search(ByVal strPageName As String) As String
         Dim objStringBlock As New StringBlock, strSearch As String = ""
-        Dim intPageNew As Integer = 0,intLoop As Integer = 0, intStart As Integer = 0
+        Dim intPageNew As Integer = 0,intEnd As Integer = 0, intStart As Integer = 0
         Dim intTotalResults As Integer = 0, objDataSet As DataSet, intRecordsPerPage As Integer = 0
-        Dim intEnd As Integer = 0, intShown As Integer = 0, intCounter As Integer
+        Dim intPages As Integer = 0, intShown As Integer = 0, intCounter As Integer
         Dim blnIsThere As Boolean = False
 
         If ((component.Request("Keywords", True) <> "" And component.Request("Keywords", True) <> component.LangText("Enter Keyword(s)",True)) Or component.Request("PostalCode", True) <> "" Or component.Request("State", True) <> "" Or component.Request("TitleID", True) <> "" Or component.Request("JobType", True) <> "") Then
@@ -1301,8 +1301,8 @@ Public Class clsJobs
             intPageNew = CInt(Val(component.Request("Page", True)))
             intRecordsPerPage = CInt(Val(component.Setup(992,"RecPerAPage"))) - 1 'Number of records per page
             intTotalResults = objDataSet.Tables(0).Rows.Count
-            intEnd = CInt(intTotalResults / (intRecordsPerPage + 1))
-            If intTotalResults Mod 20 <> 0 Then intEnd = intEnd
+            intPages = CInt(intTotalResults / (intRecordsPerPage + 1))
+            If intTotalResults Mod 20 <> 0 Then intPages = intPages
 
             If intPageNew <= 1 Then
                 intStart = 0
@@ -1311,13 +1311,13 @@ Public Class clsJobs
                 intStart = (intPageNew * intRecordsPerPage) - intRecordsPerPage + intPageNew - 1
             End If
 
-            intLoop = intStart + intRecordsPerPage
+            intEnd = intStart + intRecordsPerPage
 
             'Display records on current page
-            If intTotalResults <= intLoop Then intLoop = intTotalResults - 1
+            If intTotalResults <= intEnd Then intEnd = intTotalResults - 1
             If objDataSet.Tables(0).Rows.Count > 0 Then
-                objStringBlock.Send("<div style=""width:100%"" class=""TableTitle"">" & component.LangText("Search Results",True) & " " & (intStart + 1) & " - " & (intLoop + 1) & " " & component.LangText("of about",True) & " " & intTotalResults & "</div><br/>")
-                For intCounter = intStart To intLoop
+                objStringBlock.Send("<div style=""width:100%"" class=""TableTitle"">" & component.LangText("Search Results",True) & " " & (intStart + 1) & " - " & (intEnd + 1) & " " & component.LangText("of about",True) & " " & intTotalResults & "</div><br/>")
+                For intCounter = intStart To intEnd
                     If objDataSet.Tables(0).Rows.Count = intCounter Then Exit For
 
                     If component.Request("Miles", True) <> "ANY" And Val(component.Radius_findZipDistance(component.Request("PostalCode", True),component.openNull(objDataSet.Tables(0).Rows(intCounter)("ZipCode"),False))) < Val(component.Request("Miles", True)) Then blnIsThere = True Else blnIsThere = False
