@@ -251,7 +251,7 @@ Public Class clsLibrary
     Public Function ADM_Library_Manage() As String
         Dim strStringBuilder As New StringBlock
         Dim intPage As Integer = 0
-        Dim intPageNumber As Integer = 0
+        Dim intLoopEnd As Integer = 0
         Dim intLoopNum As Integer = 0
         Dim strModuleLink As String = ""
         Dim intResultsPerPage As Integer = 0
@@ -324,11 +324,11 @@ Public Class clsLibrary
                 intLoopNum = (intPage * intResultsPerPage) - intResultsPerPage + intPage - 1
             End If
 
-            intPageNumber = intLoopNum + intResultsPerPage
-            If intTotalResults < intPageNumber Then intPageNumber = intTotalResults - 1
+            intLoopEnd = intLoopNum + intResultsPerPage
+            If intTotalResults < intLoopEnd Then intLoopEnd = intTotalResults - 1
 
             Dim intCounter As Integer = 1
-            For intLoopNum = intLoopNum To intPageNumber
+            For intLoopNum = intLoopNum To intLoopEnd
                 If dsDatabase.Tables(0).Rows.Count = intLoopNum Then Exit For
                 intCounter = intCounter + 1
 
@@ -374,7 +374,7 @@ Public Class clsLibrary
     Public Function PUB_Library_Get_Audio() As String
         Dim strStringBuilder As New StringBlock
         Dim intPage As Integer = 0
-        Dim intPageNumber As Integer = 0
+        Dim intLoopEnd As Integer = 0
         Dim intLoopNum As Integer = 0
         Dim intResultsPerPage As Integer = 0
         Dim intTotalPages As Integer = 0
@@ -409,12 +409,12 @@ Public Class clsLibrary
             intLoopNum = (intPage * intResultsPerPage) - intResultsPerPage + intPage - 1
         End If
 
-        intPageNumber = intLoopNum + intResultsPerPage
-        If intTotalResults < intPageNumber Then intPageNumber = intTotalResults - 1
+        intLoopEnd = intLoopNum + intResultsPerPage
+        If intTotalResults < intLoopEnd Then intLoopEnd = intTotalResults - 1
 
         'DISPLAY DOWNLOADS
         If dsDatabase.Tables(0).Rows.Count > 0 Then
-            For intLoopNum = intLoopNum To intPageNumber
+            For intLoopNum = intLoopNum To intLoopEnd
                 If dsDatabase.Tables(0).Rows.Count = intLoopNum Then Exit For
                 strFileID = component.openNull(dsDatabase.Tables(0).Rows(intLoopNum)("FileID"))
 
@@ -466,7 +466,7 @@ Public Class clsLibrary
     Public Function PUB_Library_Get_Video() As String
         Dim strStringBuilder As New StringBlock
         Dim intPage As Integer = 0
-        Dim intPageNumber As Integer = 0
+        Dim intLoopEnd As Integer = 0
         Dim intLoopNum As Integer = 0
         Dim intResultsPerPage As Integer = 0
         Dim intTotalPages As Integer = 0
@@ -501,12 +501,12 @@ Public Class clsLibrary
             intLoopNum = (intPage * intResultsPerPage) - intResultsPerPage + intPage - 1
         End If
 
-        intPageNumber = intLoopNum + intResultsPerPage
-        If intTotalResults < intPageNumber Then intPageNumber = intTotalResults - 1
+        intLoopEnd = intLoopNum + intResultsPerPage
+        If intTotalResults < intLoopEnd Then intLoopEnd = intTotalResults - 1
 
         'DISPLAY DOWNLOADS
         If dsDatabase.Tables(0).Rows.Count > 0 Then
-            For intLoopNum = intLoopNum To intPageNumber
+            For intLoopNum = intLoopNum To intLoopEnd
                 If dsDatabase.Tables(0).Rows.Count = intLoopNum Then Exit For
                 strFileID = component.openNull(dsDatabase.Tables(0).Rows(intLoopNum)("FileID"))
 
@@ -558,7 +558,7 @@ Public Class clsLibrary
     Public Function PUB_Library_Get_Document() As String
         Dim strStringBuilder As New StringBlock
         Dim intPage As Integer = 0
-        Dim intPageNumber As Integer = 0
+        Dim intLoopEnd As Integer = 0
         Dim intLoopNum As Integer = 0
         Dim intResultsPerPage As Integer = 0
         Dim intTotalPages As Integer = 0
@@ -588,11 +588,11 @@ Public Class clsLibrary
             intLoopNum = (intPage * intResultsPerPage) - intResultsPerPage + intPage - 1
         End If
 
-        intPageNumber = intLoopNum + intResultsPerPage
-        If intTotalResults < intPageNumber Then intPageNumber = intTotalResults - 1
+        intLoopEnd = intLoopNum + intResultsPerPage
+        If intTotalResults < intLoopEnd Then intLoopEnd = intTotalResults - 1
 
         If dsDatabase.Tables(0).Rows.Count > 0 Then
-            For intLoopNum = intLoopNum To intPageNumber
+            For intLoopNum = intLoopNum To intLoopEnd
                 If dsDatabase.Tables(0).Rows.Count = intLoopNum Then Exit For
                 strFileID = component.openNull(dsDatabase.Tables(0).Rows(intLoopNum)("FileID"))
 
@@ -640,7 +640,7 @@ Public Class clsLibrary
     Public Function PUB_Library_Get_Image() As String
         Dim strStringBuilder As New StringBlock
         Dim intPage As Integer = 0
-        Dim intPageNumber As Integer = 0
+        Dim intLoopEnd As Integer = 0
         Dim intLoopNum As Integer = 0
         Dim intResultsPerPage As Integer = 0
         Dim intTotalPages As Integer = 0
@@ -672,12 +672,12 @@ Public Class clsLibrary
             intLoopNum = (intPage * intResultsPerPage) - intResultsPerPage + intPage - 1
         End If
 
-        intPageNumber = intLoopNum + intResultsPerPage
-        If intTotalResults < intPageNumber Then intPageNumber = intTotalResults - 1
+        intLoopEnd = intLoopNum + intResultsPerPage
+        If intTotalResults < intLoopEnd Then intLoopEnd = intTotalResults - 1
 
         'DISPLAY DOWNLOADS
         If dsDatabase.Tables(0).Rows.Count > 0 Then
-            For intLoopNum = intLoopNum To intPageNumber
+            For intLoopNum = intLoopNum To intLoopEnd
                 If dsDatabase.Tables(0).Rows.Count = intLoopNum Then Exit For
                 strFileID = component.openNull(dsDatabase.Tables(0).Rows(intLoopNum)("FileID"))
 
@@ -720,7 +720,7 @@ Public Class clsLibrary
     Public Function PUB_Library_Get_Software() As String
         Dim strStringBuilder As New StringBlock
         Dim intPage As Integer = 0
-        Dim intPageNumber As Integer = 0
+        Dim intLoopEnd As Integer = 0
         Dim intLoopNum As Integer = 0
         Dim intResultsPerPage As Integer = 0
         Dim intTotalPages As Integer = 0
@@ -750,11 +750,11 @@ Public Class clsLibrary
             intLoopNum = (intPage * intResultsPerPage) - intResultsPerPage + intPage - 1
         End If
 
-        intPageNumber = intLoopNum + intResultsPerPage
-        If intTotalResults < intPageNumber Then intPageNumber = intTotalResults - 1
+        intLoopEnd = intLoopNum + intResultsPerPage
+        If intTotalResults < intLoopEnd Then intLoopEnd = intTotalResults - 1
 
         If dsDatabase.Tables(0).Rows.Count > 0 Then
-            For intLoopNum = intLoopNum To intPageNumber
+            For intLoopNum = intLoopNum To intLoopEnd
                 If dsDatabase.Tables(0).Rows.Count = intLoopNum Then Exit For
                 strFileID = component.openNull(dsDatabase.Tables(0).Rows(intLoopNum)("FileID"))
 
@@ -1194,7 +1194,7 @@ Public Class clsLibrary
         Dim dblDocument As Double = 0
         Dim dblCount As Double = 0
         Dim intPage As Integer = 0
-        Dim intPageNumber As Integer = 0
+        Dim intLoopEnd As Integer = 0
         Dim intLoopNum As Integer = 0
         Dim intResultsPerPage As Integer = 0
         Dim intTotalPages As Integer = 0
@@ -1228,13 +1228,13 @@ Public Class clsLibrary
                 intLoopNum = (intPage * intResultsPerPage) - intResultsPerPage + intPage - 1
             End If
 
-            intPageNumber = intLoopNum + intResultsPerPage
-            If intTotalResults <= intPageNumber Then intPageNumber = intTotalResults - 1
+            intLoopEnd = intLoopNum + intResultsPerPage
+            If intTotalResults <= intLoopEnd Then intLoopEnd = intTotalResults - 1
 
             If dsSearch.Tables(0).Rows.Count > 0 Then
-                strStringBuilder.Send("<div style=""width:100%"" class=""TableTitle"">" & component.LangText("Search Results") & " " & intLoopNum + 1 & " - " & intPageNumber + 1 & " " & component.LangText("of about") & " " & intTotalResults & "</div><br/>")
+                strStringBuilder.Send("<div style=""width:100%"" class=""TableTitle"">" & component.LangText("Search Results") & " " & intLoopNum + 1 & " - " & intLoopEnd + 1 & " " & component.LangText("of about") & " " & intTotalResults & "</div><br/>")
 
-                For intLoopNum = intLoopNum To intPageNumber
+                For intLoopNum = intLoopNum To intLoopEnd
                     If dsSearch.Tables(0).Rows.Count = intLoopNum Then Exit For
                     strLink = "library.aspx?DoAction=Download&FileID=" & component.openNull(dsSearch.Tables(0).Rows(intLoopNum)("FileID")) & "&CatID=" & component.openNull(dsSearch.Tables(0).Rows(intLoopNum)("CatID")) & "&ListUnder=" & component.openNull(dsSearch.Tables(0).Rows(intLoopNum)("ListUnder"))
 
