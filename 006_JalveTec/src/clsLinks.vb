@@ -59,7 +59,7 @@ Public Class clsLinks
 
         Dim db As StringBlock = New StringBlock
         Dim rsData As DataSet
-        Dim intCounter As Integer = 0
+        Dim intPage As Integer = 0
         Dim intStart As Integer = 0
         Dim intRecords As Integer = 0
         Dim intEnd As Integer = 0
@@ -122,26 +122,26 @@ Public Class clsLinks
             db.Send(component.drawColumn(5, 0, "Approved", True))
             db.Send(component.endRow)
 
-            intCounter = Val(component.Request("Page", True))
-            intEnd = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
-            intRecords = rsData.Tables(0).Rows.Count
-            If intEnd <> 0 Then intTotalPages = (intRecords / intEnd)
+            intPage = Val(component.Request("Page", True))
+            intRecords = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
+            intTotalRecords = rsData.Tables(0).Rows.Count
+            If intRecords <> 0 Then intTotalPages = (intTotalRecords / intRecords)
 
-            If intCounter <= 1 Then
+            If intPage <= 1 Then
                 intStart = 0
-                intCounter = 1
+                intPage = 1
             Else
-                intStart = (intCounter * intEnd) - intEnd + intCounter - 1
+                intStart = (intPage * intRecords) - intRecords + intPage - 1
             End If
 
-            intTotalRecords = (intStart + intEnd)
-            If intRecords < intTotalRecords Then
-                intTotalRecords = intRecords - 1
+            intEnd = (intStart + intRecords)
+            If intTotalRecords < intEnd Then
+                intEnd = intTotalRecords - 1
             End If
 
             intChecks = 1
 
-            For intRow As Integer = intStart To intTotalRecords
+            For intRow As Integer = intStart To intEnd
                 If rsData.Tables(0).Rows.Count = intRow Then
                     Exit For
                 End If
@@ -158,7 +158,7 @@ Public Class clsLinks
             Next
             db.Send(component.endTable)
             db.Send(component.endForm)
-            db.Send(component.PageList(intRecords, intEnd, intCounter, "/cwadmin/admlinks.aspx?DoAction=DisplayLinks&CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & component.Filter_QueryString(GetModuleID, False) & "&PortalID=" & component.intPortalID & "&"))
+            db.Send(component.PageList(intTotalRecords, intRecords, intPage, "/cwadmin/admlinks.aspx?DoAction=DisplayLinks&CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & component.Filter_QueryString(GetModuleID, False) & "&PortalID=" & component.intPortalID & "&"))
         End If
 
         rsData.Dispose()
@@ -322,20 +322,20 @@ Public Class clsLinks
         rsData = control.ExecuteSQL(portalEnums.DBCommand.ExecuteReader, "SELECT Links.LinkID,Links.DatePosted,Links.LinkName,Links.Visits,Links.Description,Links.CatID,Links.UserID FROM LinksWebsites AS Links, Categories AS CAT WHERE Links.CatID=CAT.CatID AND Links.Approved='1'" & " AND (CAT.CatID='" & component.FixWord(component.Request("CatID", True)) & "' AND CAT.Sharing='1' OR CAT.CatID='" & component.FixWord(component.Request("CatID", True)) & "' AND CAT.Sharing='0' AND Links.PortalID='" & component.intPortalID & "') ORDER BY Links.LinkName")
 
         intPage = Val(component.Request("Page", True))
-        intEnd = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
-        intRecords = rsData.Tables(0).Rows.Count
-        If intEnd <> 0 Then intTotalPages = (intRecords / intEnd)
+        intRecords = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
+        intTotalRecords = rsData.Tables(0).Rows.Count
+        If intRecords <> 0 Then intTotalPages = (intTotalRecords / intRecords)
 
         If intPage <= 1 Then
             intStart = 0
             intPage = 1
         Else
-            intStart = (intPage * intEnd) - intEnd + intPage - 1
+            intStart = (intPage * intRecords) - intRecords + intPage - 1
         End If
 
-        intTotalRecords = (intStart + intEnd)
-        If intRecords < intTotalRecords Then
-            intTotalRecords = intRecords - 1
+        intEnd = (intStart + intRecords)
+        If intTotalRecords < intEnd Then
+            intEnd = intTotalRecords - 1
         End If
 
         If rsData.Tables(0).Rows.Count > 0 Then
@@ -347,7 +347,7 @@ Public Class clsLinks
             db.Send(component.drawColumn(4, 0, "Visits", True))
             db.Send(component.endRow)
 
-            For intRow As Integer = intStart To intTotalRecords
+            For intRow As Integer = intStart To intEnd
                 If rsData.Tables(0).Rows.Count = intRow Then
                     Exit For
                 End If
@@ -366,7 +366,7 @@ Public Class clsLinks
 
         rsData.Dispose()
 
-        db.Send(component.PageList(intRecords, intEnd, intPage, "links.aspx?CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&ListUnder=" & clsEncoding.UrlEncode(component.Request("ListUnder", True)) & "&") & "</p>")
+        db.Send(component.PageList(intTotalRecords, intRecords, intPage, "links.aspx?CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&ListUnder=" & clsEncoding.UrlEncode(component.Request("ListUnder", True)) & "&") & "</p>")
 
         USR_Links_Category = db.HTMLsource
     End Function
@@ -500,26 +500,26 @@ Public Class clsLinks
 
             rsData = control.ExecuteSQL(portalEnums.DBCommand.ExecuteReader, strSQL)
             intPage = Val(component.Request("Page", True))
-            intEnd = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
-            intRecords = rsData.Tables(0).Rows.Count
-            If intEnd <> 0 Then intTotalPages = (intRecords / intEnd)
+            intRecords = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
+            intTotalRecords = rsData.Tables(0).Rows.Count
+            If intRecords <> 0 Then intTotalPages = (intTotalRecords / intRecords)
 
             If intPage <= 1 Then
                 intStart = 0
                 intPage = 1
             Else
-                intStart = (intPage * intEnd) - intEnd + intPage - 1
+                intStart = (intPage * intRecords) - intRecords + intPage - 1
             End If
 
-            intTotalRecords = (intStart + intEnd)
-            If intRecords <= intTotalRecords Then
-                intTotalRecords = intRecords - 1
+            intEnd = (intStart + intRecords)
+            If intTotalRecords <= intEnd Then
+                intEnd = intTotalRecords - 1
             End If
 
             If rsData.Tables(0).Rows.Count > 0 Then
-                db.Send("<div style=""width:100%"" class=""TableTitle"">" & component.LangText("Search Results", True) & " " & intStart + 1 & " - " & intTotalRecords + 1 & " " & component.LangText("of about", True) & " " & intRecords & "</div><br/>")
+                db.Send("<div style=""width:100%"" class=""TableTitle"">" & component.LangText("Search Results", True) & " " & intStart + 1 & " - " & intEnd + 1 & " " & component.LangText("of about", True) & " " & intTotalRecords & "</div><br/>")
 
-                For intRow As Integer = intStart To intTotalRecords
+                For intRow As Integer = intStart To intEnd
                     If rsData.Tables(0).Rows.Count = intRow Then
                         Exit For
                     End If
@@ -536,7 +536,7 @@ Public Class clsLinks
                     intTotalResults = intTotalResults + 1
                 Next
 
-                db.Send(component.PageList(intRecords, intEnd, intPage, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)) & "&"))
+                db.Send(component.PageList(intTotalRecords, intRecords, intPage, strPageName & "Keywords=" & clsEncoding.UrlEncode(component.Request("Keywords", True)) & "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)) & "&"))
             Else
                 db.Send("<p class=""errorMsg"">" & component.LangText("Sorry, no matching record was found.", True) & "</p>")
             End If
