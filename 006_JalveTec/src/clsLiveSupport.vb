@@ -285,7 +285,7 @@ Public Class clsLiveSupport
 
     Public Function ADM_LS_User_Manage() As String
         Dim sb As New StringBlock, strOption As String = ""
-        Dim x As Integer = 0, counter As Integer = 0, maxrows As Integer = 0, PageStart As Integer = 0, RecordCounter As Integer = 0, PageNumber As Integer = 0
+        Dim x As Integer = 0, counter As Integer = 0, maxrows As Integer = 0, PageStart As Integer = 0, PageNumber As Integer = 0, PageSize As Integer = 0
         Dim FilterOption As New ArrayList
         Dim FilterValue As New ArrayList
 
@@ -312,28 +312,28 @@ Public Class clsLiveSupport
             sb.Send(component.drawColumn(4, 0, "Online?", True, "", 0, "", "", "", "", True, "", "", ""))
             sb.Send(component.endRow)
 
-            RecordCounter = CInt(Val(component.Request("Page")))
-            PageNumber = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
+            PageNumber = CInt(Val(component.Request("Page")))
+            PageSize = CInt(Val(component.Setup(992, "RecPerAPage"))) - 1
             maxrows = rsData.Tables(0).Rows.Count
-            If PageNumber <> 0 Then counter = CInt(maxrows / PageNumber)
+            If PageSize <> 0 Then counter = CInt(maxrows / PageSize)
             If maxrows Mod 20 = 0 Then
                 counter = counter + 0
             Else
                 counter = counter + 0
             End If
-            If RecordCounter <= 1 Then
+            If PageNumber <= 1 Then
                 PageStart = 0
-                RecordCounter = 1
+                PageNumber = 1
             Else
-                PageStart = (RecordCounter * PageNumber) - PageNumber + RecordCounter - 1
+                PageStart = (PageNumber * PageSize) - PageSize + PageNumber - 1
             End If
-            Dim ShowPerPage As Integer = PageStart + PageNumber
-            If maxrows < ShowPerPage Then
-                ShowPerPage = maxrows - 1
+            Dim PageEnd As Integer = PageStart + PageSize
+            If maxrows < PageEnd Then
+                PageEnd = maxrows - 1
             End If
             Dim rowcount As Integer = 1
 
-            For x = PageStart To ShowPerPage
+            For x = PageStart To PageEnd
                 If rsData.Tables(0).Rows.Count = x Then
                     Exit For
                 Else
@@ -352,7 +352,7 @@ Public Class clsLiveSupport
             sb.Send(component.endTable)
             sb.Send(component.endForm)
 
-            sb.Send(component.PageList(maxrows, PageNumber, RecordCounter, "/cwadmin/admlivesupport.aspx?DoAction=Users&PortalID=" & component.intPortalID & "&", ""))
+            sb.Send(component.PageList(maxrows, PageSize, PageNumber, "/cwadmin/admlivesupport.aspx?DoAction=Users&PortalID=" & component.intPortalID & "&", ""))
         End If
         Return sb.HTMLsource
     End Function
