@@ -38,7 +38,7 @@ Partial Public Class clsFunctions
     ''' <summary>One answer as stored ("" when there is none).</summary>
     Public Function Custom_Fields_Read(ByVal strFieldID As String, ByVal strUserID As String, ByVal lngModuleID As Long, ByVal strUniqueID As String) As String
         Dim strValue As String = ""
-        Dim objData As DataSet = cDBO.ExecuteSQL(1, "SELECT FieldValue FROM CustomFieldUsers WHERE FieldID='" & FixWord(strFieldID) & "' AND UserID='" & FixWord(strUserID) & "' AND ModuleID='" & Val(lngModuleID) & "' AND UniqueID='" & FixWord(strUniqueID) & "'")
+        Dim objData As DataSet = cDBO.ExecuteSQL(1, "SELECT FieldValue FROM CustomFieldUsers WHERE FieldID='" & FixWord(strFieldID) & "' AND UserID='" & FixWord(strUserID) & "' AND ModuleID='" & lngModuleID & "' AND UniqueID='" & FixWord(strUniqueID) & "'")
         If objData IsNot Nothing AndAlso objData.Tables(0).Rows.Count > 0 Then strValue = openNull(objData.Tables(0).Rows(0)("FieldValue"), False)
         If objData IsNot Nothing Then objData.Dispose()
         Return strValue
@@ -91,7 +91,7 @@ Partial Public Class clsFunctions
 
     ''' <summary>The fields of a module that may be shown on a record, in order (not Write Only or Encrypted).</summary>
     Private Function Custom_Fields_Shown(ByVal lngModuleID As Long, ByVal strExtra As String) As DataSet
-        Return cDBO.ExecuteSQL(1, "SELECT * FROM CustomFields WHERE ModuleIDs LIKE '%|" & Val(lngModuleID) & "|%' AND (PortalIDs LIKE '%|" & intPortalID & "|%' OR PortalIDs LIKE '%|-1|%') AND FieldType <> 'WO' AND FieldType <> 'HA'" & strExtra & " ORDER BY Weight,FieldName")
+        Return cDBO.ExecuteSQL(1, "SELECT * FROM CustomFields WHERE ModuleIDs LIKE '%|" & lngModuleID & "|%' AND (PortalIDs LIKE '%|" & intPortalID & "|%' OR PortalIDs LIKE '%|-1|%') AND FieldType <> 'WO' AND FieldType <> 'HA'" & strExtra & " ORDER BY Weight,FieldName")
     End Function
 
     ''' <summary>A record's answers as "Field Name: answer" lines, with section headings.</summary>
@@ -166,7 +166,7 @@ Partial Public Class clsFunctions
     ''' <summary>The searchable fields of a module with a posted search value, as FieldID -> value.</summary>
     Private Function Custom_Fields_Searched(ByVal lngModuleID As Long) As List(Of KeyValuePair(Of String, String))
         Dim objList As New List(Of KeyValuePair(Of String, String))
-        Dim objFields As DataSet = cDBO.ExecuteSQL(1, "SELECT FieldID FROM CustomFields WHERE ModuleIDs LIKE '%|" & Val(lngModuleID) & "|%' AND Searchable='1' ORDER BY Weight,FieldName")
+        Dim objFields As DataSet = cDBO.ExecuteSQL(1, "SELECT FieldID FROM CustomFields WHERE ModuleIDs LIKE '%|" & lngModuleID & "|%' AND Searchable='1' ORDER BY Weight,FieldName")
         If objFields Is Nothing Then Return objList
         For Each objRow As DataRow In objFields.Tables(0).Rows
             Dim strValue As String = Request("Custom" & openNull(objRow("FieldID"), False), True)
@@ -190,7 +190,7 @@ Partial Public Class clsFunctions
     Public Function Custom_Fields_Where_Clause(ByVal lngModuleID As Long, ByVal strIDColumn As String, Optional ByVal strExtra As String = "") As String
         Dim objSearched As List(Of KeyValuePair(Of String, String)) = Custom_Fields_Searched(lngModuleID)
         If objSearched.Count = 0 Then Return ""
-        Dim strWhere As String = " AND CF.ModuleID='" & Val(lngModuleID) & "' AND " & IIf(strIDColumn.EndsWith("UserID", StringComparison.OrdinalIgnoreCase), "CF.UserID=", "CF.UniqueID=") & strIDColumn
+        Dim strWhere As String = " AND CF.ModuleID='" & lngModuleID & "' AND " & IIf(strIDColumn.EndsWith("UserID", StringComparison.OrdinalIgnoreCase), "CF.UserID=", "CF.UniqueID=") & strIDColumn
         For i As Integer = 0 To objSearched.Count - 1
             Dim strMatch As String = ""
             For Each strValue As String In Split(objSearched(i).Value, ",")
@@ -251,12 +251,12 @@ Partial Public Class clsFunctions
             Case 37 : Return "/cwadmin/admelearning.aspx?DoAction=ManageCourses"
             Case 39 : Return "/cwadmin/admaffiliate.aspx?ModuleID=39"
         End Select
-        Dim objData As DataSet = cDBO.ExecuteSQL(1, "SELECT AdminPageName FROM ModulesNPages WHERE ModuleID='" & Val(lngModuleID) & "' AND AdminPageName <> ''")
+        Dim objData As DataSet = cDBO.ExecuteSQL(1, "SELECT AdminPageName FROM ModulesNPages WHERE ModuleID='" & lngModuleID & "' AND AdminPageName <> ''")
         If objData IsNot Nothing AndAlso objData.Tables(0).Rows.Count > 0 Then strPage = openNull(objData.Tables(0).Rows(0)("AdminPageName"), False)
         If objData IsNot Nothing Then objData.Dispose()
         If strPage = "" Then strPage = "/cwadmin/default.aspx"
         If Not strPage.StartsWith("/") Then strPage = "/cwadmin/" & strPage
-        Return strPage & "?ModuleID=" & Val(lngModuleID)
+        Return strPage & "?ModuleID=" & lngModuleID
     End Function
 
     ''' <summary>The filter fields of a module that have a value in this request.</summary>
@@ -352,7 +352,7 @@ Partial Public Class clsFunctions
         S.Send("<script type=""text/javascript"" language=""JavaScript"">")
         S.Send("function openFilter(){")
         S.Send("if (document.getElementById('filterDropdown').innerHTML==''){")
-        S.Send("document.getElementById('filterDropdown').innerHTML='<iframe id=""filterframe"" width=""280"" height=""320"" name=""filterframe"" src=""/cwadmin/filter.aspx?ModuleID=" & Val(lngModuleID) & "&PortalID=" & intPortalID & """></iframe>';")
+        S.Send("document.getElementById('filterDropdown').innerHTML='<iframe id=""filterframe"" width=""280"" height=""320"" name=""filterframe"" src=""/cwadmin/filter.aspx?ModuleID=" & lngModuleID & "&PortalID=" & intPortalID & """></iframe>';")
         S.Send("} else {document.getElementById('filterDropdown').innerHTML='';}")
         S.Send("}")
         S.Send("</script>")
@@ -393,7 +393,7 @@ Partial Public Class clsFunctions
     Public Function Pricing_Select_Tables_SQL(ByVal strIDColumn As String, ByVal lngModuleID As Long, Optional ByVal bZero As Boolean = False) As String
         Dim strSQL As String = ""
         For Each strColumn As String In {"Featured", "BoldTitle", "Highlight"}
-            Dim strSelect As String = "(SELECT TOP 1 " & strColumn & " FROM PricingOptions WHERE ModuleID='" & Val(lngModuleID) & "' AND UniqueID=" & strIDColumn & ")"
+            Dim strSelect As String = "(SELECT TOP 1 " & strColumn & " FROM PricingOptions WHERE ModuleID='" & lngModuleID & "' AND UniqueID=" & strIDColumn & ")"
             strSQL &= IIf(strSQL = "", "", ",") & IIf(bZero, "ISNULL(" & strSelect & ",0)", strSelect) & " AS " & strColumn
         Next
         Return strSQL
@@ -402,7 +402,7 @@ Partial Public Class clsFunctions
     ''' <summary>The module's active plans as a choice (PlanID) for the record's form; "" when it has none.</summary>
     Public Function Pricing_Show(ByVal lngModuleID As Long, ByVal strRecordID As String) As String
         Dim S As New StringBlock
-        Dim objPlans As DataSet = cDBO.ExecuteSQL(1, "SELECT ProductID,ProductName,UnitPrice,RecurringPrice,RecurringCycle,Description FROM ShopProducts WHERE ModuleID='" & Val(lngModuleID) & "' AND Active='1' ORDER BY UnitPrice,ProductName")
+        Dim objPlans As DataSet = cDBO.ExecuteSQL(1, "SELECT ProductID,ProductName,UnitPrice,RecurringPrice,RecurringCycle,Description FROM ShopProducts WHERE ModuleID='" & lngModuleID & "' AND Active='1' ORDER BY UnitPrice,ProductName")
         If objPlans Is Nothing Then Return ""
         If objPlans.Tables(0).Rows.Count > 0 Then
             S.Send("<label>" & LangText("Listing Options", True) & "</label><br/>")
@@ -423,7 +423,7 @@ Partial Public Class clsFunctions
     ''' </summary>
     Public Sub Pricing_Add_To_Cart(ByVal lngModuleID As Long, ByVal strRecordID As String)
         If Request("PlanID", True) = "" Then Exit Sub
-        Dim objPlan As DataSet = cDBO.ExecuteSQL(1, "SELECT * FROM ShopProducts WHERE ProductID='" & FixWord(Request("PlanID", True)) & "' AND ModuleID='" & Val(lngModuleID) & "' AND Active='1'")
+        Dim objPlan As DataSet = cDBO.ExecuteSQL(1, "SELECT * FROM ShopProducts WHERE ProductID='" & FixWord(Request("PlanID", True)) & "' AND ModuleID='" & lngModuleID & "' AND Active='1'")
         If objPlan Is Nothing OrElse objPlan.Tables(0).Rows.Count = 0 Then Exit Sub
         Dim objRow As DataRow = objPlan.Tables(0).Rows(0)
         If Format_Double(objRow("UnitPrice")) = 0 And Format_Double(objRow("RecurringPrice")) = 0 Then
@@ -436,8 +436,8 @@ Partial Public Class clsFunctions
 
     ''' <summary>Gives a record the options of a plan (its ShortDesc settings).</summary>
     Private Sub Pricing_Apply(ByVal lngModuleID As Long, ByVal strRecordID As String, ByVal strPlanXML As String)
-        cDBO.ExecuteSQL(0, "DELETE FROM PricingOptions WHERE ModuleID='" & Val(lngModuleID) & "' AND UniqueID='" & FixWord(strRecordID) & "'")
-        cDBO.ExecuteSQL(0, "INSERT INTO PricingOptions (ModuleID,UniqueID,Featured,BoldTitle,Highlight) VALUES('" & Val(lngModuleID) & "','" & FixWord(strRecordID) & "','" & IIf(UCase(ParseXML("FEATURED", strPlanXML)) = "YES", 1, 0) & "','" & IIf(UCase(ParseXML("BOLDTITLE", strPlanXML)) = "YES", 1, 0) & "','" & IIf(UCase(ParseXML("HIGHLIGHT", strPlanXML)) = "YES", 1, 0) & "')")
+        cDBO.ExecuteSQL(0, "DELETE FROM PricingOptions WHERE ModuleID='" & lngModuleID & "' AND UniqueID='" & FixWord(strRecordID) & "'")
+        cDBO.ExecuteSQL(0, "INSERT INTO PricingOptions (ModuleID,UniqueID,Featured,BoldTitle,Highlight) VALUES('" & lngModuleID & "','" & FixWord(strRecordID) & "','" & IIf(UCase(ParseXML("FEATURED", strPlanXML)) = "YES", 1, 0) & "','" & IIf(UCase(ParseXML("BOLDTITLE", strPlanXML)) = "YES", 1, 0) & "','" & IIf(UCase(ParseXML("HIGHLIGHT", strPlanXML)) = "YES", 1, 0) & "')")
     End Sub
 
     ''' <summary>Adds a line to the session's open invoice (opened here when there is none).</summary>
@@ -452,12 +452,12 @@ Partial Public Class clsFunctions
         ElseIf dblRecurringPrice > 0 Then
             cDBO.ExecuteSQL(0, "UPDATE Invoices SET isRecurring='1' WHERE InvoiceID='" & FixWord(strInvoiceID) & "'")
         End If
-        cDBO.ExecuteSQL(0, "INSERT INTO Invoices_Products (InvoiceProductID,InvoiceID,ProductID,ModuleID,ProductName,UnitPrice,RecurringPrice,RecurringCycle,isRecurring,Handling,Quantity,LinkID,PortalID) VALUES('" & GetIdentity() & "','" & FixWord(strInvoiceID) & "','" & Val(strProductID) & "','" & Val(lngModuleID) & "','" & FixWord(strName) & "','" & dblPrice & "','" & dblRecurringPrice & "','" & FixWord(strCycle) & "','" & IIf(dblRecurringPrice > 0, 1, 0) & "','0','1','" & Val(strLinkID) & "','" & intPortalID & "')")
+        cDBO.ExecuteSQL(0, "INSERT INTO Invoices_Products (InvoiceProductID,InvoiceID,ProductID,ModuleID,ProductName,UnitPrice,RecurringPrice,RecurringCycle,isRecurring,Handling,Quantity,LinkID,PortalID) VALUES('" & GetIdentity() & "','" & FixWord(strInvoiceID) & "','" & Val(strProductID) & "','" & lngModuleID & "','" & FixWord(strName) & "','" & dblPrice & "','" & dblRecurringPrice & "','" & FixWord(strCycle) & "','" & IIf(dblRecurringPrice > 0, 1, 0) & "','0','1','" & Val(strLinkID) & "','" & intPortalID & "')")
     End Sub
 
     ''' <summary>The address that puts a shop product or plan in the cart (addcart.aspx), for record strLinkID, coming back here.</summary>
     Public Function Add_Cart(ByVal objProductID As Object, ByVal lngModuleID As Long, Optional ByVal strLinkID As String = "") As String
-        Return "addcart.aspx?ProductID=" & clsEncoding.UrlEncode(openNull(objProductID, False)) & "&ModuleID=" & Val(lngModuleID) & IIf(strLinkID <> "", "&LinkID=" & clsEncoding.UrlEncode(strLinkID), "") & "&ContinueURL=" & clsEncoding.UrlEncode(HttpContext.Current.Request.RawUrl)
+        Return "addcart.aspx?ProductID=" & clsEncoding.UrlEncode(openNull(objProductID, False)) & "&ModuleID=" & lngModuleID & IIf(strLinkID <> "", "&LinkID=" & clsEncoding.UrlEncode(strLinkID), "") & "&ContinueURL=" & clsEncoding.UrlEncode(HttpContext.Current.Request.RawUrl)
     End Function
 
     ''' <summary>
@@ -467,7 +467,7 @@ Partial Public Class clsFunctions
     ''' </summary>
     Public Function Add_Cart_Item(ByVal objItem As Object, ByVal intQuantity As Integer, ByVal dblPrice As Double, ByVal dblHandling As Double, ByVal objRecurringPrice As Object, ByVal strCycle As String, ByVal lngModuleID As Long, Optional ByVal objProductID As Object = Nothing, Optional ByVal objLinkID As Object = Nothing) As String
         Return "addcart.aspx?Item=" & clsEncoding.UrlEncode(openNull(objItem, False)) & "&Quantity=" & intQuantity & "&Price=" & dblPrice.ToString(Globalization.CultureInfo.InvariantCulture) &
-            "&RecurringPrice=" & Format_Double(objRecurringPrice).ToString(Globalization.CultureInfo.InvariantCulture) & "&RecurringCycle=" & clsEncoding.UrlEncode(strCycle) & "&ModuleID=" & Val(lngModuleID) &
+            "&RecurringPrice=" & Format_Double(objRecurringPrice).ToString(Globalization.CultureInfo.InvariantCulture) & "&RecurringCycle=" & clsEncoding.UrlEncode(strCycle) & "&ModuleID=" & lngModuleID &
             IIf(openNull(objProductID, False) <> "", "&AddProductId=" & clsEncoding.UrlEncode(openNull(objProductID, False)), "") & IIf(openNull(objLinkID, False) <> "", "&LinkID=" & clsEncoding.UrlEncode(openNull(objLinkID, False)), "") &
             "&ContinueURL=" & clsEncoding.UrlEncode(HttpContext.Current.Request.RawUrl)
     End Function
@@ -479,7 +479,7 @@ Partial Public Class clsFunctions
     ''' <summary>The current visitor's ratings of an item (by user, or by IP address when not logged in).</summary>
     Private Function Rating_Find(ByVal lngModuleID As Long, ByVal objUniqueID As Object, ByVal strRateUserID As String, ByVal bStars As Boolean) As Boolean
         Dim strUserID As String = Session_User_ID()
-        Dim objData As DataSet = cDBO.ExecuteSQL(1, "SELECT ModuleID FROM Ratings WHERE ModuleID='" & Val(lngModuleID) & "' AND UniqueID='" & FixWord(objUniqueID) & "' AND RateUserID='" & FixWord(strRateUserID) & "' AND Rating" & IIf(bStars, ">", "=") & "0 AND " &
+        Dim objData As DataSet = cDBO.ExecuteSQL(1, "SELECT ModuleID FROM Ratings WHERE ModuleID='" & lngModuleID & "' AND UniqueID='" & FixWord(objUniqueID) & "' AND RateUserID='" & FixWord(strRateUserID) & "' AND Rating" & IIf(bStars, ">", "=") & "0 AND " &
             IIf(strUserID <> "", "UserID='" & FixWord(strUserID) & "'", "UserID='' AND IPAddress='" & FixWord(GetUserIP()) & "'"))
         Dim bFound As Boolean = objData IsNot Nothing AndAlso objData.Tables(0).Rows.Count > 0
         If objData IsNot Nothing Then objData.Dispose()
@@ -487,7 +487,7 @@ Partial Public Class clsFunctions
     End Function
 
     Private Sub Rating_Insert(ByVal lngModuleID As Long, ByVal objUniqueID As Object, ByVal strRateUserID As String, ByVal intRating As Integer)
-        cDBO.ExecuteSQL(0, "INSERT INTO Ratings (UserID,ModuleID,UniqueID,RateUserID,Rating,IPAddress,DatePosted) VALUES('" & FixWord(Session_User_ID()) & "','" & Val(lngModuleID) & "','" & FixWord(objUniqueID) & "','" & FixWord(strRateUserID) & "','" & intRating & "','" & FixWord(GetUserIP()) & "','" & Format_Date(Now(), 2, 0) & "')")
+        cDBO.ExecuteSQL(0, "INSERT INTO Ratings (UserID,ModuleID,UniqueID,RateUserID,Rating,IPAddress,DatePosted) VALUES('" & FixWord(Session_User_ID()) & "','" & lngModuleID & "','" & FixWord(objUniqueID) & "','" & FixWord(strRateUserID) & "','" & intRating & "','" & FixWord(GetUserIP()) & "','" & Format_Date(Now(), 2, 0) & "')")
     End Sub
 
     ''' <summary>True when the visitor has already voted for the item (of user strRateUserID, when given); also the session's own mark.</summary>
@@ -566,7 +566,7 @@ Partial Public Class clsFunctions
         Dim S As New StringBlock
         Dim lngCounts(5) As Long
         Dim lngTotal As Long = 0
-        Dim objData As DataSet = cDBO.ExecuteSQL(1, "SELECT Rating FROM Ratings WHERE ModuleID='" & Val(lngModuleID) & "' AND UniqueID='" & FixWord(strUniqueID) & "' AND Rating>0")
+        Dim objData As DataSet = cDBO.ExecuteSQL(1, "SELECT Rating FROM Ratings WHERE ModuleID='" & lngModuleID & "' AND UniqueID='" & FixWord(strUniqueID) & "' AND Rating>0")
         If objData IsNot Nothing Then
             For Each objRow As DataRow In objData.Tables(0).Rows
                 Dim intRating As Integer = CInt(Val(openNull(objRow("Rating"), False)))
@@ -593,7 +593,7 @@ Partial Public Class clsFunctions
         Dim strUserID As String = openNull(objUserID, False)
         If strUserID = "" Then strUserID = Session_User_ID()
         If strIPAddress = "" Then strIPAddress = GetUserIP()
-        cDBO.ExecuteSQL(0, "INSERT INTO Activities (ActivityID,UserID,ActType,DatePosted,ModuleID,Description,IPAddress,UniqueID) VALUES('" & GetIdentity() & "','" & FixWord(strUserID) & "','" & FixWord(strActType) & "','" & Format_Date(Now(), 2, 0) & "','" & Val(lngModuleID) & "','" & FixWord(strDescription) & "','" & FixWord(strIPAddress) & "','" & Val(strUniqueID) & "')")
+        cDBO.ExecuteSQL(0, "INSERT INTO Activities (ActivityID,UserID,ActType,DatePosted,ModuleID,Description,IPAddress,UniqueID) VALUES('" & GetIdentity() & "','" & FixWord(strUserID) & "','" & FixWord(strActType) & "','" & Format_Date(Now(), 2, 0) & "','" & lngModuleID & "','" & FixWord(strDescription) & "','" & FixWord(strIPAddress) & "','" & Val(strUniqueID) & "')")
     End Sub
 
     ''' <summary>An activity's text with [[Username]] and [[UserID]] filled in for its user.</summary>

@@ -171,7 +171,7 @@ Partial Public Class clsFunctions
             strWhere = strWhere & " AND (" & strFeatured & ")"
         End If
 
-        Return "SELECT TOP " & CLng(intTop) & " " & strColumns & " FROM " & strFrom & " WHERE " & strWhere & " ORDER BY " & strOrder
+        Return "SELECT TOP " & intTop & " " & strColumns & " FROM " & strFrom & " WHERE " & strWhere & " ORDER BY " & strOrder
     End Function
 
     ''' <summary>"a|%|b|$$|1|%|2" as names and values: names before "|$$|", values after, both split by "|%|".</summary>

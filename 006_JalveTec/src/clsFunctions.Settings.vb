@@ -183,7 +183,7 @@ Partial Public Class clsFunctions
             strXML = CStr(objItems(strItem))
         Else
             strXML = ""
-            Dim objData As DataSet = cDBO.ExecuteSQL(1, "SELECT ScriptText FROM PortalScripts WHERE PortalID='" & Val(intPortalID) & "' AND ScriptType='SETTINGS'")
+            Dim objData As DataSet = cDBO.ExecuteSQL(1, "SELECT ScriptText FROM PortalScripts WHERE PortalID='" & intPortalID & "' AND ScriptType='SETTINGS'")
             If objData IsNot Nothing AndAlso objData.Tables.Count > 0 AndAlso objData.Tables(0).Rows.Count > 0 Then
                 strXML = openNull(objData.Tables(0).Rows(0)("ScriptText"), False)
             End If
@@ -310,7 +310,7 @@ Partial Public Class clsFunctions
     Public Function GetSiteDomain() As String
         If intPortalID > 0 Then
             Dim strDomain As String = ""
-            Dim objData As DataSet = cDBO.ExecuteSQL(1, "SELECT DomainName FROM Portals WHERE PortalID='" & Val(intPortalID) & "'")
+            Dim objData As DataSet = cDBO.ExecuteSQL(1, "SELECT DomainName FROM Portals WHERE PortalID='" & intPortalID & "'")
             If objData IsNot Nothing AndAlso objData.Tables.Count > 0 AndAlso objData.Tables(0).Rows.Count > 0 Then
                 strDomain = Trim(openNull(objData.Tables(0).Rows(0)("DomainName"), False))
             End If
@@ -526,7 +526,7 @@ Partial Public Class clsFunctions
         Dim objData As DataSet
         Dim strName As String = ""
         If bPortal AndAlso intPortalID > 0 Then
-            objData = cDBO.ExecuteSQL(1, "SELECT LinkText FROM PortalPages WHERE PortalID='" & Val(intPortalID) & "' AND PageID='" & Val(lngModuleID) & "'")
+            objData = cDBO.ExecuteSQL(1, "SELECT LinkText FROM PortalPages WHERE PortalID='" & intPortalID & "' AND PageID='" & Val(lngModuleID) & "'")
             If objData IsNot Nothing AndAlso objData.Tables(0).Rows.Count > 0 Then strName = openNull(objData.Tables(0).Rows(0)("LinkText"), False)
         End If
         If strName = "" Then
@@ -640,7 +640,7 @@ Partial Public Class clsFunctions
         Get
             If intPortalID = 0 Then Return "/"
             Dim strName As String = ""
-            Dim objData As DataSet = cDBO.ExecuteSQL(1, "SELECT ISAPIURL FROM ISAPI WHERE UniqueID='" & Val(intPortalID) & "' AND ModuleID='60' AND ViewPage='0'")
+            Dim objData As DataSet = cDBO.ExecuteSQL(1, "SELECT ISAPIURL FROM ISAPI WHERE UniqueID='" & intPortalID & "' AND ModuleID='60' AND ViewPage='0'")
             If objData IsNot Nothing AndAlso objData.Tables(0).Rows.Count > 0 Then strName = openNull(objData.Tables(0).Rows(0)("ISAPIURL"), False)
             If strName <> "" Then Return "/" & LCase(strName) & "/"
             Return "/portals/" & intPortalID & "/"
@@ -649,7 +649,7 @@ Partial Public Class clsFunctions
 
     ''' <summary>A select column "(...) AS ISAPIURL" giving a record's friendly name; with bPortal only the current portal's; intViewPage 1 a portal page's (module 60).</summary>
     Public Function ISAPI_SQL_Select(ByVal strIDColumn As String, Optional ByVal lngModuleID As Long = 0, Optional ByVal bPortal As Boolean = False, Optional ByVal intViewPage As Integer = 0) As String
-        Return "(SELECT TOP 1 ISAPIURL FROM ISAPI WHERE ISAPI.UniqueID=" & strIDColumn & " AND ISAPI.ModuleID='" & lngModuleID & "' AND ISAPI.ViewPage='" & intViewPage & "'" & IIf(bPortal, " AND ISAPI.PortalID='" & Val(intPortalID) & "'", "") & ") AS ISAPIURL"
+        Return "(SELECT TOP 1 ISAPIURL FROM ISAPI WHERE ISAPI.UniqueID=" & strIDColumn & " AND ISAPI.ModuleID='" & lngModuleID & "' AND ISAPI.ViewPage='" & intViewPage & "'" & IIf(bPortal, " AND ISAPI.PortalID='" & intPortalID & "'", "") & ") AS ISAPIURL"
     End Function
 
     ''' <summary>

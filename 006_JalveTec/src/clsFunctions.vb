@@ -13,7 +13,6 @@ Partial Public Class clsFunctions
 
         If HttpContext.Current Is Nothing Then Return ""
         objRequest = HttpContext.Current.Request
-        strName = CStr(strName)
 
         strValue = objRequest.QueryString(strName)
         If strValue Is Nothing Then strValue = objRequest.Form(strName)
