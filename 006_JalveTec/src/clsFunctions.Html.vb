@@ -8,19 +8,15 @@ Partial Public Class clsFunctions
 
 #Region " Helpers"
 
-    Private Function Html_Text(ByVal objValue As Object) As String
-        Return openNull(objValue, False)
-    End Function
-
     Private Function Html_Attr(ByVal strName As String, ByVal objValue As Object) As String
-        Dim strValue As String = Html_Text(objValue)
+        Dim strValue As String = openNull(objValue, False)
         If strValue = "" Then Return ""
         Return " " & strName & "=""" & HttpUtility.HtmlAttributeEncode(strValue) & """"
     End Function
 
     ' Sizes given as bare numbers are pixels; "100%" or "20em" stay as written.
     Private Function Html_Size(ByVal objValue As Object) As String
-        Dim strValue As String = Trim(Html_Text(objValue))
+        Dim strValue As String = Trim(openNull(objValue, False))
         If strValue <> "" AndAlso IsNumeric(strValue) Then strValue &= "px"
         Return strValue
     End Function
@@ -92,7 +88,7 @@ Partial Public Class clsFunctions
     ''' </summary>
     Public Function drawColumn(ByVal intColumn As Integer, Optional ByVal lngRow As Long = 0, Optional ByVal objContent As Object = Nothing, Optional ByVal bHeader As Object = Nothing, Optional ByVal strAfter As String = "", Optional ByVal intColSpan As Integer = 0, Optional ByVal strLink As String = "", Optional ByVal strClick As String = "", Optional ByVal strWidth As String = "", Optional ByVal strAlign As String = "", Optional ByVal bStyled As Boolean = True, Optional ByVal strClass As String = "", Optional ByVal strHeight As String = "", Optional ByVal strAttributes As String = "", Optional ByVal strID As String = "") As String
         Dim isHeader As Boolean = Html_Bool(bHeader, lngRow = 0)
-        Dim strContent As String = Html_Text(objContent)
+        Dim strContent As String = openNull(objContent, False)
         Dim strURL As String = IIf(strLink <> "", strLink, strClick)
 
         If strClass = "" Then
@@ -127,7 +123,7 @@ Partial Public Class clsFunctions
 
     ''' <summary>The title row of a table; an RSS address puts the feed icon beside the title.</summary>
     Public Function drawTitleBar(ByVal strTitle As String, Optional ByVal objColSpan As Object = Nothing, Optional ByVal strRSS As String = "", Optional ByVal bTranslate As Boolean = True, Optional ByVal strClass As String = "", Optional ByVal bBold As Boolean = True) As String
-        Dim intColSpan As Integer = CInt(Val(Html_Text(objColSpan)))
+        Dim intColSpan As Integer = CInt(Val(openNull(objColSpan, False)))
         Dim strText As String = IIf(bTranslate, LangText(strTitle, True), strTitle)
 
         Return "<tr class=""" & IIf(strClass <> "", strClass, "TableTitle") & """><td width=""100%""" & IIf(intColSpan > 1, " colspan=""" & intColSpan & """", "") & ">" & _
@@ -135,7 +131,7 @@ Partial Public Class clsFunctions
     End Function
 
     Public Function drawHeading(ByVal objText As Object, Optional ByVal bTranslate As Boolean = True) As String
-        Return "<div class=""SectionTitle"">" & IIf(bTranslate, LangText(Html_Text(objText), True), Html_Text(objText)) & "</div>"
+        Return "<div class=""SectionTitle"">" & IIf(bTranslate, LangText(openNull(objText, False), True), openNull(objText, False)) & "</div>"
     End Function
 
     ''' <summary>
@@ -152,7 +148,7 @@ Partial Public Class clsFunctions
         sb.Send("<td align=""right"">" & LangText("With selected:", True) & " <select name=""" & strField & """ id=""" & strField & """ class=""Dropdown"">")
         sb.Send(Html_Option("", LangText("Choose One...", True), True))
         For i = 0 To arrTexts.Count - 1
-            sb.Send(Html_Option(Html_Text(arrValues(i)), LangText(Html_Text(arrTexts(i)), True), False))
+            sb.Send(Html_Option(openNull(arrValues(i), False), LangText(openNull(arrTexts(i), False), True), False))
         Next
         sb.Send("</select> " & InsButton("Go", "javascript:if(document." & strForm & "." & strField & ".value != ''){document." & strForm & ".submit();}") & "</td>")
         sb.Send("</tr></table>")
@@ -201,7 +197,7 @@ Partial Public Class clsFunctions
     End Function
 
     Public Function makeLabel(ByVal objText As Object, Optional ByVal objRequired As Object = Nothing, Optional ByVal objTranslate As Object = Nothing, Optional ByVal objBold As Object = Nothing, Optional ByVal objBreak As Object = Nothing, Optional ByVal strClass As String = "", Optional ByVal strFor As String = "", Optional ByVal strHelp As String = "") As String
-        Dim strText As String = Html_Text(objText)
+        Dim strText As String = openNull(objText, False)
         If Html_Bool(objTranslate, True) Then strText = LangText(strText, True)
         If Html_Bool(objBold, False) Then strText = "<b>" & strText & "</b>"
         Return "<label class=""" & IIf(strClass <> "", strClass, "formLabel") & """" & Html_Attr("for", strFor) & Html_Attr("title", IIf(strHelp <> "", LangText(strHelp, True), "")) & ">" & _
@@ -210,11 +206,11 @@ Partial Public Class clsFunctions
 
     ''' <summary>A hidden field; its id is strID or, as the text boxes', its name (the pages' scripts find it by that).</summary>
     Public Function insHidden(ByVal objName As Object, Optional ByVal objValue As Object = Nothing, Optional ByVal strID As String = "") As String
-        Return "<input type=""hidden"" name=""" & Html_Text(objName) & """ value=""" & HttpUtility.HtmlAttributeEncode(Html_Text(objValue)) & """" & Html_Attr("id", IIf(strID <> "", strID, Html_Text(objName))) & "/>"
+        Return "<input type=""hidden"" name=""" & openNull(objName, False) & """ value=""" & HttpUtility.HtmlAttributeEncode(openNull(objValue, False)) & """" & Html_Attr("id", IIf(strID <> "", strID, openNull(objName, False))) & "/>"
     End Function
 
     Public Function insTextbox(ByVal objName As Object, ByVal objWidth As Object, ByVal objMaxLength As Object, Optional ByVal objValue As Object = Nothing, Optional ByVal strClass As String = "", Optional ByVal strChange As String = "", Optional ByVal strStyle As String = "", Optional ByVal strKeyUp As String = "", Optional ByVal strAttributes As String = "", Optional ByVal strID As String = "") As String
-        Return "<input type=""text"" name=""" & Html_Text(objName) & """ id=""" & IIf(strID <> "", strID, Html_Text(objName)) & """ value=""" & HttpUtility.HtmlAttributeEncode(Html_Text(objValue)) & """" & _
+        Return "<input type=""text"" name=""" & openNull(objName, False) & """ id=""" & IIf(strID <> "", strID, openNull(objName, False)) & """ value=""" & HttpUtility.HtmlAttributeEncode(openNull(objValue, False)) & """" & _
             Html_Attr("maxlength", objMaxLength) & " class=""" & IIf(strClass <> "", strClass, "Textbox") & """ style=""width:" & Html_Size(objWidth) & ";" & strStyle & """" & _
             Html_Attr("onchange", strChange) & Html_Attr("onkeyup", strKeyUp) & IIf(strAttributes <> "", " " & Trim(strAttributes), "") & "/>"
     End Function
@@ -226,7 +222,7 @@ Partial Public Class clsFunctions
 
     Public Function insTextarea(ByVal strName As String, ByVal objWidth As Object, ByVal objHeight As Object, Optional ByVal objValue As Object = Nothing, Optional ByVal strChange As String = "") As String
         Return "<textarea name=""" & strName & """ id=""" & strName & """ class=""Textbox"" rows=""4"" cols=""40"" style=""width:" & Html_Size(objWidth) & ";height:" & Html_Size(objHeight) & ";""" & _
-            Html_Attr("onchange", strChange) & ">" & HttpUtility.HtmlEncode(Html_Text(objValue)) & "</textarea>"
+            Html_Attr("onchange", strChange) & ">" & HttpUtility.HtmlEncode(openNull(objValue, False)) & "</textarea>"
     End Function
 
     ''' <summary>
@@ -235,7 +231,7 @@ Partial Public Class clsFunctions
     ''' strToolbar, the asset manager page for images, the editor's number on the page and options.
     ''' </summary>
     Public Function insWYSIWYG(ByVal strName As String, ByVal objWidth As Object, ByVal objHeight As Object, Optional ByVal strToolbar As String = "", Optional ByVal strValue As String = "", Optional ByVal bAdmin As Boolean = False, Optional ByVal strAssets As String = "", Optional ByVal objEditor As Object = Nothing, Optional ByVal bFullPage As Boolean = False, Optional ByVal bSource As Boolean = False, Optional ByVal objPayPal As Object = Nothing) As String
-        Dim strEditor As String = IIf(Html_Text(objEditor) <> "", Html_Text(objEditor), "1")
+        Dim strEditor As String = IIf(openNull(objEditor, False) <> "", openNull(objEditor, False), "1")
         Return "<textarea name=""" & strName & """ id=""" & strName & """ class=""WYSIWYG"" rows=""10"" cols=""60"" style=""width:" & Html_Size(objWidth) & ";height:" & Html_Size(objHeight) & ";"">" & _
             HttpUtility.HtmlEncode(strValue) & "</textarea>" & vbNewLine & _
             "<script type=""text/javascript"" language=""JavaScript"">try{loadWYSIWYG('" & HttpUtility.JavaScriptStringEncode(strName) & "','" & HttpUtility.JavaScriptStringEncode(strToolbar) & "','" & _
@@ -244,12 +240,12 @@ Partial Public Class clsFunctions
     End Function
 
     Public Function insCheckbox(ByVal objName As Object, ByVal objValue As Object, Optional ByVal objChecked As Object = Nothing, Optional ByVal strID As String = "", Optional ByVal strAttributes As String = "") As String
-        Return "<input type=""checkbox"" name=""" & Html_Text(objName) & """ value=""" & HttpUtility.HtmlAttributeEncode(Html_Text(objValue)) & """" & Html_Attr("id", strID) & _
+        Return "<input type=""checkbox"" name=""" & openNull(objName, False) & """ value=""" & HttpUtility.HtmlAttributeEncode(openNull(objValue, False)) & """" & Html_Attr("id", strID) & _
             Html_Checked(objChecked) & IIf(Trim(strAttributes) <> "", " " & Trim(strAttributes), "") & "/>"
     End Function
 
     Public Function insRadio(ByVal objName As Object, ByVal objValue As Object, Optional ByVal objChecked As Object = Nothing, Optional ByVal strAttributes As String = "") As String
-        Return "<input type=""radio"" name=""" & Html_Text(objName) & """ value=""" & HttpUtility.HtmlAttributeEncode(Html_Text(objValue)) & """" & _
+        Return "<input type=""radio"" name=""" & openNull(objName, False) & """ value=""" & HttpUtility.HtmlAttributeEncode(openNull(objValue, False)) & """" & _
             Html_Checked(objChecked) & IIf(Trim(strAttributes) <> "", " " & Trim(strAttributes), "") & "/>"
     End Function
 
@@ -300,7 +296,7 @@ Partial Public Class clsFunctions
 
     Public Function insStateList(ByVal objSelected As Object, ByVal objCountry As Object, Optional ByVal strWidth As String = "") As String
         Dim objComponent As New Global.ElnoVik.JalveTec.clsComponent
-        Return objComponent.insStateList(Html_Text(objSelected), Html_Text(objCountry), strWidth)
+        Return objComponent.insStateList(openNull(objSelected, False), openNull(objCountry, False), strWidth)
     End Function
 
     ''' <summary>The StateBox script and its region lists (the installer's) that the country lists' onchange calls.</summary>
@@ -311,7 +307,7 @@ Partial Public Class clsFunctions
 
     Public Function insCountryList(ByVal objSelected As Object, ByVal strForm As String, ByVal strWidth As String, Optional ByVal strField As String = "Country") As String
         Dim objComponent As New Global.ElnoVik.JalveTec.clsComponent
-        Return objComponent.insCountryList(Html_Text(objSelected), strForm, strWidth, strField)
+        Return objComponent.insCountryList(openNull(objSelected, False), strForm, strWidth, strField)
     End Function
 
     ''' <summary>
@@ -321,7 +317,7 @@ Partial Public Class clsFunctions
     Public Function insPortalSelect(ByVal objSelected As Object, Optional ByVal strName As String = "", Optional ByVal bAll As Boolean = False, Optional ByVal bEveryPortal As Boolean = False) As String
         Dim control As New clsDBOpen
         Dim rsPortals As DataSet
-        Dim strSelected As String = Html_Text(objSelected)
+        Dim strSelected As String = openNull(objSelected, False)
         Dim sb As New StringBlock
 
         If strName = "" Then strName = "PortalID"
@@ -330,7 +326,7 @@ Partial Public Class clsFunctions
         sb.Send(Html_Option("0", Setup(992, "WebsiteName"), Val(strSelected) = 0 And strSelected <> "All"))
         rsPortals = control.ExecuteSQL(1, "SELECT PortalID,PortalTitle FROM Portals" & IIf(bAll, "", " WHERE Active='1'") & " ORDER BY PortalTitle")
         For Each drPortal As DataRow In rsPortals.Tables(0).Rows
-            sb.Send(Html_Option(Html_Text(drPortal("PortalID")), HttpUtility.HtmlEncode(Html_Text(drPortal("PortalTitle"))), Html_Text(drPortal("PortalID")) = strSelected))
+            sb.Send(Html_Option(openNull(drPortal("PortalID"), False), HttpUtility.HtmlEncode(openNull(drPortal("PortalTitle"), False)), openNull(drPortal("PortalID"), False) = strSelected))
         Next
         rsPortals.Dispose()
         sb.Send("</select>")
@@ -343,15 +339,15 @@ Partial Public Class clsFunctions
 
     ''' <summary>A link; the text is translated when bTranslate. bActive False gives the text alone.</summary>
     Public Function insHref(ByVal objURL As Object, ByVal objText As Object, Optional ByVal strTarget As String = "", Optional ByVal bTranslate As Boolean = True, Optional ByVal strClass As String = "", Optional ByVal strClick As String = "", Optional ByVal strID As String = "", Optional ByVal objAttributes As Object = Nothing, Optional ByVal strTitle As String = "", Optional ByVal bActive As Boolean = True, Optional ByVal strRel As String = "") As String
-        Dim strText As String = IIf(bTranslate, LangText(Html_Text(objText), True), Html_Text(objText))
+        Dim strText As String = IIf(bTranslate, LangText(openNull(objText, False), True), openNull(objText, False))
         If Not bActive Then Return strText
-        Return "<a href=""" & HttpUtility.HtmlAttributeEncode(Html_Text(objURL)) & """" & Html_Attr("target", strTarget) & Html_Attr("class", strClass) & Html_Attr("onclick", strClick) & _
-            Html_Attr("id", strID) & Html_Attr("title", strTitle) & Html_Attr("rel", strRel) & Html_Text(objAttributes) & ">" & strText & "</a>"
+        Return "<a href=""" & HttpUtility.HtmlAttributeEncode(openNull(objURL, False)) & """" & Html_Attr("target", strTarget) & Html_Attr("class", strClass) & Html_Attr("onclick", strClick) & _
+            Html_Attr("id", strID) & Html_Attr("title", strTitle) & Html_Attr("rel", strRel) & openNull(objAttributes, False) & ">" & strText & "</a>"
     End Function
 
     ''' <summary>An address as link text: encoded, long ones shortened.</summary>
     Public Function FormatHref(ByVal objURL As Object) As String
-        Dim strURL As String = Html_Text(objURL)
+        Dim strURL As String = openNull(objURL, False)
         If Len(strURL) > 80 Then strURL = Left(strURL, 77) & "..."
         Return HttpUtility.HtmlEncode(strURL)
     End Function
@@ -370,7 +366,7 @@ Partial Public Class clsFunctions
     End Function
 
     Public Function insImage(ByVal strSource As String, ByVal objAlt As Object, Optional ByVal strAlign As String = "", Optional ByVal strClass As String = "", Optional ByVal bTranslate As Boolean = True, Optional ByVal strID As String = "", Optional ByVal strAttributes As String = "") As String
-        Dim strAlt As String = IIf(bTranslate, LangText(Html_Text(objAlt), True), Html_Text(objAlt))
+        Dim strAlt As String = IIf(bTranslate, LangText(openNull(objAlt, False), True), openNull(objAlt, False))
         Return "<img src=""" & HttpUtility.HtmlAttributeEncode(strSource) & """ alt=""" & HttpUtility.HtmlAttributeEncode(strAlt) & """ title=""" & HttpUtility.HtmlAttributeEncode(strAlt) & """" & _
             Html_Attr("align", strAlign) & Html_Attr("class", strClass) & Html_Attr("id", strID) & " border=""0""" & strAttributes & "/>"
     End Function
@@ -381,7 +377,7 @@ Partial Public Class clsFunctions
     ''' original. No file gives the no-photo picture.
     ''' </summary>
     Public Function LoadImage(ByVal objFile As Object, ByVal lngModuleID As Long, ByVal intSize As Integer, Optional ByVal bLink As Boolean = False, Optional ByVal strAlign As String = "", Optional ByVal strAttributes As String = "") As String
-        Dim strFile As String = Html_Text(objFile)
+        Dim strFile As String = openNull(objFile, False)
         Dim strPrefix As String = ""
         Dim strImage As String
 
