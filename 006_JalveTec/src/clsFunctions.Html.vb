@@ -354,9 +354,8 @@ Partial Public Class clsFunctions
 
     ''' <summary>A button: a link styled by class "button", with the skin's icon strIcon from the images' buttons folder.</summary>
     Public Function InsButton(ByVal strLabel As String, ByVal strLink As String, Optional ByVal strIcon As String = "", Optional ByVal strClick As String = "", Optional ByVal strTarget As String = "", Optional ByVal strStyle As String = "", Optional ByVal strID As String = "") As String
-        ' The browser reads a script link as an address: it decodes its %xx before the script runs (the cart's Checkout
-        ' lost its ComeBackTo after the first %26), and a last statement giving a string replaces the page (the
-        ' Checkout ends in ...style.display='none'). %25 and void(0) keep the script as written.
+        ' The browser reads a script link as an address: it decodes its %xx before the script runs, and a last
+        ' statement giving a string replaces the page. %25 and void(0) keep the script as written.
         ' A script link may end as an onclick does (Order Now, Change): "return false;" outside a function stops the script.
         If LCase(strLink).StartsWith("javascript:") AndAlso strLink.TrimEnd().EndsWith("return false;") Then strLink = strLink.TrimEnd().Substring(0, strLink.TrimEnd().Length - 13)
         If LCase(strLink).StartsWith("javascript:") Then strLink = Replace(strLink, "%", "%25") & IIf(strLink.TrimEnd().EndsWith(")"), "", ";void(0)")

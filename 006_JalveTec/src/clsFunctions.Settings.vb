@@ -1,7 +1,7 @@
 ' clsFunctions: settings, text, formatting and site values.
 Partial Public Class clsFunctions
 
-    ' This part's own connection (the module classes call theirs control).
+    ' The class's own connection (the module classes call theirs control).
     Private cDBO As New clsDBOpen
     Private Const SetupItemKey As String = "clsFunctions.SetupXML"
     Private Const PortalSetupItemKey As String = "clsFunctions.PortalSetupXML"
