@@ -215,7 +215,7 @@ Public Class clsPageHandler
     ''' </summary>
     Public Shared Function Skin_Layout(ByVal strModuleHTML As String, ByVal iModuleID As Long) As String
         Dim component As New clsFunctions
-        Dim CLayout As New clsTemplate
+        Dim objTemplate As New clsTemplate
         Dim S As New StringBlock
         Dim strSkin As String = "default"
         Dim strSkinDir As String = component.GetDirValue("SkinsDir", False)
@@ -225,7 +225,7 @@ Public Class clsPageHandler
             If IO.Directory.Exists(IO.Path.Combine(strSkinDir.Replace("\"c, IO.Path.DirectorySeparatorChar), IO.Path.GetFileName(CStr(HttpContext.Current.Session("UserSkin"))), "layout")) Then strSkin = IO.Path.GetFileName(CStr(HttpContext.Current.Session("UserSkin")))
         End If
 
-        arrHeader = Split(CLayout.USR_Page_SEO(iModuleID, ""), "|$$|")
+        arrHeader = Split(objTemplate.USR_Page_SEO(iModuleID, ""), "|$$|")
         ReDim Preserve arrHeader(2)
 
         S.Send("<!DOCTYPE html PUBLIC ""-//W3C//DTD XHTML 1.0 Transitional//EN"" ""http://www.w3.org/TR/xhtml1/DTD/xhtml1-transitional.dtd"">")
@@ -244,12 +244,12 @@ Public Class clsPageHandler
         S.Send("<link rel=""alternate"" type=""application/rss+xml"" title=""Latest News"" href=""rss.aspx?DoAction=News"" />")
         S.Send("</head>")
         S.Send("<body>")
-        S.Send("<span id=""idPageLoad"">" & CLayout.User_Page_Stats(iModuleID) & "</span>")
+        S.Send("<span id=""idPageLoad"">" & objTemplate.User_Page_Stats(iModuleID) & "</span>")
         S.Send("<div class=""contentstyle"" id=""ajaxpublic"" style=""display:none""><iframe id=""ajaxpublicframe"" name=""ajaxpublicframe"" style=""overflow: visible; width: 0px; height: 0px"" marginwidth=""0"" marginheight=""0"" src="""" frameborder=""0"" scrolling=""no""></iframe></div>")
         S.Send("<div style=""position:absolute;display:none;"" id=""ajaxpublicalert""></div>")
         S.Send(Skin_Part(strSkinDir & strSkin & "\layout\header.html", iModuleID, arrHeader(0)))
-        S.Send("<span id=""idModuleMenu"">" & CLayout.Menu_User_Top_Menu(iModuleID) & "</span>")
-        S.Send("<span id=""idPageContent"">" & If(iModuleID = 0, "", CLayout.REP_Page_Text(iModuleID)) & "</span>")   ' a site page (module 0) writes its own text
+        S.Send("<span id=""idModuleMenu"">" & objTemplate.Menu_User_Top_Menu(iModuleID) & "</span>")
+        S.Send("<span id=""idPageContent"">" & If(iModuleID = 0, "", objTemplate.REP_Page_Text(iModuleID)) & "</span>")   ' a site page (module 0) writes its own text
         S.Send("<span id=""idModuleContent"">" & strModuleHTML & "</span>")
         S.Send(Skin_Part(strSkinDir & strSkin & "\layout\footer.html", iModuleID, arrHeader(0)))
         S.Send("</body>")
@@ -259,11 +259,11 @@ Public Class clsPageHandler
 
     ''' <summary>A layout file of the skin with its [[tokens]] filled: the three the library's clsReplace leaves to the master page here, the rest by clsReplace.</summary>
     Private Shared Function Skin_Part(ByVal strFile As String, ByVal iModuleID As Long, ByVal strTitle As String) As String
-        Dim CLayout As New clsTemplate
+        Dim objTemplate As New clsTemplate
         Dim strText As String = IO.File.ReadAllText(strFile.Replace("\"c, IO.Path.DirectorySeparatorChar))
-        If InStr(strText, "[[Languages]]", CompareMethod.Text) > 0 Then strText = Replace(strText, "[[Languages]]", CLayout.REP_Languages(), , , CompareMethod.Text)
-        If InStr(strText, "[[TitleBar]]", CompareMethod.Text) > 0 Then strText = Replace(strText, "[[TitleBar]]", CLayout.REP_Title_Bar(iModuleID, strTitle), , , CompareMethod.Text)
-        If InStr(strText, "[[UserZipCode]]", CompareMethod.Text) > 0 Then strText = Replace(strText, "[[UserZipCode]]", CLayout.REP_User_Postal_Code(), , , CompareMethod.Text)
+        If InStr(strText, "[[Languages]]", CompareMethod.Text) > 0 Then strText = Replace(strText, "[[Languages]]", objTemplate.REP_Languages(), , , CompareMethod.Text)
+        If InStr(strText, "[[TitleBar]]", CompareMethod.Text) > 0 Then strText = Replace(strText, "[[TitleBar]]", objTemplate.REP_Title_Bar(iModuleID, strTitle), , , CompareMethod.Text)
+        If InStr(strText, "[[UserZipCode]]", CompareMethod.Text) > 0 Then strText = Replace(strText, "[[UserZipCode]]", objTemplate.REP_User_Postal_Code(), , , CompareMethod.Text)
         ' Replace_Functions takes module 7 for a member's own mini-site page, which shows none of the site's
         ' boxes and menus; the user pages module's page of the site takes them as every other page does.
         Return New clsReplace().Replace_Functions(strText, If(iModuleID = 7, 0, iModuleID), New clsFunctions().GetSiteDomain())
