@@ -453,7 +453,7 @@ Public Class clsTemplate
         Return S.HTMLsource
     End Function
 
-    ''' <summary>The events calendar of this month (clsEvents), intWidth pixels wide.</summary>
+    ''' <summary>The events calendar of this month (clsEvents), sWidth pixels wide.</summary>
     Public Function REP_Calendar(Optional ByVal sWidth As String = "84") As String
         Dim objEvents As New clsEvents
         Return objEvents.USR_Draw_Calendar(Val(sWidth))
