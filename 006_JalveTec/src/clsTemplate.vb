@@ -572,7 +572,7 @@ Public Class clsTemplate
     ''' <summary>The member's postal code.</summary>
     Public Function REP_User_Postal_Code() As String
         If component.Session_User_ID() = "" Then Return ""
-        Return HttpUtility.HtmlEncode(component.openNull(component.GetUserZip(component.Session_User_ID()), False))
+        Return HttpUtility.HtmlEncode(component.GetUserZip(component.Session_User_ID()))
     End Function
 
     ''' <summary>Who referred this visitor (Session ReferralID: a username, e-mail address or affiliate id).</summary>
