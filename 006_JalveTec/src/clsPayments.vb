@@ -173,7 +173,7 @@ Public Class clsPayments
             dPrice = component.Format_Double(SQLRow.Item("UnitPrice")) + component.Format_Double(SQLRow.Item("RecurringPrice"))
             dTotal = dTotal + dPrice * Val(component.openNull(SQLRow.Item("Quantity"))) + component.Format_Double(SQLRow.Item("Handling"))
             sContent.Send("<tr><td>" & component.openNull(SQLRow.Item("ProductName")))
-            If component.Format_Double(SQLRow.Item("Handling")) > 0 Then sContent.Send("<br/>&nbsp;&nbsp;&nbsp;&nbsp;" & component.LangText("Plus ~~" & component.Format_Currency(component.Format_Double(SQLRow.Item("Handling"))) & "~~ Handling Fee", True))
+            If component.Format_Double(SQLRow.Item("Handling")) > 0 Then sContent.Send("<br/>&nbsp;&nbsp;&nbsp;&nbsp;" & component.LangText("Plus ~~" & component.Format_Currency(SQLRow.Item("Handling")) & "~~ Handling Fee", True))
             sContent.Send("</td><td>" & component.Format_Currency(dPrice) & "</td><td>" & component.openNull(SQLRow.Item("Quantity")) & "</td><td>" & component.Format_Currency(dPrice * Val(component.openNull(SQLRow.Item("Quantity")))) & "</td></tr>")
         Next
         DsSQL.Dispose()
