@@ -282,12 +282,12 @@ Partial Public Class clsFunctions
 
     ''' <summary>The position drop-down of a sortable list: choosing a place calls strURL with DoAction=strAction and NewWeight.</summary>
     Public Function insWeight(ByVal intTotal As Integer, ByVal intCurrent As Integer, ByVal strURL As String, ByVal strAction As String) As String
-        Dim sb As String = "<select name=""NewWeight"" class=""Dropdown"" onchange=""" & HttpUtility.HtmlAttributeEncode("document.location.href='" & HttpUtility.JavaScriptStringEncode(strURL & "DoAction=" & strAction & "&NewWeight=") & "'+this.value;") & """>"
+        Dim strHTML As String = "<select name=""NewWeight"" class=""Dropdown"" onchange=""" & HttpUtility.HtmlAttributeEncode("document.location.href='" & HttpUtility.JavaScriptStringEncode(strURL & "DoAction=" & strAction & "&NewWeight=") & "'+this.value;") & """>"
         Dim i As Integer
         For i = 1 To Math.Max(intTotal, intCurrent)
-            sb &= Html_Option(CStr(i), CStr(i), i = intCurrent)
+            strHTML &= Html_Option(CStr(i), CStr(i), i = intCurrent)
         Next
-        Return sb & "</select>"
+        Return strHTML & "</select>"
     End Function
 
     Public Function insFileUpload(ByVal strWidth As String, ByVal strName As String) As String
@@ -425,7 +425,7 @@ Partial Public Class clsFunctions
         Dim intPerPage As Integer
         Dim intPages As Integer
         Dim intFirst, intEnd, i As Integer
-        Dim sb As String
+        Dim strHTML As String
 
         If intLast <= 0 Then intLast = CInt(Val(Setup(992, "RecPerAPage"))) - 1
         If intPage <= 0 Then intPage = CInt(Val(Request("Page", True)))
@@ -437,19 +437,19 @@ Partial Public Class clsFunctions
 
         intFirst = Math.Max(1, intPage - 5)
         intEnd = Math.Min(intPages, intFirst + 10)
-        sb = "<div class=""PageList"">" & LangText("Pages:", True) & " "
-        If intPage > 1 Then sb &= PageList_Link(strURL, intPage - 1, "&laquo; " & LangText("Previous", True), strTarget) & " "
-        If intFirst > 1 Then sb &= PageList_Link(strURL, 1, "1", strTarget) & " ... "
+        strHTML = "<div class=""PageList"">" & LangText("Pages:", True) & " "
+        If intPage > 1 Then strHTML &= PageList_Link(strURL, intPage - 1, "&laquo; " & LangText("Previous", True), strTarget) & " "
+        If intFirst > 1 Then strHTML &= PageList_Link(strURL, 1, "1", strTarget) & " ... "
         For i = intFirst To intEnd
             If i = intPage Then
-                sb &= "<b class=""PageCurrent"">" & i & "</b> "
+                strHTML &= "<b class=""PageCurrent"">" & i & "</b> "
             Else
-                sb &= PageList_Link(strURL, i, CStr(i), strTarget) & " "
+                strHTML &= PageList_Link(strURL, i, CStr(i), strTarget) & " "
             End If
         Next
-        If intEnd < intPages Then sb &= "... " & PageList_Link(strURL, intPages, CStr(intPages), strTarget) & " "
-        If intPage < intPages Then sb &= PageList_Link(strURL, intPage + 1, LangText("Next", True) & " &raquo;", strTarget)
-        Return sb & "</div>"
+        If intEnd < intPages Then strHTML &= "... " & PageList_Link(strURL, intPages, CStr(intPages), strTarget) & " "
+        If intPage < intPages Then strHTML &= PageList_Link(strURL, intPage + 1, LangText("Next", True) & " &raquo;", strTarget)
+        Return strHTML & "</div>"
     End Function
 
     Private Function PageList_Link(ByVal strURL As String, ByVal intPage As Integer, ByVal strText As String, ByVal strTarget As String) As String
