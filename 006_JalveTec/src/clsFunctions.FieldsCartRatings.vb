@@ -1,6 +1,6 @@
 ' clsFunctions: custom fields, list filters, pricing plans, the cart, ratings, the
-' activity log and e-mail. clsDBOpen has no way to pass parameters, so values in the SQL built
-' here go through FixWord (or Val for numbers), as in the module classes.
+' activity log and e-mail. Values in the SQL built here go through FixWord (or Val for numbers),
+' as in the module classes.
 Partial Public Class clsFunctions
 
     '------------------------------------------------------------

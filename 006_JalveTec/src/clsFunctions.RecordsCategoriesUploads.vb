@@ -1,6 +1,6 @@
 ''' <summary>
 ''' clsFunctions: the newest-records readers, saving a record from the request, categories
-''' and uploads. Values in the SQL below go through FixWord or, in newer SQL, as parameters @p0, @p1.
+''' and uploads. Values in the SQL below go through FixWord or as parameters @p0, @p1.
 ''' </summary>
 Partial Public Class clsFunctions
 
