@@ -39,7 +39,9 @@ Partial Public Class clsOodleClassifieds
 
         ds.Dispose()
 
-        TotalPrice = Val(component.Request("Price", True)) * Val(component.Request("Quantity", True))
+        ds = control.ExecuteSQL(1, "SELECT Price FROM ClassifiedsAds WHERE AdID=@p0", component.Request("AdID", True))
+        TotalPrice = Val(component.openNull(ds.Tables(0).Rows(0).Item("Price"))) * Val(component.Request("Quantity", True))
+        ds.Dispose()
 
         If component.Request("DoAction", True) = "Proceed" Then
             For intCounter = 1 To Val(component.Request("Quantity", True))
@@ -77,9 +79,9 @@ Partial Public Class clsOodleClassifieds
                 ds2.Dispose()
             Next
             strContent = component.LangText("[[Username]] has bought a classified ad") & vbNewLine
-            strContent &= component.LangText("Price: ~~" & component.Format_Currency(Val(component.Request("GrandTotal", True))) & "~~") & vbNewLine
+            strContent &= component.LangText("Price: ~~" & component.Format_Currency(TotalPrice) & "~~") & vbNewLine
             component.Activity_Write("BUYCLASSAD", strContent, GetModuleID, component.Request("AdID", True), "", "")
-            component.Redirect("classifieds.aspx?DoAction=Ordered&AdID=" & clsEncoding.UrlEncode(component.Request("AdID", True)) & "&Quantity=" & clsEncoding.UrlEncode(component.Request("Quantity", True)) & "&GrandTotal=" & clsEncoding.UrlEncode(component.Request("GrandTotal", True)) & "&CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)))
+            component.Redirect("classifieds.aspx?DoAction=Ordered&AdID=" & clsEncoding.UrlEncode(component.Request("AdID", True)) & "&Quantity=" & clsEncoding.UrlEncode(component.Request("Quantity", True)) & "&GrandTotal=" & clsEncoding.UrlEncode(TotalPrice) & "&CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)))
         End If
 
         output.Send("<b>" & component.LangText("Total Price", True) & "</b> " & component.Format_Currency(TotalPrice) & "<br/>")
@@ -124,7 +126,7 @@ Partial Public Class clsOodleClassifieds
                 mailSubject = component.LangText("Someone has bought your product at ~~" & component.GetSiteName & "~~")
                 mailContent = component.LangText("The following user has bought your product on our web site.") & "<br/><b>" & component.LangText("Item Name") & "</b> " & ItemName & "<br/>" _
                     & "<b>" & component.LangText("Quantity") & "</b> " & Val(component.Request("Quantity", True)) & "<br/>" _
-                    & "<b>" & component.LangText("Grand Total") & "</b> " & component.Format_Currency(component.Request("GrandTotal", True)) & "<br/><br/>" _
+                    & "<b>" & component.LangText("Grand Total") & "</b> " & component.Format_Currency(GrandTotal) & "<br/><br/>" _
                     & component.LangText("You and the buyer should contact each other within 5 business days from now, the buyers email address is") & " " & component.GetUserInformation("EmailAddress") & "<br/><br/>" _
                     & component.LangText("Thank you for posting your item on ~~" & component.GetSiteName & "~~")
 
