@@ -48,7 +48,9 @@ Partial Public Class clsClassifieds
         End If
         '
         rstRead.Dispose()
-        Price = Val(component.Request("Price", True)) * Val(component.Request("Quantity", True))
+        rstRead = control.ExecuteSQL(1, "SELECT Price FROM ClassifiedsAds WHERE AdID=@p0", component.Request("AdID", True))
+        Price = Val(component.openNull(rstRead.Tables(0).Rows(0).Item("Price"), False)) * Val(component.Request("Quantity", True))
+        rstRead.Dispose()
         '
         If component.Request("DoAction", True) = "Proceed" Then
             For loop1 = 1 To Val(component.Request("Quantity", True))
@@ -86,10 +88,10 @@ Partial Public Class clsClassifieds
             Next
             strResult = component.LangText("[[Username]] has bought a classified ad", True) & vbCrLf
             strBody = strResult
-            strBody = strBody & component.LangText("Price: ~~" & component.Format_Currency(Val(component.Request("GrandTotal", True))) & "~~", True) & vbCrLf
+            strBody = strBody & component.LangText("Price: ~~" & component.Format_Currency(Price) & "~~", True) & vbCrLf
             '
             component.Activity_Write("BUYCLASSAD", strBody, GetModuleID, component.Request("AdID", True), "", "")
-            component.Redirect("classifieds.aspx?DoAction=Ordered&AdID=" & clsEncoding.UrlEncode(component.Request("AdID", True)) & "&Quantity=" & clsEncoding.UrlEncode(component.Request("Quantity", True)) & "&GrandTotal=" & clsEncoding.UrlEncode(component.Request("GrandTotal", True)) & "&CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)))
+            component.Redirect("classifieds.aspx?DoAction=Ordered&AdID=" & clsEncoding.UrlEncode(component.Request("AdID", True)) & "&Quantity=" & clsEncoding.UrlEncode(component.Request("Quantity", True)) & "&GrandTotal=" & clsEncoding.UrlEncode(Price) & "&CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)))
         End If
         '
         strHTML.Send("<b>" & component.LangText("Total Price", True) & "</b> " & component.Format_Currency(Price) & "<br/>")
@@ -145,7 +147,7 @@ Partial Public Class clsClassifieds
                 strBody2 = component.LangText("The following user has bought your product on our web site.", True)
                 strBody2 = strBody2 & "<br/><b>" & component.LangText("Item Name", True) & "</b> " & strItemName
                 strBody2 = strBody2 & "<br/><b>" & component.LangText("Quantity", True) & "</b> " & Val(component.Request("Quantity", True))
-                strBody2 = strBody2 & "<br/><b>" & component.LangText("Grand Total", True) & "</b> " & component.Format_Currency(component.Request("GrandTotal", True))
+                strBody2 = strBody2 & "<br/><b>" & component.LangText("Grand Total", True) & "</b> " & component.Format_Currency(dblTotal)
                 strBody2 = strBody2 & "<br/><br/>" & component.LangText("You and the buyer should contact each other within 5 business days from now, the buyers email address is", True) & " " & component.GetUserInformation("EmailAddress", "")
                 strBody2 = strBody2 & "<br/><br/>" & component.LangText("Thank you for posting your item on ~~" & component.GetSiteName & "~~", True)
                 '
