@@ -823,7 +823,7 @@ Public Class clsViewCart
             sTemp.Send(component.insHidden("InvoiceID", GetInvoiceID, ""))
             sTemp.Send(component.insHidden("AutoLogin", "Yes", ""))
             sTemp.Send(component.insHidden("Username", component.Session_User_Name(), ""))
-            sTemp.Send(component.insHidden("Password", component.GetUserInformation("Password", ""), ""))
+            sTemp.Send(component.insHidden("Password", "", ""))
             sTemp.Send(component.endForm())
 
         End If
@@ -852,7 +852,7 @@ Public Class clsViewCart
             sTemp.Send(component.insHidden("InvoiceID", GetInvoiceID, ""))
             sTemp.Send(component.insHidden("AutoLogin", "Yes", ""))
             sTemp.Send(component.insHidden("Username", component.Session_User_Name(), ""))
-            sTemp.Send(component.insHidden("Password", component.GetUserInformation("Password", ""), ""))
+            sTemp.Send(component.insHidden("Password", "", ""))
             sTemp.Send(component.endForm())
 
         End If
