@@ -101,12 +101,14 @@ Public Class ListingsTests
         Assert.Contains("Error=Qty", dan.Location)
         Assert.Equal(0, CInt(site.Scalar("SELECT COUNT(*) FROM ClassifiedsAds WHERE AdID='" & adID & "' AND SoldOut='1'")))
 
+        ' The total is the ad's price, whatever price the order posts.
+        Assert.Matches("Total Price</b> \$15\.00", dan.Post("classifieds.aspx?DoAction=BuyNow", "AdID=" & adID & "&CatID=44102&Quantity=1&Price=1"))
         Dim html As String = dan.Submit(dan.Get("classifieds.aspx?DoAction=Display&AdID=" & adID & "&CatID=44102"), "frmBuy", New Dictionary(Of String, String))
         Assert.Contains("Proceed with the order", html)
-        ' Only the proceed buys, and logs the purchase.
+        ' Only the proceed buys, and logs the ad's price, whatever total its link carries.
         Dim bought As String = "SELECT COUNT(*) FROM Activities WHERE ActType='BUYCLASSAD' AND Description LIKE '%15.00%' AND UserID=(SELECT UserID FROM Members WHERE Username='dan')"
         Assert.Equal(0, CInt(site.Scalar(bought)))
-        dan.Get("classifieds.aspx?DoAction=Proceed&AdID=" & adID & "&Quantity=1&GrandTotal=15&CatID=44102")
+        dan.Get("classifieds.aspx?DoAction=Proceed&AdID=" & adID & "&Quantity=1&GrandTotal=1&CatID=44102")
         Assert.Contains("DoAction=Ordered", dan.Location)
         Assert.Equal(1, CInt(site.Scalar(bought)))
         Assert.Equal(Id("SELECT UserID FROM Members WHERE Username='dan'"), Id("SELECT SoldUserID FROM ClassifiedsAds WHERE AdID='" & adID & "'"))

@@ -93,6 +93,8 @@ Public Class ShopTests
 
         ' The pay forms carry the invoice and the amount; both card gateways decline and the invoice stays unpaid.
         html = buyer.Get("viewcart.aspx")
+        ' Neither card form carries the member's stored password.
+        Assert.DoesNotContain(CStr(site.Scalar("SELECT Password FROM Members WHERE Username='hank'")), html)
         ' The page the address and membership forms load into has the region lists their Country list's StateBox fills State from.
         Assert.Contains("function StateBox(", html)
         Dim invoice As String = Cart("hank")
