@@ -119,8 +119,8 @@ Public Class clsAccount
             Case Else
                Select Case component.Request("DoAction", True)
                   Case "ApproveFriend"
-                     rsData = control.ExecuteSQL(1, "SELECT * FROM FriendsList WHERE Approved='1' AND UserID='" & component.FixWord(component.Request("UserID", True)) & "' AND AddedUserID='" & component.Session_User_ID & "'")
-                     If rsData.Tables(0).Rows.Count > 0 Then
+                     rsData = control.ExecuteSQL(1, "SELECT * FROM FriendsList WHERE Approved='0' AND UserID='" & component.FixWord(component.Request("UserID", True)) & "' AND AddedUserID='" & component.Session_User_ID & "'")
+                     If rsData.Tables(0).Rows.Count = 0 Then
                         strHTML.Send("<script type=""text/javascript"" language=""JavaScript"">ajaxLoadPage('account_ajax.aspx?DoAction=Friends','ajaxPersonal','yes');</script>")
                         strReturn = strHTML.HTMLsource
                         Return strReturn
