@@ -21,7 +21,7 @@ Public Class clsMemberships
 				& "FROM Members " _
 				& "WHERE UserID='" & component.FixWord(component.Request("UserID", True)) & "'"
 			Results = control.ExecuteSQL(1, sqlQuery)
-			If Results.Tables(0).Rows.Count = 0 Then
+			If Results.Tables(0).Rows.Count = 0 Or component.Request("UserID", True) <> component.Session_User_ID Then
 				Message.Send(component.Error_Show(100))
 			Else
 				If component.Setup(GetModuleID, "SignupVerify") = "Yes" Then
@@ -31,7 +31,7 @@ Public Class clsMemberships
 						AdminEmail = component.Setup(GetModuleID, "AdminEmailAddress")
 					End If
 					Subject = component.LangText("Login information for", True) & " " & component.GetSiteName
-					Body = component.LangText("Thank you for registering with us! The process is almost complete - all you need to do is click the link below. If you cannot click links within your email, you may need to cut and paste the link to the address bar of your web browser. This process will confirm your registration with our website, after which you will be able to login.", True) & "<br/><br/>" & component.insHref(component.GetSiteDomain & "login.aspx?Activate=Yes&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)), component.GetSiteDomain & "login.aspx?Activate=Yes&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)), "", False, "", "", "", "", "", True, "") & "<br/><br/><b>" & component.LangText("Username", True) & "</b> " & component.openNull(Results.Tables(0).Rows(0).Item("Username"), False) & "<br/><b>" & component.LangText("Password", True) & "</b> " & component.openNull(Results.Tables(0).Rows(0).Item("Password"), False) & "<br/><br/>" & component.LangText("If you have any questions regarding this email or your account, please feel free to email us by responding to this message.", True)
+					Body = component.LangText("Thank you for registering with us! The process is almost complete - all you need to do is click the link below. If you cannot click links within your email, you may need to cut and paste the link to the address bar of your web browser. This process will confirm your registration with our website, after which you will be able to login.", True) & "<br/><br/>" & component.insHref(component.GetSiteDomain & "login.aspx?Activate=Yes&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)), component.GetSiteDomain & "login.aspx?Activate=Yes&UserID=" & clsEncoding.UrlEncode(component.Request("UserID", True)), "", False, "", "", "", "", "", True, "") & "<br/><br/><b>" & component.LangText("Username", True) & "</b> " & component.openNull(Results.Tables(0).Rows(0).Item("Username"), False) & "<br/><b>" & component.LangText("Password", True) & "</b> " & component.LangText("The password you chose when registering", True) & "<br/><br/>" & component.LangText("If you have any questions regarding this email or your account, please feel free to email us by responding to this message.", True)
 					component.Send_Email(component.openNull(Results.Tables(0).Rows(0).Item("EmailAddress"), False), AdminEmail, AdminEmail, Subject, Body, "")
 				Else
 					control.ExecuteSQL(0, "UPDATE Members SET Active='1' WHERE UserID='" & component.FixWord(component.Request("UserID", True)) & "'")
