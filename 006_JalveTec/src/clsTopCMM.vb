@@ -147,7 +147,7 @@ Public Class clsTopCMM
 			End If
 			actRS.Dispose()
 
-			control.ExecuteSQL(0, "INSERT INTO FriendsList (UserID, AddedUserID, Approved) VALUES('" & component.FixWord(component.GetUserID(component.Request("username", True))) & "', '" & component.FixWord(component.GetUserID(component.Request("destusername", True))) & "', '1')")
+			control.ExecuteSQL(0, "INSERT INTO FriendsList (UserID, AddedUserID, Approved) VALUES('" & component.FixWord(component.GetUserID(component.Request("username", True))) & "', '" & component.FixWord(component.GetUserID(component.Request("destusername", True))) & "', '" & IIf(component.openNull(rs.Tables(0).Rows(0)("ApproveFriends"), False) = "Yes", 0, 1) & "')")
 			component.send("<FL r="" 0""/>")
 
 		End If
