@@ -449,6 +449,9 @@ Public Class MembersTests
     <Fact>
     Public Sub FriendsAreAddedAndApproved()
         Dim alice As Browser = LoggedIn("alice"), bob As Browser = LoggedIn("bob")
+        ' Approving a member who sent no request adds no friend.
+        bob.Get("account.aspx?DoAction=ApproveFriend&UserID=" & UserID("alice"))
+        Assert.Equal(0, CInt(site.Scalar("SELECT COUNT(*) FROM FriendsList WHERE UserID='" & UserID("bob") & "'")))
         Assert.Contains("New Friend Added", bob.Post("account.aspx?DoAction=SaveFriend", "Username=alice"))
         bob.Post("account.aspx?DoAction=SaveFriend", "Username=nobody")
         Assert.Equal(1, CInt(site.Scalar("SELECT COUNT(*) FROM FriendsList WHERE UserID='" & UserID("bob") & "'")))

@@ -263,6 +263,8 @@ Public Class ServicesTests
         Assert.StartsWith("0|a=", guest.Get("topcmm_login.aspx?username=chatann&password=" & hash))
         Assert.Equal("1", guest.Get("topcmm_login.aspx?username=chatann&password=wrong"))
         Assert.Contains("<FL r="" 0""/>", guest.Get("topcmm_friend_add.aspx?action=addfriend&username=chatann&destusername=chatbob"))
+        ' chatbob approves his friends (the sign-up's default), so the entry waits for him.
+        Assert.False(CBool(site.Scalar("SELECT Approved FROM FriendsList WHERE UserID='" & UserID("chatann") & "'")))
         Assert.Contains("<FL r="" 1""/>", guest.Get("topcmm_friend_add.aspx?action=addfriend&username=chatann&destusername=nobody"))
         Dim friends As String = guest.Get("topcmm_friends.aspx?username=chatann")
         Assert.Contains("<u n=""chatbob""/>", friends.Substring(0, friends.IndexOf("<g n=""stranger"">")))

@@ -198,6 +198,27 @@ Public Class ShopTests
     End Sub
 
     <Fact>
+    Public Sub ThePlanStepMailsNoPasswordAndSwitchesOnOnlyTheMembersOwnAccount()
+        Dim buyer As Browser = Member("plato")
+        Dim id As String = CStr(site.Scalar("SELECT UserID FROM Members WHERE Username='plato'"))
+        ' With the e-mail check on, the member's plan step mails the link again, without the stored password hash.
+        buyer.Get("memberships.aspx?DoAction=SelectPlan&UserID=" & id)
+        Dim mails As String() = Array.FindAll(Array.ConvertAll(Directory.GetFiles(Path.Combine(site.WorkDir, "run", "mail")), AddressOf File.ReadAllText), Function(m) m.Contains("To: plato@example.com") AndAlso m.Contains("cut and paste the link"))
+        Assert.NotEmpty(mails)
+        Assert.DoesNotContain(CStr(site.Scalar("SELECT Password FROM Members WHERE Username='plato'")), String.Join("", mails))
+        ' With it off, the step switches on the member's own account only, not one a visitor names.
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
+        admin.Submit(admin.Get("cwadmin/admsetup.aspx?ModuleID=997"), "SetupForm", New Dictionary(Of String, String) From {{"SignupVerify", "No"}})
+        Try
+            site.Scalar("UPDATE Members SET Active=0 WHERE Username='plato'")
+            Call New Browser(site).Get("memberships.aspx?DoAction=SelectPlan&UserID=" & id)
+            Assert.Equal(0, CInt(site.Scalar("SELECT Active FROM Members WHERE Username='plato'")))
+        Finally
+            admin.Submit(admin.Get("cwadmin/admsetup.aspx?ModuleID=997"), "SetupForm", New Dictionary(Of String, String) From {{"SignupVerify", "Yes"}})
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub AdvertiserOrdersAPlanAndTheAdGoesLiveWhenPaid()
         Dim admin As Browser = site.LoggedIn("admin", "Secret1")
         admin.Post("cwadmin/admadvertising.aspx?DoAction=SavePrice&PortalID=0", "PriceID=&PlanName=Side+Banner&PlanPrice=25&RecurringCycle=1m&Description=Right+column&MaxClicks=100&MaxExposures=1000")
