@@ -179,11 +179,12 @@ Public Class clsJobs
         Next i
     End Sub
 
-    Public Sub PUB_Jobs_Company_Delete()
+    Public Sub PUB_Jobs_Company_Delete(ByVal fromAdmin As Boolean)
         Dim arryItems() As String = Nothing, i As Integer
 
         arryItems = Split(component.Request("CompanyID", True), ",")
         For i = 0 To UBound(arryItems)
+            If fromAdmin = False AndAlso component.Record_Owned_By_Other("JobListCompanies", "CompanyID", arryItems(i)) Then Continue For
             control.ExecuteSQL(0,"DELETE FROM JobListCompanies WHERE CompanyID='" & component.FixWord(arryItems(i)) & "' AND PortalID='" & component.intPortalID & "'")
             control.ExecuteSQL(0,"DELETE FROM JobListings WHERE CompanyID='" & component.FixWord(arryItems(i)) & "' AND PortalID='" & component.intPortalID & "'")
         Next i
@@ -609,11 +610,12 @@ Public Class clsJobs
         Return objStringBlock.HTMLsource
     End Function
 
-    Public Sub PUB_Jobs_Listings_Delete()
+    Public Sub PUB_Jobs_Listings_Delete(ByVal fromAdmin As Boolean)
         Dim arryItems() As String = Nothing, i As Integer
 
         arryItems = Split(component.Request("JobID", True), ",")
         For i = 0 To UBound(arryItems)
+            If fromAdmin = False AndAlso component.Record_Owned_By_Other("JobListings", "JobID", arryItems(i)) Then Continue For
             control.ExecuteSQL(0,"DELETE FROM JobListings WHERE JobID='" & component.FixWord(arryItems(i)) & "' AND PortalID='" & component.intPortalID & "'")
         Next i
     End Sub
