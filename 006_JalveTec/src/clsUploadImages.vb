@@ -13,7 +13,7 @@ Public Class clsUploadImages
  'Module Declarations
  Const GetModuleID As Long = 0
 
- Public Function USR_Upload_Main() As String
+ Public Function USR_Upload_Main(ByVal fromAdmin As Boolean) As String
   Dim docHTML As New StringBlock
   Dim SQL As String
   Dim fso As New FSOScript.FileSystemObject
@@ -37,10 +37,10 @@ Public Class clsUploadImages
   docHTML.Send("}}")
   docHTML.Send("function reloadWindow()")
   docHTML.Send("{")
-  docHTML.Send("parent.Modalbox.show('<iframe name=\'ImageFrame\' width=\'100%\' height=\'350\' frameborder=\'0\' src=\'uploadimages.aspx?ModuleID=" & clsEncoding.UrlEncode(component.Request("ModuleID",true)) & "&UniqueID='+sUniqueID+'&PortalID=" & component.intPortalID & "\'></iframe>'+unescape('" & clsEncoding.EscQuotes("<p align=""center""><input type=""button"" value=""" & component.LangText("OK", true) & """ onclick=""Modalbox.hide();""/></p>") & "'), {title: unescape('" & clsEncoding.EscQuotes(component.LangText("Select Pictures", true)) & "'), width: 430, height: 435});")
+  docHTML.Send("parent.Modalbox.show('<iframe name=\'ImageFrame\' width=\'100%\' height=\'350\' frameborder=\'0\' src=\'uploadimages.aspx?ModuleID=" & clsEncoding.UrlEncode(component.Request("ModuleID",true)) & "&UniqueID='+escape(sUniqueID)+'&PortalID=" & component.intPortalID & "\'></iframe>'+unescape('" & clsEncoding.EscQuotes("<p align=""center""><input type=""button"" value=""" & component.LangText("OK", true) & """ onclick=""Modalbox.hide();""/></p>") & "'), {title: unescape('" & clsEncoding.EscQuotes(component.LangText("Select Pictures", true)) & "'), width: 430, height: 435});")
   docHTML.Send("}")
   docHTML.Send("</script>")
-  If component.Request("UserID",true) <> "" Then
+  If fromAdmin And component.Request("UserID",true) <> "" Then
     UserID = component.Request("UserID",true)
   Else
     UserID = component.Session_User_ID()
@@ -54,7 +54,7 @@ Public Class clsUploadImages
     control.ExecuteSQL(0, "UPDATE Uploads SET pType='0' WHERE ModuleID='" & component.FixWord(component.Request("ModuleID",true)) & "'" & sWhere)
     control.ExecuteSQL(0, "UPDATE Uploads SET pType='1' WHERE UploadID='" & component.FixWord(component.Request("UploadID",true)) & "' AND ModuleID='" & component.FixWord(component.Request("ModuleID",true)) & "'" & sWhere)
     docHTML.Send("<script type=""text/javascript"" language=""JavaScript"">")
-    docHTML.Send("sUniqueID='" & CStr(IIf(component.Request("UniqueID",true) <> "", component.Request("UniqueID",true), "0")) & "';setTimeout(reloadWindow,200);")
+    docHTML.Send("sUniqueID='" & HttpUtility.JavaScriptStringEncode(CStr(IIf(component.Request("UniqueID",true) <> "", component.Request("UniqueID",true), "0"))) & "';setTimeout(reloadWindow,200);")
     docHTML.Send("</script>")
     USR_Upload_Main = docHTML.HTMLsource
   Else
@@ -69,7 +69,7 @@ Public Class clsUploadImages
       drs.Dispose()
       control.ExecuteSQL(0, "DELETE FROM Uploads WHERE UploadID='" & component.FixWord(component.Request("UploadID",true)) & "'")
       docHTML.Send("<script type=""text/javascript"" language=""JavaScript"">")
-      docHTML.Send("sUniqueID='" & CStr(IIf(component.Request("UniqueID",true) <> "", component.Request("UniqueID",true), "0")) & "';setTimeout(reloadWindow,200);")
+      docHTML.Send("sUniqueID='" & HttpUtility.JavaScriptStringEncode(CStr(IIf(component.Request("UniqueID",true) <> "", component.Request("UniqueID",true), "0"))) & "';setTimeout(reloadWindow,200);")
       docHTML.Send("</script>")
       USR_Upload_Main = docHTML.HTMLsource
     ElseIf component.Request("DoAction",true) = "SaveImage" Then
@@ -105,7 +105,7 @@ Public Class clsUploadImages
       control.ExecuteSQL(0, "INSERT INTO Uploads (UploadID,UniqueID,UserID,ModuleID,FileContents,FileName,FileSize,DatePosted,ContentType,isTemp,pType,pDir,Approved,TotalRates,UserRates,PortalID) VALUES ('" & SQL & "','" & component.FixWord(UniqueID) & "','" & component.FixWord(UserID) & "','" & component.FixWord(component.Request("ModuleID",true)) & "','','" & component.FixWord(component.Request("FileName",true)) & "','','" & component.Format_Date(CStr(Now), 6, 0) & "','','" & isTemp & "','" & isDefault & "','ImageDir','1','0','0','0')")
       component.Upload_Store_Contents(SQL, "ImageDir", component.Request("FileName",true))
       docHTML.Send("<script type=""text/javascript"" language=""JavaScript"">")
-      docHTML.Send("sUniqueID='" & CStr(IIf(component.Request("UniqueID",true) <> "", component.Request("UniqueID",true), "0")) & "';setTimeout(reloadWindow,200);")
+      docHTML.Send("sUniqueID='" & HttpUtility.JavaScriptStringEncode(CStr(IIf(component.Request("UniqueID",true) <> "", component.Request("UniqueID",true), "0"))) & "';setTimeout(reloadWindow,200);")
       docHTML.Send("</script>")
       USR_Upload_Main = docHTML.HTMLsource
     Else

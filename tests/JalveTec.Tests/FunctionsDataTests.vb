@@ -139,7 +139,7 @@ Public Class FunctionsDataTests
     <Fact>
     Public Sub PicturePickedBeforeTheNewsExistsIsAttachedWhenItIsSaved()
         Visit("uploadimages.aspx", "DoAction=SaveImage&ModuleID=23&FileName=harbour.jpg&PortalID=0", "1001")
-        Call New clsUploadImages().USR_Upload_Main()
+        Call New clsUploadImages().USR_Upload_Main(False)
         Assert.Equal("1", db.Value("SELECT COUNT(*) FROM Uploads WHERE ModuleID=23 AND UploadID=UniqueID AND isTemp=1"))
         ' A picture another module's form left unattached stays so.
         db.Execute("INSERT INTO Uploads (UploadID, UniqueID, UserID, ModuleID, FileName, pType, isTemp, pDir) VALUES(31, 31, 1001, 44, 'car.jpg', 1, 1, 'ImageDir')")
