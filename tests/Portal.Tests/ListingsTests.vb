@@ -247,6 +247,25 @@ Public Class ListingsTests
     End Sub
 
     <Fact>
+    Public Sub MembersDeleteOnlyTheirOwnCompaniesAndPositions()
+        Allow("JobListPost")
+        Dim uma As Browser = Member("uma"), vic As Browser = Member("vic")
+        uma.Submit(uma.Get("jobs.aspx?DoAction=ModifyCompany"), "frmCompany", New Dictionary(Of String, String) From {{"CompanyName", "Uma Bakery"}, {"EmailAddress", "hr@uma.example"}})
+        Post(uma, "jobs.aspx?DoAction=ModifyJobs", "frmJobs", "JobTitle", "Baker", "Salary", "30000", "JobDescription", "Bread")
+        Dim companyID As String = Id("SELECT CompanyID FROM JobListCompanies WHERE CompanyName='Uma Bakery'")
+        Dim jobID As String = Id("SELECT JobID FROM JobListings WHERE JobTitle='Baker'")
+        ' Another member's delete actions with uma's ids leave them; uma's own and the admin's go through.
+        vic.Post("jobs.aspx", "DoAction=DeleteJobs&JobID=" & jobID)
+        vic.Post("jobs.aspx", "DoAction=DeleteCompanies&CompanyID=" & companyID)
+        Assert.Equal(1, CInt(site.Scalar("SELECT COUNT(*) FROM JobListings WHERE JobID='" & jobID & "'")))
+        Assert.Equal(1, CInt(site.Scalar("SELECT COUNT(*) FROM JobListCompanies WHERE CompanyID='" & companyID & "'")))
+        uma.Post("jobs.aspx", "DoAction=DeleteJobs&JobID=" & jobID)
+        Assert.Equal(0, CInt(site.Scalar("SELECT COUNT(*) FROM JobListings WHERE JobID='" & jobID & "'")))
+        Member("admin").Post("cwadmin/admjobs.aspx?PortalID=0", "DoAction=DeleteCompanies&CompanyID=" & companyID)
+        Assert.Equal(0, CInt(site.Scalar("SELECT COUNT(*) FROM JobListCompanies WHERE CompanyID='" & companyID & "'")))
+    End Sub
+
+    <Fact>
     Public Sub AdminKeepsJobTitlesAndResumes()
         Dim admin As Browser = Member("admin")
         Post(admin, "cwadmin/admjobs.aspx?DoAction=ModifyTitle&PortalID=0", "frmTitle", "TitleName", "Welding")

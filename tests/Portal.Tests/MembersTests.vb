@@ -525,4 +525,17 @@ Public Class MembersTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub UploadImagesKeepsAMembersPicturesUnderTheirOwnAccount()
+        ' A member's picture page that names another member in UserID saves the picture as the member's own.
+        Dim alice As Browser = LoggedIn("alice")
+        alice.Post("uploadimages.aspx?DoAction=SaveImage", "ModuleID=7&UniqueID=&UserID=" & UserID("bob") & "&FileName=lamp.gif")
+        Assert.Equal(UserID("alice"), CStr(site.Scalar("SELECT UserID FROM Uploads WHERE FileName='lamp.gif'")))
+        ' The admin's picture page (an admin form's box) lists the member's pictures.
+        Dim uploadID As String = CStr(site.Scalar("SELECT UploadID FROM Uploads WHERE FileName='lamp.gif'"))
+        Assert.Contains("UploadID=" & uploadID & "&", LoggedIn("admin", "Secret1").Get("cwadmin/uploadimages.aspx?ModuleID=7&UniqueID=&UserID=" & UserID("alice")))
+        ' The page's script keeps a record id with a quote as text.
+        Assert.Contains("sUniqueID='7\u00278'", alice.Get("uploadimages.aspx?DoAction=MakeDefault&ModuleID=7&UniqueID=7'8"))
+    End Sub
+
 End Class
