@@ -80,9 +80,9 @@ Public Class clsApproval
                 sb.Send(component.drawColumn(2, Counter, component.openNull(ds.Tables(0).Rows(i).Item("ChainName"), False), False, , , strEditLink))
                 sb.Send(component.drawColumn(3, Counter, component.openNull(ds.Tables(0).Rows(i).Item("ModuleID"), False), False))
                 If fromDashboard Then
-                    sb.Send(component.drawColumn(4, Counter, component.insHref("/cwadmin/dashboard.aspx?DoAction=WaitingApproval&Resend=Yes&ModuleID=" & component.openNull(ds.Tables(0).Rows(i).Item("ModuleID"), False) & "&UniqueID=" & component.openNull(ds.Tables(0).Rows(i).Item("UniqueID"), False) & "&PortalID=" & component.intPortalID, "Resend Email"), False))
+                    sb.Send(component.drawColumn(4, Counter, component.insHref("/cwadmin/dashboard.aspx?DoAction=WaitingApproval&Resend=Yes&ModuleID=" & component.openNull(ds.Tables(0).Rows(i).Item("ModuleID"), False) & "&UniqueID=" & component.openNull(ds.Tables(0).Rows(i).Item("UniqueID"), False) & "&XMLID=" & component.openNull(ds.Tables(0).Rows(i).Item("XMLID"), False) & "&PortalID=" & component.intPortalID, "Resend Email"), False))
                 Else
-                    sb.Send(component.drawColumn(4, Counter, component.insHref("/cwadmin/admapproval.aspx?DoAction=Waiting&Resend=Yes&ModuleID=" & component.openNull(ds.Tables(0).Rows(i).Item("ModuleID"), False) & "&UniqueID=" & component.openNull(ds.Tables(0).Rows(i).Item("UniqueID"), False) & "&PortalID=" & component.intPortalID, "Resend Email"), False))
+                    sb.Send(component.drawColumn(4, Counter, component.insHref("/cwadmin/admapproval.aspx?DoAction=Waiting&Resend=Yes&ModuleID=" & component.openNull(ds.Tables(0).Rows(i).Item("ModuleID"), False) & "&UniqueID=" & component.openNull(ds.Tables(0).Rows(i).Item("UniqueID"), False) & "&XMLID=" & component.openNull(ds.Tables(0).Rows(i).Item("XMLID"), False) & "&PortalID=" & component.intPortalID, "Resend Email"), False))
                 End If
 
                 sb.Send(component.endRow)
@@ -521,6 +521,7 @@ Public Class clsApproval
     Public Sub USR_Approval_Save(ByVal intModuleID As Long)
         Dim repFields As New clsReplace
         Dim strXML As String = ""
+        Dim strTargetID As String = ""
         Dim bolGoAhead As Boolean = False
         If component.Request("Approve", True) = "Yes" Then
             If component.Request("FromAdmin", True) = "True" And component.CompareKeys("2", False) Then
@@ -528,6 +529,7 @@ Public Class clsApproval
                 dc = control.ExecuteSQL(1, "SELECT * FROM ApprovalXML WHERE XMLID='" & component.FixWord(component.Request("XMLID", True)) & "'")
                 If dc.Tables(0).Rows.Count > 0 Then
                     strXML = component.openNull(dc.Tables(0).Rows(0).Item("XMLData"), False)
+                    strTargetID = component.openNull(dc.Tables(0).Rows(0).Item("UniqueID"), False)
                     bolGoAhead = True
                 End If
                 dc.Dispose()
@@ -535,15 +537,16 @@ Public Class clsApproval
                 Dim ds As New DataSet
                 Dim dr As New DataSet
                 Dim dt As New DataSet
-                ds = control.ExecuteSQL(1, "SELECT Weight FROM ApprovalEmails WHERE EmailID='" & component.FixWord(component.Request("EmailID", True)) & "'")
+                ds = control.ExecuteSQL(1, "SELECT AE.Weight,AX.ApproveID FROM ApprovalEmails AS AE,ApprovalXML AS AX WHERE AE.ApproveID=AX.ApproveID AND AE.EmailID=@p0 AND AX.XMLID=@p1", component.Request("EmailID", True), component.Request("XMLID", True))
                 If ds.Tables(0).Rows.Count > 0 Then
-                    dr = control.ExecuteSQL(1, "SELECT AX.UniqueID,AE.EmailID,AE.EmailAddress FROM ApprovalEmails AS AE,ApprovalXML AS AX WHERE AE.ApproveID=AX.ApproveID AND AE.Weight > '" & component.openNull(ds.Tables(0).Rows(0).Item("Weight"), False) & "' AND AE.ApproveID='" & component.FixWord(component.Request("ApproveID", True)) & "' AND AX.XMLID='" & component.FixWord(component.Request("XMLID", True)) & "' ORDER BY AE.Weight")
+                    dr = control.ExecuteSQL(1, "SELECT AX.UniqueID,AE.EmailID,AE.EmailAddress FROM ApprovalEmails AS AE,ApprovalXML AS AX WHERE AE.ApproveID=AX.ApproveID AND AE.Weight > '" & component.openNull(ds.Tables(0).Rows(0).Item("Weight"), False) & "' AND AE.ApproveID=@p0 AND AX.XMLID='" & component.FixWord(component.Request("XMLID", True)) & "' ORDER BY AE.Weight", component.openNull(ds.Tables(0).Rows(0).Item("ApproveID"), False))
                     If dr.Tables(0).Rows.Count > 0 Then
-                        USR_Approval_Chain_Start(intModuleID, component.Request("ApproveID", True), component.openNull(dr.Tables(0).Rows(0).Item("EmailAddress"), False), component.openNull(dr.Tables(0).Rows(0).Item("UniqueID"), False), component.openNull(dr.Tables(0).Rows(0).Item("EmailID"), False), False, True)
+                        USR_Approval_Chain_Start(intModuleID, component.openNull(ds.Tables(0).Rows(0).Item("ApproveID"), False), component.openNull(dr.Tables(0).Rows(0).Item("EmailAddress"), False), component.openNull(dr.Tables(0).Rows(0).Item("UniqueID"), False), component.openNull(dr.Tables(0).Rows(0).Item("EmailID"), False), False, True)
                     Else
                         dt = control.ExecuteSQL(1, "SELECT * FROM ApprovalXML WHERE XMLID='" & component.FixWord(component.Request("XMLID", True)) & "'")
                         If dt.Tables(0).Rows.Count > 0 Then
                             strXML = component.openNull(dt.Tables(0).Rows(0).Item("XMLData"), False)
+                            strTargetID = component.openNull(dt.Tables(0).Rows(0).Item("UniqueID"), False)
                             bolGoAhead = True
                         End If
                         dt.Dispose()
@@ -556,11 +559,11 @@ Public Class clsApproval
         If bolGoAhead Then
             Select Case intModuleID
                 Case 10 'libraries
-                    control.ExecuteSQL(0, "UPDATE LibrariesFiles SET CatID='" & component.FixWord(component.Request("CATID", True)) & "',PortalID='" & component.FixWord(component.Request("PORTALID", True)) & "',Field1='" & component.FixWord(component.Request("FIELD1", True)) & "',Field2='" & component.FixWord(component.Request("FIELD2", True)) & "',Field3='" & component.FixWord(component.Request("FIELD3", True)) & "',Field4='" & component.FixWord(component.Request("FIELD4", True)) & "', UserID='" & component.FixWord(component.GetUserID(component.Request("USERID", True))) & "', Downloads='" & component.FixWord(component.Request("DOWNLOADS", True)) & "', DatePosted='" & component.FixWord(component.Request("DATEPOSTED", True)) & "', Approved='1' WHERE FileID='" & component.FixWord(component.Request("UniqueID", True)) & "'")
+                    control.ExecuteSQL(0, "UPDATE LibrariesFiles SET CatID='" & component.FixWord(component.Request("CATID", True)) & "',PortalID='" & component.FixWord(component.Request("PORTALID", True)) & "',Field1='" & component.FixWord(component.Request("FIELD1", True)) & "',Field2='" & component.FixWord(component.Request("FIELD2", True)) & "',Field3='" & component.FixWord(component.Request("FIELD3", True)) & "',Field4='" & component.FixWord(component.Request("FIELD4", True)) & "', UserID='" & component.FixWord(component.GetUserID(component.Request("USERID", True))) & "', Downloads='" & component.FixWord(component.Request("DOWNLOADS", True)) & "', DatePosted='" & component.FixWord(component.Request("DATEPOSTED", True)) & "', Approved='1' WHERE FileID='" & component.FixWord(strTargetID) & "'")
                 Case 18 'matchmaker
-                    control.ExecuteSQL(0, "UPDATE MatchMaker SET AboutMe='" & component.FixWord(component.Request("ABOUTME", True)) & "',AboutMyMatch='" & component.FixWord(component.Request("ABOUTMYMATCH", True)) & "',PortalID='" & component.FixWord(component.Request("PORTALID", True)) & "',DatePosted='" & component.FixWord(component.Request("DATEPOSTED", True)) & "', Approved='1' WHERE ProfileID='" & component.FixWord(component.Request("UniqueID", True)) & "'")
+                    control.ExecuteSQL(0, "UPDATE MatchMaker SET AboutMe='" & component.FixWord(component.Request("ABOUTME", True)) & "',AboutMyMatch='" & component.FixWord(component.Request("ABOUTMYMATCH", True)) & "',PortalID='" & component.FixWord(component.Request("PORTALID", True)) & "',DatePosted='" & component.FixWord(component.Request("DATEPOSTED", True)) & "', Approved='1' WHERE ProfileID='" & component.FixWord(strTargetID) & "'")
                 Case 19 'links
-                    control.ExecuteSQL(0, "UPDATE LinksWebsites SET CatID='" & component.FixWord(component.Request("CATID", True)) & "',LinkName='" & component.FixWord(component.Request("LINKNAME", True)) & "',LinkURL='" & component.FixWord(component.Request("LINKURL", True)) & "',Description='" & component.FixWord(component.Request("DESCRIPTION", True)) & "',PortalID='" & component.FixWord(component.Request("PORTALID", True)) & "',DatePosted='" & component.FixWord(component.Request("DATEPOSTED", True)) & "', Approved='1' WHERE LinkID='" & component.FixWord(component.Request("UniqueID", True)) & "'")
+                    control.ExecuteSQL(0, "UPDATE LinksWebsites SET CatID='" & component.FixWord(component.Request("CATID", True)) & "',LinkName='" & component.FixWord(component.Request("LINKNAME", True)) & "',LinkURL='" & component.FixWord(component.Request("LINKURL", True)) & "',Description='" & component.FixWord(component.Request("DESCRIPTION", True)) & "',PortalID='" & component.FixWord(component.Request("PORTALID", True)) & "',DatePosted='" & component.FixWord(component.Request("DATEPOSTED", True)) & "', Approved='1' WHERE LinkID='" & component.FixWord(strTargetID) & "'")
                 Case 20 'local
                     Dim strCatID As String
                     Dim strUniqueID As String
@@ -571,7 +574,7 @@ Public Class clsApproval
                         intMaxCats = 1
                     End If
                     strCatID = component.Request("CATID", True)
-                    strUniqueID = component.Request("UniqueID", True)
+                    strUniqueID = strTargetID
                     control.ExecuteSQL(0, "DELETE FROM BusinessListings WHERE LinkID='" & component.FixWord(strUniqueID) & "'")
                     For intCtr = 1 To intMaxCats
                         If component.Request("CatID" & intCtr, True) <> "" Then
@@ -580,11 +583,11 @@ Public Class clsApproval
                     Next
                 Case 35 'articles
                     Dim cArticles As New clsArticles
-                    cArticles.PUB_Articles_Approve(component.Request("UniqueID", True))
+                    cArticles.PUB_Articles_Approve(strTargetID)
                 Case 52 'gallery
-                    control.ExecuteSQL(0, "UPDATE GalleryPhotos SET CatID='" & component.FixWord(component.Request("CATID", True)) & "',Caption='" & component.FixWord(component.Request("CAPTION", True)) & "',PortalID='" & component.FixWord(component.Request("PORTALID", True)) & "',DatePosted='" & component.FixWord(component.Request("DATEPOSTED", True)) & "', Approved='1' WHERE PhotoID='" & component.FixWord(component.Request("UniqueID", True)) & "'")
+                    control.ExecuteSQL(0, "UPDATE GalleryPhotos SET CatID='" & component.FixWord(component.Request("CATID", True)) & "',Caption='" & component.FixWord(component.Request("CAPTION", True)) & "',PortalID='" & component.FixWord(component.Request("PORTALID", True)) & "',DatePosted='" & component.FixWord(component.Request("DATEPOSTED", True)) & "', Approved='1' WHERE PhotoID='" & component.FixWord(strTargetID) & "'")
                 Case 63 'profiles
-                    control.ExecuteSQL(0, "UPDATE Profiles SET AboutMe='" & component.FixWord(component.Request("ABOUTME", True)) & "',AboutMyMatch='" & component.FixWord(component.Request("ABOUTMYMATCH", True)) & "',PortalID='" & component.FixWord(component.Request("PORTALID", True)) & "',DatePosted='" & component.FixWord(component.Request("DATEPOSTED", True)) & "', Approved='1' WHERE ProfileID='" & component.FixWord(component.Request("UniqueID", True)) & "'")
+                    control.ExecuteSQL(0, "UPDATE Profiles SET AboutMe='" & component.FixWord(component.Request("ABOUTME", True)) & "',AboutMyMatch='" & component.FixWord(component.Request("ABOUTMYMATCH", True)) & "',PortalID='" & component.FixWord(component.Request("PORTALID", True)) & "',DatePosted='" & component.FixWord(component.Request("DATEPOSTED", True)) & "', Approved='1' WHERE ProfileID='" & component.FixWord(strTargetID) & "'")
                 Case 65 'vouchers
                     Dim dr As DataSet
                     Dim ds As DataSet
@@ -601,8 +604,8 @@ Public Class clsApproval
                         expireDate = DateAdd(DateInterval.Day, 30, Date.Now()) 'assumes 30 days from today
                     End If
                     expireDate = DateAdd(DateInterval.Hour, Val(component.Setup(992, "TimeOffset")), CDate(expireDate)) 'adds time offset
-                    control.ExecuteSQL(0, "UPDATE Vouchers SET CatID='" & component.FixWord(component.Request("CATID", True)) & "',BuyTitle='" & component.FixWord(component.Request("BUYTITLE", True)) & "',ShortDescription='" & component.FixWord(component.Request("SHORTDESCRIPTION", True)) & "',LongDescription='" & component.FixWord(component.Request("LONGDESCRIPTION", True)) & "',SalePrice='" & component.FixWord(component.Request("SALEPRICE", True)) & "',RegularPrice='" & component.FixWord(component.Request("REGULARPRICE", True)) & "',Quantity='" & component.FixWord(component.Request("QUANTITY", True)) & "',RedemptionStart='" & component.FixWord(component.Request("REDEMPTIONSTART", True)) & "',RedemptionEnd='" & component.FixWord(component.Request("REDEMPTIONEND", True)) & "',BuyEndDate='" & component.Format_Date(expireDate, 6) & "',PurchaseCode='" & component.FixWord(component.Request("PURCHASECODE", True)) & "',BusinessName='" & component.FixWord(component.Request("BUSINESSNAME", True)) & "',Address='" & component.FixWord(component.Request("ADDRESS", True)) & "',City='" & component.FixWord(component.Request("CITY", True)) & "',State='" & component.FixWord(component.Request("State", True)) & "',ZipCode='" & component.FixWord(component.Request("ZIPCODE", True)) & "',Country='" & component.FixWord(component.Request("COUNTRY", True)) & "',ContactEmail='" & component.FixWord(component.Request("CONTACTEMAIL", True)) & "',ContactName='" & component.FixWord(component.Request("CONTACTNAME", True)) & "',PhoneNumber='" & component.FixWord(component.Request("PHONENUMBER", True)) & "',FinePrint='" & component.FixWord(component.Request("FINEPRINT", True)) & "',BuyEmailID='" & component.FixWord(component.Request("SENDEMAILTEMPORDER", True)) & "',ApproveEmailID='" & component.FixWord(component.Request("SENDEMAILTEMP", True)) & "',AdminEmailID='" & component.FixWord(component.Request("SENDEMAILTEMPADMIN", True)) & "',TwitterHTML='" & component.FixWord(component.Request("TWITTERHTML", True)) & "',CategoryURL='" & component.FixWord(component.Request("CATEGORYURL", True)) & "',PortalID='" & component.FixWord(component.Request("PORTALID", True)) & "',DatePosted='" & component.FixWord(component.Request("DATEPOSTED", True)) & "', Status='1' WHERE VoucherID='" & component.FixWord(component.Request("UniqueID", True)) & "'")
-                    ds = control.ExecuteSQL(1, "SELECT ApproveEmailID,UserID FROM Vouchers WHERE VoucherID='" & component.FixWord(component.Request("UniqueID", True)) & "'")
+                    control.ExecuteSQL(0, "UPDATE Vouchers SET CatID='" & component.FixWord(component.Request("CATID", True)) & "',BuyTitle='" & component.FixWord(component.Request("BUYTITLE", True)) & "',ShortDescription='" & component.FixWord(component.Request("SHORTDESCRIPTION", True)) & "',LongDescription='" & component.FixWord(component.Request("LONGDESCRIPTION", True)) & "',SalePrice='" & component.FixWord(component.Request("SALEPRICE", True)) & "',RegularPrice='" & component.FixWord(component.Request("REGULARPRICE", True)) & "',Quantity='" & component.FixWord(component.Request("QUANTITY", True)) & "',RedemptionStart='" & component.FixWord(component.Request("REDEMPTIONSTART", True)) & "',RedemptionEnd='" & component.FixWord(component.Request("REDEMPTIONEND", True)) & "',BuyEndDate='" & component.Format_Date(expireDate, 6) & "',PurchaseCode='" & component.FixWord(component.Request("PURCHASECODE", True)) & "',BusinessName='" & component.FixWord(component.Request("BUSINESSNAME", True)) & "',Address='" & component.FixWord(component.Request("ADDRESS", True)) & "',City='" & component.FixWord(component.Request("CITY", True)) & "',State='" & component.FixWord(component.Request("State", True)) & "',ZipCode='" & component.FixWord(component.Request("ZIPCODE", True)) & "',Country='" & component.FixWord(component.Request("COUNTRY", True)) & "',ContactEmail='" & component.FixWord(component.Request("CONTACTEMAIL", True)) & "',ContactName='" & component.FixWord(component.Request("CONTACTNAME", True)) & "',PhoneNumber='" & component.FixWord(component.Request("PHONENUMBER", True)) & "',FinePrint='" & component.FixWord(component.Request("FINEPRINT", True)) & "',BuyEmailID='" & component.FixWord(component.Request("SENDEMAILTEMPORDER", True)) & "',ApproveEmailID='" & component.FixWord(component.Request("SENDEMAILTEMP", True)) & "',AdminEmailID='" & component.FixWord(component.Request("SENDEMAILTEMPADMIN", True)) & "',TwitterHTML='" & component.FixWord(component.Request("TWITTERHTML", True)) & "',CategoryURL='" & component.FixWord(component.Request("CATEGORYURL", True)) & "',PortalID='" & component.FixWord(component.Request("PORTALID", True)) & "',DatePosted='" & component.FixWord(component.Request("DATEPOSTED", True)) & "', Status='1' WHERE VoucherID='" & component.FixWord(strTargetID) & "'")
+                    ds = control.ExecuteSQL(1, "SELECT ApproveEmailID,UserID FROM Vouchers WHERE VoucherID='" & component.FixWord(strTargetID) & "'")
                     If ds.Tables(0).Rows.Count > 0 Then
                         If component.openNull(ds.Tables(0).Rows(0).Item("ApproveEmailID"), False) <> "" Then
                             dr = control.ExecuteSQL(1, "SELECT EmailSubject,EmailBody FROM EmailTemplates WHERE TemplateID='" & component.FixWord(component.openNull(ds.Tables(0).Rows(0).Item("ApproveEmailID"), False)) & "'")
@@ -618,7 +621,7 @@ Public Class clsApproval
                     End If
                     ds.Dispose()
                 Case 999
-                    control.ExecuteSQL(0, "UPDATE ModulesNPages SET LinkText='" & component.FixWord(component.Request("LINKTEXT", True)) & "', Description='" & component.FixWord(component.Request("DESCRIPTION", True)) & "', Keywords='" & component.FixWord(component.Request("KEYWORDS", True)) & "', PageText='" & component.FixWord(clsEncoding.HTMLDecode(component.Request("PAGETEXT", True))) & "', MenuID='" & component.FixWord(component.Request("MENUID", True)) & "', Enable='" & component.FixWord(IIf(component.Request("ENABLE", True) = "Yes", "1", "0")) & "' WHERE ID='" & component.FixWord(component.Request("UniqueID", True)) & "'")
+                    control.ExecuteSQL(0, "UPDATE ModulesNPages SET LinkText='" & component.FixWord(component.Request("LINKTEXT", True)) & "', Description='" & component.FixWord(component.Request("DESCRIPTION", True)) & "', Keywords='" & component.FixWord(component.Request("KEYWORDS", True)) & "', PageText='" & component.FixWord(clsEncoding.HTMLDecode(component.Request("PAGETEXT", True))) & "', MenuID='" & component.FixWord(component.Request("MENUID", True)) & "', Enable='" & component.FixWord(IIf(component.Request("ENABLE", True) = "Yes", "1", "0")) & "' WHERE ID='" & component.FixWord(strTargetID) & "'")
                     component.Cache_Remove()
             End Select
             control.ExecuteSQL(0, "DELETE FROM ApprovalXML WHERE XMLID='" & component.FixWord(component.Request("XMLID", True)) & "'")
