@@ -32,6 +32,7 @@ Public Class clsUpload
         Dim lMaxImageSize As Long
         Dim sFieldValue As String
         Dim sFileExt As String
+        Dim sFullDIR As String = ""
 
         sUploadDIR = component.GetDirValue(component.Request("UploadDirectory", True), False)
         sFileName = ""
@@ -49,7 +50,10 @@ Public Class clsUpload
         End If
 
         If InStr(component.Request("UploadDirectory", True), ":\", CompareMethod.Text) > 0 Or Path.IsPathRooted(component.Request("UploadDirectory", True)) Then
-            sUploadDIR = component.Request("UploadDirectory", True)
+            sFullDIR = Path.GetFullPath(component.Request("UploadDirectory", True).Replace("\"c, Path.DirectorySeparatorChar))
+            For Each sDirKey As String In New String() {"ImageDir", "AttachmentDir", "SkinsDir", "PortalsDir", "MemberDir"}
+                If sFullDIR.StartsWith(Path.GetFullPath(component.GetDirValue(sDirKey, False)), StringComparison.OrdinalIgnoreCase) Then sUploadDIR = component.Request("UploadDirectory", True)
+            Next
         End If
 
         lMaxImageSize = CLng(Val(component.Setup(992, "MaxImageSize")))
@@ -83,6 +87,9 @@ Public Class clsUpload
                     ElseIf ((LCase(oFile.ContentType) <> "audio/mp3" And LCase(oFile.ContentType) <> "audio/mpeg") Or sFileExt <> ".mp3") And component.Request("FileType", True) = "Audio" Then
                         sb.Send(component.LangText("File is not a valid audio file (Only MP3 files are allowed)", True) & "<br/>" & _
                                 component.LangText("Content Type:", True) & " " & oFile.ContentType & "<br/>")
+                        bError = True
+                    ElseIf component.Request("FileType", True) = "All" And InStr("|.aspx|.ashx|.asmx|.axd|", "|" & LCase(Path.GetExtension(oFile.FileName.TrimEnd("."c, " "c))) & "|") > 0 Then
+                        sb.Send(component.LangText("File type is not allowed", True) & "<br/>")
                         bError = True
                     Else
 
