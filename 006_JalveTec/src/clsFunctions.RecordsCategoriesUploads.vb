@@ -604,6 +604,7 @@ Partial Public Class clsFunctions
         If bytFile Is Nothing And Request("FileName", True) <> "" Then
             strFileName = Path.GetFileName(Request("FileName", True))
             strPath = IIf(InStr(Request("UploadDirectory", True), ":\") > 0 Or Left(Request("UploadDirectory", True), 1) = "/", Request("UploadDirectory", True), GetDirValue(IIf(Request("UploadDirectory", True) <> "", Request("UploadDirectory", True), "ImageDir"), False))
+            If Not Array.Exists(New String() {"ImageDir", "AttachmentDir", "SkinsDir", "PortalsDir", "MemberDir"}, Function(strKey As String) Path.GetFullPath(strPath.Replace("\"c, Path.DirectorySeparatorChar)).StartsWith(Path.GetFullPath(GetDirValue(strKey, False)), StringComparison.OrdinalIgnoreCase)) Then strPath = GetDirValue("ImageDir", False)
             If File.Exists(strPath & strFileName) Then
                 bytFile = File.ReadAllBytes(strPath & strFileName)
                 strContentType = MimeMapping.GetMimeMapping(strFileName)
