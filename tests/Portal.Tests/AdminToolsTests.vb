@@ -357,8 +357,44 @@ Public Class AdminToolsTests
         Dim waiting As String = b.Get("cwadmin/admapproval.aspx?DoAction=Waiting&PortalID=0")
         Assert.Contains("Links check", Cells(waiting))
         Assert.Contains("value=""Site Two""", b.Get(Regex.Match(WebUtility.HtmlDecode(waiting), "'(/cwadmin/admapproval.aspx\?DoAction=WaitingModify[^']*)'").Groups(1).Value))
+        ' Resend Email mails the approver a link to the same waiting item.
+        b.Get(Regex.Match(WebUtility.HtmlDecode(waiting), "href=""(/cwadmin/admapproval.aspx\?DoAction=Waiting&Resend=Yes[^""]*)""").Groups(1).Value)
+        Assert.Contains("value=""Site Two""", dora.Get(MailedLinks("dora@example.com")(2)))
         b.Post("cwadmin/admapproval.aspx?PortalID=0", "DoAction=DeleteWaiting&XMLID=" & CStr(site.Scalar("SELECT XMLID FROM ApprovalXML")))
         Assert.Contains("No approval chains have been added.", b.Get("cwadmin/admapproval.aspx?DoAction=Waiting&PortalID=0"))
+    End Sub
+
+    ''' <summary>The approval links mailed to an address, oldest first.</summary>
+    Private Function MailedLinks(ByVal address As String) As List(Of String)
+        Dim mails As New SortedList(Of Integer, String)
+        For Each f As String In Directory.GetFiles(Path.Combine(site.WorkDir, "run", "mail"))
+            If File.ReadAllText(f).Contains("To: " & address) AndAlso File.ReadAllText(f).Contains("DoAction=USRApproval") Then mails.Add(CInt(Path.GetFileNameWithoutExtension(f)), WebUtility.HtmlDecode(Regex.Match(File.ReadAllText(f), "href=""([^""]*)""").Groups(1).Value))
+        Next
+        Return New List(Of String)(mails.Values)
+    End Function
+
+    <Fact>
+    Public Sub ApprovalFollowsTheChainAndRecordOfTheWaitingItem()
+        Dim b As Browser = Admin()
+        b.Post("cwadmin/admapproval.aspx?PortalID=0&DoAction=ApprovalSave", "ApproveID=5004&ChainName=Links+pair&ModuleIDs=|19|&PortalIDs=|0|&ApprovalName1=Abe&ApprovalEmail1=abe@example.com&Weight1=1&ApprovalName2=Bea&ApprovalEmail2=bea@example.com&Weight2=2")
+        Try
+            Member("finn") : Member("abe") : Member("bea")
+            site.Scalar("UPDATE Members SET Active=1 WHERE Username IN ('finn','abe','bea')")
+            Dim finn As Browser = site.LoggedIn("finn", "Pass1"), abe As Browser = site.LoggedIn("abe", "Pass1"), bea As Browser = site.LoggedIn("bea", "Pass1")
+            For Each name As String In {"Site+Three", "Site+Four"}
+                finn.Post("links.aspx?DoAction=SaveLink", "CatID=&LinkID=&NewRec=Y&LinkName=" & name & "&LinkURL=http://x.example/&Description=d")
+            Next
+            ' The first approver's form posted with another chain id still goes on to the second approver.
+            abe.Submit(abe.Get(MailedLinks("abe@example.com")(0)), "frmApprove", New Dictionary(Of String, String) From {{"Approve", "Yes"}, {"ApproveID", "5001"}})
+            Assert.False(CBool(site.Scalar("SELECT Approved FROM LinksWebsites WHERE LinkName='Site Three'")))
+            ' The second one's form posted with another record id publishes the waiting item's own record.
+            bea.Submit(bea.Get(MailedLinks("bea@example.com")(0)), "frmApprove", New Dictionary(Of String, String) From {{"Approve", "Yes"}, {"UniqueID", CStr(site.Scalar("SELECT LinkID FROM LinksWebsites WHERE LinkName='Site Four'"))}})
+            Assert.Equal(1, CInt(site.Scalar("SELECT COUNT(*) FROM LinksWebsites WHERE LinkName='Site Three' AND Approved=1")))
+            Assert.Equal(1, CInt(site.Scalar("SELECT COUNT(*) FROM LinksWebsites WHERE LinkName='Site Four' AND Approved=0")))
+        Finally
+            b.Post("cwadmin/admapproval.aspx?PortalID=0", "DoAction=DeleteApproval&ApproveID=5004")
+            site.Scalar("DELETE FROM ApprovalXML WHERE ApproveID=5004")
+        End Try
     End Sub
 
     <Fact>
