@@ -139,6 +139,21 @@ Public Class ServicesTests
     End Sub
 
     <Fact>
+    Public Sub UploadKeepsToTheSiteFoldersAndRefusesFilesTheServerRuns()
+        ' A folder outside the site's folders is not taken: the picture goes to the images folder.
+        Dim outside As String = Path.Combine(site.WorkDir, "outside") & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(outside)
+        Dim html As String = Upload("upload.aspx?DoAction=SaveImage", "UploadDirectory=" & outside & "&PageName=uploadimages.aspx&ModuleID=28", "FileName", "dot.png", "image/png", Picture)
+        Assert.Empty(Directory.GetFiles(outside))
+        Assert.True(File.Exists(SiteFile("images", Regex.Match(html, "name=""FileName"" value=""([^""]+)""").Groups(1).Value)))
+        ' An attachment of any type is kept, but not one the server runs as a handler.
+        Assert.Contains("document.frmUpload.submit()", Upload("upload.aspx?DoAction=SavePost", "UploadDirectory=AttachmentDir&PageName=forums.aspx&ModuleID=18&FileType=All", "FileName", "notes.txt", "text/plain", Text.Encoding.ASCII.GetBytes("hello")))
+        Dim refused As String = Upload("upload.aspx?DoAction=SavePost", "UploadDirectory=AttachmentDir&PageName=forums.aspx&ModuleID=18&FileType=All", "FileName", "notes.ashx", "text/plain", Text.Encoding.ASCII.GetBytes("hello"))
+        Assert.DoesNotContain("document.frmUpload.submit()", refused)
+        Assert.Empty(Directory.GetFiles(SiteFile("attachments", ""), "*.ashx"))
+    End Sub
+
+    <Fact>
     Public Sub StoredUploadsAreServedAndLibraryUploadsResized()
         ' A picture saved through the pictures form downloads as it was sent.
         Dim ann As Browser = Member("getann")

@@ -240,6 +240,10 @@ Public Class ShopTests
         admin.Post("cwadmin/adminvoices.aspx?PortalID=0", "DoAction=MarkPaid&InvoiceID=" & invoice)
         Assert.True(CBool(site.Scalar("SELECT Status FROM Advertisements WHERE SiteURL='http://www.walnut.example'")))
         Assert.Contains("walnut.example", admin.Get("cwadmin/admadvertising.aspx?DoAction=ManageAds"))
+        ' A file named in a folder outside the site's folders is not stored with an ad.
+        File.WriteAllText(Path.Combine(site.WorkDir, "notes.txt"), "private")
+        buyer.Post("advertising_ajax.aspx?DoAction=ProcessOrder", "PlanID=" & plan & "&WebsiteURL=www.oak.example&ZoneID=1&UploadDirectory=" & Uri.EscapeDataString(site.WorkDir & "/") & "&FileName=notes.txt")
+        Assert.Equal(0, CInt(site.Scalar("SELECT COUNT(*) FROM Uploads WHERE FileName='notes.txt'")))
     End Sub
 
     <Fact>
