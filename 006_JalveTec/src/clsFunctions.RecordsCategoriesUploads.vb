@@ -579,6 +579,11 @@ Partial Public Class clsFunctions
         End If
     End Sub
 
+    ''' <summary>Whether strPath lies in one of the site's upload folders (images, attachments, skins, portals, members).</summary>
+    Public Function Upload_Folder_Allowed(ByVal strPath As String) As Boolean
+        Return Array.Exists(New String() {"ImageDir", "AttachmentDir", "SkinsDir", "PortalsDir", "MemberDir"}, Function(strKey As String) Path.GetFullPath(strPath.Replace("\"c, Path.DirectorySeparatorChar)).StartsWith(Path.GetFullPath(GetDirValue(strKey, False)), StringComparison.OrdinalIgnoreCase))
+    End Function
+
     ''' <summary>
     ''' Stores a record's one file inside the database (getupload.aspx serves it by UploadID): the
     ''' file posted with the form, or the one upload.aspx saved as FileName. It replaces the file
@@ -604,7 +609,7 @@ Partial Public Class clsFunctions
         If bytFile Is Nothing And Request("FileName", True) <> "" Then
             strFileName = Path.GetFileName(Request("FileName", True))
             strPath = IIf(InStr(Request("UploadDirectory", True), ":\") > 0 Or Left(Request("UploadDirectory", True), 1) = "/", Request("UploadDirectory", True), GetDirValue(IIf(Request("UploadDirectory", True) <> "", Request("UploadDirectory", True), "ImageDir"), False))
-            If Not Array.Exists(New String() {"ImageDir", "AttachmentDir", "SkinsDir", "PortalsDir", "MemberDir"}, Function(strKey As String) Path.GetFullPath(strPath.Replace("\"c, Path.DirectorySeparatorChar)).StartsWith(Path.GetFullPath(GetDirValue(strKey, False)), StringComparison.OrdinalIgnoreCase)) Then strPath = GetDirValue("ImageDir", False)
+            If Not Upload_Folder_Allowed(strPath) Then strPath = GetDirValue("ImageDir", False)
             If File.Exists(strPath & strFileName) Then
                 bytFile = File.ReadAllBytes(strPath & strFileName)
                 strContentType = MimeMapping.GetMimeMapping(strFileName)

@@ -32,7 +32,6 @@ Public Class clsUpload
         Dim lMaxImageSize As Long
         Dim sFieldValue As String
         Dim sFileExt As String
-        Dim sFullDIR As String = ""
 
         sUploadDIR = component.GetDirValue(component.Request("UploadDirectory", True), False)
         sFileName = ""
@@ -50,10 +49,7 @@ Public Class clsUpload
         End If
 
         If InStr(component.Request("UploadDirectory", True), ":\", CompareMethod.Text) > 0 Or Path.IsPathRooted(component.Request("UploadDirectory", True)) Then
-            sFullDIR = Path.GetFullPath(component.Request("UploadDirectory", True).Replace("\"c, Path.DirectorySeparatorChar))
-            For Each sDirKey As String In New String() {"ImageDir", "AttachmentDir", "SkinsDir", "PortalsDir", "MemberDir"}
-                If sFullDIR.StartsWith(Path.GetFullPath(component.GetDirValue(sDirKey, False)), StringComparison.OrdinalIgnoreCase) Then sUploadDIR = component.Request("UploadDirectory", True)
-            Next
+            If component.Upload_Folder_Allowed(component.Request("UploadDirectory", True)) Then sUploadDIR = component.Request("UploadDirectory", True)
         End If
 
         lMaxImageSize = CLng(Val(component.Setup(992, "MaxImageSize")))
