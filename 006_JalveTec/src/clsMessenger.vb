@@ -76,10 +76,10 @@ Public Class clsMessenger
 
             If component.Request("Type") = "Sent" Then
               Objects.Send(component.drawColumn(2, lNewCount, component.LoadImage(component.openNull(objData.Tables(0).Rows(i)("FileName")), 63, 1, False, "left") & " " & component.insHref("userinfo.aspx?UserID=" & component.openNull(objData.Tables(0).Rows(i)("ToUserID")), component.openNull(objData.Tables(0).Rows(i)("Username"))), False))
-              Objects.Send(component.drawColumn(3, lNewCount, component.insHref("messenger.aspx?DoAction=Display&Type=Sent&ID=" & component.openNull(objData.Tables(0).Rows(i)("ID")), component.openNull(objData.Tables(0).Rows(i)("Subject"))), False))
+              Objects.Send(component.drawColumn(3, lNewCount, component.insHref("messenger.aspx?DoAction=Display&Type=Sent&ID=" & component.openNull(objData.Tables(0).Rows(i)("ID")), HttpUtility.HtmlEncode(component.openNull(objData.Tables(0).Rows(i)("Subject")))), False))
             Else
               Objects.Send(component.drawColumn(2, lNewCount, component.LoadImage(component.openNull(objData.Tables(0).Rows(i)("FileName")), 63, 1, False, "left") & " " & component.insHref("userinfo.aspx?UserID=" & component.openNull(objData.Tables(0).Rows(i)("FromUserID")), component.openNull(objData.Tables(0).Rows(i)("Username"))) & IIf(component.openBoolean(objData.Tables(0).Rows(i)("ReadNew")), "", " - <b>" & component.LangText("New") & "</b>"), False))
-              Objects.Send(component.drawColumn(3, lNewCount, component.insHref("messenger.aspx?DoAction=Display&Type=Inbox&ID=" & component.openNull(objData.Tables(0).Rows(i)("ID")), component.openNull(objData.Tables(0).Rows(i)("Subject"))), False))
+              Objects.Send(component.drawColumn(3, lNewCount, component.insHref("messenger.aspx?DoAction=Display&Type=Inbox&ID=" & component.openNull(objData.Tables(0).Rows(i)("ID")), HttpUtility.HtmlEncode(component.openNull(objData.Tables(0).Rows(i)("Subject")))), False))
             End If
             Objects.Send(component.drawColumn(4, lNewCount, component.openNull(objData.Tables(0).Rows(i)("DateSent")), False))
             Objects.Send(component.endRow)
@@ -202,7 +202,7 @@ Public Class clsMessenger
           Objects.Send("<td>" & component.openNull(objData.Tables(0).Rows(0)("DateSent")) & "</td>")
           Objects.Send("</tr><tr class=""TableBody1"">")
           Objects.Send("<td><b>" & component.LangText("Subject") & "</b></td>")
-          Objects.Send("<td>" & component.openNull(objData.Tables(0).Rows(0)("Subject")) & "</td>")
+          Objects.Send("<td>" & HttpUtility.HtmlEncode(component.openNull(objData.Tables(0).Rows(0)("Subject"))) & "</td>")
           Objects.Send("</tr></table></td>")
           Objects.Send("<td valign=""top"" align=""right"">" & component.LoadImage(component.openNull(objData.Tables(0).Rows(0)("FileName")), 63, 1) & "</td>")
           Objects.Send("</tr>")
