@@ -188,31 +188,31 @@ Public Class clsReferrer
 			If component.Request("ToEmailAddress1") <> "" Then
 				strToEmailAddress1 = component.Request("ToEmailAddress1")
 				strBody = component.Setup(GetModuleID, "ReferEmailBody") & "<p align=""center""><b>" & component.insHref(component.GetSiteDomain & "referrer.aspx?ReferralFrom=" & clsEncoding.UrlEncode(component.Request("FromEmailAddress")) & "&ReferralTo=" & clsEncoding.UrlEncode(component.Request("ToEmailAddress1")), "Visit Website", "_blank", True) & "</b></p>"
-				component.Send_Email(strToEmailAddress1, strFromEmailAddress, strFromEmailAddress, strSubject, strBody)
+				component.Send_Email(strToEmailAddress1, component.Setup(991, "AdminEmailAddress"), strFromEmailAddress, strSubject, strBody)
 			End If
 
 			If component.Request("ToEmailAddress2") <> "" Then
 				strToEmailAddress2 = component.Request("ToEmailAddress2")
 				strBody = component.Setup(GetModuleID, "ReferEmailBody") & "<p align=""center""><b>" & component.insHref(component.GetSiteDomain & "referrer.aspx?ReferralFrom=" & clsEncoding.UrlEncode(component.Request("FromEmailAddress")) & "&ReferralTo=" & clsEncoding.UrlEncode(component.Request("ToEmailAddress2")), "Visit Website", "_blank", True) & "</b></p>"
-				component.Send_Email(strToEmailAddress2, strFromEmailAddress, strFromEmailAddress, strSubject, strBody)
+				component.Send_Email(strToEmailAddress2, component.Setup(991, "AdminEmailAddress"), strFromEmailAddress, strSubject, strBody)
 			End If
 
 			If component.Request("ToEmailAddress3") <> "" Then
 				strToEmailAddress3 = component.Request("ToEmailAddress3")
 				strBody = component.Setup(GetModuleID, "ReferEmailBody") & "<p align=""center""><b>" & component.insHref(component.GetSiteDomain & "referrer.aspx?ReferralFrom=" & clsEncoding.UrlEncode(component.Request("FromEmailAddress")) & "&ReferralTo=" & clsEncoding.UrlEncode(component.Request("ToEmailAddress3")), "Visit Website", "_blank", True) & "</b></p>"
-				component.Send_Email(strToEmailAddress3, strFromEmailAddress, strFromEmailAddress, strSubject, strBody)
+				component.Send_Email(strToEmailAddress3, component.Setup(991, "AdminEmailAddress"), strFromEmailAddress, strSubject, strBody)
 			End If
 
 			If component.Request("ToEmailAddress4") <> "" Then
 				strToEmailAddress4 = component.Request("ToEmailAddress4")
 				strBody = component.Setup(GetModuleID, "ReferEmailBody") & "<p align=""center""><b>" & component.insHref(component.GetSiteDomain & "referrer.aspx?ReferralFrom=" & clsEncoding.UrlEncode(component.Request("FromEmailAddress")) & "&ReferralTo=" & clsEncoding.UrlEncode(component.Request("ToEmailAddress4")), "Visit Website", "_blank", True) & "</b></p>"
-				component.Send_Email(strToEmailAddress4, strFromEmailAddress, strFromEmailAddress, strSubject, strBody)
+				component.Send_Email(strToEmailAddress4, component.Setup(991, "AdminEmailAddress"), strFromEmailAddress, strSubject, strBody)
 			End If
 
 			If component.Request("ToEmailAddress5") <> "" Then
 				strToEmailAddress5 = component.Request("ToEmailAddress5")
 				strBody = component.Setup(GetModuleID, "ReferEmailBody") & "<p align=""center""><b>" & component.insHref(component.GetSiteDomain & "referrer.aspx?ReferralFrom=" & clsEncoding.UrlEncode(component.Request("FromEmailAddress")) & "&ReferralTo=" & clsEncoding.UrlEncode(component.Request("ToEmailAddress5")), "Visit Website", "_blank", True) & "</b></p>"
-				component.Send_Email(strToEmailAddress5, strFromEmailAddress, strFromEmailAddress, strSubject, strBody)
+				component.Send_Email(strToEmailAddress5, component.Setup(991, "AdminEmailAddress"), strFromEmailAddress, strSubject, strBody)
 			End If
 			strOutput.Send("<p class=""successMsg"">" & component.LangText("Thank you for referring people to our website.") & "</p>")
 		Else
