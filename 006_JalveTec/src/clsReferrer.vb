@@ -31,7 +31,7 @@ Public Class clsReferrer
 				dsVisitors.Dispose()
 			End If
 			dsReferrals.Dispose()
-			component.Redirect("http://" & System.Web.HttpContext.Current.Request.ServerVariables("SERVER_NAME"))
+			component.Redirect(component.GetSiteDomain)
 		End If
 
 		If component.Request("DoAction") = "NoEmail" Then
