@@ -92,6 +92,10 @@ Public Class MembersTests
         Assert.Contains("successfully sent to bob", alice.Post("messenger.aspx?DoAction=Send", "txtToUsername=bob&txtSubject=Again&Message=Second"))
         Assert.Contains("The username nobody wasn't found", alice.Post("messenger.aspx?DoAction=Send", "txtToUsername=nobody&txtSubject=X&Message=Y"))
         Assert.Contains("bob@example.com", String.Join("", Mails()))
+        ' A subject with markup shows as text in the inbox and the message.
+        alice.Post("messenger.aspx?DoAction=Send", "txtToUsername=bob&txtSubject=Fish+%26+%3Cb%3EChips&Message=Third")
+        Assert.Contains(">Fish &amp; &lt;b&gt;Chips</a>", bob.Get("messenger.aspx"))
+        Assert.Contains("<td>Fish &amp; &lt;b&gt;Chips</td>", bob.Get("messenger.aspx?DoAction=Display&Type=Inbox&ID=" & CStr(site.Scalar("SELECT ID FROM Messenger WHERE Message='Third'"))))
 
         Dim inbox As String = bob.Get("messenger.aspx")
         Assert.Contains(">Hello</a>", inbox)
@@ -269,6 +273,8 @@ Public Class MembersTests
         Dim guest As New Browser(site)
         guest.Post("referrer.aspx?DoAction=Send", "FromEmailAddress=carol%40example.com&ToEmailAddress1=dan%40example.com&ToEmailAddress2=erin%40example.com")
         Assert.Equal(2, Mails().FindAll(Function(m) m.Contains("ReferralFrom=carol%40example.com")).Count)
+        ' The mail goes out from the site's address; the referrer is its reply address.
+        Assert.Contains("From: admin@example.com", Mails().Find(Function(m) m.Contains("ReferralFrom=carol%40example.com") AndAlso m.Contains("Reply-To: carol@example.com")))
         guest.Post("referrer.aspx?DoAction=Send", "FromEmailAddress=carol%40example.com&ToEmailAddress1=dan%40example.com")
         Assert.Contains("DoAction=Exists", guest.Location)
         Assert.Equal(2, CInt(site.Scalar("SELECT COUNT(*) FROM ReferralAddresses WHERE FromEmailAddress='carol@example.com'")))
@@ -276,6 +282,7 @@ Public Class MembersTests
         Assert.Contains("DoAction=NoEmail", guest.Location)
 
         guest.Get("referrer.aspx?ReferralFrom=carol%40example.com&ReferralTo=dan%40example.com")
+        Assert.Equal("http://127.0.0.1:" & site.SitePort & "/", guest.Location)
         Assert.Matches("<td>carol@example.com</td>\s*<td align=""center"">1</td>", guest.Post("referrer.aspx?DoAction=Stats", "LookupEmail=carol%40example.com"))
     End Sub
 
