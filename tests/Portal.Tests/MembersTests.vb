@@ -96,6 +96,7 @@ Public Class MembersTests
         alice.Post("messenger.aspx?DoAction=Send", "txtToUsername=bob&txtSubject=Fish+%26+%3Cb%3EChips&Message=Third")
         Assert.Contains(">Fish &amp; &lt;b&gt;Chips</a>", bob.Get("messenger.aspx"))
         Assert.Contains("<td>Fish &amp; &lt;b&gt;Chips</td>", bob.Get("messenger.aspx?DoAction=Display&Type=Inbox&ID=" & CStr(site.Scalar("SELECT ID FROM Messenger WHERE Message='Third'"))))
+        Assert.Contains("Subject: Fish &amp; &lt;b&gt;Chips", LoggedIn("admin", "Secret1").Get("cwadmin/admactivities.aspx?PortalID=0"))
 
         Dim inbox As String = bob.Get("messenger.aspx")
         Assert.Contains(">Hello</a>", inbox)
