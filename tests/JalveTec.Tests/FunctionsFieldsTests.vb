@@ -172,11 +172,14 @@ Public Class FunctionsFieldsTests
     Public Sub ReferAFriendMailReachesTheSiteMailServer()
         Dim ctx = Visit("refer.aspx", "DoAction=Send&rndNumber=X1&URL=/articles.aspx&FromEmailAddress=me%40a.test&ToEmailAddress1=friend%40b.test&Subject=Look&EmailBody=Hello%20there")
         ctx.Session("vcode") = "X1"
+        ctx.Items("clsFunctions.SetupXML") = CStr(ctx.Items("clsFunctions.SetupXML")).Replace("</ROOTLEVEL>", "<MODULE991><AdminEmailAddress>site@c.test</AdminEmailAddress></MODULE991></ROOTLEVEL>")
         Assert.Contains("successfully sent", New clsRefer().USR_Refer_Main())
 
         Dim mail = File.ReadAllText(Assert.Single(Directory.GetFiles(stubs.MailDirectory, "*.eml")))
         Assert.Contains("X-Rcpt-To: <friend@b.test>", mail)
         Assert.Contains("Subject: Look", mail)
+        ' The mail goes out from the site's address; the sender is its reply address.
+        Assert.Contains("From: site@c.test", mail)
         Assert.Contains("Reply-To: me@a.test", mail)
         Assert.Contains("Hello there", mail)
     End Sub
