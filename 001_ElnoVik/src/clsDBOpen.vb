@@ -69,7 +69,7 @@ Public Class clsDBOpen
                     ExecuteSQL = Nothing
                 Catch ex As Exception
                     myConnection.Close()
-                    ExecuteSQL = Nothing
+                    Throw
                 End Try
 
             Else

@@ -38,13 +38,14 @@ Partial Public Class _Default
             Statements = Split(sSQLscript, "[[GO]]") 'Split the batch into individual statements
             'Loop through the statement array
             For n = 0 To UBound(Statements)
-                ' The Try sits inside the loop so a failing batch is skipped and later batches
-                ' still run.
+                ' A failing batch ends the install: ExecuteSQL sends the browser to the installer's
+                ' database error page, and no later batch runs.
                 Try
                     If Statements(n) <> "" And Statements(n) <> "[[GO]]" Then
                         control.ExecuteSQL(0, Statements(n))
                     End If
                 Catch ex As Exception
+                    Throw
                 End Try
             Next n
 
