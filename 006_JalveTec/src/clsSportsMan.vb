@@ -689,6 +689,7 @@ Public Class clsSportsMan
         Dim strTitle, strCoachID, strTitleText, strSportID, strCoachTitle, strSportName, strFullName, strBios, strFileName As String
         strTitle = ""
         strCoachID = ""
+        strSportID = ""
         strFullName = ""
         strCoachTitle = ""
         strBios = ""
@@ -720,6 +721,7 @@ Public Class clsSportsMan
                 strTitle = "Add Coach"
             Else
                 strTitle = "Edit Coach"
+                strSportID = component.openNull(FoundBoards.Tables(0).Rows(0)("SportID"))
                 strCoachTitle = component.openNull(FoundBoards.Tables(0).Rows(0)("CoachTitle"))
                 strFullName = component.openNull(FoundBoards.Tables(0).Rows(0)("FullName"))
                 strBios = component.openNull(FoundBoards.Tables(0).Rows(0)("Bios"))
@@ -752,9 +754,9 @@ Public Class clsSportsMan
             Dim rsList As DataRow
             For Each rsList In FoundSports.Tables(0).Rows
                 If component.openBoolean(rsList("MenSport")) = True Then
-                    HTML.Send("<option value=""" & component.openNull(rsList("SportID")) & """>" & component.LangText("Men's") & " " & component.openNull(rsList("SportName")) & "</option>")
+                    HTML.Send("<option value=""" & component.openNull(rsList("SportID")) & """" & IIf(strSportID = component.openNull(rsList("SportID")), " selected=""selected""", "") & ">" & component.LangText("Men's") & " " & component.openNull(rsList("SportName")) & "</option>")
                 Else
-                    HTML.Send("<option value=""" & component.openNull(rsList("SportID")) & """>" & component.LangText("Women's") & " " & component.openNull(rsList("SportName")) & "</option>")
+                    HTML.Send("<option value=""" & component.openNull(rsList("SportID")) & """" & IIf(strSportID = component.openNull(rsList("SportID")), " selected=""selected""", "") & ">" & component.LangText("Women's") & " " & component.openNull(rsList("SportName")) & "</option>")
                 End If
             Next
             FoundSports.Dispose()
@@ -799,7 +801,7 @@ Public Class clsSportsMan
 
         Dim HTML As New StringBlock
         If component.Request("DoAction") = "SaveGame" Then
-            If Val(component.Request("Conference", True)) = 1 Then
+            If component.openBoolean(component.Request("Conference", True)) Then
                 IsConference = 1
             Else
                 IsConference = 0
