@@ -207,7 +207,7 @@ Public Class LearningTests
         Dim soccer As String = Q("SELECT SportID FROM Sports WHERE SportName='Soccer'")
         Assert.Contains("Hockey", admin.Get("cwadmin/admsports.aspx?DoAction=ManageSport"))
         Assert.Contains("name=""Opponent""", admin.Follow(admin.Get("cwadmin/admsports.aspx?PortalID=0"), "Add Game"))
-        For Each game As String In {"Opponent=Tigers&HomeScore=3&OpponentScore=1&PlayDate=" & Date.Today.AddDays(-7).ToString("MM\/dd\/yyyy"), "Opponent=Lions&HomeScore=0&OpponentScore=0&PlayDate=" & Date.Today.AddDays(2).ToString("MM\/dd\/yyyy")}
+        For Each game As String In {"Opponent=Tigers&Conference=True&HomeScore=3&OpponentScore=1&PlayDate=" & Date.Today.AddDays(-7).ToString("MM\/dd\/yyyy"), "Opponent=Lions&HomeScore=0&OpponentScore=0&PlayDate=" & Date.Today.AddDays(2).ToString("MM\/dd\/yyyy")}
             admin.Post("cwadmin/admsports.aspx?DoAction=SaveGame&PortalID=0", "GameID=&SportID=" & soccer & "&Highlights=Great+save&PlayTime=7pm&Location=Home&" & game)
         Next
         For Each player As String In {"Pele&PlayerNumber=10", "Messi&PlayerNumber=11"}
@@ -216,6 +216,11 @@ Public Class LearningTests
         html = admin.PostFile("cwadmin/upload.aspx?DoAction=SaveCoach&PortalID=0", "UploadDirectory=ImageDir&PageName=/cwadmin/admsports.aspx&UploadVar=COACH&ModuleID=45&CoachID=&Page=&SportID=" & soccer & "&FullName=Bill+Shank&CoachTitle=Head+Coach&Bios=Veteran", "FileName", "", "")
         admin.Submit(html, "frmUpload", New Dictionary(Of String, String))
         Assert.Contains("Bill Shank", admin.Get("cwadmin/admsports.aspx"))
+        ' The conference box posts True; the coach's form, saved as it opens, keeps the coach's sport.
+        Assert.True(CBool(site.Scalar("SELECT Conference FROM SportsGames WHERE Opponent='Tigers'")))
+        html = admin.Get("cwadmin/admsports.aspx?DoAction=ModifyCoach&CoachID=" & Q("SELECT CoachID FROM SportsCoaches WHERE FullName='Bill Shank'"))
+        admin.Submit(admin.Submit(html, "frmCoach", New Dictionary(Of String, String)), "frmUpload", New Dictionary(Of String, String))
+        Assert.Equal(soccer, Q("SELECT SportID FROM SportsCoaches WHERE FullName='Bill Shank'"))
         Assert.Contains("Messi", admin.Follow(admin.Get("cwadmin/admsports.aspx?PortalID=0"), "Manage Players"))
 
         Dim guest As New Browser(site)
