@@ -116,14 +116,14 @@ Public Class clsRSS
     End Sub
 
     ''' <summary>
-    ''' Real estate feed. Items link to realestate.aspx and are keyed by the row's ID column
-    ''' together with CatID and ListUnder.
+    ''' Real estate feed. Items link to realestate.aspx and are keyed by the row's PropertyID
+    ''' column together with CatID.
     ''' </summary>
     Sub RSS_Real_Estate()
 
         Dim WebsiteName As String = component.Setup(992, "WebsiteName")
         Dim oDataSet As New DataSet
-        oDataSet = control.ExecuteSQL(1, component.Data_Table_Reader(clsFunctions.enTable.Classifieds, 10, "", ""))
+        oDataSet = control.ExecuteSQL(1, component.Data_Table_Reader(clsFunctions.enTable.RealEstate, 10, "", ""))
         If (oDataSet.Tables(0).Rows.Count > 0) Then
             component.send("<?xml version=""1.0"" encoding=""UTF-8""?>")
             component.send("<rss version=""2.0"">")
@@ -138,8 +138,7 @@ Public Class clsRSS
                 component.send("<item>")
                 component.send("<title>" & clsEncoding.HTMLEncode(component.openNull(oRow("Title"))) & "</title>")
                 component.send("<link>" & clsEncoding.HTMLEncode("http://" & context.Request.Url.Host & "/realestate.aspx?DoAction=Display" & _
-                "&ID=" & component.openNull(oRow("ID")) & "&CatID=" & component.openNull(oRow("CatID")) & _
-                "&ListUnder=" & component.openNull(oRow("ListUnder"))) & "</link>")
+                "&PropertyID=" & component.openNull(oRow("PropertyID")) & "&CatID=" & component.openNull(oRow("CatID"))) & "</link>")
                 component.send("<description>" & clsEncoding.HTMLEncode(component.openNull(oRow("Description"))) & "</description>")
                 component.send("<author>" & clsEncoding.HTMLEncode(WebsiteName) & "</author>")
                 component.send("<pubDate>" & clsEncoding.HTMLEncode(component.openNull(oRow("DatePosted"))) & "</pubDate>")
