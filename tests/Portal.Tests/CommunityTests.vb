@@ -232,7 +232,8 @@ Public Class CommunityTests
         LoggedIn("admin").Post("cwadmin/admnews.aspx?DoAction=SaveNews", "NewsID=&Topic=Feed+news&DatePosted=01/02/2024&Options=Parent&ForwardURL=&PortalID=0&Headline=Fed&Story=Fed+story")
         Category(19201, 19, "Feeds")
         site.Scalar("INSERT INTO LinksWebsites (LinkID,LinkName,LinkURL,Approved,PortalID,CatID,DatePosted,Description,Visits) VALUES(77001,'Feed link','http://feed.example/',1,0,19201,'2024-01-02','d',0)")
-        For Each feed As String In {"News", "Links"}
+        site.Scalar("INSERT INTO RStateProperty (PropertyID,Title,Description,CatID,PortalID,DatePosted) VALUES(77003,'Feed house','d',0,0,'2024-01-02')")
+        For Each feed As String In {"News", "Links", "RealEstate"}
             Dim xml As New Xml.XmlDocument()
             xml.LoadXml(New Browser(site).Get("rss.aspx?DoAction=" & feed))
             Assert.Equal("rss", xml.DocumentElement.Name)
