@@ -236,8 +236,6 @@ Public Class clsVTiger
             xmlhttpPost.setRequestHeader("Content-Type", "text/xml; charset=utf-8")
             xmlhttpPost.setRequestHeader("SOAPAction", vTigerURL & "vtigerservice.php/AddInvoice")
             xmlhttpPost.send(XmlString.ToString)
-            component.send(clsEncoding.HTMLEncode(XmlString) & "<br/><br/>")
-            component.send(clsEncoding.HTMLEncode(xmlhttpPost.responseText))
             ParseString = component.ParseXML("return", Replace(xmlhttpPost.responseText, " xsi:type=""xsd:string""", ""))
         End If
         Query.Dispose()
