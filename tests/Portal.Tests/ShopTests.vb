@@ -413,6 +413,9 @@ Public Class ShopTests
                 client.Proxy = Nothing
                 Assert.Contains("POST http://invoices.example/vtiger/vtigerservice.php", client.DownloadString("http://127.0.0.1:" & File.ReadAllText(Path.Combine(site.WorkDir, "run", "gateways.log")).Replace("READY", "").Trim() & "/log"))
             End Using
+            ' Marked paid again from the list, the page shows the list, not what went to the CRM.
+            admin.Post("cwadmin/adminvoices.aspx?PortalID=0", "DoAction=MarkNotPaid&InvoiceID=" & invoice)
+            Assert.DoesNotContain("AddInvoice", admin.Post("cwadmin/adminvoices.aspx?PortalID=0", "DoAction=MarkPaid&InvoiceID=" & invoice))
         Finally
             admin.Submit(setup, "SetupForm", New Dictionary(Of String, String))
         End Try
