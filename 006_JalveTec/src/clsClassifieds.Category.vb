@@ -42,10 +42,10 @@ Partial Public Class clsClassifieds
         ' order, since every row there is featured.
         If component.Request("DoAction", True) <> "Featured" Then strString.Send(component.Category_Layout_Load(GetModuleID, "classifieds.aspx"))
         If component.Request("DoAction", True) = "Featured" Then strOrderBy = "CA.DatePosted DESC"
-        ' A caller's OrderBy is used only if it is a comma-separated list of identifiers, each
-        ' with optional ASC or DESC. Anything else keeps the default, because the value is
-        ' appended straight into the ORDER BY clause.
-        If component.Request("OrderBy", True) <> "" AndAlso Regex.IsMatch(component.Request("OrderBy", True), "^\s*[A-Za-z_][A-Za-z0-9_.]*(\s+(ASC|DESC))?\s*(,\s*[A-Za-z_][A-Za-z0-9_.]*(\s+(ASC|DESC))?\s*)*$", RegexOptions.IgnoreCase) Then strOrderBy = component.Request("OrderBy", True)
+        ' A caller's OrderBy is used only if it is one the sort links offer (date or price, up or
+        ' down). Anything else keeps the default, because the value is appended straight into
+        ' the ORDER BY clause.
+        If component.Request("OrderBy", True) <> "" AndAlso Regex.IsMatch(component.Request("OrderBy", True), "^CA\.(DatePosted|Price) (ASC|DESC)$") Then strOrderBy = component.Request("OrderBy", True)
 
         If component.Request("DoAction", True) = "UserID" And component.Request("UserID", True) <> "" Then strString.Send(component.LangText("Showing ads for: ~~" & component.UserIDRead(component.Request("UserID", True)) & "~~", True) & "<br/>")
 

@@ -76,10 +76,10 @@ Partial Public Class clsClassifieds
             OrderByVal = "CA.DatePosted DESC"
         End If
 
-        ' Only text made of letters, digits, underscore, period, comma and space replaces the
-        ' default order. Anything else keeps the default. The value is appended after ORDER BY
-        ' as it stands.
-        If component.Request("OrderBy", True) <> "" AndAlso System.Text.RegularExpressions.Regex.IsMatch(component.Request("OrderBy", True), "^[A-Za-z0-9_., ]+$") Then
+        ' Only the orders the sort links offer (date or price, up or down) replace the default
+        ' order. Anything else keeps the default. The value is appended after ORDER BY as it
+        ' stands.
+        If component.Request("OrderBy", True) <> "" AndAlso System.Text.RegularExpressions.Regex.IsMatch(component.Request("OrderBy", True), "^CA\.(DatePosted|Price) (ASC|DESC)$") Then
             OrderByVal = component.Request("OrderBy", True)
         End If
 

@@ -37,7 +37,7 @@ Partial Public Class clsOodleClassifieds
         ' OrderBy
         If component.Request("DoAction", True) = "Featured" Then SQLOrderBy = "CA.DatePosted DESC"
         If component.Request("OrderBy") <> "" Then
-            If Regex.IsMatch(component.Request("OrderBy"), "^\s*[\w.]+(\s+(ASC|DESC))?(\s*,\s*[\w.]+(\s+(ASC|DESC))?)*\s*$", RegexOptions.IgnoreCase) Then
+            If Regex.IsMatch(component.Request("OrderBy"), "^CA\.(DatePosted|Price) (ASC|DESC)$") Then
                 SQLOrderBy = component.Request("OrderBy")
             End If
         End If

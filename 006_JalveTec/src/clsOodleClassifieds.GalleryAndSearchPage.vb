@@ -55,7 +55,7 @@ Partial Public Class clsOodleClassifieds
 
         'Order By for temp
         If component.Request("DoAction", True) = "Featured" Then strOrderBy = "CA.DatePosted DESC"
-        If component.Request("OrderBy", True) <> "" AndAlso System.Text.RegularExpressions.Regex.IsMatch(component.Request("OrderBy", True), "^\s*[A-Za-z_][A-Za-z0-9_]*(\.[A-Za-z_][A-Za-z0-9_]*)?(\s+(ASC|DESC))?(\s*,\s*[A-Za-z_][A-Za-z0-9_]*(\.[A-Za-z_][A-Za-z0-9_]*)?(\s+(ASC|DESC))?)*\s*$", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then strOrderBy = component.Request("OrderBy", True)
+        If component.Request("OrderBy", True) <> "" AndAlso System.Text.RegularExpressions.Regex.IsMatch(component.Request("OrderBy", True), "^CA\.(DatePosted|Price) (ASC|DESC)$") Then strOrderBy = component.Request("OrderBy", True)
 
         If component.Request("DoAction", True) = "UserID" And (component.Request("UserID", True) <> "") Then
             strHelp.Send(component.LangText("Showing ads for: ~~" & component.UserIDRead(component.Request("UserID", True)) & "~~", True) & "<br/>")
