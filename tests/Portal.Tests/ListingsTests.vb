@@ -69,6 +69,11 @@ Public Class ListingsTests
         ' The newest list (with the plans' highlight column) names each poster; the ad shows its seller.
         Dim html As String = New Browser(site).Get("classifieds.aspx")
         Assert.Matches("Red bicycle(.|\n)*\$120\.00(.|\n)*ann", html)
+        ' Both views sort as their links offer; a column they do not offer (an email) leaves the order.
+        For Each list As String In {"classifieds.aspx?CatID=44101&View=Grid&OrderBy=", "classifieds.aspx?CatID=44101&View=Gallery&OrderBy="}
+            Assert.Matches("Blue tandem(.|\n)*Red bicycle", New Browser(site).Get(list & "CA.Price+DESC"))
+            Assert.Equal(Regex.Match(New Browser(site).Get(list & "M.EmailAddress+ASC"), "Blue tandem|Red bicycle").Value, Regex.Match(New Browser(site).Get(list & "M.EmailAddress+DESC"), "Blue tandem|Red bicycle").Value)
+        Next
         Dim adID As String = Id("SELECT AdID FROM ClassifiedsAds WHERE Title='Red bicycle'")
         Assert.Contains("ToUsername=ann", New Browser(site).Get("classifieds.aspx?DoAction=Display&AdID=" & adID & "&CatID=44101"))
         Assert.Contains("Red bicycle", ann.Get("classifieds.aspx?DoAction=MyAds"))
