@@ -688,7 +688,7 @@ Public Class clsShopMall
             End If
             sAssociated = component.openNull(objData.Tables(0).Rows(0).Item("AssocID"))
             sNewsletID = component.openNull(objData.Tables(0).Rows(0).Item("NewsletID"))
-            If component.openNull(objData.Tables(0).Rows(0).Item("WeightType")) = "Pounds" Then
+            If component.openNull(objData.Tables(0).Rows(0).Item("WeightType")) = "lbs" Then
                 sWeightLbs = " selected=""selected"""
             Else
                 sWeightOz = " selected=""selected"""
