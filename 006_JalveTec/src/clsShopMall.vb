@@ -780,6 +780,7 @@ Public Class clsShopMall
         strOutput.Send(component.insHidden("CatID", sCategory))
         strOutput.Send(component.insHidden("ProductID", sProductID))
         strOutput.Send(component.insHidden("AssocID", sAssociated))
+        strOutput.Send(component.insHidden("NewsletID", sNewsletID))
         strOutput.Send(component.insHidden("CustomFieldOptions", sCustomOptions))
         strOutput.Send(component.insHidden("CustomFieldDelete", ""))
         strOutput.Send(component.insHidden("CustomFieldOptionDelete", ""))
