@@ -750,19 +750,19 @@ Public Class clsInvoices
                     SubProductArray = Split(component.openNull(SQLRow.Item("ProductName")), ",")
 
                     ' GET USER EMAIL
-                    DsSQL2 = control.ExecuteSQL(1, "SELECT EmailAddress FROM Members WHERE UserID='" & component.FixWord(username) & "'")
+                    DsSQL2 = control.ExecuteSQL(1, "SELECT EmailAddress FROM Members WHERE UserID='" & component.FixWord(component.openNull(SQLRow.Item("UserID"))) & "'")
                     If DsSQL2.Tables(0).Rows.Count > 0 Then email = component.openNull(DsSQL2.Tables(0).Rows(0).Item("EmailAddress"))
                     DsSQL2.Dispose()
                     'REMOVE NEWSLETTERS
                     productname = SubProductArray(0)
                     ID = Len(productname)
-                    DsSQL2 = control.ExecuteSQL(1, "SELECT * FROM ShopProducts WHERE Left(ProductName," & ID & ")='" & component.FixWord(productname) & "'")
+                    DsSQL2 = control.ExecuteSQL(1, "SELECT * FROM ShopProducts WHERE ProductID='" & component.FixWord(component.openNull(SQLRow.Item("ProductID"))) & "'")
                     If DsSQL2.Tables(0).Rows.Count > 0 Then
 
                         TitleArray = Split(component.openNull(DsSQL2.Tables(0).Rows(0).Item("NewsletID")), ",")
                         For q = 0 To UBound(TitleArray)
 
-                            control.ExecuteSQL(0, "DELETE FROM NewslettersUsers WHERE NewsLetID='" & component.FixWord(TitleArray(q)) & "' AND UserID='" & component.FixWord(username) & "'")
+                            control.ExecuteSQL(0, "DELETE FROM NewslettersUsers WHERE NewsLetID='" & component.FixWord(TitleArray(q)) & "' AND UserID='" & component.FixWord(component.openNull(SQLRow.Item("UserID"))) & "'")
                         Next
                     End If
                     DsSQL2.Dispose()
