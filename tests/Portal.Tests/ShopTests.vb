@@ -150,7 +150,10 @@ Public Class ShopTests
     <Fact>
     Public Sub AnOrderTheAdminMarksPaidTakesNoMoreItems()
         Dim admin As Browser = site.LoggedIn("admin", "Secret1")
+        ' A product whose name begins with the ordered one's, then the ordered one, which signs its buyer up for newsletter 42.
+        Product(admin, "Sprucewood", "1", "0")
         Dim spruce As String = Product(admin, "Spruce", "19.75", "0")
+        site.Scalar("UPDATE ShopProducts SET NewsletID='42' WHERE ProductID=" & spruce)
         Dim buyer As Browser = Member("pearl")
         buyer.Post("addcart.aspx", "ProductID=" & spruce & "&ModuleID=41&Quantity=1")
         Dim paid As String = Cart("pearl")
@@ -160,6 +163,10 @@ Public Class ShopTests
         Assert.NotEqual(paid, Cart("pearl"))
         Assert.Equal(1, CInt(site.Scalar("SELECT COUNT(*) FROM Invoices WHERE InvoiceID=" & paid)))
         Assert.Equal(1, CInt(site.Scalar("SELECT Quantity FROM Invoices_Products WHERE InvoiceID=" & paid)))
+        ' Paid, the buyer gets the newsletter; marked not paid, the buyer is taken off it again.
+        Assert.Equal(1, CInt(site.Scalar("SELECT COUNT(*) FROM NewslettersUsers WHERE NewsLetID=42")))
+        admin.Post("cwadmin/adminvoices.aspx?PortalID=0", "DoAction=MarkNotPaid&InvoiceID=" & paid)
+        Assert.Equal(0, CInt(site.Scalar("SELECT COUNT(*) FROM NewslettersUsers WHERE NewsLetID=42")))
     End Sub
 
     <Fact>
@@ -390,12 +397,14 @@ Public Class ShopTests
         Dim id As String = Product(admin, "Walnut", "5", "0")
         ' What the Custom Fields tab's Save Field leaves in the form: the field, then its options.
         Dim field As String = "771|%|Size|%|DropdownS|%|1|%|1|%|OPTIONID:772|%|Small|!|1|!|0|!|0|!||%|OPTIONID:773|%|Large|!|2|!|1.5|!|0|!||%||$$|"
-        admin.Submit(admin.Get("cwadmin/admshopmall.aspx?DoAction=ModifyProduct&ProductID=" & id & "&PortalID=0"), "frmProduct", New Dictionary(Of String, String) From {{"CustomFieldOptions", field}})
+        admin.Submit(admin.Get("cwadmin/admshopmall.aspx?DoAction=ModifyProduct&ProductID=" & id & "&PortalID=0"), "frmProduct", New Dictionary(Of String, String) From {{"CustomFieldOptions", field}, {"WeightType", "lbs"}, {"NewsletID", "43"}})
         Assert.Contains("value=""Size""", admin.Get("cwadmin/admshopmall.aspx?DoAction=CustomField&TopMenu=False&FieldID=771"))
-        ' Saved again as it comes, the form hands each option back under its own id.
+        ' Saved again as it comes, the form hands each option back under its own id and keeps the weight in lbs and the product's newsletter.
         admin.Submit(admin.Get("cwadmin/admshopmall.aspx?DoAction=ModifyProduct&ProductID=" & id & "&PortalID=0"), "frmProduct", New Dictionary(Of String, String))
         Assert.Equal("Large", CStr(site.Scalar("SELECT OptionName FROM CustomFieldOptions WHERE OptionID=773")))
         Assert.Equal(1.5, CDbl(site.Scalar("SELECT Price FROM CustomFieldOptions WHERE OptionID=773")))
+        Assert.Equal("lbs", CStr(site.Scalar("SELECT WeightType FROM ShopProducts WHERE ProductID=" & id)))
+        Assert.Equal("43", CStr(site.Scalar("SELECT NewsletID FROM ShopProducts WHERE ProductID=" & id)))
     End Sub
 
     <Fact>
