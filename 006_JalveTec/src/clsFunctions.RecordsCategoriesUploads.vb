@@ -584,6 +584,11 @@ Partial Public Class clsFunctions
         Return Array.Exists(New String() {"ImageDir", "AttachmentDir", "SkinsDir", "PortalsDir", "MemberDir"}, Function(strKey As String) Path.GetFullPath(strPath.Replace("\"c, Path.DirectorySeparatorChar)).StartsWith(Path.GetFullPath(GetDirValue(strKey, False)), StringComparison.OrdinalIgnoreCase))
     End Function
 
+    ''' <summary>Whether a file of strFileName's type may be saved in the site's folders: not one the web server hands to ASP.NET (aspx, ashx, asmx, axd).</summary>
+    Public Function Upload_Type_Allowed(ByVal strFileName As String) As Boolean
+        Return InStr("|.aspx|.ashx|.asmx|.axd|", "|" & LCase(Path.GetExtension(strFileName.TrimEnd("."c, " "c))) & "|") = 0
+    End Function
+
     ''' <summary>
     ''' Stores a record's one file inside the database (getupload.aspx serves it by UploadID): the
     ''' file posted with the form, or the one upload.aspx saved as FileName. It replaces the file

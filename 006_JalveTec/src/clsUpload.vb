@@ -84,7 +84,7 @@ Public Class clsUpload
                         sb.Send(component.LangText("File is not a valid audio file (Only MP3 files are allowed)", True) & "<br/>" & _
                                 component.LangText("Content Type:", True) & " " & oFile.ContentType & "<br/>")
                         bError = True
-                    ElseIf component.Request("FileType", True) = "All" And InStr("|.aspx|.ashx|.asmx|.axd|", "|" & LCase(Path.GetExtension(oFile.FileName.TrimEnd("."c, " "c))) & "|") > 0 Then
+                    ElseIf component.Request("FileType", True) = "All" And Not component.Upload_Type_Allowed(oFile.FileName) Then
                         sb.Send(component.LangText("File type is not allowed", True) & "<br/>")
                         bError = True
                     Else
@@ -455,7 +455,7 @@ Public Class clsUpload
         If HttpContext.Current.Request.Files.Count > 0 Then
             oFile = HttpContext.Current.Request.Files.Get(0)
             FileName = Path.GetFileName(HttpContext.Current.Request("FileName") & Right(oFile.FileName, 5))
-            oFile.SaveAs(sLibraryDir & FileName)
+            If component.Upload_Type_Allowed(FileName) Then oFile.SaveAs(sLibraryDir & FileName)
 
             If Right(FileName, 4) = ".avi" Or Right(FileName, 5) = ".mpeg" Or Right(FileName, 4) = ".wmv" Or Right(FileName, 4) = ".mpg" Or Right(FileName, 4) = ".asf" Or Right(FileName, 4) = ".mov" Or Right(FileName, 5) = ".movi" Or Right(FileName, 4) = ".mp4" Or Right(FileName, 4) = ".swf" Then
                 Call Video_to_FLV(FileName)
