@@ -47,7 +47,7 @@ Public Class clsUploadImages
   End If
   If component.Request("DoAction",true) = "MakeDefault" Then
     If component.Request("UniqueID",true) <> "" Then
-      sWhere = " AND UniqueID='" & component.FixWord(component.Request("UniqueID",true)) & "'"
+      sWhere = " AND UniqueID='" & component.FixWord(component.Request("UniqueID",true)) & "'" & IIf(fromAdmin, "", " AND UserID='" & component.FixWord(UserID) & "'")
     Else
       sWhere = " AND UserID='" & component.FixWord(UserID) & "'"
     End If
@@ -60,14 +60,15 @@ Public Class clsUploadImages
   Else
     drs = New DataSet
     If component.Request("DoAction",true) = "Delete" Then
-      drs = control.ExecuteSQL(1, "SELECT FileName FROM Uploads WHERE UploadID='" & component.FixWord(component.Request("UploadID",true)) & "'")
+      If Not fromAdmin Then sWhere = " AND UserID='" & component.FixWord(UserID) & "'"
+      drs = control.ExecuteSQL(1, "SELECT FileName FROM Uploads WHERE UploadID='" & component.FixWord(component.Request("UploadID",true)) & "'" & sWhere)
       If drs.Tables(0).Rows.Count > 0 Then
         If fso.FileExists(component.GetDirValue("ImageDir", False) & component.openNull(drs.Tables(0).Rows(0).Item("FileName"), False)) Then fso.DeleteFile(component.GetDirValue("ImageDir", False) & component.openNull(drs.Tables(0).Rows(0).Item("FileName"), False))
         If fso.FileExists(component.GetDirValue("ImageDir", False) & "large_" & component.openNull(drs.Tables(0).Rows(0).Item("FileName"), False)) Then fso.DeleteFile(component.GetDirValue("ImageDir", False) & "large_" & component.openNull(drs.Tables(0).Rows(0).Item("FileName"), False))
         If fso.FileExists(component.GetDirValue("ImageDir", False) & "thumb_" & component.openNull(drs.Tables(0).Rows(0).Item("FileName"), False)) Then fso.DeleteFile(component.GetDirValue("ImageDir", False) & "thumb_" & component.openNull(drs.Tables(0).Rows(0).Item("FileName"), False))
       End If
       drs.Dispose()
-      control.ExecuteSQL(0, "DELETE FROM Uploads WHERE UploadID='" & component.FixWord(component.Request("UploadID",true)) & "'")
+      control.ExecuteSQL(0, "DELETE FROM Uploads WHERE UploadID='" & component.FixWord(component.Request("UploadID",true)) & "'" & sWhere)
       docHTML.Send("<script type=""text/javascript"" language=""JavaScript"">")
       docHTML.Send("sUniqueID='" & HttpUtility.JavaScriptStringEncode(CStr(IIf(component.Request("UniqueID",true) <> "", component.Request("UniqueID",true), "0"))) & "';setTimeout(reloadWindow,200);")
       docHTML.Send("</script>")
