@@ -536,7 +536,7 @@ Partial Public Class clsFunctions
         If strUserID = "" Then strUserID = Session_User_ID()
 
         For Each strName As String In Split(strFileName, ",")
-            strName = Trim(strName)
+            strName = Path.GetFileName(Trim(strName))
             If strName <> "" Then
                 strUploadID = GetIdentity()
                 control.ExecuteSQL(0, "INSERT INTO Uploads (UploadID,UniqueID,UserID,ModuleID,FileContents,FileName,FileSize,DatePosted,ContentType,isTemp,pType,pDir,Approved,TotalRates,UserRates,PortalID) VALUES ('" & _
@@ -549,7 +549,7 @@ Partial Public Class clsFunctions
 
     ''' <summary>Keeps the file of an upload row in the row too, with its type: getupload.aspx serves it from there.</summary>
     Public Sub Upload_Store_Contents(ByVal strUploadID As String, ByVal strDir As String, ByVal strFileName As String)
-        Dim strPath As String = GetDirValue(strDir, False) & strFileName
+        Dim strPath As String = GetDirValue(strDir, False) & Path.GetFileName(strFileName)
         If Not File.Exists(strPath) Then Exit Sub
         Call New clsDBOpen().ExecuteSQL(0, "UPDATE Uploads SET FileContents=@p0,ContentType=@p1 WHERE UploadID=@p2", Convert.ToBase64String(File.ReadAllBytes(strPath)), MimeMapping.GetMimeMapping(strFileName), strUploadID)
     End Sub

@@ -103,7 +103,7 @@ Public Class clsUploadImages
       Else
         UniqueID = SQL
       End If
-      control.ExecuteSQL(0, "INSERT INTO Uploads (UploadID,UniqueID,UserID,ModuleID,FileContents,FileName,FileSize,DatePosted,ContentType,isTemp,pType,pDir,Approved,TotalRates,UserRates,PortalID) VALUES ('" & SQL & "','" & component.FixWord(UniqueID) & "','" & component.FixWord(UserID) & "','" & component.FixWord(component.Request("ModuleID",true)) & "','','" & component.FixWord(component.Request("FileName",true)) & "','','" & component.Format_Date(CStr(Now), 6, 0) & "','','" & isTemp & "','" & isDefault & "','ImageDir','1','0','0','0')")
+      control.ExecuteSQL(0, "INSERT INTO Uploads (UploadID,UniqueID,UserID,ModuleID,FileContents,FileName,FileSize,DatePosted,ContentType,isTemp,pType,pDir,Approved,TotalRates,UserRates,PortalID) VALUES ('" & SQL & "','" & component.FixWord(UniqueID) & "','" & component.FixWord(UserID) & "','" & component.FixWord(component.Request("ModuleID",true)) & "','','" & component.FixWord(IO.Path.GetFileName(component.Request("FileName",true))) & "','','" & component.Format_Date(CStr(Now), 6, 0) & "','','" & isTemp & "','" & isDefault & "','ImageDir','1','0','0','0')")
       component.Upload_Store_Contents(SQL, "ImageDir", component.Request("FileName",true))
       docHTML.Send("<script type=""text/javascript"" language=""JavaScript"">")
       docHTML.Send("sUniqueID='" & HttpUtility.JavaScriptStringEncode(CStr(IIf(component.Request("UniqueID",true) <> "", component.Request("UniqueID",true), "0"))) & "';setTimeout(reloadWindow,200);")
