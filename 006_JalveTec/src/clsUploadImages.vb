@@ -46,7 +46,7 @@ Public Class clsUploadImages
     UserID = component.Session_User_ID()
   End If
   If component.Request("DoAction",true) = "MakeDefault" Then
-    If component.Request("UniqueID",true) <> "" Then
+    If component.Request("UniqueID",true) <> "" And component.Request("UniqueID",true) <> "0" Then
       sWhere = " AND UniqueID='" & component.FixWord(component.Request("UniqueID",true)) & "'" & IIf(fromAdmin, "", " AND UserID='" & component.FixWord(UserID) & "'")
     Else
       sWhere = " AND UserID='" & component.FixWord(UserID) & "'"
@@ -74,7 +74,7 @@ Public Class clsUploadImages
       docHTML.Send("</script>")
       USR_Upload_Main = docHTML.HTMLsource
     ElseIf component.Request("DoAction",true) = "SaveImage" Then
-      If component.Request("UniqueID",true) <> "" Then
+      If component.Request("UniqueID",true) <> "" And component.Request("UniqueID",true) <> "0" Then
         sWhere = " AND UniqueID='" & component.FixWord(component.openNull(component.Request("UniqueID",true), False)) & "'"
       Else
         sWhere = " AND UserID='" & component.FixWord(UserID) & "'"
