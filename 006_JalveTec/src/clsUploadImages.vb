@@ -21,6 +21,7 @@ Public Class clsUploadImages
   Dim UniqueID As String, UserID As String
   Dim NumActive As Integer, sWhere As String = ""
   Dim drs As DataSet, dr As DataRow
+  Dim sMemberLink As String = IIf(fromAdmin, "&UserID=" & clsEncoding.UrlEncode(component.Request("UserID",true)), "")
   component.RequireLogin("2", True, "", False)
   UserID = ""
   SQL = ""
@@ -37,7 +38,7 @@ Public Class clsUploadImages
   docHTML.Send("}}")
   docHTML.Send("function reloadWindow()")
   docHTML.Send("{")
-  docHTML.Send("parent.Modalbox.show('<iframe name=\'ImageFrame\' width=\'100%\' height=\'350\' frameborder=\'0\' src=\'uploadimages.aspx?ModuleID=" & clsEncoding.UrlEncode(component.Request("ModuleID",true)) & "&UniqueID='+escape(sUniqueID)+'&PortalID=" & component.intPortalID & "\'></iframe>'+unescape('" & clsEncoding.EscQuotes("<p align=""center""><input type=""button"" value=""" & component.LangText("OK", true) & """ onclick=""Modalbox.hide();""/></p>") & "'), {title: unescape('" & clsEncoding.EscQuotes(component.LangText("Select Pictures", true)) & "'), width: 430, height: 435});")
+  docHTML.Send("parent.Modalbox.show('<iframe name=\'ImageFrame\' width=\'100%\' height=\'350\' frameborder=\'0\' src=\'uploadimages.aspx?ModuleID=" & clsEncoding.UrlEncode(component.Request("ModuleID",true)) & "&UniqueID='+escape(sUniqueID)+'&PortalID=" & component.intPortalID & sMemberLink & "\'></iframe>'+unescape('" & clsEncoding.EscQuotes("<p align=""center""><input type=""button"" value=""" & component.LangText("OK", true) & """ onclick=""Modalbox.hide();""/></p>") & "'), {title: unescape('" & clsEncoding.EscQuotes(component.LangText("Select Pictures", true)) & "'), width: 430, height: 435});")
   docHTML.Send("}")
   docHTML.Send("</script>")
   If fromAdmin And component.Request("UserID",true) <> "" Then
@@ -136,9 +137,9 @@ Public Class clsUploadImages
           If Val(component.openNull(dr.Item("pType"), False)) = 1 Then
             docHTML.Send(component.LangText("Make Default", true) & "<br/>")
           Else
-            docHTML.Send(component.insHref("uploadimages.aspx?DoAction=MakeDefault&UploadID=" & component.openNull(dr.Item("UploadID"), False) & "&UniqueID=" & clsEncoding.UrlEncode(component.Request("UniqueID",true)) & "&ModuleID=" & clsEncoding.UrlEncode(component.Request("ModuleID",true)), "Make Default", "", true, "", "", "", "", "", true, "") & "<br/>")
+            docHTML.Send(component.insHref("uploadimages.aspx?DoAction=MakeDefault&UploadID=" & component.openNull(dr.Item("UploadID"), False) & "&UniqueID=" & clsEncoding.UrlEncode(component.Request("UniqueID",true)) & "&ModuleID=" & clsEncoding.UrlEncode(component.Request("ModuleID",true)) & sMemberLink, "Make Default", "", true, "", "", "", "", "", true, "") & "<br/>")
           End If
-          docHTML.Send(component.insHref("uploadimages.aspx?DoAction=Delete&UploadID=" & component.openNull(dr.Item("UploadID"), False) & "&UniqueID=" & clsEncoding.UrlEncode(component.Request("UniqueID",true)) & "&ModuleID=" & clsEncoding.UrlEncode(component.Request("ModuleID",true)), "Delete Image", "", true, "", "if(confirm('" & component.LangText("Are you sure you want to delete this image?", true) & "')) return true; else return false;", "", "", "", true, ""))
+          docHTML.Send(component.insHref("uploadimages.aspx?DoAction=Delete&UploadID=" & component.openNull(dr.Item("UploadID"), False) & "&UniqueID=" & clsEncoding.UrlEncode(component.Request("UniqueID",true)) & "&ModuleID=" & clsEncoding.UrlEncode(component.Request("ModuleID",true)) & sMemberLink, "Delete Image", "", true, "", "if(confirm('" & component.LangText("Are you sure you want to delete this image?", true) & "')) return true; else return false;", "", "", "", true, ""))
           docHTML.Send("</td>")
           docHTML.Send("</tr>")
         Next
@@ -150,6 +151,7 @@ Public Class clsUploadImages
       docHTML.Send(component.insHidden("PageName", "uploadimages.aspx", ""))
       docHTML.Send(component.insHidden("ModuleID", CStr(Val(component.Request("ModuleID",true))), ""))
       docHTML.Send(component.insHidden("UniqueID", component.Request("UniqueID",true), ""))
+      If fromAdmin Then docHTML.Send(component.insHidden("UserID", component.Request("UserID",true), ""))
       docHTML.Send("<div style=""text-align:center"">" & component.insFileUpload("200", "FileName") & " " & component.InsButton("Upload", "javascript:UploadFile()", "", "", "", "", "") & "</div>")
       docHTML.Send(component.endForm())
       docHTML.Send("<script type=""text/javascript"" language=""JavaScript"">")
