@@ -382,6 +382,10 @@ Public Class LearningTests
         Assert.DoesNotContain("User Guide", kim.Get("library.aspx?CatID=10101"))
         admin.Post("cwadmin/admlibrary.aspx?PortalID=0", "DoAction=ApproveFile&FileID=" & fileID)
         Assert.Contains("value=""User Guide""", admin.Get("cwadmin/admlibrary.aspx?DoAction=ModifyFile&FileID=" & fileID & "&CatID=10101"))
+        ' A saved file name is a name in the library folder.
+        File.WriteAllText(Path.Combine(site.WorkDir, "site", "attachments", "libkeep.txt"), "keep")
+        jo.Post("library.aspx", "CatID=10101&DoAction=SaveFile&CatType=Document&NewRec=Y&FileName=../attachments/libkeep.txt&PortalID=0&Field1=Kept")
+        Assert.Equal("libkeep.txt", Q("SELECT FileName FROM Uploads WHERE FileName LIKE '%libkeep.txt'"))
     End Sub
 
     <Fact>

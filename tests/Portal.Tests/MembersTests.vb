@@ -541,7 +541,12 @@ Public Class MembersTests
         Assert.Equal(UserID("alice"), CStr(site.Scalar("SELECT UserID FROM Uploads WHERE FileName='lamp.gif'")))
         ' The admin's picture page (an admin form's box) lists the member's pictures.
         Dim uploadID As String = CStr(site.Scalar("SELECT UploadID FROM Uploads WHERE FileName='lamp.gif'"))
-        Assert.Contains("UploadID=" & uploadID & "&", LoggedIn("admin", "Secret1").Get("cwadmin/uploadimages.aspx?ModuleID=7&UniqueID=&UserID=" & UserID("alice")))
+        Dim admin As Browser = LoggedIn("admin", "Secret1"), box As String = admin.Get("cwadmin/uploadimages.aspx?ModuleID=7&UniqueID=&UserID=" & UserID("alice"))
+        Assert.Contains("UploadID=" & uploadID & "&", box)
+        ' Its upload form saves for her; its Delete removes her picture.
+        Assert.Contains("name=""UserID"" value=""" & UserID("alice") & """", box)
+        admin.Get("cwadmin/uploadimages.aspx?DoAction=Delete&UploadID=" & uploadID & "&UniqueID=&ModuleID=7")
+        Assert.Equal(0, CInt(site.Scalar("SELECT COUNT(*) FROM Uploads WHERE UploadID=" & uploadID)))
         ' The page's script keeps a record id with a quote as text.
         Assert.Contains("sUniqueID='7\u00278'", alice.Get("uploadimages.aspx?DoAction=MakeDefault&ModuleID=7&UniqueID=7'8"))
     End Sub

@@ -109,12 +109,28 @@ Public Class ServicesTests
         Assert.Contains("/images/thumb_" & names(1), list)
         Dim first As String = CStr(site.Scalar("SELECT UploadID FROM Uploads WHERE FileName='" & names(0) & "' AND pType=1"))
         Dim second As String = CStr(site.Scalar("SELECT UploadID FROM Uploads WHERE FileName='" & names(1) & "' AND pType=0"))
+        ' Another member's Make Default and Delete with ann's ids leave her pictures as they were.
+        Dim bob As Browser = Member("picbob")
+        bob.Get("uploadimages.aspx?DoAction=MakeDefault&UploadID=" & second & "&UniqueID=" & second & "&ModuleID=28")
+        bob.Get("uploadimages.aspx?DoAction=Delete&UploadID=" & first & "&UniqueID=&ModuleID=28")
+        Assert.Equal(0, CInt(site.Scalar("SELECT pType FROM Uploads WHERE UploadID=" & second)))
+        Assert.True(File.Exists(SiteFile("images", "thumb_" & names(0))))
 
         ann.Get("uploadimages.aspx?DoAction=MakeDefault&UploadID=" & second & "&UniqueID=&ModuleID=28")
         Assert.Equal(1, CInt(site.Scalar("SELECT pType FROM Uploads WHERE UploadID=" & second)))
         ann.Get("uploadimages.aspx?DoAction=Delete&UploadID=" & first & "&UniqueID=&ModuleID=28")
         Assert.False(File.Exists(SiteFile("images", "thumb_" & names(0))))
         Assert.DoesNotContain(names(0), ann.Get("uploadimages.aspx?ModuleID=28&UniqueID="))
+        ' The reloaded box (UniqueID 0) saves and makes default as the first; a saved name is one in images/.
+        File.WriteAllText(SiteFile("attachments", "keep.txt"), "keep")
+        ann.Post("uploadimages.aspx?DoAction=SaveImage", "ModuleID=28&UniqueID=0&FileName=../attachments/keep.txt")
+        Dim kept As String = CStr(site.Scalar("SELECT UploadID FROM Uploads WHERE FileName LIKE '%keep.txt'"))
+        Assert.Equal(0, CInt(site.Scalar("SELECT pType FROM Uploads WHERE UploadID=" & kept)))
+        Assert.Equal("", CStr(site.Scalar("SELECT FileContents FROM Uploads WHERE UploadID=" & kept)))
+        ann.Get("uploadimages.aspx?DoAction=MakeDefault&UploadID=" & kept & "&UniqueID=0&ModuleID=28")
+        Assert.Equal(1, CInt(site.Scalar("SELECT pType FROM Uploads WHERE UploadID=" & kept)))
+        ann.Get("uploadimages.aspx?DoAction=Delete&UploadID=" & kept & "&UniqueID=0&ModuleID=28")
+        Assert.True(File.Exists(SiteFile("attachments", "keep.txt")))
 
         ' A file that is not a picture is refused and not handed on.
         Dim refused As String = Upload("upload.aspx?DoAction=SaveImage", "UploadDirectory=ImageDir&PageName=uploadimages.aspx&ModuleID=28", "FileName", "notes.txt", "text/plain", Text.Encoding.ASCII.GetBytes("hello"))
@@ -172,6 +188,9 @@ Public Class ServicesTests
         Upload("library_upload.aspx?FileName=lib24&FileType=Image", "x=1", "Filedata", "leaf.png", "image/png", Picture)
         Assert.True(File.Exists(SiteFile("library", "lib24f.png")))
         Assert.True(File.Exists(SiteFile("library", "thumb_lib24f.png")))
+        ' A file the server would run is not saved.
+        Upload("library_upload.aspx?FileName=lib25&FileType=Document", "x=1", "Filedata", "notes.ashx", "text/plain", Text.Encoding.ASCII.GetBytes("hello"))
+        Assert.Empty(Directory.GetFiles(SiteFile("library", ""), "lib25*"))
     End Sub
 
     <Fact>
