@@ -450,11 +450,12 @@ Public Class clsSportsMan
     Public Function ADM_Sports_Player_Modify() As String
         Dim FoundBoards As DataSet
         Dim strResults As String
-        Dim strTitle, strAthleteID, strFullName, strBios As String
+        Dim strTitle, strAthleteID, strSportID, strFullName, strBios As String
         Dim strFN, strSO, strJR, strSR As String
         Dim strFileName, strPlayerHeight, strPlayerPosition, strHomeTown, strHighSchool, strPlayerNumber, strPlayerYear As String
         strTitle = ""
         strAthleteID = ""
+        strSportID = component.Request("SportID", True)
         strFullName = ""
         strBios = ""
         strPlayerHeight = ""
@@ -494,6 +495,7 @@ Public Class clsSportsMan
                 strTitle = "Add Player"
             Else
                 strTitle = "Edit Player"
+                strSportID = component.openNull(FoundBoards.Tables(0).Rows(0)("SportID"))
                 strFullName = component.openNull(FoundBoards.Tables(0).Rows(0)("FullName"))
                 strBios = component.openNull(FoundBoards.Tables(0).Rows(0)("Bios"))
                 strPlayerHeight = component.openNull(FoundBoards.Tables(0).Rows(0)("PlayerHeight"))
@@ -542,13 +544,13 @@ Public Class clsSportsMan
             Dim rsList As DataRow
             For Each rsList In FoundSports.Tables(0).Rows
                 If component.openBoolean(rsList("MenSport")) = True Then
-                    If component.Request("SportID", True) = component.openNull(rsList("SportID")) Then
+                    If strSportID = component.openNull(rsList("SportID")) Then
                         HTML.Send("<option value=""" & component.openNull(rsList("SportID")) & """ selected=""selected"">" & component.LangText("Men's") & " " & component.openNull(rsList("SportName")) & "</option>")
                     Else
                         HTML.Send("<option value=""" & component.openNull(rsList("SportID")) & """>" & component.LangText("Men's") & " " & component.openNull(rsList("SportName")) & "</option>")
                     End If
                 Else
-                    If component.Request("SportID", True) = component.openNull(rsList("SportID")) Then
+                    If strSportID = component.openNull(rsList("SportID")) Then
                         HTML.Send("<option value=""" & component.openNull(rsList("SportID")) & """ selected=""selected"">" & component.LangText("Women's") & " " & component.openNull(rsList("SportName")) & "</option>")
                     Else
                         HTML.Send("<option value=""" & component.openNull(rsList("SportID")) & """>" & component.LangText("Women's") & " " & component.openNull(rsList("SportName")) & "</option>")
