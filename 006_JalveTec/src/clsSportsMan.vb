@@ -1045,7 +1045,7 @@ Public Class clsSportsMan
                 If IsDate(component.openNull(rsList("PlayDate"))) Then
                     ActiveDate = component.openNull(rsList("PlayDate"))
                 End If
-                If ActiveDate >= Date.Now() Then
+                If ActiveDate >= Date.Today Then
                     FetchCheck = control.ExecuteSQL(1, "SELECT * FROM Sports WHERE SportID='" & component.openNull(rsList("SportID"), True) & "' AND PortalID='" & component.intPortalID & "'")
                     If FetchCheck.Tables(0).Rows.Count > 0 Then
                         'Adds 1 to the row count for the table format
@@ -1248,7 +1248,7 @@ Public Class clsSportsMan
                 FetchAD = control.ExecuteSQL(1, "SELECT * FROM SportsGames WHERE SportID='" & component.FixWord(component.Request("SportID", True)) & "' AND PortalID='" & component.intPortalID & "' ORDER BY PlayDate, PlayTime")
                 Dim rsList As DataRow
                 For Each rsList In FetchAD.Tables(0).Rows
-                    If CDate(component.openNull(rsList("PlayDate"))) < Date.Now() Then
+                    If CDate(component.openNull(rsList("PlayDate"))) < Date.Today Then
                         If CInt(component.openNull(rsList("HomeScore"))) > CInt(component.openNull(rsList("OpponentScore"))) Then
                             WinCount += 1
                         ElseIf CInt(component.openNull(rsList("HomeScore"))) = CInt(component.openNull(rsList("OpponentScore"))) Then
