@@ -207,7 +207,7 @@ Public Class LearningTests
         Dim soccer As String = Q("SELECT SportID FROM Sports WHERE SportName='Soccer'")
         Assert.Contains("Hockey", admin.Get("cwadmin/admsports.aspx?DoAction=ManageSport"))
         Assert.Contains("name=""Opponent""", admin.Follow(admin.Get("cwadmin/admsports.aspx?PortalID=0"), "Add Game"))
-        For Each game As String In {"Opponent=Tigers&Conference=True&HomeScore=3&OpponentScore=1&PlayDate=" & Date.Today.AddDays(-7).ToString("MM\/dd\/yyyy"), "Opponent=Lions&HomeScore=0&OpponentScore=0&PlayDate=" & Date.Today.AddDays(2).ToString("MM\/dd\/yyyy")}
+        For Each game As String In {"Opponent=Tigers&Conference=True&HomeScore=3&OpponentScore=1&PlayDate=" & Date.Today.AddDays(-7).ToString("MM\/dd\/yyyy"), "Opponent=Lions&HomeScore=0&OpponentScore=0&PlayDate=" & Date.Today.AddDays(2).ToString("MM\/dd\/yyyy"), "Opponent=Bears&HomeScore=0&OpponentScore=0&PlayDate=" & sToday}
             admin.Post("cwadmin/admsports.aspx?DoAction=SaveGame&PortalID=0", "GameID=&SportID=" & soccer & "&Highlights=Great+save&PlayTime=7pm&Location=Home&" & game)
         Next
         For Each player As String In {"Pele&PlayerNumber=10", "Messi&PlayerNumber=11"}
@@ -221,7 +221,18 @@ Public Class LearningTests
         html = admin.Get("cwadmin/admsports.aspx?DoAction=ModifyCoach&CoachID=" & Q("SELECT CoachID FROM SportsCoaches WHERE FullName='Bill Shank'"))
         admin.Submit(admin.Submit(html, "frmCoach", New Dictionary(Of String, String)), "frmUpload", New Dictionary(Of String, String))
         Assert.Equal(soccer, Q("SELECT SportID FROM SportsCoaches WHERE FullName='Bill Shank'"))
+        ' So does a player's form, opened from the players' list (which names no sport).
+        html = admin.Get("cwadmin/admsports.aspx?DoAction=ModifyPlayer&AthleteID=" & Q("SELECT AthleteID FROM SportsPlayers WHERE FullName='Pele'") & "&Page=&PortalID=0")
+        admin.Submit(admin.Submit(html, "frmPlayer", New Dictionary(Of String, String)), "frmUpload", New Dictionary(Of String, String))
+        Assert.Equal(soccer, Q("SELECT SportID FROM SportsPlayers WHERE FullName='Pele'"))
         Assert.Contains("Messi", admin.Follow(admin.Get("cwadmin/admsports.aspx?PortalID=0"), "Manage Players"))
+        ' 21 players, 20 a page (the default): the page link below the list opens the next page of players.
+        For i As Integer = 20 To 38
+            site.Scalar("INSERT INTO SportsPlayers (PortalID,AthleteID,SportID,FullName,PlayerNumber) VALUES (0," & (45900 + i) & "," & soccer & ",'Sub " & i & "','" & i & "')")
+        Next
+        html = admin.Follow(admin.Follow(admin.Get("cwadmin/admsports.aspx?PortalID=0"), "Manage Players"), "2")
+        Assert.Contains("Sub 38", html)
+        Assert.DoesNotContain("Sub 37", html)
 
         Dim guest As New Browser(site)
         html = guest.Get("sportsman.aspx")
@@ -232,6 +243,10 @@ Public Class LearningTests
         html = guest.Get("sportsman.aspx?DoAction=Sports&sportid=" & soccer)
         Assert.Contains("Messi", html)
         Assert.Contains("Tigers", html)
+        ' Today's game, not yet played, is no result: the record is the last week's win only; it is on the schedule.
+        Assert.Matches("<b>1-0\s+Overall</b>", html)
+        Assert.DoesNotContain(">Tie<", html)
+        Assert.Contains("Bears", guest.Get("sportsman.aspx?DoAction=Schedule"))
         Assert.Contains("Pele #10", guest.Get("sportsman.aspx?DoAction=Players&SportID=" & soccer))
         Assert.Contains("Great save", guest.Get("sportsman.aspx?DoAction=Highlights&GameID=" & Q("SELECT GameID FROM SportsGames WHERE Opponent='Tigers'")))
     End Sub
