@@ -98,7 +98,7 @@ Public Class File
         End Set
     End Property
     Public Sub Copy(ByVal Destination As String, Optional ByVal OverWriteFiles As Boolean = True)
-        ' Overwrites by default, unlike FileSystemObject.CopyFile.
+        ' Overwrites by default, as FileSystemObject.CopyFile does.
         System.IO.File.Copy(m_path, Destination, OverWriteFiles)
     End Sub
     Public Sub Delete(Optional ByVal Force As Boolean = False)

@@ -3,8 +3,7 @@ Imports System.IO
 
 Namespace FSOScript
 ''' <summary>
-''' Shared wrappers shaped like the script FileSystemObject. Except in CopyFile, .NET exceptions
-''' reach the caller.
+''' Shared wrappers shaped like the script FileSystemObject. .NET exceptions reach the caller.
 ''' </summary>
 Public Class FileSystemObject
     ''' <summary>
@@ -119,9 +118,9 @@ Public Class FileSystemObject
     Public Shared Sub CopyFile(ByVal Source As String, ByVal Destination As String)
 
         Try
-            System.IO.File.Copy(Source, Destination)
+            System.IO.File.Copy(Source, Destination, True)
         Catch ex As Exception
-
+            Throw
         End Try
        
     End Sub
