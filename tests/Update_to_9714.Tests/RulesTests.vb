@@ -67,4 +67,16 @@ Public Class RulesTests
         Assert.Equal("", System.IO.File.ReadAllText(name))
         System.IO.File.Delete(name)
     End Sub
+
+    <Fact>
+    Public Sub CopyFile_OverwritesAndReportsAMissingSource()
+        Dim name = Path.Combine(Path.GetTempPath(), "upd9714-" & Guid.NewGuid().ToString("N"))
+        System.IO.File.WriteAllText(name & ".new", "new")
+        System.IO.File.WriteAllText(name & ".txt", "old")
+        FileSystemObject.CopyFile(name & ".new", name & ".txt")
+        Assert.Equal("new", System.IO.File.ReadAllText(name & ".txt"))
+        Assert.Throws(Of FileNotFoundException)(Sub() FileSystemObject.CopyFile(name & ".gone", name & ".txt"))
+        System.IO.File.Delete(name & ".new")
+        System.IO.File.Delete(name & ".txt")
+    End Sub
 End Class

@@ -69,8 +69,13 @@ Public Class SiteRunTests
         Assert.True(System.IO.File.Exists(Path.Combine(site, "portals/temp/skins/template.master.vb")))
 
         Sql("UPDATE Categories SET CategoryName='Twice' WHERE CatID=1")
+        ' A second run copies the skins' menus over those the first run left.
+        System.IO.File.WriteAllText(Path.Combine(site, "skins/blue/layout/menu1.html"), "new blue menu")
+        System.IO.File.WriteAllText(Path.Combine(site, "skins/default/layout/menu1.html"), "new default menu")
         Run(form)
         Assert.Equal("1;|1|,|5|;|1|,|5|;||" & vbLf & "2;|1|;|1|;|1|" & vbLf, Sql("SELECT CatID, AccessKeys, WriteKeys, ManageKeys FROM Categories ORDER BY CatID"))
+        Assert.Equal("new blue menu", System.IO.File.ReadAllText(Path.Combine(site, "skins/menu1.html")))
+        Assert.Equal("new default menu", System.IO.File.ReadAllText(Path.Combine(site, "portals/2/skins/menu1.html")))
     End Sub
 
     <Fact>
