@@ -5,7 +5,6 @@ Imports System.IO
 Public Class clsHTTPPost
 
     Public Function Send(ByVal URL As String, Optional ByVal PostData As String = "") As String
-        On Error Resume Next
         Dim hwr As WebRequest = WebRequest.Create(URL)
         hwr.Method = "POST"
         hwr.ContentType = "text/xml"
@@ -14,8 +13,6 @@ Public Class clsHTTPPost
         sw.Close()
         Dim hwrp As WebResponse = hwr.GetResponse
 
-        hwrp.ContentType = "text/xml"
-
         Dim sr As New StreamReader(hwrp.GetResponseStream)
         Send = sr.ReadLine
         sr.Close()
@@ -23,7 +20,6 @@ Public Class clsHTTPPost
 
     End Function
     Public Function Send_Get(ByVal URL As String) As String
-        On Error Resume Next
         Dim hwr As WebRequest = WebRequest.Create(URL)
         Dim hwrp As WebResponse = hwr.GetResponse
         Dim sr As New StreamReader(hwrp.GetResponseStream)
