@@ -91,7 +91,7 @@ Public Class clsApproval
 
             sb.Send(component.endTable)
             sb.Send(component.endForm)
-            sb.Send(component.PageList(RecCount, RecPerPage, PageNum, "/cwadmin/admapproval.aspx?DoAction=Approval&PortalID=" & component.intPortalID & "&"))
+            sb.Send(component.PageList(RecCount, RecPerPage, PageNum, IIf(fromDashboard, "/cwadmin/dashboard.aspx?DoAction=WaitingApproval", "/cwadmin/admapproval.aspx?DoAction=Waiting") & "&PortalID=" & component.intPortalID & "&"))
         End If
         ds.Dispose()
         ADM_Approval_Waiting = sb.HTMLsource
