@@ -208,6 +208,7 @@ Public Class clsReviews
             Next
             strOutput.Send(component.endTable)
             strOutput.Send(component.endForm)
+            strOutput.Send(component.PageList(rstCount, rstRecPerPage, rstPage, "/cwadmin/admreviews.aspx?PortalID=" & component.intPortalID & "&"))
         End If
         rsData.Dispose()
         Return strOutput.HTMLsource
@@ -286,6 +287,7 @@ Public Class clsReviews
             Next
             strOutput.Send(component.endTable)
             strOutput.Send(component.endForm)
+            strOutput.Send(component.PageList(rstCount, rstRecPerPage, rstPage, "/cwadmin/admreviews.aspx?DoAction=ModifyReview&CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&ListUnder=" & clsEncoding.UrlEncode(component.Request("ListUnder", True)) & "&PortalID=" & component.intPortalID & "&"))
         End If
         rsData.Dispose()
         Return strOutput.HTMLsource
