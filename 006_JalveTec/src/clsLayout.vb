@@ -1056,6 +1056,8 @@ Public Class clsLayout
                 modLayout_Status_Values = "0"
             Case "Archived"
                 modLayout_Status_Values = "2"
+            Case "Expired"
+                modLayout_Status_Values = "3"
             Case Else
                 modLayout_Status_Values = "1"
         End Select
