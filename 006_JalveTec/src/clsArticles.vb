@@ -459,6 +459,8 @@ Public Function PUB_Articles_Status_Read(ByVal iStatus As Integer) As String
             Return component.LangText("Pending", True)
         Case 2
             Return component.LangText("Archived", True)
+        Case 3
+            Return component.LangText("Expired", True)
         Case Else
             Return component.LangText("Pending", True)
     End Select
