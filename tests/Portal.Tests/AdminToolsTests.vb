@@ -338,6 +338,16 @@ Public Class AdminToolsTests
             ella.Post("links.aspx?DoAction=SaveLink", "CatID=&LinkID=&NewRec=Y&LinkName=" & name & "&LinkURL=http://x.example/&Description=d")
             Assert.EndsWith("links.aspx?DoAction=WaitingApproval", ella.Location)
         Next
+        ' At one row a page, page 2 of the waiting list, on its page and on the dashboard, is still waiting items.
+        Dim b As Browser = Admin()
+        b.Submit(b.Get("cwadmin/admsetup.aspx?ModuleID=992"), "SetupForm", New Dictionary(Of String, String) From {{"RecPerAPage", "1"}})
+        Try
+            For Each list As String In {"admapproval.aspx?DoAction=Waiting", "dashboard.aspx?DoAction=WaitingApproval"}
+                Assert.Contains("Resend Email", Cells(b.Follow(b.Get("cwadmin/" & list & "&PortalID=0"), "2")))
+            Next
+        Finally
+            b.Submit(b.Get("cwadmin/admsetup.aspx?ModuleID=992"), "SetupForm", New Dictionary(Of String, String) From {{"RecPerAPage", "20"}})
+        End Try
         ' The approver's mail links to the waiting item; a member named in the chain approves it.
         Dim mails As New SortedList(Of Integer, String)
         For Each f As String In Directory.GetFiles(Path.Combine(site.WorkDir, "run", "mail"))
@@ -353,7 +363,6 @@ Public Class AdminToolsTests
         Assert.True(CBool(site.Scalar("SELECT Approved FROM LinksWebsites WHERE LinkName='Site One'")))
         Assert.False(CBool(site.Scalar("SELECT Approved FROM LinksWebsites WHERE LinkName='Site Two'")))
         ' The other one waits in the admin's list until deleted there.
-        Dim b As Browser = Admin()
         Dim waiting As String = b.Get("cwadmin/admapproval.aspx?DoAction=Waiting&PortalID=0")
         Assert.Contains("Links check", Cells(waiting))
         Assert.Contains("value=""Site Two""", b.Get(Regex.Match(WebUtility.HtmlDecode(waiting), "'(/cwadmin/admapproval.aspx\?DoAction=WaitingModify[^']*)'").Groups(1).Value))

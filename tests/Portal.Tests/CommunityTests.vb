@@ -116,6 +116,14 @@ Public Class CommunityTests
         html = admin.Submit(admin.Get("cwadmin/admarticles.aspx?PortalID=0"), "frmArticles", New Dictionary(Of String, String) From {{"DoAction", "ApproveArticles"}, {"ArticleID", article}})
         Assert.Equal("1", Str("SELECT Status FROM Articles WHERE ArticleID=" & article))
         Assert.Contains("Grafting pecans", html)
+        ' Expired picked in the admin's form is kept: the form shows it again and the article leaves the category page.
+        Dim form As String = "cwadmin/admarticles.aspx?DoAction=ModifyArticle&CatID=35102&ArticleID=" & article & "&PortalID=0"
+        html = admin.Get(form)
+        admin.Submit(html, "frmArticleModify", New Dictionary(Of String, String) From {{"Status", Regex.Match(html, "<option value=""([^""]*)""[^>]*>Expired<").Groups(1).Value}})
+        Assert.Matches("<option [^>]*selected=""selected"">Expired<", admin.Get(form))
+        Assert.DoesNotMatch("<option [^>]*selected=""selected"">Published<", admin.Get(form))
+        Assert.DoesNotContain("Grafting pecans", New Browser(site).Get("articles.aspx?CatID=35102"))
+        Assert.Contains("style=""cursor:pointer"">Expired</td>", admin.Get("cwadmin/admarticles.aspx?PortalID=0"))
         ' The form's Related Articles picker (scripts/other/articles.js) opens for a member who may post.
         admin.Submit(admin.Get("cwadmin/admsecurity.aspx?ModuleID=994"), "frmSecurity", New Dictionary(Of String, String) From {{"ArticlesPost", "|2|,|4|"}})
         Assert.Contains("applyArticle(\u0027" & article & "\u0027", carla.Get("cwadmin/admarticles.aspx?DoAction=SelectArticle&TopMenu=False"))

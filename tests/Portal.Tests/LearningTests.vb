@@ -335,6 +335,20 @@ Public Class LearningTests
         Assert.Matches("Review by hal.*?Posted by:</b> hal", html.Replace(vbCr, "").Replace(vbLf, ""))
         Assert.Contains("Posted by:</b> ivy", html)
         Assert.Contains("Review by ivy", admin.Get("cwadmin/admreviews.aspx?DoAction=ModifyReview&CatID=36101"))
+        ' At one row a page, both admin lists link to page 2, which shows the other row.
+        admin.Post("cwadmin/admreviews.aspx?DoAction=SaveQuestion", "CatID=36101&QuestionID=&PortalID=0&Questions=Battery+life&Custom=No&Rating=Yes&TextareaBox=0&Required=1&SharedQuestion=0")
+        admin.Submit(admin.Get("cwadmin/admsetup.aspx?ModuleID=992"), "SetupForm", New Dictionary(Of String, String) From {{"RecPerAPage", "1"}})
+        Try
+            For Each list As String In {"cwadmin/admreviews.aspx?PortalID=0", "cwadmin/admreviews.aspx?DoAction=ModifyReview&CatID=36101"}
+                html = admin.Get(list)
+                html &= admin.Follow(html, "2")
+                For Each row As String In If(list.Contains("ModifyReview"), {"Review by hal", "Review by ivy"}, {"Picture quality", "Battery life"})
+                    Assert.Contains(row, html)
+                Next
+            Next
+        Finally
+            admin.Submit(admin.Get("cwadmin/admsetup.aspx?ModuleID=992"), "SetupForm", New Dictionary(Of String, String) From {{"RecPerAPage", "20"}})
+        End Try
     End Sub
 
     <Fact>
