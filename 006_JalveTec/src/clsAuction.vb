@@ -652,7 +652,7 @@ Public Class clsAuction
                 component.Request("AuctionDescription", True) & "|%|" & _
                 component.Request("StartingBid", True) & "|%|" & _
                 component.Request("StartingBid", True) & "|%|0|%||%|0"
-            component.UpdateRecord(strSecField, "AuctionAds", "AdID", strSecAdID, strSecValue)
+            component.UpdateRecord(strSecField, "AuctionAds", "AdID", strSecAdID, "Description|%|StartBid|$$|" & component.Request("AuctionDescription", True) & "|%|" & component.Request("StartingBid", True), strSecValue)
         Next
 
         component.Upload_Save_Temp(GetModuleID, strAdID)
