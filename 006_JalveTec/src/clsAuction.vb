@@ -636,7 +636,7 @@ Public Class clsAuction
 
         control.ExecuteSQL(clsFunctions.enRecord.UpdateRec, "DELETE FROM AuctionAds WHERE OldAd='0' AND LinkID='" & component.FixWord(strAdID) & "' AND AdID <> '" & component.FixWord(strAdID) & "'")
 
-        For intLoop = 1 To Math.Min(Val(component.Request("Quantity", True)), Math.Max(Val(component.Setup(GetModuleID, "AuctionQuantity")), 1))
+        For intLoop = 1 To Math.Max(Math.Min(Val(component.Request("Quantity", True)), Val(component.Setup(GetModuleID, "AuctionQuantity"))), 1)
             intCreditEarned = 1
             strSecAdID = IIf(intLoop = 1, strAdID, modIdentity.GetIdentity)
 
