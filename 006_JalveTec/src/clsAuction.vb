@@ -126,7 +126,7 @@ Public Class clsAuction
         '***********************************************************************
         ' PURPOSE: Uploads the logo to the server then to the database
         '***********************************************************************
-        control.ExecuteSQL(clsFunctions.enRecord.UpdateRec, "UPDATE AuctionsAds SET AuctionLogo='" & component.FixWord(component.Request("FileName", True)) & "' WHERE AdID='" & component.FixWord(component.Request("AdID", True)) & "'")
+        control.ExecuteSQL(clsFunctions.enRecord.UpdateRec, "UPDATE AuctionAds SET AuctionLogo='" & component.FixWord(component.Request("FileName", True)) & "' WHERE AdID='" & component.FixWord(component.Request("AdID", True)) & "'")
         component.Redirect("/cwadmin/admauction.aspx?DoAction=ModifyAd&AdID=" & clsEncoding.UrlEncode(component.Request("AdID", True)) & "&CatID=" & clsEncoding.UrlEncode(component.Request("CatID", True)) & "&PortalID=" & CStr(component.intPortalID))
     End Sub
 

@@ -159,7 +159,8 @@ CREATE TABLE [AuctionAds] (
 	[TotalBids] [int] NULL DEFAULT 0,
 	[BidUserID] [varchar] (50) NULL DEFAULT '',
 	[Quantity] [int] NULL DEFAULT 0,
-	[StartBid] [money] NULL DEFAULT 0
+	[StartBid] [money] NULL DEFAULT 0,
+	[AuctionLogo] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [AuctionFeedback] (
