@@ -127,7 +127,7 @@ Public Class clsCAuction
 
     Public Sub ADM_Auctions_Upload_Image()
 
-        control.ExecuteSQL(0, "UPDATE AuctionsAds SET AuctionLogo='" & component.FixWord(component.Request("FileName")) & "' WHERE AuctionID='" & component.FixWord(component.Request("AuctionID")) & "'")
+        control.ExecuteSQL(0, "UPDATE CAuction SET AuctionLogo='" & component.FixWord(component.Request("FileName")) & "' WHERE AuctionID='" & component.FixWord(component.Request("AuctionID")) & "'")
         component.Redirect("/cwadmin/admcauction.aspx?DoAction=ModifyAd&AuctionID=" & clsEncoding.UrlEncode(component.Request("AuctionID")) & "&CatID=" & clsEncoding.UrlEncode(component.Request("CatID")) & "&PortalID=" & component.intPortalID)
     End Sub
 

@@ -168,12 +168,6 @@ CREATE TABLE [AuctionFeedback] (
 	[Rating] [int] NULL DEFAULT 0
 )
 [[GO]]
-CREATE TABLE [AuctionsAds] (
-	[AuctionLogo] [varchar] (255) NULL DEFAULT '',
-	[AdID] [bigint] NULL DEFAULT 0,
-	[AuctionID] [bigint] NULL DEFAULT 0
-)
-[[GO]]
 CREATE TABLE [Blog] (
 	[BlogID] [bigint] NULL DEFAULT 0,
 	[PortalID] [bigint] NULL DEFAULT 0,
@@ -273,7 +267,8 @@ CREATE TABLE [CAuction] (
 	[ReserveBid] [money] NULL DEFAULT 0,
 	[StartBid] [money] NULL DEFAULT 0,
 	[Visits] [int] NULL DEFAULT 0,
-	[BidUserID] [varchar] (50) NULL DEFAULT ''
+	[BidUserID] [varchar] (50) NULL DEFAULT '',
+	[AuctionLogo] [varchar] (255) NULL DEFAULT ''
 )
 [[GO]]
 CREATE TABLE [ChatMessages] (

@@ -47,8 +47,6 @@ CREATE INDEX [IX_AuctionAds_PortalID] ON [AuctionAds] ([PortalID])
 [[GO]]
 CREATE INDEX [IX_AuctionFeedback_ToUserID] ON [AuctionFeedback] ([ToUserID])
 [[GO]]
-CREATE INDEX [IX_AuctionsAds_AdID] ON [AuctionsAds] ([AdID])
-[[GO]]
 CREATE INDEX [IX_Blog_BlogID] ON [Blog] ([BlogID])
 [[GO]]
 CREATE INDEX [IX_Blog_PortalID] ON [Blog] ([PortalID])
