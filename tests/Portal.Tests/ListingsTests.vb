@@ -204,6 +204,35 @@ Public Class ListingsTests
         Assert.Contains("out bidded", gus.Post("auction.aspx?DoAction=PlaceBid", "AdID=" & adID & "&CatID=31101&MaxBid=30"))
         Assert.Equal(30, CInt(site.Scalar("SELECT CurrentBid FROM AuctionAds WHERE AdID='" & adID & "'")))
         Assert.Contains("fay", New Browser(site).Get("auction.aspx?DoAction=Display&AdID=" & adID & "&CatID=31101"))
+
+        ' The seller's edit keeps the bids, the high bidder and the end date.
+        Dim ends As Object = site.Scalar("SELECT EndDate FROM AuctionAds WHERE AdID='" & adID & "'")
+        Post(eve, "auction.aspx?DoAction=ModifyAd&AdID=" & adID & "&CatID=31101", "frmAuction", "Title", "Valve radio, boxed")
+        Assert.Equal(30, CInt(site.Scalar("SELECT CurrentBid FROM AuctionAds WHERE AdID='" & adID & "' AND Title='Valve radio, boxed' AND TotalBids=2 AND MaxBid=40")))
+        Assert.Equal(Id("SELECT UserID FROM Members WHERE Username='fay'"), Id("SELECT BidUserID FROM AuctionAds WHERE AdID='" & adID & "'"))
+        Assert.Equal(ends, site.Scalar("SELECT EndDate FROM AuctionAds WHERE AdID='" & adID & "'"))
+
+        ' The search page's Go button posts the form it names.
+        Dim guest As New Browser(site)
+        html = guest.Get("auction.aspx?DoAction=Search")
+        Dim go As String = Regex.Match(html, "document\.(\w+)\.submit\(\)""[^>]*><span>Go<").Groups(1).Value
+        Assert.Matches("<form[^>]*name=""" & go & """", html)
+        html = guest.Submit(html, go, New Dictionary(Of String, String) From {{"Keywords", "boxed"}})
+        Assert.Contains("Valve radio, boxed", html)
+    End Sub
+
+    <Fact>
+    Public Sub AnAuctionPostsNoMoreItemsThanTheMaximumQuantity()
+        Category(31101, 31, "Radios")
+        Dim admin As Browser = Member("admin"), ivy As Browser = Member("ivy")
+        admin.Submit(admin.Get("cwadmin/admsetup.aspx?ModuleID=31"), "SetupForm", New Dictionary(Of String, String) From {{"AuctionQuantity", "3"}})
+        Assert.Contains("(Max: 3)", ivy.Get("auction.aspx?DoAction=ModifyAd&CatID=31101"))
+        Post(ivy, "auction.aspx?DoAction=ModifyAd&CatID=31101", "frmAuction", "Title", "Crystal set", "AuctionDescription", "Kit", "StartingBid", "5", "BidIncrease", "1", "Quantity", "9")
+        Dim adID As String = Id("SELECT AdID FROM AuctionAds WHERE Title='Crystal set' AND AdID=LinkID")
+        Assert.Equal(3, CInt(site.Scalar("SELECT COUNT(*) FROM AuctionAds WHERE LinkID='" & adID & "'")))
+        ' A quantity of 0 still saves the one ad.
+        Post(ivy, "auction.aspx?DoAction=ModifyAd&CatID=31101", "frmAuction", "Title", "Headphones", "AuctionDescription", "Pair", "StartingBid", "5", "BidIncrease", "1", "Quantity", "0")
+        Assert.Equal(1, CInt(site.Scalar("SELECT COUNT(*) FROM AuctionAds WHERE Title='Headphones'")))
     End Sub
 
     <Fact>
