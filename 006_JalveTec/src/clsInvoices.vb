@@ -115,8 +115,8 @@ Public Class clsInvoices
                         Message = Message & "<td>" & component.Format_Currency(Val(Val(component.openNull(DsSQL.Tables(0).Rows(0).Item("UnitPrice"))) + Val(component.openNull(DsSQL.Tables(0).Rows(0).Item("RecurringPrice"))))) & "</td></tr>"
 
                         ' RECURRING
-                        If Val(component.openNull(DsSQL.Tables(0).Rows(0).Item("RecurringPrice"))) > 0 Then LimitOneActive = 1
-                        If component.openBoolean(DsSQL.Tables(0).Rows(0).Item("RecurringPrice")) = True Then Recurring = 1
+                        LimitOneActive = IIf(Val(component.openNull(DsSQL.Tables(0).Rows(0).Item("RecurringPrice"))) > 0, 1, 0)
+                        Recurring = IIf(component.openBoolean(DsSQL.Tables(0).Rows(0).Item("RecurringPrice")), 1, 0)
 
                         control.ExecuteSQL(0, "INSERT INTO Invoices_Products (InvoiceProductID,InvoiceID,ProductID,ModuleID,ProductName,UnitPrice,RecurringPrice,RecurringCycle,isRecurring,Quantity,Handling,AffiliateUnitPrice,AffiliateRecurringPrice,ExcludeAffiliate,PortalID) VALUES ('" & GetIdentity() & "','" & component.FixWord(component.Request("InvoiceID", True)) & "','" & component.FixWord(FormArray2(iterator)) & "','41','" & component.FixWord(component.openNull(DsSQL.Tables(0).Rows(0).Item("ProductName"))) & "','" & component.FixWord(component.openNull(DsSQL.Tables(0).Rows(0).Item("UnitPrice"))) & "','" & component.FixWord(component.openNull(DsSQL.Tables(0).Rows(0).Item("RecurringPrice"))) & "','" & component.FixWord(component.openNull(DsSQL.Tables(0).Rows(0).Item("RecurringCycle"))) & "','" & LimitOneActive & "','1','" & component.Format_Double(component.openNull(DsSQL.Tables(0).Rows(0).Item("Handling"))) & "','" & component.FixWord(component.openNull(DsSQL.Tables(0).Rows(0).Item("AffiliateUnitPrice"))) & "','" & component.FixWord(component.openNull(DsSQL.Tables(0).Rows(0).Item("AffiliateRecurringPrice"))) & "','" & component.FixWord(Recurring) & "','" & component.FixWord(component.intPortalID) & "')")
                     End If
