@@ -114,9 +114,9 @@ Public Class clsInvoices
                         Message = Message & "</td><td>" & component.Format_Currency(Val(Val(component.openNull(DsSQL.Tables(0).Rows(0).Item("UnitPrice"))) + Val(component.openNull(DsSQL.Tables(0).Rows(0).Item("RecurringPrice"))))) & "</td><td>1</td>"
                         Message = Message & "<td>" & component.Format_Currency(Val(Val(component.openNull(DsSQL.Tables(0).Rows(0).Item("UnitPrice"))) + Val(component.openNull(DsSQL.Tables(0).Rows(0).Item("RecurringPrice"))))) & "</td></tr>"
 
-                        ' RECURRING
+                        ' RECURRING (isRecurring) AND KEPT OUT OF AFFILIATE PAY (ExcludeAffiliate)
                         LimitOneActive = IIf(Val(component.openNull(DsSQL.Tables(0).Rows(0).Item("RecurringPrice"))) > 0, 1, 0)
-                        Recurring = IIf(component.openBoolean(DsSQL.Tables(0).Rows(0).Item("RecurringPrice")), 1, 0)
+                        Recurring = IIf(component.openBoolean(DsSQL.Tables(0).Rows(0).Item("ExcludeAffiliate")), 1, 0)
 
                         control.ExecuteSQL(0, "INSERT INTO Invoices_Products (InvoiceProductID,InvoiceID,ProductID,ModuleID,ProductName,UnitPrice,RecurringPrice,RecurringCycle,isRecurring,Quantity,Handling,AffiliateUnitPrice,AffiliateRecurringPrice,ExcludeAffiliate,PortalID) VALUES ('" & GetIdentity() & "','" & component.FixWord(component.Request("InvoiceID", True)) & "','" & component.FixWord(FormArray2(iterator)) & "','41','" & component.FixWord(component.openNull(DsSQL.Tables(0).Rows(0).Item("ProductName"))) & "','" & component.FixWord(component.openNull(DsSQL.Tables(0).Rows(0).Item("UnitPrice"))) & "','" & component.FixWord(component.openNull(DsSQL.Tables(0).Rows(0).Item("RecurringPrice"))) & "','" & component.FixWord(component.openNull(DsSQL.Tables(0).Rows(0).Item("RecurringCycle"))) & "','" & LimitOneActive & "','1','" & component.Format_Double(component.openNull(DsSQL.Tables(0).Rows(0).Item("Handling"))) & "','" & component.FixWord(component.openNull(DsSQL.Tables(0).Rows(0).Item("AffiliateUnitPrice"))) & "','" & component.FixWord(component.openNull(DsSQL.Tables(0).Rows(0).Item("AffiliateRecurringPrice"))) & "','" & component.FixWord(Recurring) & "','" & component.FixWord(component.intPortalID) & "')")
                     End If
