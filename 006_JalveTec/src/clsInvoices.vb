@@ -825,7 +825,7 @@ Public Class clsInvoices
 
         ' DELETE RELATED DATA
         For iterator = 0 To UBound(ordervar)
-            DsSQL = control.ExecuteSQL(1, "SELECT INV.InvoiceID,INV.OrderStatus,INV.UserID,IP.InvoiceProductID,IP.ModuleID,IP.ProductID,IP.LinkID FROM Invoices AS INV,Invoices_Products AS IP WHERE INV.InvoiceID=IP.InvoiceID AND INV.InvoiceID='" & component.FixWord(ordervar(iterator)) & "' AND INV.PortalID='" & component.intPortalID & "'")
+            DsSQL = control.ExecuteSQL(1, "SELECT INV.InvoiceID,INV.OrderStatus,INV.UserID,IP.InvoiceProductID,IP.ModuleID,IP.ProductID,IP.LinkID FROM Invoices AS INV LEFT JOIN Invoices_Products AS IP ON INV.InvoiceID=IP.InvoiceID WHERE INV.InvoiceID='" & component.FixWord(ordervar(iterator)) & "' AND INV.PortalID='" & component.intPortalID & "'")
             For Each SQLRow In DsSQL.Tables(0).Rows
 
                 control.ExecuteSQL(0, "DELETE FROM Invoices WHERE InvoiceID='" & component.FixWord(ordervar(iterator)) & "' AND PortalID='" & component.intPortalID & "'")
