@@ -423,6 +423,8 @@ Public Class MembersTests
         Dim form As String = admin.Get("cwadmin/admmembers.aspx?DoAction=ModifyMember&UserID=" & UserID("bob"))
         Assert.Contains("ModifyMember&amp;UserID=" & UserID("bob"), admin.Submit(form, "frmEditMember", New Dictionary(Of String, String) From {{"FirstName", "Robert"}}))
         Assert.Equal("Robert", CStr(site.Scalar("SELECT FirstName FROM Members WHERE Username='bob'")))
+        ' The form has no skin or language: the member's own stay.
+        Assert.Equal("Default|EN", CStr(site.Scalar("SELECT SkinFolder + '|' + Lang FROM Members WHERE Username='bob'")))
     End Sub
 
     <Fact>

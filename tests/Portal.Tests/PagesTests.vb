@@ -48,6 +48,10 @@ Public Class PagesTests
         Assert.Contains("walter", html)
         ' The account page's tabs load their own fragments, not the account page again.
         Assert.Contains("name=""EmailAddress""", member.Get("account_ajax.aspx?DoAction=Account"))
+        ' The skin the member chose and the language from signup outlast a save of the account form, which has neither.
+        member.Get("default.aspx?DoAction=ChangeSkin&Skins=default")
+        Assert.Contains("successfully saved", member.Submit(member.Get("account_ajax.aspx?DoAction=Account"), "frmAccount", New Dictionary(Of String, String) From {{"City", "Albuquerque"}}))
+        Assert.Equal("Albuquerque|default|EN", CStr(site.Scalar("SELECT City + '|' + SkinFolder + '|' + Lang FROM Members WHERE Username='walter'")))
         Assert.Contains("do not have any orders", member.Get("account_ajax.aspx?DoAction=Orders"))
 
         ' Without the session (the visitor left) the account page asks for a login again.

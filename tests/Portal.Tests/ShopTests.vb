@@ -431,6 +431,34 @@ Public Class ShopTests
     End Sub
 
     <Fact>
+    Public Sub TheInvoiceFormStoresEachAddedProductsOwnFlagsAndAnEmptyInvoiceIsDeleted()
+        Dim admin As Browser = site.LoggedIn("admin", "Secret1")
+        Dim larch As String = Product(admin, "Larch", "10", "0")
+        admin.Submit(admin.Get("cwadmin/admshopmall.aspx?DoAction=ModifyProduct&ProductID=" & larch & "&PortalID=0"), "frmProduct", New Dictionary(Of String, String) From {{"RecurringPrice", "9.95"}})
+        Dim rowan As String = Product(admin, "Rowan", "5", "0")
+        Dim alder As String = Product(admin, "Alder", "7", "0")
+        admin.Submit(admin.Get("cwadmin/admshopmall.aspx?DoAction=ModifyProduct&ProductID=" & alder & "&PortalID=0"), "frmProduct", New Dictionary(Of String, String) From {{"ExcludeAffiliate", "1"}})
+        ' Add Invoice, Add User, Add Product three times (the picker adds ",<id>" each), Save.
+        Dim user As String = CStr(site.Scalar("SELECT UserID FROM Members WHERE Username='admin'"))
+        Dim form As String = admin.Follow(admin.Get("cwadmin/adminvoices.aspx"), "Add Invoice")
+        Dim invoice As String = Regex.Match(form, "name=""InvoiceID"" value=""(\d+)""").Groups(1).Value
+        admin.Submit(form, "frmProduct", New Dictionary(Of String, String) From {{"UserID", user}, {"AddedProducts", "," & larch & "," & rowan & "," & alder}})
+        ' Only the larch recurs, only the alder is kept out of affiliate pay.
+        Dim line As String = " FROM Invoices_Products WHERE InvoiceID=" & invoice & " AND ProductID="
+        Assert.True(CBool(site.Scalar("SELECT isRecurring" & line & larch)))
+        Assert.False(CBool(site.Scalar("SELECT isRecurring" & line & rowan)))
+        Assert.False(CBool(site.Scalar("SELECT ExcludeAffiliate" & line & larch)))
+        Assert.True(CBool(site.Scalar("SELECT ExcludeAffiliate" & line & alder)))
+        ' An invoice saved without products is deleted from the list like any other.
+        form = admin.Follow(admin.Get("cwadmin/adminvoices.aspx"), "Add Invoice")
+        Dim empty As String = Regex.Match(form, "name=""InvoiceID"" value=""(\d+)""").Groups(1).Value
+        admin.Submit(form, "frmProduct", New Dictionary(Of String, String) From {{"UserID", user}})
+        Assert.Equal(1, CInt(site.Scalar("SELECT COUNT(*) FROM Invoices WHERE InvoiceID=" & empty)))
+        admin.Post("cwadmin/adminvoices.aspx?PortalID=0", "DoAction=DeleteOrders&InvoiceID=" & empty)
+        Assert.Equal(0, CInt(site.Scalar("SELECT COUNT(*) FROM Invoices WHERE InvoiceID=" & empty)))
+    End Sub
+
+    <Fact>
     Public Sub AnotherModulesItemIsTaxedOnItsQuantityAndANegativeQuantityTakesItOut()
         Dim admin As Browser = site.LoggedIn("admin", "Secret1")
         admin.Post("cwadmin/admshopcart.aspx?DoAction=TaxSave", "TaxID=&TaxName=Maine+Tax&TaxPercent=10&State=Maine")
