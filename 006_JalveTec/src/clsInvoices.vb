@@ -716,26 +716,18 @@ Public Class clsInvoices
     Public Sub ADM_Mark_Not_Paid()
 
         Dim ordervar() As String
-        Dim username As String
         Dim email As String
-        Dim ID As Long
-        Dim productname As String
         Dim DsSQL As DataSet
         Dim DsSQL2 As DataSet
         Dim SQlRow As DataRow
         Dim iterator As Integer
-        Dim SubProductArray() As String
         Dim TitleArray() As String
         Dim q As Integer
 
         q = 0
         ordervar = Nothing
-        username = ""
-        SubProductArray = Nothing
         email = ""
         TitleArray = Nothing
-        productname = ""
-        ID = 0
         DsSQL = New DataSet
         DsSQL2 = New DataSet
         ordervar = Split(component.Request("InvoiceID", True), ",")
@@ -746,16 +738,12 @@ Public Class clsInvoices
             DsSQL = control.ExecuteSQL(1, "SELECT IP.*,(SELECT Username FROM Members WHERE UserID=INV.UserID) AS Username,INV.UserID,INV.OrderStatus FROM Invoices AS INV,Invoices_Products AS IP WHERE INV.InvoiceID=IP.InvoiceID AND INV.InvoiceID='" & component.FixWord(ordervar(iterator)) & "' AND INV.PortalID='" & component.intPortalID & "'")
             For Each SQLRow In DsSQL.Tables(0).Rows
                 If component.openNull(SQLRow.Item("Username")) <> "" Then
-                    username = component.openNull(SQLRow.Item("Username"))
-                    SubProductArray = Split(component.openNull(SQLRow.Item("ProductName")), ",")
 
                     ' GET USER EMAIL
                     DsSQL2 = control.ExecuteSQL(1, "SELECT EmailAddress FROM Members WHERE UserID='" & component.FixWord(component.openNull(SQLRow.Item("UserID"))) & "'")
                     If DsSQL2.Tables(0).Rows.Count > 0 Then email = component.openNull(DsSQL2.Tables(0).Rows(0).Item("EmailAddress"))
                     DsSQL2.Dispose()
                     'REMOVE NEWSLETTERS
-                    productname = SubProductArray(0)
-                    ID = Len(productname)
                     DsSQL2 = control.ExecuteSQL(1, "SELECT * FROM ShopProducts WHERE ProductID='" & component.FixWord(component.openNull(SQLRow.Item("ProductID"))) & "'")
                     If DsSQL2.Tables(0).Rows.Count > 0 Then
 
